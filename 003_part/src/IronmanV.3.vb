@@ -1,0 +1,637 @@
+Imports System.Drawing
+Imports GTA
+Imports GTA.Native
+Imports GTA.Math
+Imports System.Windows.Forms
+
+Partial Public Class IronmanV : Inherits Script
+
+    Private Shared cd As moddingMethods
+    Private da As Keys
+    Private db As Keys
+    Private dc As Keys
+    Private dd As Keys
+    Private de As Keys
+    Private dm As Int16 'loops counter
+
+    Private dp As DateTime
+    Private dq As DateTime
+
+    Private Shared dr As Entity
+    Private Shared ds, dt As Boolean
+    Private du As DateTime
+
+    Private B40AA As Boolean, C40A0 As Boolean
+    Private dv As DateTime
+    Private Shared dy As Boolean
+    Private er As Vector3
+    Private es As Boolean
+    Private Shared ev As Boolean
+
+
+    Private Shared ew As Entity
+    Private Shared ey As Entity
+    Private B70AA As Int16 'temporaly var for missile target cross fade
+    Private C70A0 As Int16 'temporaly var for missile target cross fade
+    Private ez, fa As Int16
+
+    Private Shared fb As List(Of TMissileTarget) 'shared var that contains the current targeted objects
+    Private fc As Vector3
+    Private Shared fd As Vector2
+    Private fe As TIronman
+
+    Private Sub armorTick()
+        Dim c As Boolean
+        Dim e As Boolean
+
+        If fe.bArmorEquipped = False Then Return
+        If cd Is Nothing OrElse Not cd.bloaded Then Return
+
+        gi()
+        gh()
+
+
+        If isButtonJustPressed(controls.INPUT_DETONATE) Then
+            ga()
+        End If
+
+        ' Aim counts when the aim input is held without LT, or when LB is held.
+        ds = (isButtonPressed(controls.INPUT_AIM) AndAlso Not isButtonPressed(controls.INPUT_SCRIPT_LT)) OrElse
+            isButtonPressed(controls.INPUT_SCRIPT_LB)
+
+        dt = isButtonPressed(controls.INPUT_LOOK_BEHIND)
+        If dt Then
+            du = Now
+        Else
+            ' Keeps dt true for 500 ms after look-behind is released, so the aim point stays
+            ' frozen through that window as well (see the check on dt below).
+            dt = Now.Subtract(du).TotalMilliseconds < 500
+        End If
+
+        ' Time runs at half speed only while key de is held.
+        If _iskeyPressed(de) Then
+            changeTimeStale(0.5)
+        Else
+            restoreTimeScale()
+        End If
+
+
+        reloadEntitiesAround(Game.Player.Character, 35, True, True)
+
+        If dm Mod 1000 = 0 Then
+            For Each ent As Entity In getEntitiesAround()
+                Try
+                    ' Peds within 25 m are made untargetable. This runs only on ticks where dm is
+                    ' a multiple of 1000.
+                    If Exists(ent) AndAlso isPed(ent) AndAlso ent.Position.DistanceTo(Game.Player.Character.Position) < 25 Then
+                        Native.Function.Call(Hash.SET_PED_CAN_BE_TARGETTED, ent, False)
+                    End If
+                Catch ex As Exception
+                End Try
+
+            Next
+
+        End If
+
+        If dm Mod 100 = 0 Then
+            For Each ent As Entity In getEntitiesAround()
+                Try
+                    If Exists(ent) AndAlso Native.Function.Call(Of Boolean)(CType(&HC86D67D52A707CF8UL, Hash), Game.Player.Character, ent) Then
+                        Native.Function.Call(CType(&HA72CD9CA74A5ECBAUL, Hash), Game.Player.Character)
+                        ey = ent
+                    End If
+                Catch ex As Exception
+                End Try
+            Next
+        End If
+
+        ' While not high-speed attached, dr is refreshed every tick. Otherwise it is refreshed
+        ' only on every 100th tick, and only when not flying.
+        If (dm Mod 100 = 0 AndAlso Not fe.bFlying) OrElse Not fe.bHighSpeedAttach Then
+            dr = getTargetedEntity(Nothing, 2, True, True, False)
+        End If
+
+        ' dv is refreshed only while the punch input is up, so it ends up holding the moment the
+        ' current press began.
+        If Not B40AA Then
+            dv = Now
+        End If
+
+        B40AA = _iskeyPressed(da) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
+        If B40AA Then
+            ' C40A0 is still false only on the first frame of a press, so the lamp pole is
+            ' detached once per press and not on every held frame.
+            If fe.isUsingLampPole() AndAlso Not C40A0 Then
+                fe.detachLampPole()
+            End If
+            C40A0 = True
+        End If
+
+        If (dm Mod 200 = 0) OrElse B40AA Then
+            ' Flying with high-speed attach leaves ew unchanged.
+            If fe.bFlying AndAlso fe.bHighSpeedAttach Then
+            ElseIf Not fe.bFlying Then
+                ew = getEntInFrontOff(Game.Player.Character, 4)
+                If Not Exists(ew) Then
+                    ew = getTargetedDistEntity(GameplayCamera.Position, GameplayCamera.Position + er * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + (er * 15), 15, Game.Player.Character)
+                End If
+            Else
+                ew = getTargetedDistEntity(GameplayCamera.Position + ((GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + 0.2) * er), fc + (er * 50), 50, Game.Player.Character)
+            End If
+        End If
+
+        ' Melee needs either ew, or dr within 15 m or touching the player.
+        ev = Exists(ew) OrElse (Exists(dr) AndAlso (dr.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse dr.IsTouching(Game.Player.Character)))
+
+        ' A press held longer than 250 ms picks the entity up. A release before that melee-attacks
+        ' instead. Clearing C40A0 in both branches makes each press fire only one of these
+        ' actions.
+        If C40A0 AndAlso Now.Subtract(dv).TotalMilliseconds > 250 Then
+            C40A0 = False
+            If Exists(ew) Then
+                fe.pickupEntity(ew)
+            ElseIf Exists(dr) Then
+                fe.pickupEntity(dr)
+            End If
+        ElseIf Not B40AA AndAlso C40A0 Then
+            C40A0 = False
+            If Exists(ew) Then
+                fe.meleeAttack(ew, 1, False)
+            ElseIf Exists(dr) AndAlso ev Then
+                fe.meleeAttack(dr, 1, False)
+            End If
+        End If
+
+
+        ' er is computed after the lookups above, so those lookups use the previous tick's
+        ' direction. Adding 0.13 to Z tilts it upward, so it is no longer unit length.
+        er = RotationToDirection(GameplayCamera.Rotation)
+        er.Z += 0.13
+
+        ' es is a one-shot flag that snaps fc and fd to 35 m ahead instead of easing.
+        If es Then
+            es = False
+            fc = GameplayCamera.Position + (er * 35)
+            fd = convert3dTo2d(fc)
+        End If
+
+        Dim l As Vector3 = GameplayCamera.Position + (er * 35)
+        Dim h As Double
+        h = 1
+
+        If Exists(B2AAA()) Then
+            If isPed(B2AAA()) Then
+                ' Peds are aimed at a bone position rather than their origin.
+                l = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, B2AAA(), 31086, 0, 0, 0)
+            Else
+                l = B2AAA().Position
+            End If
+            h = 0.5
+        End If
+
+        If Not dt Then
+            ' Eases fc 70% of the way toward l each tick, or 35% while B2AAA exists. For a gap of
+            ' 10 m that is a 7 m step, or a 3.5 m step with a target. fd follows the screen
+            ' projection at 50% per tick.
+            fc += (l - fc) * 0.7 * h
+            fd += (convert3dTo2d(fc) - fd) * 0.5
+        End If
+
+
+
+        e = isButtonPressed(controls.INPUT_JUMP)
+        If Not e Then
+            dq = Now
+        End If
+
+        ' Jump has to be held without a break for over 150 ms, because dq is reset on every frame
+        ' it is up. Flight then toggles at most once per 1000 ms.
+        If (e AndAlso Now.Subtract(dq).TotalMilliseconds > 150) AndAlso (Now.Subtract(dp).TotalMilliseconds > 1000) Then
+            dp = Now
+            fe.toggleFlight(False)
+        End If
+
+        If isButtonPressed(controls.INPUT_MOVE_UP_ONLY) Then fe.timerMovingFwd = Now
+        If isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then fe.timerMovingBwd = Now
+        If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then fe.timerMovingLeft = Now
+        If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then fe.timerMovingRight = Now
+        If _iskeyPressed(dd) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN) Then fe.timerMovingUp = Now
+        If _iskeyPressed(dc) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZUP) Then fe.timerMovingDown = Now
+
+        ' On foot, the fly-down button also fires.
+        c = (_iskeyPressed(db) OrElse isButtonPressed(controls.INPUT_SCRIPT_RB)) OrElse (Not fe.bFlying AndAlso isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN))
+
+        ' Lock-on runs only in darts or missiles mode, with no lamp pole in hand and canLiftEnt
+        ' true. Otherwise the fire input just shoots at fc.
+        If Not fe.isUsingLampPole() AndAlso fe.canLiftEnt() AndAlso (fe.getGunModeID() = TGunMode.darts OrElse fe.getGunModeID() = TGunMode.missiles) Then
+            If dm Mod 250 = 0 Then
+
+                Dim p1, p2 As Vector3
+                p1 = GameplayCamera.Position + (er * 2)
+                p2 = GameplayCamera.Position + (er * 100)
+
+                Dim GW As Entity = getTargetedDistEntity(p1, p2, 100, Nothing)
+
+                removeInvalidTargets()
+
+                ' Darts accept only peds, and dead peds are never locked.
+                If Exists(GW) AndAlso ((Not isPed(GW) AndAlso fe.getGunModeID() = TGunMode.darts) OrElse (isPed(GW) AndAlso GW.IsDead)) Then
+                    GW = Nothing
+                End If
+                If Not Exists(GW) Then
+                    ' Widens the entity cache to 100 m before falling back to the screen-based
+                    ' pick.
+                    reloadEntitiesAround(Game.Player.Character, 100, True, True)
+                    GW = getTargetedEntity(Nothing, 4, True, True, True)
+                End If
+                If Exists(GW) AndAlso Not isPed(GW) AndAlso fe.getGunModeID() = TGunMode.darts Then
+                    GW = Nothing
+                End If
+                If Exists(GW) AndAlso Not isPed(GW) AndAlso Not isVehicle(GW) Then
+                    GW = Nothing
+                End If
+                If Exists(GW) AndAlso Not isValidTarget(GW) Then
+                    GW = Nothing
+                End If
+                ' These fallbacks to dr and ew skip the ped, vehicle and validity filters above.
+                If Not Exists(GW) AndAlso Exists(dr) Then
+                    GW = dr
+                End If
+                If Not Exists(GW) AndAlso Exists(ew) Then
+                    GW = ew
+                End If
+
+                ' Caps the list at 10 locks and rejects an entity that is already locked, compared
+                ' by reference.
+                If Exists(GW) AndAlso fb.Count < 10 Then
+                    Dim i As Boolean
+                    i = False
+                    For Each target In fb
+                        If target.target Is GW Then
+                            i = True
+                            Exit For
+                        End If
+                    Next
+                    If Not i Then
+                        ' The constructor appends itself to fb, so creating it registers the lock.
+                        Dim newTarget As New TMissileTarget(GW)
+                        fe.addMissile(GW)
+                    End If
+                End If
+            End If
+
+            For Each j In fb
+                Try
+                    If Exists(j.target) Then
+                        ' The list position is passed to drawTextureAux as the draw index.
+                        Dim k As Integer = fb.IndexOf(j)
+                        Dim targetPos As Vector2
+
+                        If isPed(j.target) Then
+                            targetPos = convert3dTo2d(Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, j.target, 31086, 0, 0, 0))
+                        Else
+                            targetPos = convert3dTo2d(j.target.Position)
+                        End If
+
+
+                        If dy Then
+                            Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_lock", targetPos.X, targetPos.Y, 0.04, 0.07, 0, 255, CInt(ez), 0, CInt(B70AA))
+                        Else
+                            Dim m As Int32, n As Double
+                            m = 300
+                            n = Now.Subtract(j.timerTargetSet).TotalMilliseconds
+                            ' For the first 300 ms after a lock the marker is drawn at scale p
+                            ' with alpha 50*p. p never drops below 0.8, so it stays 0.8 until 240
+                            ' ms. At n = 270, p = 0.9.
+                            If n < m Then
+                                Dim p As Double = Math.Max(0.8, (n / m))
+
+                                ' Multiplying the thickness by the aspect ratio makes the
+                                ' horizontal and vertical lines look equally thick.
+                                TMenu.drawRect(targetPos.X, targetPos.Y, 5, 0.0018 * (Game.ScreenResolution.Width / Game.ScreenResolution.Height), Color.FromArgb(50 * p, 255, 255, 255))
+                                TMenu.drawRect(targetPos.X, targetPos.Y, 0.0018, 5, Color.FromArgb(50 * p, 255, 0, 0))
+
+                                TMenu.drawRect(targetPos.X, targetPos.Y, 5, 0.0017 * (Game.ScreenResolution.Width / Game.ScreenResolution.Height), Color.FromArgb(150 * p, 150, 0, 0))
+                                TMenu.drawRect(targetPos.X, targetPos.Y, 0.0017, 5, Color.FromArgb(150 * p, 255, 0, 0))
+
+                                drawTextureAux(".\scripts\IronmanV Files\HUD\TargetHUD_step_1.png", targetPos, New Vector2(0.054 * p, 0.094 * p), 0, Color.FromArgb(50 * p, 255, 0, 0), 100, k, 0, 1, New Vector2(0.5, 0.5))
+                            Else
+                                Dim p As Double = 0.9
+                                drawTextureAux(".\scripts\IronmanV Files\HUD\TargetHUD_step_1.png", targetPos, New Vector2(0.054 * p, 0.094 * p), 0, Color.FromArgb(100, 255, 255, 255), 100, k, 0, 1, New Vector2(0.5, 0.5))
+                            End If
+                        End If
+                    End If
+                Catch ex As Exception
+                End Try
+            Next
+
+            ' Moves B70AA back and forth between about 50 and 255, and ez between 0 and 225. These
+            ' drive the pulsing colour of the lock sprite.
+            B70AA += C70A0
+            If B70AA < 50 OrElse B70AA > 255 Then
+                C70A0 *= -1
+            End If
+
+            ez += fa
+            If ez < 0 OrElse ez > 225 Then
+                fa *= -1
+            End If
+
+            ' Invalid locks are purged right before firing, so guns are fired only with locks that
+            ' are still valid.
+            If c Then
+                removeInvalidTargets()
+                fe.attackWithGuns(fc)
+            End If
+        Else
+            If c Then
+                fe.attackWithGuns(fc)
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A target is valid only if it is on screen, between 2 and 105 m from the player, and no
+    ''' farther off the camera ray than its own distance e, with a minimum of 1. The gap is measured
+    ''' from the ray point at that same distance.
+    ''' </summary>
+    Private Function isValidTarget(ent As Entity) As Boolean
+        Dim target As Entity = ent
+        Dim c As Vector3
+        Dim e As Double
+
+        e = target.Position.DistanceTo(GameplayCamera.Position)
+
+        c = GameplayCamera.Position + (er * e)
+        If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > Math.Max(1, e * 1) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
+            Return False
+        End If
+
+        Return True
+    End Function
+
+    Private Sub removeInvalidTargets()
+        ' Walks backwards so that RemoveAt does not shift indices that have not been visited yet.
+        For x As Int16 = fb.Count - 1 To 0 Step -1
+            Try
+                Dim w As Entity = fb(x).target
+                If Not isValidTarget(w) Then
+                    fe.removeMissileTarget(w)
+                    fb.RemoveAt(x)
+                End If
+            Catch ex As Exception
+                ' An entry whose check throws is dropped as well.
+                fb.RemoveAt(x)
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Holds one lock and the time it was set, which drives the marker fade-in.
+    ''' </summary>
+    Private Class TMissileTarget
+        Public target As Entity = Nothing
+        Public timerTargetSet As DateTime
+
+        Public Sub New(ByVal e As Entity)
+            target = e
+            timerTargetSet = Now
+            fb.Add(Me)
+        End Sub
+    End Class
+
+    Partial Private Class TIronman
+        Public user As Ped
+        Public bPlayer As Boolean
+
+        Public flightObj As Prop
+        Public flightEntity As Entity
+        Public bArmorEquipped As Boolean
+        Public armor As IronmanV.a
+        Private gunMode As TGunMode
+        Private gm As Prop
+        Public bEnemy As Boolean
+        Public mainTarget As Entity
+        Private targetBlip As Blip
+        Private go As Boolean
+        Private lampPole As Prop
+        Private C5AA0 As Entity
+        Private gp As Boolean
+        Private gq, gr As Boolean
+        Private gs As Boolean
+        Private gt As DateTime
+        Private gu As Boolean
+
+        Private gv As Vector3
+        Private gw As DateTime
+        Private gx As Entity
+        Private gy, B6AAA As Vector3
+        Private C6AA0 As Boolean
+        Private gz As TAnimDict
+        Private ha As String
+        Private hb, hc, hd As Double
+        Private he As Int16
+        Private hf As DateTime
+        Private hg As Vector3
+        Private hh As Boolean
+        Private hi As Int16
+
+        Private B7AAA As DateTime
+        Private C7AA0 As Double
+        Private hj As Vector3
+        Private hk As Boolean
+        Private hl, hm As Boolean
+        Private hn As DateTime
+        Private ho As Double
+        Private hp As DateTime
+
+
+        Public bAttackInProgress As Boolean
+        Private hq As Boolean
+        Private hr As Entity
+        Private hs, B8AAA As Vector3
+        Private C8AA0 As Int16
+        Private ht As DateTime
+        Private hu As Double
+        Private hv As Vector3
+        Private hw As Boolean
+        Private hx As Double
+
+        Public meleeAttacksRandomList As List(Of TMeleeAttack)
+        Public meleeAttacks As List(Of TMeleeAttack)
+
+        Private hy, hz, ia As DateTime
+        Public bPrepareMissileLaunch As Boolean
+        Private ib As Vector3
+        Private ic As Boolean
+        Private B9AAA, C9AA0, ie As Double
+        Private ig As Model
+        Private ih As DateTime
+        Private ii As Boolean
+        Public bFlying As Boolean
+        Private ij As Boolean
+        Public speed, fwdSpeed As Vector3
+        Private ik As String, il As String
+        Private im As TAnimDict
+        Public timerMovingFwd, timerMovingBwd, timerMovingLeft, timerMovingRight, timerMovingUp, timerMovingDown As DateTime
+        Private io, ip, BBAAA, CBAA0 As Boolean
+        Private iq As Boolean
+        Private ir As Boolean
+        Private it As Vector3
+        Private iu, iv, iw As Double
+        Private ix, iy, iz As Double
+        Private ja As Double
+        Private BCAAA As Double
+        Private CCAA0 As Vector3
+
+        Private jb, jc, jd, je, jf, jg, jh As Int32
+        Private ji As Boolean
+        Private flightObj2 As Prop
+        Private jk As Double
+        Private BDAAA, CDAA0 As Boolean
+        Private jl, jm As Double
+        Private jn As Boolean
+        Private jo As DateTime
+        Private jp, jq As Double
+        Private jr, js, jt, ju As DateTime
+        Private BEAAA, CEAA0 As Boolean
+        Private jv As Boolean
+        Public bHighSpeedAttach As Boolean
+        Private jw As Int32
+        Private jx, jy As Double
+        Private jz As Boolean
+        Private ke As Double
+        Private BFAAA, CFAA0 As Boolean
+        Private kf As Boolean
+        Private kg As Int32
+        Private kh, ki As Boolean
+        Private kj As Prop
+        Private kk As Vector3
+        Private kl, km As Double
+        Private kn As Boolean
+        Private ko As Double
+        Private BGAAA As Double
+        Private CGAA0 As Int16
+        Private kp, kq, kr, ks, kt As Double
+
+        Private ku As List(Of Entity)
+        Private kv As DateTime
+        Private kx As DateTime
+        Private ky As DateTime
+        Public timeBetweenMGShots As Int32
+        Public bClearAttackAnims
+        Public bLaserBeamInProgress As Boolean
+        Private BHAAA As DateTime
+        Private CHAA0 As Int32
+        Public laserBeamType As Int16
+        Public laserBeamTarget As Vector3
+
+
+        Private kz, la As DateTime
+        Private lb As Boolean
+
+        Private lc As TAnimDict
+        Private ld As String 'anim dict name
+        Private le As Boolean 'prepare mode on
+        Private lf, lg, lh As Double 'anim precision factor vars
+        Private li As Boolean
+
+
+        Private Shared ka As Int32 = 0
+        Private Shared kb As Int32 = 0
+        Private Shared kc As DateTime = Now
+        Private Shared kd As New List(Of TVictim)
+        Private Shared kw As New List(Of TMissile)
+
+        Public Function getGunModeID() As TGunMode
+            Return gunMode
+        End Function
+
+        ''' <summary>
+        ''' The gun mode cannot change while a laser beam is in progress.
+        ''' </summary>
+        Public Sub setGunModeID(ByVal id As TGunMode)
+            If Not bLaserBeamInProgress Then
+                gunMode = id
+            End If
+        End Sub
+
+        Public Sub attachBlip()
+            targetBlip = mainTarget.AddBlip
+            targetBlip.IsFriendly = Not bEnemy
+            If bEnemy Then targetBlip.Color = BlipColor.Blue Else targetBlip.Color = BlipColor.Red
+        End Sub
+
+        Public Sub removeBlip()
+            If Not targetBlip Is Nothing Then targetBlip.Remove()
+        End Sub
+
+        Public Function getGunModeStr() As String
+            If gunMode = TGunMode.machineGun Then
+                Return "Machine gun"
+            ElseIf gunMode = TGunMode.darts Then
+                Return "Darts"
+            ElseIf gunMode = TGunMode.missiles Then
+                Return "Missiles"
+            ElseIf gunMode = TGunMode.handRep OrElse (bFlying AndAlso gunMode = TGunMode.handRep2x) Then
+                Return "Hand Repulsor Beam"
+            ElseIf gunMode = TGunMode.handRep2x Then
+                Return "Two Hands Repulsor Beam"
+            End If
+
+            ' Any mode not listed above is reported as the chest beam.
+            Return "Chest Repulsor Beam"
+        End Function
+
+        ''' <summary>
+        ''' Existing objects are reused. Only a failure of flightObj returns False, and the return
+        ''' value depends only on flightObj existing, so a missing flightObj2 does not stop flight.
+        ''' </summary>
+        Private Function createFlightObjects() As Boolean
+            If Not Exists(flightObj) Then
+                user.Detach()
+
+                ' Props of the same model within 1.5 m of the user are cleared before creation.
+                clearObjects(fq.Hash, user.Position, 1.5)
+
+                flightObj = World.CreateProp(fq, getCreationPos(15, 15), False, False)
+                If Exists(flightObj) Then
+                    flightObj.IsVisible = False
+                    ' The helper objects are invisible, frozen and created without collision.
+                    setCollision(flightObj, False, True)
+                    flightObj.FreezePosition = True
+                    flightEntity = flightObj
+                Else
+                    If bPlayer Then UI.ShowSubtitle("Ironman V - Error creating required objects...", 5000)
+                    Return False
+                End If
+            End If
+
+            If Not Exists(flightObj2) Then
+                flightObj2 = World.CreateProp(fq, getCreationPos(15, 15), False, False)
+                If Exists(flightObj2) Then
+                    flightObj2.IsVisible = False
+                    setCollision(flightObj2, False, True)
+                    flightObj2.FreezePosition = True
+                End If
+            End If
+
+            Return Exists(flightObj)
+        End Function
+
+        Public Sub lampPoleTick()
+            If Exists(lampPole) Then
+            End If
+        End Sub
+
+        Public Sub lampPoleAttack()
+
+        End Sub
+
+        Public Function isUsingLampPole() As Boolean
+            Return Exists(lampPole)
+        End Function
+
+    End Class
+
+End Class

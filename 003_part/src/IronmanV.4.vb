@@ -1,0 +1,596 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Partial Public Class IronmanV
+    Inherits Script
+
+    Partial Private Class IronmanRig
+
+        Public user As Ped
+        Public bPlayer As Boolean
+        Dim gm As Prop
+        Public bFlying As Boolean
+        Public flightEntity As Entity
+        Public armor As IronmanV.a
+        Dim jw As Integer
+
+        Dim B5AAA As Prop
+        ''' <summary>
+        ''' Drops the held pole. A pole whose model hash is not -1063472968 is attached to a new,
+        ''' invisible prop of that model, and that carrier then takes the force. B5AAA is always
+        ''' Nothing on exit.
+        ''' </summary>
+        Public Sub detachLampPole()
+            If Not isUsingLampPole() Then
+                Exit Sub
+            End If
+            B5AAA.Detach()
+            If (B5AAA.Model.Hash <> -1063472968) Then
+                Dim poleModel As Model = New Model(-1063472968)
+                Dim newPole As Prop = GTA.World.CreateProp(poleModel, THelper.getCreationPos(15, 15), False, False)
+                If THelper.Exists(newPole) Then
+                    ' The pose is read before AttachTo because attaching moves the pole to the
+                    ' carrier, which still sits at its spawn point.
+                    Dim polePos As Vector3 = B5AAA.Position
+                    Dim poleRot As Vector3 = B5AAA.Rotation
+                    B5AAA.AttachTo(newPole, 0)
+                    newPole.IsVisible = False
+                    newPole.Position = polePos
+                    newPole.Rotation = poleRot
+                    ' After the swap the visible prop is the old pole, riding on the hidden
+                    ' carrier.
+                    B5AAA.IsVisible = True
+                    B5AAA = newPole
+                End If
+            End If
+            B5AAA.ApplyForce(Vector3.WorldDown)
+            B5AAA = Nothing
+        End Sub
+
+        Private gp As Boolean
+        Private gq As Boolean
+        Private gr As Boolean
+        Private gs As Boolean
+        Private gt As DateTime
+        Private gu As Boolean
+        Private gv As Vector3
+        Private gw As DateTime
+        Public bArmorEquipped As Boolean
+        Dim C5AA0 As Entity
+        ''' <summary>
+        ''' Only one entity can be held at a time. This is true once C5AA0 is Nothing or no longer
+        ''' exists.
+        ''' </summary>
+        Public Function canLiftEnt() As Boolean
+            Return Not THelper.Exists(C5AA0)
+        End Function
+        Public Sub pickupEntity(ent As Entity)
+            If Not armor.bCanLiftEntities Then
+                Exit Sub
+            End If
+            ' The pole is dropped before the flight and other checks, so a refused pickup still
+            ' drops it.
+            detachLampPole()
+            If bFlying Then
+                Exit Sub
+            End If
+            If Not canLiftEnt() Then
+                Exit Sub
+            End If
+            ' Dead peds (Health below 0) are refused. Objects are accepted only if their hash is
+            ' in IronmanV.ex.
+            If (THelper.isPed(ent) AndAlso ent.Health < 0) Then
+                Exit Sub
+            End If
+            If (THelper.isObject(ent) AndAlso Not IronmanV.ex.Contains(ent.Model.Hash)) Then
+                Exit Sub
+            End If
+            C5AA0 = ent
+            ' gp is set only if the entity exists. updateLiftedEntity starts the pickup animation
+            ' only while gp is set.
+            gp = THelper.Exists(ent)
+            ' he = 0 means approaching. hf starts both the 2000 ms approach timeout and the 4000
+            ' ms lift timeout.
+            he = 0
+            hf = Now
+            ' hg is a point 0.5 m past the entity on the line from the user. With the user at the
+            ' origin and the entity at (4,0,0), hg = (4.5,0,0).
+            hg = C5AA0.Position + Vector3.Normalize(C5AA0.Position - user.Position) * 0.5F
+        End Sub
+
+        Public Sub throwPickupEnt(target As Vector3)
+            ' Ignored while picking up or lifting (gp, gq), before the approach ends (he = 0),
+            ' during wind-up (gr) or during the post-release push (gu).
+            If gp OrElse gq OrElse he = 0 OrElse gr OrElse gu Then
+                Return
+            End If
+            If (Not THelper.Exists(C5AA0) OrElse gp OrElse gq) Then
+                gx = Nothing
+                gy = Vector3.Zero
+            Else
+                user.Task.ClearAllImmediately()
+                gy = target
+                THelper.anim_playPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+                gr = True
+                gt = Now
+                ' gt times the release at 100 ms. gs later clears the throw animation.
+                gs = True
+                user.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(target - user.Position)))
+            End If
+        End Sub
+
+        Private gx As Entity
+        Private gy As Vector3
+        Dim B6AAA As Vector3
+        Dim C6AA0 As Boolean
+        Private gz As THelper.TAnimDict
+        Private ha As String
+        Private hb As Double
+        Private hc As Double
+        Private hd As Double
+        Private Shared kc As DateTime
+        Dim kk As Vector3
+        Private he As Short
+        Private hf As DateTime
+        Private hg As Vector3
+
+
+        ''' <summary>
+        ''' Runs each tick as a staged sequence: approach (he = 0), pickup animation (gp), lift
+        ''' animation (gq), throw wind-up (gr), then push (gu). Any exception resets the stages,
+        ''' detaches the entity and unfreezes the user.
+        ''' </summary>
+        Private Sub updateLiftedEntity()
+            If Not armor.bCanLiftEntities Then
+                Exit Sub
+            End If
+            Try
+                If THelper.Exists(C5AA0) Then
+                    kc = Now
+                    If he = 0 Then
+                        Dim elapsed As Double = Now.Subtract(hf).TotalMilliseconds
+                        If elapsed > 2000 Then
+                            C5AA0 = Nothing
+                            If bFlying Then
+                                toggleFlight(True)
+                            End If
+                            Exit Sub
+                        End If
+                        ' Reach is 1 m, or for vehicles 0.3 of the model's diagonal. A diagonal of
+                        ' 5 gives 1.5 m.
+                        Dim reachDistance As Double = 1.0
+                        If THelper.isVehicle(C5AA0) Then
+                            Dim entModel As Model = C5AA0.Model
+                            Dim dimensions As Vector3 = entModel.GetDimensions()
+                            reachDistance = dimensions.Length * 0.3
+                        End If
+                        Dim toEntity As Vector3 = C5AA0.Position - user.Position
+                        Dim distance As Double = C5AA0.Position.DistanceTo(user.Position)
+                        ' hg is re-aimed only beyond 2 m. Once it is fixed, a user closer to hg
+                        ' than to the entity has overshot and counts as arrived.
+                        If (distance > 2) Then
+                            hg = C5AA0.Position + Vector3.Normalize(C5AA0.Position - user.Position) *
+                                 0.5F
+                        End If
+                        If (((distance < reachDistance) OrElse (hg.DistanceTo(user.Position) < distance)) OrElse
+                            user.IsTouching(C5AA0)) Then
+                            ' All three velocities are zeroed so the approach force does not carry
+                            ' anything past the grab point.
+                            he = 1
+                            flightEntity.Velocity = Vector3.Zero
+                            user.Velocity = Vector3.Zero
+                            C5AA0.Velocity = Vector3.Zero
+                            If gp Then
+                                If bFlying Then
+                                    toggleFlight(True)
+                                End If
+                                user.Task.ClearAllImmediately()
+                                If (THelper.isPed(C5AA0) OrElse THelper.isObject(C5AA0)) Then
+                                    gz = IronmanV.fp
+                                    ha = "plyr_knife_rear_takedown"
+                                    hb = 0.15
+                                    hc = 0.152
+                                    hd = 2.0
+                                Else
+                                    gz = IronmanV.fn
+                                    ha = "pickup"
+                                    hb = 0.617
+                                    hc = 0.94
+                                    hd = 1.5
+                                End If
+                                THelper.anim_playPedAnim(user, gz.dict, ha, 8, THelper.animFlags.normal, False)
+                            End If
+                        Else
+                            ' On foot, a gap over 5 m switches to flight.
+                            If ((Not bFlying) AndAlso
+                                (C5AA0.Position.DistanceTo(user.Position) > 5)) Then
+                                toggleFlight(True)
+                            End If
+                            If THelper.isPed(C5AA0) Then
+                                CType(C5AA0, Ped).CanRagdoll = False
+                            End If
+                            If bFlying Then
+                                ' toEntity is not normalized, so the pull grows with distance. At
+                                ' 6 m it is twice that at 3 m.
+                                flightEntity.ApplyForce(toEntity)
+                                kk.Z = THelper.directionToRotation(toEntity, 0).Z
+                            Else
+                                user.ApplyForce(toEntity)
+                                user.Rotation = THelper.directionToRotation(toEntity, 0)
+                            End If
+                            Exit Sub
+                        End If
+                    End If
+                    If (gp OrElse gq) Then
+                        ' This is measured from hf, so approach time counts against the 4000 ms.
+                        Dim elapsed As Double = Now.Subtract(hf).TotalMilliseconds
+                        If (elapsed > 4000) Then
+                            C5AA0 = Nothing
+                            If bFlying Then
+                                toggleFlight(True)
+                            End If
+                            Exit Sub
+                        End If
+                    End If
+                    If THelper.anim_isPlayingPedAnim(user, gz.dict, ha, 1) Then
+                        ' hd speeds the animation: 2.0 for peds and objects, 1.5 for vehicles.
+                        THelper.anim_setAnimSpeed(user, gz.dict, ha, hd)
+                        ' The pickup stage ends on the first tick the check against hb fails. The
+                        ' lift stage ends the same way against hc.
+                        If gp Then
+                            If Not THelper.anim_isPlayingPedAnim(user, gz.dict, ha, hb) Then
+                                gp = False
+                                Dim entModel As Model = C5AA0.Model
+                                If ((C5AA0.Position.DistanceTo(user.Position) > (entModel.GetDimensions.LengthSquared * 0.5))) Then
+                                    C5AA0 = Nothing
+                                    Exit Sub
+                                End If
+                                If (THelper.isVehicle(C5AA0) OrElse THelper.isObject(C5AA0)) Then
+                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", C5AA0, "")
+                                    THelper.ptfx_triggerOnPedBone(user, &HDEAD, "bul_carmetal", "scr_fbi5a", Nothing, Nothing,
+                                                                  1.0)
+                                    If THelper.isVehicle(C5AA0) Then
+                                        THelper.ptfx_triggerOnPedBone(user, 18905, "bul_carmetal", "scr_fbi5a", Nothing, Nothing,
+                                                                      1.0)
+                                    End If
+                                Else
+                                    THelper.playSoundFromEntity(-1, "Architect_Fall", C5AA0, "FBI_HEIST_SOUNDSET")
+                                    THelper.ptfx_triggerOnPedBone(C5AA0, 39317, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero,
+                                                                  1.0)
+                                End If
+                                ' B6AAA is zeroed, so the attach offset below is half the model
+                                ' height. A height of 1.6 gives 0.8.
+                                B6AAA = Vector3.Zero
+                                C5AA0.ApplyForce(Vector3.WorldUp)
+                                gq = True
+                            End If
+                        Else
+                            If gq Then
+                                If Not THelper.anim_isPlayingPedAnim(user, gz.dict, ha, hc) Then
+                                    gq = False
+                                    user.Task.ClearAnimation(gz.dict, ha)
+                                    ' If GetDimensions throws, Z stays 0 and the offset is 0.
+                                    Dim dims As New Vector3(0.5, 0, 0)
+                                    Try
+                                        Dim entModel As Model = C5AA0.Model
+                                        dims = entModel.GetDimensions()
+                                    Catch dimsError As Exception
+                                    End Try
+                                    If THelper.isVehicle(C5AA0) Then
+                                        C5AA0.Detach()
+                                        THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, 24818),
+                                                               New Vector3((B6AAA.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
+                                                               False, False, False, False, True)
+                                        ' Collision is turned off for the carried vehicle so it
+                                        ' does not push against the user.
+                                        THelper.setCollision(C5AA0, False, True)
+                                    ElseIf THelper.isPed(C5AA0) Then
+                                        ' Peds hang from the hidden hand object at their bone
+                                        ' 39317. The ped is ragdolled first, with a short yield
+                                        ' before the physical attach. Without a hand object, the
+                                        ' ped is bone-attached like a vehicle.
+                                        checkHandObject(False)
+                                        CType(C5AA0, Ped).Task.ClearAllImmediately()
+                                        C5AA0.Detach()
+                                        If THelper.Exists(armor.handObject) Then
+                                            THelper.setPedToRagdoll(CType(C5AA0, Ped), -1, -1, 0, False, False, False)
+                                            Script.Wait(10)
+                                            THelper.attachEntToEntPhysically(C5AA0, armor.handObject, THelper.getPedBoneIndex(CType(C5AA0, Ped), 39317),
+                                                                             0, Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0, False, False, False, 0)
+                                        Else
+                                            THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, 24818),
+                                                                   New Vector3((B6AAA.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
+                                                                   False, False, False, False, True)
+                                            THelper.setCollision(C5AA0, False, True)
+                                        End If
+                                        ' If attaching failed, the lift is abandoned and flight
+                                        ' ends.
+                                        If Not C5AA0.IsAttached() Then
+                                            C5AA0 = Nothing
+                                            If bFlying Then
+                                                toggleFlight(True)
+                                            End If
+                                            Exit Sub
+                                        End If
+                                    Else
+                                        ' A listed object becomes the lamp pole. If it is still
+                                        ' attached 10 ms after Detach, it is deleted and recreated
+                                        ' at the same position.
+                                        If IronmanV.ex.Contains(C5AA0.Model.Hash) Then
+                                            C5AA0.Detach()
+                                            Script.Wait(10)
+                                            If C5AA0.IsAttached() Then
+                                                Dim propModel As Model = C5AA0.Model
+                                                Dim propPos As Vector3 = C5AA0.Position
+                                                C5AA0.Delete()
+                                                C5AA0 = GTA.World.CreateProp(propModel, propPos, False, False)
+                                            End If
+                                            If THelper.Exists(C5AA0) Then
+                                                THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, &H6E5C),
+                                                                       New Vector3(0, 0, -1.0), New Vector3(0, 0, 0),
+                                                                       False, False, False, False, True)
+                                                THelper.setCollision(C5AA0, True, True)
+                                                B5AAA = CType(C5AA0, Prop)
+                                            End If
+                                        End If
+                                        ' Cleared so the new pole is not also treated as the
+                                        ' lifted entity.
+                                        C5AA0 = Nothing
+                                        Exit Sub
+                                    End If
+                                    ' The hands-up upper-body animation holds the vehicle. When it
+                                    ' stops, the vehicle is dropped further down.
+                                    If THelper.isVehicle(C5AA0) Then
+                                        THelper.anim_playPedAnim(user, IronmanV.fo.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
+                                    End If
+                                Else
+                                    ' Between stages, the velocity is set to the full offset to a
+                                    ' point 1.9 ahead of the right hand and 2.2 up, so larger gaps
+                                    ' close faster.
+                                    If THelper.Exists(C5AA0) Then
+                                        Dim lookDir As Vector3 = THelper.RotationToDirection(user.Rotation)
+                                        C5AA0.Velocity =
+                                            ((user.GetBoneCoord(Bone.SKEL_R_Hand) + (lookDir * 1.9F)) +
+                                             (Vector3.WorldUp * 2.2F)) - C5AA0.Position
+                                    End If
+                                End If
+                            End If
+                        End If
+                    Else
+                        ' During wind-up the user is frozen without collision, and velocity is cut
+                        ' to 10% each tick.
+                        If gr Then
+                            user.Velocity = (user.Velocity * 0.1F)
+                            user.FreezePosition = True
+                            THelper.setCollision(user, False, True)
+                            Dim elapsed As Double = Now.Subtract(gt).TotalMilliseconds
+                            ' Release happens after at least 100 ms and once the check at 0.185
+                            ' fails. C6AA0 restores the user 1000 ms after gt.
+                            If ((elapsed > 100) AndAlso
+                                Not THelper.anim_isPlayingPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 0.185)) Then
+                                gr = False
+                                gu = True
+                                gw = Now
+                                C6AA0 = True
+                                If THelper.Exists(C5AA0) Then
+                                    C5AA0.Detach()
+                                    C5AA0.IsVisible = True
+                                    ' The direction is fixed at release, from the entity to the
+                                    ' target.
+                                    gv = Vector3.Normalize(gy - C5AA0.Position)
+                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", C5AA0, "")
+                                End If
+                            Else
+                                Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.fm.dict, "throw_m_fb_left")
+                                ' Within 0.012 of animation time 0.07, the animation slows to 0.35
+                                ' and a held ped is pushed back, right and down relative to the
+                                ' user. Outside that window, speed returns to 1.
+                                If (System.Math.Abs((animTime - 0.07)) < 0.012) Then
+                                    THelper.anim_setAnimSpeed(user, IronmanV.fm.dict, "throw_m_fb_left", 0.35)
+                                    If THelper.isPed(C5AA0) Then
+                                        Dim throwOffset As Vector3 = user.GetOffsetInWorldCoords((Vector3.RelativeBack * 2.0F) + (Vector3.RelativeRight * 2.0F) + (Vector3.RelativeTop * -0.5F))
+                                        C5AA0.ApplyForce((Vector3.Normalize(throwOffset - user.Position) * 10.0F))
+                                    End If
+                                Else
+                                    THelper.anim_setAnimSpeed(user, IronmanV.fm.dict, "throw_m_fb_left", 1)
+                                End If
+                            End If
+                        Else
+                            If gu Then
+                                user.Velocity = (user.Velocity * 0.1F)
+                                If THelper.Exists(C5AA0) Then
+                                    ' The push lasts 50 ms, or 100 ms for peds.
+                                    Dim pushDuration As Double = 50.0
+                                    Dim isPedEnt As Boolean = THelper.isPed(C5AA0)
+                                    If isPedEnt Then
+                                        pushDuration = 100.0
+                                    End If
+                                    Dim elapsed As Double = Now.Subtract(gw).TotalMilliseconds
+                                    If (elapsed < pushDuration) Then
+                                        If isPedEnt Then
+                                            C5AA0.ApplyForce((gv * 25.0F))
+                                        Else
+                                            ' Non-peds are scaled by getMassCoef and pushed at a
+                                            ' north-east offset rather than at the centre.
+                                            C5AA0.ApplyForce((gv * 25.0F * CSng(THelper.getMassCoef(C5AA0))),
+                                                             (Vector3.WorldNorth + Vector3.WorldEast))
+                                        End If
+                                        C5AA0.IsVisible = True
+                                    Else
+                                        C5AA0 = Nothing
+                                        gy = Vector3.Zero
+                                        gu = False
+                                    End If
+                                Else
+                                    C5AA0 = Nothing
+                                    gy = Vector3.Zero
+                                    gu = False
+                                End If
+                            Else
+                                ' More than 1000 ms after the last release, a held ped is
+                                ' ragdolled and a held vehicle copies the user's rotation each
+                                ' tick.
+                                If ((Not gp) AndAlso (Now.Subtract(gw).TotalMilliseconds > 1000)) Then
+                                    If THelper.isPed(C5AA0) Then
+                                        THelper.setPedToRagdoll(CType(C5AA0, Ped), -1, -1, 0, False, False, False)
+                                    ElseIf THelper.isVehicle(C5AA0) Then
+                                        C5AA0.Rotation = user.Rotation
+                                    End If
+                                End If
+                                If ((Not gp) AndAlso (Not gq) AndAlso THelper.isVehicle(C5AA0) AndAlso
+                                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.fo.dict, "handsup_standing_base", 1)) Then
+                                    C5AA0.Detach()
+                                    C5AA0 = Nothing
+                                    user.Task.ClearAnimation(IronmanV.fo.dict, "handsup_standing_base")
+                                    Exit Sub
+                                End If
+                            End If
+                        End If
+                    End If
+                End If
+                ' Runs outside the staged branches, so the user is restored even if the entity is
+                ' already gone.
+                If C6AA0 AndAlso Now.Subtract(gt).TotalMilliseconds > 1000 Then
+                    C6AA0 = False
+                    user.FreezePosition = False
+                    THelper.setCollision(user, True, True)
+                End If
+                ' After the 0.45 check fails, the throw animation is cleared and 25% of the
+                ' velocity is kept.
+                If (gs AndAlso (Now.Subtract(gt).TotalMilliseconds > 100) AndAlso
+                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 0.45)) Then
+                    gs = False
+                    user.Task.ClearAnimation(IronmanV.fm.dict, "throw_m_fb_left")
+                    user.Velocity = (user.Velocity * 0.25F)
+                    kc = Now
+                End If
+            Catch liftError As Exception
+                ' All stages are reset, so a failing entity handle cannot leave the user frozen or
+                ' without collision.
+                gp = False
+                gq = False
+                gr = False
+                gu = False
+                Try
+                    If THelper.Exists(C5AA0) Then
+                        C5AA0.Detach()
+                    End If
+                Catch detachError As Exception
+                End Try
+                user.FreezePosition = False
+                THelper.setCollision(user, True, True)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' With False, creates a hidden bmx at bone &amp;HDEAD if none exists. With True, only
+        ''' re-hides and reattaches an existing one, 0.02 higher. Neither does anything in the other
+        ''' case.
+        ''' </summary>
+        Public Sub checkHandObject(bJustReAttach As Boolean)
+            If Not THelper.Exists(armor.handObject) Then
+                If Not bJustReAttach Then
+                    Dim bikeModel As New Model("bmx")
+                    bikeModel.Request()
+                    armor.handObject = World.CreateVehicle(bikeModel, THelper.getCreationPos(15, 15))
+                    If THelper.Exists(armor.handObject) Then
+                        armor.handObject.IsVisible = False
+                        armor.handObject.AttachTo(user, THelper.getPedBoneIndex(user, &HDEAD), New Vector3(0.18, 0, 0.35),
+                                                  Vector3.Zero)
+                        Script.Wait(100)
+                    End If
+                End If
+            Else
+                If bJustReAttach Then
+                    armor.handObject.IsVisible = False
+                    If THelper.Exists(C5AA0) Then
+                        C5AA0.IsVisible = True
+                    End If
+                    armor.handObject.AttachTo(user, THelper.getPedBoneIndex(user, &HDEAD), New Vector3(0.18, 0, 0.37),
+                                              Vector3.Zero)
+                End If
+            End If
+        End Sub
+
+        Dim hi As Short
+        Public Sub toggleNightVision()
+            If Not bPlayer Then
+                Exit Sub
+            End If
+            THelper.playSoundFromEntity(-1, "FRANKLINS_HOUSE_SECURITY_LIGHT_OFF", user, "")
+            ' The mode cycles 0, 1, 2, 0 only while armor is equipped. Without armor it is always
+            ' 0.
+            If Not bArmorEquipped Then
+                hi = 0
+            Else
+                hi += 1
+                If (hi > 2) Then
+                    hi = 0
+                End If
+            End If
+            ' Both hashes get 0 first, so afterwards applyNightVision passes 1 to at most one of
+            ' them.
+            Native.Function.Call(CType(1798662448701634653L, Hash),
+                                 New Native.InputArgument(0))
+            Native.Function.Call(CType(9081669462265990368L, Hash),
+                                 New Native.InputArgument(0))
+            Me.applyNightVision(True)
+        End Sub
+
+        Private Sub applyNightVision(bForce As Boolean)
+            If Not bPlayer Then
+                Exit Sub
+            End If
+            ' Without bForce, the mode is reapplied only when jw is a multiple of 500.
+            If Not (bForce OrElse ((jw Mod 500) = 0)) Then
+                Exit Sub
+            End If
+            If hi = 1 Then
+                Native.Function.Call(CType(1798662448701634653L, Hash),
+                                     New Native.InputArgument(1))
+            ElseIf hi = 2 Then
+                Native.Function.Call(CType(9081669462265990368L, Hash),
+                                     New Native.InputArgument(1))
+            End If
+
+        End Sub
+
+        Public Sub toggleHelmet()
+            If THelper.Exists(gm) Then
+                removeHelmet()
+            Else
+                enableHelmet()
+            End If
+        End Sub
+
+        Public Sub enableHelmet()
+            ' Removing first keeps repeated calls from leaving extra masks. clearObjects also
+            ' clears any within 1 m of the user.
+            removeHelmet()
+            Dim helmetModel As New Model("prop_welding_mask_01")
+            THelper.clearObjects(helmetModel.Hash, user.Position, 1)
+            helmetModel.Request()
+            gm = World.CreateProp(helmetModel, user.Position + THelper.RotationToDirection(user.Rotation), False, False)
+            If THelper.Exists(gm) Then
+                gm.AttachTo(user, THelper.getPedBoneIndex(user, 31086), New Vector3(0.115, 0.015, 0),
+                            New Vector3(180, 90, 0))
+            End If
+            Native.Function.Call(CType(12083797222263021272UL, Hash),
+                                 New Native.InputArgument(user), New Native.InputArgument(1))
+        End Sub
+
+        Public Sub removeHelmet()
+            If THelper.Exists(gm) Then
+                gm.Detach()
+                gm.MarkAsNoLongerNeeded()
+                ' The released prop is moved to the origin rather than left on the user.
+                gm.Position = Vector3.Zero
+            End If
+            gm = Nothing
+        End Sub
+
+
+    End Class
+
+End Class

@@ -1,0 +1,50 @@
+using System;
+using GTA;
+using GTA.Native;
+using GTA.Math;
+using System.Windows.Forms;
+
+public partial class TowTruck : GTA.Script
+{
+    public TowTruck()
+    {
+        playerPed = Game.Player.Character;
+        player = Game.Player;
+        Tick += OnTick;
+        KeyDown += OnKeyDown;
+        KeyUp += OnKeyUp;
+        Interval = 10;
+    }
+
+    void OnTick(object sender, EventArgs e)
+    {
+    }
+
+    void OnKeyDown(object sender, KeyEventArgs e)
+    {
+    }
+
+    void OnKeyUp(object sender, KeyEventArgs e)
+    {
+        if (e.KeyCode == Keys.T && playerPed.IsInVehicle())
+        {
+            UI.ShowSubtitle("TowTruck spawned!");
+            float distance = 20.0f;
+            Vehicle veh = GTA.Game.Player.Character.CurrentVehicle;
+            GTA.Math.Vector3 posofPed = playerPed.Position;
+            Vehicle towableVehicle = Function.Call<Vehicle>(Hash.GET_CLOSEST_VEHICLE, posofPed.X, posofPed.Y, posofPed.Z, distance, 0, 70);
+            Vehicle realTowableVehicle = towableVehicle;
+            Vehicle towtruck = World.CreateVehicle("TowTruck", realTowableVehicle.Position + realTowableVehicle.ForwardVector * 7.0f);
+            towtruck.Heading = realTowableVehicle.Heading;
+            towtruck.EngineRunning = true;
+            Ped towpedturck = World.CreateRandomPed(realTowableVehicle.Position + realTowableVehicle.RightVector * -12.0f);
+            Wait(300);
+            towpedturck.Task.WarpIntoVehicle(towtruck, VehicleSeat.Driver);
+            Wait(300);
+            Function.Call(Hash.ATTACH_VEHICLE_TO_TOW_TRUCK, towtruck, realTowableVehicle, -1, 0.0, 1.5, 0.0);
+            Wait(1000);
+            towpedturck.Task.CruiseWithVehicle(towtruck, 10.0f);
+            UI.ShowSubtitle("Vehicle attached and drived off!");
+        }
+    }
+}
