@@ -9,12 +9,6 @@ Imports GTA
 
 Public Class CustomIniFile
 
-    Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" (ByVal lpAppName As String, _
-   ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-
-    Private Declare Auto Function WritePrivateProfileString Lib "Kernel32" (ByVal lpAppName As String, _
-       ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-
     Private iniFile As String
 
     Private Function getMainIniFile() As String
@@ -110,6 +104,7 @@ Public Class CustomIniFile
         Else
             iniFile = getMainIniFile()
         End If
+        iniFile = Kernel32.MapPath(iniFile)
         ' The constructor throws if the file is still missing after the attempt to create it.
         If Not checkIniExists() Then Throw New Exception("Can't create the .ini file: " & iniFile)
     End Sub

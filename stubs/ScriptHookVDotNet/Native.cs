@@ -33,6 +33,7 @@ namespace GTA.Native
         internal readonly object Value;
         public InputArgument(object value) { Value = value; }
 
+        public static implicit operator InputArgument(byte value) => new InputArgument(value);
         public static implicit operator InputArgument(int value) => new InputArgument(value);
         public static implicit operator InputArgument(uint value) => new InputArgument(value);
         public static implicit operator InputArgument(long value) => new InputArgument(value);
