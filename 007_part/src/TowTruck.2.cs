@@ -6,25 +6,7 @@ using System.Windows.Forms;
 
 public partial class TowTruck : GTA.Script
 {
-    public TowTruck()
-    {
-        playerPed = Game.Player.Character;
-        player = Game.Player;
-        Tick += OnTick;
-        KeyDown += OnKeyDown;
-        KeyUp += OnKeyUp;
-        Interval = 10;
-    }
-
-    void OnTick(object sender, EventArgs e)
-    {
-    }
-
-    void OnKeyDown(object sender, KeyEventArgs e)
-    {
-    }
-
-    void OnKeyUp(object sender, KeyEventArgs e)
+    void OnKeyUpInVehicle(object sender, KeyEventArgs e)
     {
         if (e.KeyCode == Keys.T && playerPed.IsInVehicle())
         {

@@ -5,14 +5,18 @@ using System.Windows.Forms;
 using System.Collections.Generic;
 using GTA.Math;
 
-public class TowTruck : Script
+public partial class TowTruck : Script
 {
+    Ped playerPed;
+    Player player;
     bool actionCompleted;
     int startTime;
     int waitTime;
     bool timerStarted;
     public TowTruck()
     {
+        playerPed = Game.Player.Character;
+        player = Game.Player;
         actionCompleted = false;
         waitTime = 60000;
         timerStarted = false;
@@ -40,6 +44,7 @@ public class TowTruck : Script
     }
     void OnKeyUp(object sender, KeyEventArgs e)
     {
+        OnKeyUpInVehicle(sender, e);
         Ped player = Game.Player.Character;
         Player player1 = Game.Player;
         if (e.KeyCode == Keys.T && !player.IsInVehicle() && !timerStarted)
