@@ -66,15 +66,15 @@ Public Class CustomIniFile
         Dim ret As Double
         ' The attempts run in this order and the first success wins: current culture as stored,
         ' then with every dot turned into a comma, then with every comma turned into a dot.
-        If Double.TryParse(val, ret) Then
+        If Double.TryParse(val, Globalization.NumberStyles.Float, Nothing, ret) Then
             Return ret
         End If
         val = val.Replace(".", ",")
-        If Double.TryParse(val, ret) Then
+        If Double.TryParse(val, Globalization.NumberStyles.Float, Nothing, ret) Then
             Return ret
         End If
         val = val.Replace(",", ".")
-        If Double.TryParse(val, ret) Then
+        If Double.TryParse(val, Globalization.NumberStyles.Float, Nothing, ret) Then
             Return ret
         End If
         Return dDefault
