@@ -15,7 +15,7 @@ Imports Un4seen.Bass.AddOn.Fx
 Partial Public Class IronmanV
     Inherits Script
 
-    Partial Private Class ᙄ
+    Partial Public Class TIronMan
 
         Partial Public Class TMeleeAttack
 
@@ -127,7 +127,7 @@ Partial Public Class IronmanV
                         ' The target position is refreshed every tick, so the pull and turn follow
                         ' a moving target.
                         If THelper.Exists(target) Then mi = target.Position
-                        ᙄ.kc = (Now.Subtract(New TimeSpan(0, 0, 1)))
+                        TIronMan.kc = (Now.Subtract(New TimeSpan(0, 0, 1)))
 
                         ' Example: with playSpeed 1, speedCoef 1 and mk at 0.05, the animation
                         ' runs at 5% speed.
@@ -139,7 +139,7 @@ Partial Public Class IronmanV
 
                             ' A window of ±0.017 around chargeTime holds the wind-up pose. mk
                             ' falls by 0.1 per tick.
-                            If Math.Abs(aniTime - chargeTime) < 0.017 Then
+                            If System.Math.Abs(aniTime - chargeTime) < 0.017 Then
 
                                 If mk > 0.05 Then mk -= 0.1 Else mk = 0.05
 
@@ -177,7 +177,7 @@ Partial Public Class IronmanV
 
                         If holdTime > -1 Then
 
-                            If Math.Abs(aniTime - holdTime) < 0.017 Then
+                            If System.Math.Abs(aniTime - holdTime) < 0.017 Then
 
                                 ' Near holdTime the animation almost freezes, with a floor of 0.01
                                 ' instead of the 0.05 used at the charge point.
@@ -193,11 +193,11 @@ Partial Public Class IronmanV
 
                         ' The hit window spans ±0.05 of animation time, so these steps run on
                         ' several consecutive ticks.
-                        If Math.Abs(aniTime - hitTime) < 0.05 Then
+                        If System.Math.Abs(aniTime - hitTime) < 0.05 Then
 
                             Dim s As Vector3 = user.Position + Vector3.WorldUp
                             Dim e As Vector3 = user.Position + Vector3.WorldUp * 2
-                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, s.X, s.Y, s.Z, e.X, e.Y, e.Z, 1, 1, IronmanV.cs, user, 1, 1, 100.0)
+                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, s.X, s.Y, s.Z, e.X, e.Y, e.Z, 1, 1, IronmanV.uselessHelmet, user, 1, 1, 100.0)
 
                             If THelper.Exists(target) Then
 
@@ -350,7 +350,7 @@ Partial Public Class IronmanV
 
                 THelper.applyPedBloogDamage(p, "BigRunOverByVehicle")
                 ' Random(-10, 11) yields -10 to 10, so a damage of 50 deals 40 to 60.
-                Dim nDmg As Int32 = damage + IronmanV.ca.Next(-10, 11)
+                Dim nDmg As Int32 = damage + IronmanV.rand.Next(-10, 11)
 
                 THelper.damagePed(p, nDmg, 1)
                 THelper.setPedToRagdoll(p, CShort(stunTime), CShort(stunTime), 0, False, False, False)
@@ -373,7 +373,7 @@ Partial Public Class IronmanV
                 victim.flightDir = mo
                 victim.hitForceCoef = mm
 
-                ᙄ.kd.Add(victim)
+                TIronMan.kd.Add(victim)
 
                 ' Every ped within 15 m that sits in the struck ped's vehicle is told to leave it
                 ' and is ragdolled for 3000 ms.
@@ -415,7 +415,7 @@ Partial Public Class IronmanV
                 ' Each of the 8 door indices 0 to 7 breaks with a 50% chance.
                 For v1 As Int16 = 0 To 7
 
-                    If IronmanV.ca.NextDouble < 0.5 Then v.BreakDoor(CType(v1, VehicleDoor))
+                    If IronmanV.rand.NextDouble < 0.5 Then v.BreakDoor(CType(v1, VehicleDoor))
 
                 Next
 
@@ -428,7 +428,7 @@ Partial Public Class IronmanV
                 victim.flightDir = mo
                 victim.hitForceCoef = mm
 
-                ᙄ.kd.Add(victim)
+                TIronMan.kd.Add(victim)
 
                 THelper.ptfx_triggerOnPedBone(user, fxBone, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
@@ -468,7 +468,7 @@ Partial Public Class IronmanV
                 Native.Function.Call(CType(&HC9156DC11411A9EAUL, Hash), targetPos.X, targetPos.Y, targetPos.Z)
                 Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, targetPos.X, targetPos.Y, targetPos.Z, 10, 0.3, 0, 1, 0)
 
-                ᙄ.kc = Now
+                TIronMan.kc = Now
 
                 Dim hp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
                 Dim targetPos2 As Vector3 = hp
@@ -481,7 +481,7 @@ Partial Public Class IronmanV
                 victim.flightDir = mo
                 victim.hitForceCoef = mm
 
-                ᙄ.kd.Add(victim)
+                TIronMan.kd.Add(victim)
 
                 THelper.ptfx_triggerOnPedBone(user, fxBone, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
@@ -552,14 +552,14 @@ Partial Public Class IronmanV
                 C4AA0 = pType
                 user = pUser
 
-                missile = World.CreateProp(IronmanV.fr, THelper.getCreationPos(15, 15), False, False)
+                missile = World.CreateProp(IronmanV.modelHelmet, THelper.getCreationPos(15, 15), False, False)
 
                 ' The missile is registered and attached only if the prop was created.
                 If THelper.Exists(missile) Then
 
                     attachMissile()
 
-                    ᙄ.kw.Add(Me)
+                    TIronMan.kw.Add(Me)
 
                     If user = Game.Player.Character Then THelper.playSoundFromEntity(-1, "FRANKLINS_HOUSE_SECURITY_LIGHT_OFF", user, "")
 
@@ -578,14 +578,14 @@ Partial Public Class IronmanV
                         ' Only the first marked entry with the same target is removed. The index
                         ' is taken inside the loop and removed after it, so the list is not
                         ' changed while it is being enumerated.
-                        For Each md In fb
+                        For Each md As TMissileTarget In playerAttackingTargets
                             If md.target = target Then
-                                ind = fb.IndexOf(md)
+                                ind = playerAttackingTargets.IndexOf(md)
                                 Exit For
                             End If
                         Next
 
-                        If ind > -1 Then fb.RemoveAt(ind)
+                        If ind > -1 Then playerAttackingTargets.RemoveAt(ind)
 
                     End If
 
@@ -641,6 +641,11 @@ Partial Public Class IronmanV
             Public Sub hideMissile()
                 If bLaunched = False Then missile.IsVisible = False
             End Sub
+
+            Public Enum TMissileType
+                dart
+                missile
+            End Enum
 
         End Class
 

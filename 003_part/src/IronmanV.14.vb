@@ -10,21 +10,6 @@ Partial Public Class IronmanV
 
     Partial Public Class TArmor
         Partial Public Class TArmorPart
-            Public sName As String = ""
-            Public objPart As Prop = Nothing
-            Public posOffset As Vector3
-            Public rotOffset As Vector3
-            ''' <summary>
-            ''' This holds a bone ID, not an index. It is turned into the ped's bone index each time
-            ''' the part is attached.
-            ''' </summary>
-            Public destBoneId As Integer
-
-            Public user As Ped = Nothing
-
-            Public bMGBase As Boolean = False
-            Public bMGBarrel As Boolean = False
-            Public bHammerDroneGun As Boolean = False
 
             ''' <summary>
             ''' objPart must already hold a created prop before this is called. The part is attached

@@ -16,6 +16,9 @@ Partial Public Class IronmanV
     Shared rand As New Random
 
     Dim menuDisplayIni As CustomIniFile
+    Public mMenu As TMenu
+    Public mArmorEdit As TMenu
+    Private Shared bCrashCollision As Boolean
 
     'input
     Dim timerButtonCheck As DateTime = Now
@@ -129,7 +132,7 @@ Partial Public Class IronmanV
     Dim iDartCapacity As Short = 10
     Dim iShotCounter As Short = 0
     Dim iShotDelay As Short = 10
-    Shared playerAttackingTargets As List(Of TAttackTarget)
+    Shared playerAttackingTargets As List(Of TMissileTarget)
     Dim vAimPosition As Vector3
     Shared vCrosshairPosition As Vector2
     Dim armorEquipped As TIronMan
@@ -210,7 +213,7 @@ Partial Public Class IronmanV
         armorEquipped.bPrepareMissileLaunch = True
     End Sub
 
-    Public Sub keyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Public Sub keyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
         ' The key acts alone when rstartUpModHotkey is Keys.None; otherwise the modifier must be
         ' held.
         If e.KeyCode = rstartUpHotkey Then
@@ -221,9 +224,9 @@ Partial Public Class IronmanV
         End If
 
         If e.KeyCode = rCreateAllyHotkey Then
-            createAlly(Vector3.Zero, Nothing)
+            makeAllyAI(Vector3.Zero, Nothing)
         ElseIf e.KeyCode = rCreateEnemyHotkey Then
-            createEnemy(Vector3.Zero, Nothing)
+            makeEnemyAI(Vector3.Zero, Nothing)
         End If
 
         If armorEquipped.bArmorEquipped Then
@@ -277,6 +280,7 @@ Partial Public Class IronmanV
                     bForceUnEquip = True
                     armorEquipped.armor = a
                     armorEquipped.toggleArmor(lastWasCloaked, False, False)
+                    cd.message(scriptname)
                 End If
             Next
         End If
@@ -287,13 +291,14 @@ Partial Public Class IronmanV
                 If armorEquipped.bArmorEquipped Then
                     bForceUnEquip = True
                     armorEquipped.toggleArmor(False, False, False)
+                    cd.message(scriptname)
                 Else
                     UI.ShowSubtitle("No armor to unequip...")
                 End If
             ElseIf mMenu.selectedItem.name = "createEnemy" Then
-                createEnemy(Vector3.Zero, Nothing)
+                makeEnemyAI(Vector3.Zero, Nothing)
             ElseIf mMenu.selectedItem.name = "createAlly" Then
-                createAlly(Vector3.Zero, Nothing)
+                makeAllyAI(Vector3.Zero, Nothing)
             ElseIf mMenu.selectedItem.name = "clearEnemy" Then
                 ' Walking from the end keeps the remaining indices valid if an entry leaves the
                 ' list during the loop. The empty Catch lets one failing entry not stop the rest.
@@ -343,7 +348,7 @@ Partial Public Class IronmanV
                 Menuini.WriteINIBool("bCrashCollision", "general", bCrashCollision)
                 mMenu.selectedItem.value = bCrashCollision
             ElseIf mMenu.selectedItem.name <> "close" Then
-                printInitMenuText()
+                selectArmorFromMenu()
             End If
         ElseIf mArmorEdit.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
             If mArmorEdit.selectedItem.name = "name" Then
@@ -372,7 +377,7 @@ Partial Public Class IronmanV
                     tArmorActualEditingPart = 0
                 End If
                 mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).sName + " (" + CStr(tArmorActualEditingPart + 1) + ")"
-                armorEditUpdatePartList()
+                updateArmorEditMenu()
             ElseIf mArmorEdit.selectedItem.name = "save" Then
                 armorEquipped.armor.saveCfg()
                 ' Armour entries are the menu items whose name parses as an integer. They are
@@ -404,7 +409,7 @@ Partial Public Class IronmanV
 
                     ' The part is re-attached so the new offset shows on the player at once.
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "offset_y" Then
                     Dim s As String = Game.GetUserInput(10)
                     Dim fs As Double = -1
@@ -414,7 +419,7 @@ Partial Public Class IronmanV
                     End If
                     mArmorEdit.userInputTimer = Now
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "offset_z" Then
                     Dim s As String = Game.GetUserInput(10)
                     Dim fs As Double = -1
@@ -424,7 +429,7 @@ Partial Public Class IronmanV
                     End If
                     mArmorEdit.userInputTimer = Now
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_x" Then
                     Dim s As String = Game.GetUserInput(10)
                     Dim fs As Double = -1
@@ -434,7 +439,7 @@ Partial Public Class IronmanV
                     End If
                     mArmorEdit.userInputTimer = Now
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_y" Then
                     Dim s As String = Game.GetUserInput(10)
                     Dim fs As Double = -1
@@ -444,7 +449,7 @@ Partial Public Class IronmanV
                     End If
                     mArmorEdit.userInputTimer = Now
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_z" Then
                     Dim s As String = Game.GetUserInput(10)
                     Dim fs As Double = -1
@@ -454,7 +459,7 @@ Partial Public Class IronmanV
                     End If
                     mArmorEdit.userInputTimer = Now
                     armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-                    armorEditUpdatePartList()
+                    updateArmorEditMenu()
                 End If
             End If
         ElseIf (mMenu.bMenuOn AndAlso e.KeyCode = Keys.E) AndAlso _iskeyPressed(Keys.LControlKey) Then
@@ -462,9 +467,9 @@ Partial Public Class IronmanV
                 If armorEquipped.bArmorEquipped Then
                     armorEquipped.toggleArmor(False, True, False)
                 End If
-                printInitMenuText()
+                selectArmorFromMenu()
                 mMenu.closeMenu()
-                armorEditUpdatePartList()
+                updateArmorEditMenu()
                 mArmorEdit.showMenu()
             End If
         End If
@@ -543,12 +548,12 @@ Partial Public Class IronmanV
                 tArmorActualEditingPart = armorEquipped.armor.armorParts.Count - 1
             End If
             mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).sName + " (" + CStr(tArmorActualEditingPart + 1) + ")"
-            armorEditUpdatePartList()
+            updateArmorEditMenu()
         End If
         ' Re-attaching after every arrow press shows the change immediately, whichever item is
         ' selected.
         armorEquipped.armor.armorParts(tArmorActualEditingPart).attach(GTA.Game.Player.Character)
-        armorEditUpdatePartList()
+        updateArmorEditMenu()
     End Sub
 
     Private Function isArmorItemSelected() As Boolean

@@ -6,42 +6,22 @@ Imports GTA.Native
 Partial Public Class IronmanV
     Inherits Script
 
-    Private Shared C20A0 As Random
-    Private Shared cr As Model
-    Private C60A0 As Integer
-    Private Shared du As Entity
-    Private Shared dv As Boolean
-    Private Shared dw As Boolean
-    Private Shared ed As List(Of TIronMan)
-    Private ee As Date
-    Private ef As Short
-    Private eg As Object
-    Private eh As Integer
-    Private Shared ep As Integer
-    Private Shared eq As Camera
-    Private Shared er As Boolean
-    Private et As Double
-    Private Shared B90AA As Integer
-    Private ex As Boolean
-    Private fh As Vector3
-    Private fj As TIronMan
-    Private fx As List(Of TArmor)
 
     Private Sub updateArmorEditMenu()
-        mArmorEdit.findItem("name").value = fj.armor.displayName
+        mArmorEdit.findItem("name").value = armorEquipped.armor.displayName
         ' The part index is shown 1-based.
-        mArmorEdit.findItem("actualpart").value = fj.armor.armorParts(C60A0).sName & " (" & (C60A0 + 1) & ")"
-        mArmorEdit.findItem("offset_x").value = CStr(fj.armor.armorParts(C60A0).posOffset.X)
-        mArmorEdit.findItem("offset_y").value = CStr(fj.armor.armorParts(C60A0).posOffset.Y)
-        mArmorEdit.findItem("offset_z").value = CStr(fj.armor.armorParts(C60A0).posOffset.Z)
-        mArmorEdit.findItem("rotation_x").value = CStr(fj.armor.armorParts(C60A0).rotOffset.X)
-        mArmorEdit.findItem("rotation_y").value = CStr(fj.armor.armorParts(C60A0).rotOffset.Y)
-        mArmorEdit.findItem("rotation_z").value = CStr(fj.armor.armorParts(C60A0).rotOffset.Z)
+        mArmorEdit.findItem("actualpart").value = armorEquipped.armor.armorParts(tArmorActualEditingPart).sName & " (" & (tArmorActualEditingPart + 1) & ")"
+        mArmorEdit.findItem("offset_x").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.X)
+        mArmorEdit.findItem("offset_y").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Y)
+        mArmorEdit.findItem("offset_z").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Z)
+        mArmorEdit.findItem("rotation_x").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.X)
+        mArmorEdit.findItem("rotation_y").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Y)
+        mArmorEdit.findItem("rotation_z").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Z)
     End Sub
 
     Private Sub drawSelectedPartIndicator()
-        For Each part As TArmor.TArmorPart In fj.armor.armorParts
-            If fj.armor.armorParts.IndexOf(part) = C60A0 Then
+        For Each part As TArmor.TArmorPart In armorEquipped.armor.armorParts
+            If armorEquipped.armor.armorParts.IndexOf(part) = tArmorActualEditingPart Then
                 THelper.drawTargetIndicator(part.objPart, False, Color.Red, New Vector3(), 0.3)
             End If
         Next
@@ -52,75 +32,76 @@ Partial Public Class IronmanV
     ''' throws. The part index resets to 0 for the new armor.
     ''' </summary>
     Private Sub selectArmorFromMenu()
-        C60A0 = 0
-        db = Nothing
-        For Each armor As TArmor In fx
+        tArmorActualEditingPart = 0
+        myArmor = Nothing
+        For Each armor As TArmor In vStoredArmorSets
             If armor.id = CDbl(mMenu.selectedItem().name) Then
-                db = armor
+                myArmor = armor
                 Exit For
             End If
         Next
 
-        If Not db Is Nothing Then
+        If Not myArmor Is Nothing Then
             Dim wasEquipped As Boolean = False
             ' An equipped armor is taken off before the swap. The new one is put on only if the
             ' old one was worn.
-            If fj.bArmorEquipped Then
-                fj.toggleArmor(False, True, False)
+            If armorEquipped.bArmorEquipped Then
+                armorEquipped.toggleArmor(False, True, False)
                 wasEquipped = True
             End If
-            ex = True
-            fj.armor = db
-            fj.toggleArmor(wasEquipped, False, False)
+            bForceUnEquip = True
+            armorEquipped.armor = myArmor
+            armorEquipped.toggleArmor(wasEquipped, False, False)
+            cd.message(scriptname)
         End If
     End Sub
 
-    Public Sub keyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
+    Public Sub keyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
     End Sub
 
     Private Sub nextGunMode()
-        Dim modeId As Integer = CInt(fj.getGunModeID()) + 1
+        Dim modeId As Integer = CInt(armorEquipped.getGunModeID()) + 1
         If modeId > 5 Then
             modeId = 0
         End If
 
         ' Tries each following mode until setGunModeID accepts one, wrapping from 5 back to 0. If
         ' the loop comes back round to the current mode, the mode stays as it was.
-        Do Until fj.setGunModeID(CType(modeId, TGunMode))
+        Do Until armorEquipped.setGunModeID(CType(modeId, TGunMode))
             modeId += 1
             If modeId > 5 Then
                 modeId = 0
             End If
-            If modeId = CInt(fj.getGunModeID()) Then
+            If modeId = CInt(armorEquipped.getGunModeID()) Then
                 Exit Do
             End If
         Loop
 
         ' While flying, handRep2x is skipped by stepping one id further. If that step goes past 5,
         ' the next check falls back to machineGun.
-        If fj.bFlying AndAlso (fj.getGunModeID() = TGunMode.handRep2x) Then
-            fj.setGunModeID(CType(CInt(fj.getGunModeID()) + 1, TGunMode))
+        If armorEquipped.bFlying AndAlso (armorEquipped.getGunModeID() = TGunMode.handRep2x) Then
+            armorEquipped.setGunModeID(CType(CInt(armorEquipped.getGunModeID()) + 1, TGunMode))
         End If
-        If CInt(fj.getGunModeID()) > 5 Then
-            fj.setGunModeID(TGunMode.machineGun)
+        If CInt(armorEquipped.getGunModeID()) > 5 Then
+            armorEquipped.setGunModeID(TGunMode.machineGun)
         End If
 
-        ga()
+        laserEnableVision()
     End Sub
 
     ''' <summary>
     ''' Aim-down and look-behind apply only to the player instance. AI instances always get False.
     ''' </summary>
     Public Shared Function getAimDown(caller As TIronMan) As Boolean
-        Return caller.bPlayer AndAlso dv
+        Return caller.bPlayer AndAlso ubIsModBusy
     End Function
 
     Public Shared Function getbLookingBehind(caller As TIronMan) As Boolean
-        Return caller.bPlayer AndAlso dw
+        Return caller.bPlayer AndAlso ubIsModBusy2
     End Function
 
     Private Function getAimDownTarget() As Entity
-        If dv Then Return du
+        If ubIsModBusy Then Return lastTargetEntity
         Return Nothing
     End Function
 
@@ -128,8 +109,8 @@ Partial Public Class IronmanV
     ''' fb takes priority while it exists. Otherwise du is returned, which may itself be Nothing.
     ''' </summary>
     Public Shared Function getTarget() As Entity
-        If THelper.Exists(fb) Then Return fb
-        Return du
+        If THelper.Exists(grabbedEntity) Then Return grabbedEntity
+        Return lastTargetEntity
     End Function
 
     Public Shared Function getEntInFrontOff(ent As Entity, Optional maxDistCheck As Double = 2) As Entity
@@ -159,12 +140,12 @@ Partial Public Class IronmanV
         ' Walks backwards so RemoveAt does not shift entries that are still to be visited. Any
         ' exception from an AI's tick deletes that AI and drops it from the list, so one failing
         ' AI cannot stop the others.
-        For i As Integer = ed.Count - 1 To 0 Step -1
+        For i As Integer = listOfIronmanEnemies.Count - 1 To 0 Step -1
             Try
-                ed.Item(i).imtick()
+                listOfIronmanEnemies.Item(i).tick()
             Catch exc As Exception
-                ed.Item(i).delete()
-                ed.RemoveAt(i)
+                listOfIronmanEnemies.Item(i).delete()
+                listOfIronmanEnemies.RemoveAt(i)
             End Try
         Next
     End Sub
@@ -179,21 +160,21 @@ Partial Public Class IronmanV
             Dim lookopos As Vector3 = World.GetNextPositionOnStreet(Game.Player.Character.Position)
             spawnPos = lookopos.Around(200.0F) + Vector3.WorldUp * 200.0F
         End If
-        Dim ped_enemy As Ped = World.CreatePed(cr, spawnPos)
+        Dim ped_enemy As Ped = World.CreatePed(banisherArmor, spawnPos)
         If THelper.Exists(ped_enemy) Then
             If ai_armor Is Nothing Then
-                For Each av As TArmor In fx
+                For Each av As TArmor In vStoredArmorSets
                     If av.bCanBeEnemy Then
                         ai_armor = av
                         ' Each eligible armor becomes the pick and then ends the search with a 25%
                         ' chance. Reaching the last armor in the list also ends it. If no draw
                         ' hits, the last eligible armor seen is kept.
-                        If C20A0.NextDouble() < 0.25 OrElse fx.IndexOf(av) = fx.Count - 1 Then Exit For
+                        If rand.NextDouble() < 0.25 OrElse vStoredArmorSets.IndexOf(av) = vStoredArmorSets.Count - 1 Then Exit For
                     End If
                 Next
                 ' Falls back to the first armor when none is flagged as an enemy, so fx must not
                 ' be empty.
-                If ai_armor Is Nothing Then ai_armor = fx(0)
+                If ai_armor Is Nothing Then ai_armor = vStoredArmorSets(0)
             End If
             Dim piv2 As TIronMan = New TIronMan(ped_enemy, ai_armor)
             piv2.ai_enemy = True
@@ -203,7 +184,7 @@ Partial Public Class IronmanV
                 piv2.aiBlip.Color = BlipColor.Red
                 piv2.aiBlip.Scale = 0.8F
             End If
-            ed.Add(piv2)
+            listOfIronmanEnemies.Add(piv2)
             ' These calls match the ally setup in makeAllyAI. Keep the two lists in step.
             [Function].Call(Hash.SET_PED_SUFFERS_CRITICAL_HITS, ped_enemy, False)
             [Function].Call(Hash.SET_PED_CAN_EVASIVE_DIVE, ped_enemy, False)
@@ -222,7 +203,7 @@ Partial Public Class IronmanV
             piv2.ai_targetPos = THelper.getGroundPos(Game.Player.Character.Position).Around(200.0F) + Vector3.WorldUp * 25.0F
             piv2.ai_desiredPos = piv2.ai_targetPos
             UI.ShowSubtitle("Enemy created!")
-            If fj IsNot Nothing AndAlso fj.bArmorEquipped Then
+            If armorEquipped IsNot Nothing AndAlso armorEquipped.bArmorEquipped Then
                 jarvisSpeech(2)
             End If
         End If
@@ -233,31 +214,31 @@ Partial Public Class IronmanV
             Dim lookopos As Vector3 = World.GetNextPositionOnStreet(Game.Player.Character.Position)
             spawnPos = lookopos.Around(200.0F) + Vector3.WorldUp * 200.0F
         End If
-        Dim ped_ally As Ped = World.CreatePed(cr, spawnPos)
+        Dim ped_ally As Ped = World.CreatePed(banisherArmor, spawnPos)
         If THelper.Exists(ped_ally) Then
             If ai_armor Is Nothing Then
-                For Each av As TArmor In fx
+                For Each av As TArmor In vStoredArmorSets
                     ' The first pass only accepts ally armors that have parts. The second pass
                     ' accepts any ally armor.
                     If av.bCanBeAlly AndAlso av.armorParts.Count > 0 Then
                         ai_armor = av
-                        If C20A0.NextDouble() < 0.25 OrElse fx.IndexOf(av) = fx.Count - 1 Then Exit For
+                        If rand.NextDouble() < 0.25 OrElse vStoredArmorSets.IndexOf(av) = vStoredArmorSets.Count - 1 Then Exit For
                     End If
                 Next
                 If ai_armor Is Nothing Then
-                    For Each av As TArmor In fx
+                    For Each av As TArmor In vStoredArmorSets
                         If av.bCanBeAlly Then
                             ai_armor = av
-                            If C20A0.NextDouble() < 0.25 OrElse fx.IndexOf(av) = fx.Count - 1 Then Exit For
+                            If rand.NextDouble() < 0.25 OrElse vStoredArmorSets.IndexOf(av) = vStoredArmorSets.Count - 1 Then Exit For
                         End If
                     Next
-                    If ai_armor Is Nothing Then ai_armor = fx(0)
+                    If ai_armor Is Nothing Then ai_armor = vStoredArmorSets(0)
                 End If
             End If
             Dim piv2 As TIronMan = New TIronMan(ped_ally, ai_armor)
             piv2.ai_enemy = False
             piv2.toggleArmor(True, False, False)
-            ed.Add(piv2)
+            listOfIronmanEnemies.Add(piv2)
             piv2.aiBlip = ped_ally.AddBlip()
             If THelper.blipExists(piv2.aiBlip) Then
                 piv2.aiBlip.Color = BlipColor.Green
@@ -281,81 +262,81 @@ Partial Public Class IronmanV
 
     Public Shared Sub deactivateCam()
         ' er is cleared even when no active camera exists.
-        If Not eq Is Nothing AndAlso eq.IsActive Then
+        If Not flightCam Is Nothing AndAlso flightCam.IsActive Then
             World.RenderingCamera = Nothing
-            eq.Destroy()
-            eq = Nothing
+            flightCam.Destroy()
+            flightCam = Nothing
         End If
-        er = False
+        bFlightCamActive = False
     End Sub
 
     Private Function getCamOffset() As Vector3
         ' Shifts the gameplay camera position sideways along the flight entity's right axis by et
         ' units. The result is then turned into an offset local to that entity.
-        Dim offset As Vector3 = fj.flightEntity.GetOffsetFromWorldCoords(GameplayCamera.Position + Vector3.Normalize(fj.flightEntity.GetOffsetInWorldCoords(Vector3.RelativeRight) - fj.flightEntity.GetOffsetInWorldCoords(Vector3.Zero)) * CSng(et))
+        Dim offset As Vector3 = armorEquipped.flightEntity.GetOffsetFromWorldCoords(GameplayCamera.Position + Vector3.Normalize(armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.RelativeRight) - armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.Zero)) * CSng(dFlightAltitude))
         ' et eases toward 1 when not attached at high speed, and toward 0 when attached. At 0.02
         ' per call, a full change takes 50 calls.
-        If Not fj.bHighSpeedAttach Then
-            If et < 1 Then
-                et += 0.02
-                If et > 1 Then et = 1
+        If Not armorEquipped.bHighSpeedAttach Then
+            If dFlightAltitude < 1 Then
+                dFlightAltitude += 0.02
+                If dFlightAltitude > 1 Then dFlightAltitude = 1
             End If
         Else
-            If et > 0 Then
-                et -= 0.02
-                If et < 0 Then et = 0
+            If dFlightAltitude > 0 Then
+                dFlightAltitude -= 0.02
+                If dFlightAltitude < 0 Then dFlightAltitude = 0
             End If
         End If
         ' Moves the stored offset a quarter of the remaining distance on each call, which smooths
         ' the camera.
-        es += (offset - es) * 0.25F
-        Return es
+        vFlightVelocity += (offset - vFlightVelocity) * 0.25F
+        Return vFlightVelocity
     End Function
 
     Private Sub camTick()
         ' The scripted camera is kept only while head cam or look-behind is on, the armor is
         ' equipped and the player is alive. In every other case it is destroyed.
-        If (er OrElse dw) AndAlso fj.bArmorEquipped AndAlso Game.Player.Character.IsAlive Then
+        If (bFlightCamActive OrElse ubIsModBusy2) AndAlso armorEquipped.bArmorEquipped AndAlso Game.Player.Character.IsAlive Then
             Dim objRotPos As Vector3
-            If eq Is Nothing Then
-                eq = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, fj.armor.camFOV)
-                If Not eq Is Nothing Then
-                    [Function].Call(CType(17526522486315440094UL, Hash), eq.Handle)
-                    If er Then
-                        eq.AttachTo(Game.Player.Character, 31086, fj.armor.camAttachOffset)
-                    ElseIf dw Then
-                        eq.AttachTo(Game.Player.Character, 0, fj.armor.camAttachOffset)
+            If flightCam Is Nothing Then
+                flightCam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, armorEquipped.armor.camFOV)
+                If Not flightCam Is Nothing Then
+                    [Function].Call(CType(17526522486315440094UL, Hash), flightCam.Handle)
+                    If bFlightCamActive Then
+                        flightCam.AttachTo(Game.Player.Character, 31086, armorEquipped.armor.camAttachOffset)
+                    ElseIf ubIsModBusy2 Then
+                        flightCam.AttachTo(Game.Player.Character, 0, armorEquipped.armor.camAttachOffset)
                     Else
-                        eq.AttachTo(Game.Player.Character, 0, getCamOffset())
+                        flightCam.AttachTo(Game.Player.Character, 0, getCamOffset())
                     End If
-                    World.RenderingCamera = eq
+                    World.RenderingCamera = flightCam
                 End If
             End If
-            If Not eq Is Nothing AndAlso eq.IsActive Then
+            If Not flightCam Is Nothing AndAlso flightCam.IsActive Then
                 ' Unit vector from the player toward the gameplay camera. The look-behind branch
                 ' below places the camera 3 units on the opposite side.
                 objRotPos = Vector3.Normalize(GameplayCamera.Position - Game.Player.Character.Position)
-                If er Then
-                    eq.Rotation = GameplayCamera.Rotation
-                ElseIf dw Then
-                    eq.PointAt(Game.Player.Character)
+                If bFlightCamActive Then
+                    flightCam.Rotation = GameplayCamera.Rotation
+                ElseIf ubIsModBusy2 Then
+                    flightCam.PointAt(Game.Player.Character)
                 Else
-                    eq.Rotation = GameplayCamera.Rotation
+                    flightCam.Rotation = GameplayCamera.Rotation
                 End If
 
                 ' In head cam on foot, the player's heading follows the camera yaw. This is
                 ' skipped while getting up or ragdolling, so those animations are not overridden.
-                If Not fj.bFlying AndAlso er AndAlso Not dw AndAlso Not Game.Player.Character.IsGettingUp AndAlso Not Game.Player.Character.IsRagdoll Then
+                If Not armorEquipped.bFlying AndAlso bFlightCamActive AndAlso Not ubIsModBusy2 AndAlso Not Game.Player.Character.IsGettingUp AndAlso Not Game.Player.Character.IsRagdoll Then
                     Game.Player.Character.Heading = GameplayCamera.Rotation.Z
                 End If
 
-                If dw AndAlso Not er Then
-                    eq.AttachTo(Game.Player.Character, 0, (objRotPos * -3.0F))
-                ElseIf Not (er OrElse dw) Then
+                If ubIsModBusy2 AndAlso Not bFlightCamActive Then
+                    flightCam.AttachTo(Game.Player.Character, 0, (objRotPos * -3.0F))
+                ElseIf Not (bFlightCamActive OrElse ubIsModBusy2) Then
                     Dim vec As Vector3 = getCamOffset()
-                    [Function].Call(Hash.ATTACH_CAM_TO_ENTITY, eq, Game.Player.Character, vec.X, vec.Y, vec.Z, True)
+                    [Function].Call(Hash.ATTACH_CAM_TO_ENTITY, flightCam, Game.Player.Character, vec.X, vec.Y, vec.Z, True)
                 Else
-                    eq.AttachTo(Game.Player.Character, 31086, fj.armor.camAttachOffset)
+                    flightCam.AttachTo(Game.Player.Character, 31086, armorEquipped.armor.camAttachOffset)
                 End If
             End If
         Else
@@ -364,14 +345,14 @@ Partial Public Class IronmanV
     End Sub
 
     Private Sub enableHeadCam()
-        er = True
+        bFlightCamActive = True
     End Sub
 
     Private Function getArmorEntity() As Entity
         ' With no armor parts, the player character is the entity that dispatched vehicles are
         ' aimed at.
-        If fj.armor.armorParts.Count = 0 Then Return Game.Player.Character
-        Return fj.armor.armorParts.Item(0).objPart
+        If armorEquipped.armor.armorParts.Count = 0 Then Return Game.Player.Character
+        Return armorEquipped.armor.armorParts.Item(0).objPart
     End Function
 
     Private Sub onTick(sender As Object, e As EventArgs) Handles Me.Tick
@@ -379,7 +360,7 @@ Partial Public Class IronmanV
         If Not fz() Then
             Exit Sub
         Else
-            fy()
+            checkMenuDisplay()
         End If
         mMenu.menuTick()
 
@@ -395,23 +376,23 @@ Partial Public Class IronmanV
 
         ' dq builds up dr each tick and resets after passing 1000. dr must stay well below the
         ' Short limit of 32767.
-        dq += dr
-        Dim isevery_sec As Boolean = dq > 1000
-        If isevery_sec Then dq = 0
+        timerRepair += delayDefault
+        Dim isevery_sec As Boolean = timerRepair > 1000
+        If isevery_sec Then timerRepair = 0
 
         THelper.avoidRagdollTick()
 
         camTick()
-        If fj.bArmorEquipped Then
+        If armorEquipped.bArmorEquipped Then
             Dim camViewMode As Integer = [Function].Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
             ' Acts only when the view mode changes from the last recorded one. -1 means nothing
             ' has been recorded yet.
-            If Not (B90AA = -1 OrElse camViewMode = B90AA) Then
+            If Not (iLandingStage = -1 OrElse camViewMode = iLandingStage) Then
                 ' Switching to view mode 0 turns head cam off if it is on. Otherwise it turns head
                 ' cam on and forces mode 2. Mode 2 is then recorded, so the forced change is not
                 ' read as a new switch next tick.
                 If camViewMode = 0 Then
-                    If er Then
+                    If bFlightCamActive Then
                         deactivateCam()
                     ElseIf camViewMode = 0 Then
                         enableHeadCam()
@@ -420,51 +401,51 @@ Partial Public Class IronmanV
                     End If
                 End If
             End If
-            B90AA = camViewMode
+            iLandingStage = camViewMode
 
             Dim nwl_current As Integer = Game.Player.WantedLevel
             ' Reacts only to the edges of the wanted level. Losing it plays speech 0 and clears
             ' heavy enemies. Gaining it plays speech 2.
-            If nwl_current = 0 AndAlso ep > 0 Then
+            If nwl_current = 0 AndAlso iFlightMode > 0 Then
                 jarvisSpeech(0)
                 THelper.clearHeavyEnemy(Game.Player.Character)
-            ElseIf nwl_current > 0 AndAlso ep = 0 Then
+            ElseIf nwl_current > 0 AndAlso iFlightMode = 0 Then
                 jarvisSpeech(2)
             End If
-            ep = nwl_current
+            iFlightMode = nwl_current
 
-            THelper.copsWithRPGTick(dq, 4, 5)
+            THelper.copsWithRPGTick(timerRepair, 4, 5)
 
             'handle attack button
-            If Not fj.canLiftEnt() Then
-                If THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) Then fj.throwPickupEnt(fh)
-            ElseIf fj.isUsingLampPole() Then
-                If THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) Then fj.lampPoleAttack()
+            If Not armorEquipped.canLiftEnt() Then
+                If THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) Then armorEquipped.throwPickupEnt(vAimPosition)
+            ElseIf armorEquipped.isUsingLampPole() Then
+                If THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) Then armorEquipped.lampPoleAttack()
             End If
 
-            If (fj.armor.bHidePlayerChar) Then
+            If (armorEquipped.armor.bHidePlayerChar) Then
                 ' The alpha check makes the hiding run only while the character is still visible,
                 ' not on every tick.
-                If ([Function].Call(Of Integer)(Hash.GET_ENTITY_ALPHA, fj.user) > 0) Then
-                    fj.user.IsVisible = False
-                    [Function].Call(Hash.SET_ENTITY_ALPHA, fj.user, 0, 0)
-                    fj.armor.keepPartsVisisble()
+                If ([Function].Call(Of Integer)(Hash.GET_ENTITY_ALPHA, armorEquipped.user) > 0) Then
+                    armorEquipped.user.IsVisible = False
+                    [Function].Call(Hash.SET_ENTITY_ALPHA, armorEquipped.user, 0, 0)
+                    armorEquipped.armor.keepPartsVisisble()
                 End If
             End If
 
             ' Heavy dispatch starts at eg stars. It runs at most once per max(1000, eh) ms, and
             ' only while fewer than ef heavy cars exist.
-            If Game.Player.WantedLevel >= eg Then
-                If Now.Subtract(ee).TotalMilliseconds > System.Math.Max(1000, eh) Then
-                    ee = Now
-                    If THelper.getHeavyCarsList(Nothing).Count < ef Then
+            If Game.Player.WantedLevel >= regenMultiplier Then
+                If Now.Subtract(timerRegen).TotalMilliseconds > System.Math.Max(1000, regenDelay) Then
+                    timerRegen = Now
+                    If THelper.getHeavyCarsList(Nothing).Count < regenAmount Then
                         ' One roll picks the extra vehicle. Above eg stars: under 0.3 tank, under
                         ' 0.63 valkyrie, otherwise savage. At exactly eg stars: insurgent,
                         ' valkyrie or buzzard on the same bands. An insurgent is always sent as
                         ' well.
-                        Dim tmp As Double = C20A0.NextDouble()
+                        Dim tmp As Double = rand.NextDouble()
                         THelper.dispatchHeavyCar(Game.Player.Character, getArmorEntity(), THelper.HeavyCarType.insurgent, 100, 3000, 3000)
-                        If Game.Player.WantedLevel > eg Then
+                        If Game.Player.WantedLevel > regenMultiplier Then
                             If tmp < 0.3 Then
                                 THelper.dispatchHeavyCar(Game.Player.Character, getArmorEntity(), THelper.HeavyCarType.tank, 100, -1, 5000)
                             ElseIf tmp < 0.63 Then
@@ -486,20 +467,20 @@ Partial Public Class IronmanV
             End If
         End If
 
-        THelper.heavyCarsTick(dr)
+        THelper.heavyCarsTick(delayDefault)
         aiTick()
 
         ' The player's own tick runs only while the character can be controlled. If control is
         ' lost mid-flight, toggleFlight is called instead.
         If Not Game.Player.CanControlCharacter Then
-            If fj.bFlying Then fj.toggleFlight(True)
+            If armorEquipped.bFlying Then armorEquipped.toggleFlight(True)
         Else
             THelper.resetTimeOut()
-            C4AA0()
+            armorTick()
 
             ' The laser target is refreshed from fh before imtick uses it.
-            If fj.bLaserBeamInProgress Then fj.laserBeamTarget = fh
-            fj.imtick()
+            If armorEquipped.bLaserBeamInProgress Then armorEquipped.laserBeamTarget = vAimPosition
+            armorEquipped.tick()
         End If
     End Sub
 End Class

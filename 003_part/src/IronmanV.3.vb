@@ -7,69 +7,44 @@ Imports System.Windows.Forms
 Partial Public Class IronmanV : Inherits Script
 
     Private Shared cd As moddingMethods
-    Private da As Keys
-    Private db As Keys
-    Private dc As Keys
-    Private dd As Keys
-    Private de As Keys
-    Private dm As Int16 'loops counter
-
-    Private dp As DateTime
-    Private dq As DateTime
-
-    Private Shared dr As Entity
-    Private Shared ds, dt As Boolean
-    Private du As DateTime
-
-    Private B40AA As Boolean, C40A0 As Boolean
-    Private dv As DateTime
-    Private Shared dy As Boolean
-    Private er As Vector3
-    Private es As Boolean
-    Private Shared ev As Boolean
 
 
-    Private Shared ew As Entity
-    Private Shared ey As Entity
-    Private B70AA As Int16 'temporaly var for missile target cross fade
-    Private C70A0 As Int16 'temporaly var for missile target cross fade
-    Private ez, fa As Int16
 
-    Private Shared fb As List(Of TMissileTarget) 'shared var that contains the current targeted objects
-    Private fc As Vector3
-    Private Shared fd As Vector2
-    Private fe As TIronman
+    Private Shared bUseOldHUD As Boolean
+
+
+
 
     Private Sub armorTick()
         Dim c As Boolean
         Dim e As Boolean
 
-        If fe.bArmorEquipped = False Then Return
+        If armorEquipped.bArmorEquipped = False Then Return
         If cd Is Nothing OrElse Not cd.bloaded Then Return
 
-        gi()
-        gh()
+        draw_gps_direction()
+        radar_loop()
 
 
         If isButtonJustPressed(controls.INPUT_DETONATE) Then
-            ga()
+            nextGunMode()
         End If
 
         ' Aim counts when the aim input is held without LT, or when LB is held.
-        ds = (isButtonPressed(controls.INPUT_AIM) AndAlso Not isButtonPressed(controls.INPUT_SCRIPT_LT)) OrElse
+        ubIsModBusy = (isButtonPressed(controls.INPUT_AIM) AndAlso Not isButtonPressed(controls.INPUT_SCRIPT_LT)) OrElse
             isButtonPressed(controls.INPUT_SCRIPT_LB)
 
-        dt = isButtonPressed(controls.INPUT_LOOK_BEHIND)
-        If dt Then
-            du = Now
+        ubIsModBusy2 = isButtonPressed(controls.INPUT_LOOK_BEHIND)
+        If ubIsModBusy2 Then
+            utimerBulletTime = Now
         Else
             ' Keeps dt true for 500 ms after look-behind is released, so the aim point stays
             ' frozen through that window as well (see the check on dt below).
-            dt = Now.Subtract(du).TotalMilliseconds < 500
+            ubIsModBusy2 = Now.Subtract(utimerBulletTime).TotalMilliseconds < 500
         End If
 
         ' Time runs at half speed only while key de is held.
-        If _iskeyPressed(de) Then
+        If _iskeyPressed(raimAttack) Then
             changeTimeStale(0.5)
         Else
             restoreTimeScale()
@@ -78,7 +53,7 @@ Partial Public Class IronmanV : Inherits Script
 
         reloadEntitiesAround(Game.Player.Character, 35, True, True)
 
-        If dm Mod 1000 = 0 Then
+        If timerRepair Mod 1000 = 0 Then
             For Each ent As Entity In getEntitiesAround()
                 Try
                     ' Peds within 25 m are made untargetable. This runs only on ticks where dm is
@@ -93,12 +68,12 @@ Partial Public Class IronmanV : Inherits Script
 
         End If
 
-        If dm Mod 100 = 0 Then
+        If timerRepair Mod 100 = 0 Then
             For Each ent As Entity In getEntitiesAround()
                 Try
                     If Exists(ent) AndAlso Native.Function.Call(Of Boolean)(CType(&HC86D67D52A707CF8UL, Hash), Game.Player.Character, ent) Then
                         Native.Function.Call(CType(&HA72CD9CA74A5ECBAUL, Hash), Game.Player.Character)
-                        ey = ent
+                        lockedTarget = ent
                     End If
                 Catch ex As Exception
                 End Try
@@ -107,135 +82,135 @@ Partial Public Class IronmanV : Inherits Script
 
         ' While not high-speed attached, dr is refreshed every tick. Otherwise it is refreshed
         ' only on every 100th tick, and only when not flying.
-        If (dm Mod 100 = 0 AndAlso Not fe.bFlying) OrElse Not fe.bHighSpeedAttach Then
-            dr = getTargetedEntity(Nothing, 2, True, True, False)
+        If (timerRepair Mod 100 = 0 AndAlso Not armorEquipped.bFlying) OrElse Not armorEquipped.bHighSpeedAttach Then
+            lastTargetEntity = getTargetedEntity(Nothing, 2, True, True, False)
         End If
 
         ' dv is refreshed only while the punch input is up, so it ends up holding the moment the
         ' current press began.
-        If Not B40AA Then
-            dv = Now
+        If Not ubBulletTimeBusy Then
+            sScope1 = Now
         End If
 
-        B40AA = _iskeyPressed(da) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
-        If B40AA Then
+        ubBulletTimeBusy = _iskeyPressed(rarmor2) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
+        If ubBulletTimeBusy Then
             ' C40A0 is still false only on the first frame of a press, so the lamp pole is
             ' detached once per press and not on every held frame.
-            If fe.isUsingLampPole() AndAlso Not C40A0 Then
-                fe.detachLampPole()
+            If armorEquipped.isUsingLampPole() AndAlso Not ubbulletTimeVisionCo Then
+                armorEquipped.detachLampPole()
             End If
-            C40A0 = True
+            ubbulletTimeVisionCo = True
         End If
 
-        If (dm Mod 200 = 0) OrElse B40AA Then
+        If (timerRepair Mod 200 = 0) OrElse ubBulletTimeBusy Then
             ' Flying with high-speed attach leaves ew unchanged.
-            If fe.bFlying AndAlso fe.bHighSpeedAttach Then
-            ElseIf Not fe.bFlying Then
-                ew = getEntInFrontOff(Game.Player.Character, 4)
-                If Not Exists(ew) Then
-                    ew = getTargetedDistEntity(GameplayCamera.Position, GameplayCamera.Position + er * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + (er * 15), 15, Game.Player.Character)
+            If armorEquipped.bFlying AndAlso armorEquipped.bHighSpeedAttach Then
+            ElseIf Not armorEquipped.bFlying Then
+                grabbedEntity = getEntInFrontOff(Game.Player.Character, 4)
+                If Not Exists(grabbedEntity) Then
+                    grabbedEntity = getTargetedDistEntity(GameplayCamera.Position, GameplayCamera.Position + vLastVelocity * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + (vLastVelocity * 15), 15, Game.Player.Character)
                 End If
             Else
-                ew = getTargetedDistEntity(GameplayCamera.Position + ((GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + 0.2) * er), fc + (er * 50), 50, Game.Player.Character)
+                grabbedEntity = getTargetedDistEntity(GameplayCamera.Position + ((GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + 0.2) * vLastVelocity), vAimPosition + (vLastVelocity * 50), 50, Game.Player.Character)
             End If
         End If
 
         ' Melee needs either ew, or dr within 15 m or touching the player.
-        ev = Exists(ew) OrElse (Exists(dr) AndAlso (dr.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse dr.IsTouching(Game.Player.Character)))
+        bLanding = Exists(grabbedEntity) OrElse (Exists(lastTargetEntity) AndAlso (lastTargetEntity.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse lastTargetEntity.IsTouching(Game.Player.Character)))
 
         ' A press held longer than 250 ms picks the entity up. A release before that melee-attacks
         ' instead. Clearing C40A0 in both branches makes each press fire only one of these
         ' actions.
-        If C40A0 AndAlso Now.Subtract(dv).TotalMilliseconds > 250 Then
-            C40A0 = False
-            If Exists(ew) Then
-                fe.pickupEntity(ew)
-            ElseIf Exists(dr) Then
-                fe.pickupEntity(dr)
+        If ubbulletTimeVisionCo AndAlso Now.Subtract(sScope1).TotalMilliseconds > 250 Then
+            ubbulletTimeVisionCo = False
+            If Exists(grabbedEntity) Then
+                armorEquipped.pickupEntity(grabbedEntity)
+            ElseIf Exists(lastTargetEntity) Then
+                armorEquipped.pickupEntity(lastTargetEntity)
             End If
-        ElseIf Not B40AA AndAlso C40A0 Then
-            C40A0 = False
-            If Exists(ew) Then
-                fe.meleeAttack(ew, 1, False)
-            ElseIf Exists(dr) AndAlso ev Then
-                fe.meleeAttack(dr, 1, False)
+        ElseIf Not ubBulletTimeBusy AndAlso ubbulletTimeVisionCo Then
+            ubbulletTimeVisionCo = False
+            If Exists(grabbedEntity) Then
+                armorEquipped.meleeAttack(grabbedEntity, 1, False)
+            ElseIf Exists(lastTargetEntity) AndAlso bLanding Then
+                armorEquipped.meleeAttack(lastTargetEntity, 1, False)
             End If
         End If
 
 
         ' er is computed after the lookups above, so those lookups use the previous tick's
         ' direction. Adding 0.13 to Z tilts it upward, so it is no longer unit length.
-        er = RotationToDirection(GameplayCamera.Rotation)
-        er.Z += 0.13
+        vLastVelocity = RotationToDirection(GameplayCamera.Rotation)
+        vLastVelocity.Z += 0.13
 
         ' es is a one-shot flag that snaps fc and fd to 35 m ahead instead of easing.
-        If es Then
-            es = False
-            fc = GameplayCamera.Position + (er * 35)
-            fd = convert3dTo2d(fc)
+        If bForceUnEquip Then
+            bForceUnEquip = False
+            vAimPosition = GameplayCamera.Position + (vLastVelocity * 35)
+            vCrosshairPosition = convert3dTo2d(vAimPosition)
         End If
 
-        Dim l As Vector3 = GameplayCamera.Position + (er * 35)
+        Dim l As Vector3 = GameplayCamera.Position + (vLastVelocity * 35)
         Dim h As Double
         h = 1
 
-        If Exists(B2AAA()) Then
-            If isPed(B2AAA()) Then
+        If Exists(getAimDownTarget()) Then
+            If isPed(getAimDownTarget()) Then
                 ' Peds are aimed at a bone position rather than their origin.
-                l = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, B2AAA(), 31086, 0, 0, 0)
+                l = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, getAimDownTarget(), 31086, 0, 0, 0)
             Else
-                l = B2AAA().Position
+                l = getAimDownTarget().Position
             End If
             h = 0.5
         End If
 
-        If Not dt Then
+        If Not ubIsModBusy2 Then
             ' Eases fc 70% of the way toward l each tick, or 35% while B2AAA exists. For a gap of
             ' 10 m that is a 7 m step, or a 3.5 m step with a target. fd follows the screen
             ' projection at 50% per tick.
-            fc += (l - fc) * 0.7 * h
-            fd += (convert3dTo2d(fc) - fd) * 0.5
+            vAimPosition += (l - vAimPosition) * 0.7 * h
+            vCrosshairPosition += (convert3dTo2d(vAimPosition) - vCrosshairPosition) * 0.5
         End If
 
 
 
         e = isButtonPressed(controls.INPUT_JUMP)
         If Not e Then
-            dq = Now
+            uvlastHitTime = Now
         End If
 
         ' Jump has to be held without a break for over 150 ms, because dq is reset on every frame
         ' it is up. Flight then toggles at most once per 1000 ms.
-        If (e AndAlso Now.Subtract(dq).TotalMilliseconds > 150) AndAlso (Now.Subtract(dp).TotalMilliseconds > 1000) Then
-            dp = Now
-            fe.toggleFlight(False)
+        If (e AndAlso Now.Subtract(uvlastHitTime).TotalMilliseconds > 150) AndAlso (Now.Subtract(sexecuteAutoRepair).TotalMilliseconds > 1000) Then
+            sexecuteAutoRepair = Now
+            armorEquipped.toggleFlight(False)
         End If
 
-        If isButtonPressed(controls.INPUT_MOVE_UP_ONLY) Then fe.timerMovingFwd = Now
-        If isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then fe.timerMovingBwd = Now
-        If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then fe.timerMovingLeft = Now
-        If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then fe.timerMovingRight = Now
-        If _iskeyPressed(dd) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN) Then fe.timerMovingUp = Now
-        If _iskeyPressed(dc) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZUP) Then fe.timerMovingDown = Now
+        If isButtonPressed(controls.INPUT_MOVE_UP_ONLY) Then armorEquipped.timerMovingFwd = Now
+        If isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then armorEquipped.timerMovingBwd = Now
+        If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then armorEquipped.timerMovingLeft = Now
+        If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then armorEquipped.timerMovingRight = Now
+        If _iskeyPressed(rattackFull) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN) Then armorEquipped.timerMovingUp = Now
+        If _iskeyPressed(rattackHalf) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZUP) Then armorEquipped.timerMovingDown = Now
 
         ' On foot, the fly-down button also fires.
-        c = (_iskeyPressed(db) OrElse isButtonPressed(controls.INPUT_SCRIPT_RB)) OrElse (Not fe.bFlying AndAlso isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN))
+        c = (_iskeyPressed(rattack) OrElse isButtonPressed(controls.INPUT_SCRIPT_RB)) OrElse (Not armorEquipped.bFlying AndAlso isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN))
 
         ' Lock-on runs only in darts or missiles mode, with no lamp pole in hand and canLiftEnt
         ' true. Otherwise the fire input just shoots at fc.
-        If Not fe.isUsingLampPole() AndAlso fe.canLiftEnt() AndAlso (fe.getGunModeID() = TGunMode.darts OrElse fe.getGunModeID() = TGunMode.missiles) Then
-            If dm Mod 250 = 0 Then
+        If Not armorEquipped.isUsingLampPole() AndAlso armorEquipped.canLiftEnt() AndAlso (armorEquipped.getGunModeID() = TGunMode.darts OrElse armorEquipped.getGunModeID() = TGunMode.missiles) Then
+            If timerRepair Mod 250 = 0 Then
 
                 Dim p1, p2 As Vector3
-                p1 = GameplayCamera.Position + (er * 2)
-                p2 = GameplayCamera.Position + (er * 100)
+                p1 = GameplayCamera.Position + (vLastVelocity * 2)
+                p2 = GameplayCamera.Position + (vLastVelocity * 100)
 
                 Dim GW As Entity = getTargetedDistEntity(p1, p2, 100, Nothing)
 
                 removeInvalidTargets()
 
                 ' Darts accept only peds, and dead peds are never locked.
-                If Exists(GW) AndAlso ((Not isPed(GW) AndAlso fe.getGunModeID() = TGunMode.darts) OrElse (isPed(GW) AndAlso GW.IsDead)) Then
+                If Exists(GW) AndAlso ((Not isPed(GW) AndAlso armorEquipped.getGunModeID() = TGunMode.darts) OrElse (isPed(GW) AndAlso GW.IsDead)) Then
                     GW = Nothing
                 End If
                 If Not Exists(GW) Then
@@ -244,7 +219,7 @@ Partial Public Class IronmanV : Inherits Script
                     reloadEntitiesAround(Game.Player.Character, 100, True, True)
                     GW = getTargetedEntity(Nothing, 4, True, True, True)
                 End If
-                If Exists(GW) AndAlso Not isPed(GW) AndAlso fe.getGunModeID() = TGunMode.darts Then
+                If Exists(GW) AndAlso Not isPed(GW) AndAlso armorEquipped.getGunModeID() = TGunMode.darts Then
                     GW = Nothing
                 End If
                 If Exists(GW) AndAlso Not isPed(GW) AndAlso Not isVehicle(GW) Then
@@ -254,19 +229,19 @@ Partial Public Class IronmanV : Inherits Script
                     GW = Nothing
                 End If
                 ' These fallbacks to dr and ew skip the ped, vehicle and validity filters above.
-                If Not Exists(GW) AndAlso Exists(dr) Then
-                    GW = dr
+                If Not Exists(GW) AndAlso Exists(lastTargetEntity) Then
+                    GW = lastTargetEntity
                 End If
-                If Not Exists(GW) AndAlso Exists(ew) Then
-                    GW = ew
+                If Not Exists(GW) AndAlso Exists(grabbedEntity) Then
+                    GW = grabbedEntity
                 End If
 
                 ' Caps the list at 10 locks and rejects an entity that is already locked, compared
                 ' by reference.
-                If Exists(GW) AndAlso fb.Count < 10 Then
+                If Exists(GW) AndAlso playerAttackingTargets.Count < 10 Then
                     Dim i As Boolean
                     i = False
-                    For Each target In fb
+                    For Each target In playerAttackingTargets
                         If target.target Is GW Then
                             i = True
                             Exit For
@@ -275,16 +250,16 @@ Partial Public Class IronmanV : Inherits Script
                     If Not i Then
                         ' The constructor appends itself to fb, so creating it registers the lock.
                         Dim newTarget As New TMissileTarget(GW)
-                        fe.addMissile(GW)
+                        armorEquipped.addMissile(GW)
                     End If
                 End If
             End If
 
-            For Each j In fb
+            For Each j In playerAttackingTargets
                 Try
                     If Exists(j.target) Then
                         ' The list position is passed to drawTextureAux as the draw index.
-                        Dim k As Integer = fb.IndexOf(j)
+                        Dim k As Integer = playerAttackingTargets.IndexOf(j)
                         Dim targetPos As Vector2
 
                         If isPed(j.target) Then
@@ -294,8 +269,8 @@ Partial Public Class IronmanV : Inherits Script
                         End If
 
 
-                        If dy Then
-                            Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_lock", targetPos.X, targetPos.Y, 0.04, 0.07, 0, 255, CInt(ez), 0, CInt(B70AA))
+                        If bUseOldHUD Then
+                            Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_lock", targetPos.X, targetPos.Y, 0.04, 0.07, 0, 255, CInt(iShotCounter), 0, CInt(iMissileCapacity))
                         Else
                             Dim m As Int32, n As Double
                             m = 300
@@ -304,7 +279,7 @@ Partial Public Class IronmanV : Inherits Script
                             ' with alpha 50*p. p never drops below 0.8, so it stays 0.8 until 240
                             ' ms. At n = 270, p = 0.9.
                             If n < m Then
-                                Dim p As Double = Math.Max(0.8, (n / m))
+                                Dim p As Double = System.Math.Max(0.8, (n / m))
 
                                 ' Multiplying the thickness by the aspect ratio makes the
                                 ' horizontal and vertical lines look equally thick.
@@ -327,25 +302,25 @@ Partial Public Class IronmanV : Inherits Script
 
             ' Moves B70AA back and forth between about 50 and 255, and ez between 0 and 225. These
             ' drive the pulsing colour of the lock sprite.
-            B70AA += C70A0
-            If B70AA < 50 OrElse B70AA > 255 Then
-                C70A0 *= -1
+            iMissileCapacity += iDartCapacity
+            If iMissileCapacity < 50 OrElse iMissileCapacity > 255 Then
+                iDartCapacity *= -1
             End If
 
-            ez += fa
-            If ez < 0 OrElse ez > 225 Then
-                fa *= -1
+            iShotCounter += iShotDelay
+            If iShotCounter < 0 OrElse iShotCounter > 225 Then
+                iShotDelay *= -1
             End If
 
             ' Invalid locks are purged right before firing, so guns are fired only with locks that
             ' are still valid.
             If c Then
                 removeInvalidTargets()
-                fe.attackWithGuns(fc)
+                armorEquipped.attackWithGuns(vAimPosition)
             End If
         Else
             If c Then
-                fe.attackWithGuns(fc)
+                armorEquipped.attackWithGuns(vAimPosition)
             End If
         End If
     End Sub
@@ -362,8 +337,8 @@ Partial Public Class IronmanV : Inherits Script
 
         e = target.Position.DistanceTo(GameplayCamera.Position)
 
-        c = GameplayCamera.Position + (er * e)
-        If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > Math.Max(1, e * 1) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
+        c = GameplayCamera.Position + (vLastVelocity * e)
+        If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > System.Math.Max(1, e * 1) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
             Return False
         End If
 
@@ -372,16 +347,16 @@ Partial Public Class IronmanV : Inherits Script
 
     Private Sub removeInvalidTargets()
         ' Walks backwards so that RemoveAt does not shift indices that have not been visited yet.
-        For x As Int16 = fb.Count - 1 To 0 Step -1
+        For x As Int16 = playerAttackingTargets.Count - 1 To 0 Step -1
             Try
-                Dim w As Entity = fb(x).target
+                Dim w As Entity = playerAttackingTargets(x).target
                 If Not isValidTarget(w) Then
-                    fe.removeMissileTarget(w)
-                    fb.RemoveAt(x)
+                    armorEquipped.removeMissileTarget(w)
+                    playerAttackingTargets.RemoveAt(x)
                 End If
             Catch ex As Exception
                 ' An entry whose check throws is dropped as well.
-                fb.RemoveAt(x)
+                playerAttackingTargets.RemoveAt(x)
             End Try
         Next
     End Sub
@@ -396,18 +371,18 @@ Partial Public Class IronmanV : Inherits Script
         Public Sub New(ByVal e As Entity)
             target = e
             timerTargetSet = Now
-            fb.Add(Me)
+            playerAttackingTargets.Add(Me)
         End Sub
     End Class
 
-    Partial Private Class TIronman
+    Partial Public Class TIronMan
         Public user As Ped
         Public bPlayer As Boolean
 
         Public flightObj As Prop
         Public flightEntity As Entity
         Public bArmorEquipped As Boolean
-        Public armor As IronmanV.a
+        Public armor As TArmor
         Private gunMode As TGunMode
         Private gm As Prop
         Public bEnemy As Boolean
@@ -550,11 +525,18 @@ Partial Public Class IronmanV : Inherits Script
         ''' <summary>
         ''' The gun mode cannot change while a laser beam is in progress.
         ''' </summary>
-        Public Sub setGunModeID(ByVal id As TGunMode)
-            If Not bLaserBeamInProgress Then
+        Public Function setGunModeID(ByVal id As TGunMode) As Boolean
+            If bLaserBeamInProgress = False Then
+                If id = TGunMode.chestRep AndAlso armor.bHaveChestRepGun = False Then Return False
+                If id = TGunMode.handRep AndAlso armor.bHaveHandRepGun = False Then Return False
+                If id = TGunMode.handRep2x AndAlso armor.bHave2xHandRepGun = False Then Return False
+                If id = TGunMode.machineGun AndAlso armor.bHaveMachineGun = False AndAlso armor.bHaveGrenadeGun = False Then Return False
+                If id = TGunMode.darts AndAlso armor.bHaveDartsGun = False Then Return False
+                If id = TGunMode.missiles AndAlso armor.bHaveMissileGun = False AndAlso armor.bHaveHammerDroneGun = False Then Return False
                 gunMode = id
             End If
-        End Sub
+            Return True
+        End Function
 
         Public Sub attachBlip()
             targetBlip = mainTarget.AddBlip
@@ -592,9 +574,9 @@ Partial Public Class IronmanV : Inherits Script
                 user.Detach()
 
                 ' Props of the same model within 1.5 m of the user are cleared before creation.
-                clearObjects(fq.Hash, user.Position, 1.5)
+                clearObjects(modelHelmetOpen.Hash, user.Position, 1.5)
 
-                flightObj = World.CreateProp(fq, getCreationPos(15, 15), False, False)
+                flightObj = World.CreateProp(modelHelmetOpen, getCreationPos(15, 15), False, False)
                 If Exists(flightObj) Then
                     flightObj.IsVisible = False
                     ' The helper objects are invisible, frozen and created without collision.
@@ -608,7 +590,7 @@ Partial Public Class IronmanV : Inherits Script
             End If
 
             If Not Exists(flightObj2) Then
-                flightObj2 = World.CreateProp(fq, getCreationPos(15, 15), False, False)
+                flightObj2 = World.CreateProp(modelHelmetOpen, getCreationPos(15, 15), False, False)
                 If Exists(flightObj2) Then
                     flightObj2.IsVisible = False
                     setCollision(flightObj2, False, True)

@@ -5,15 +5,8 @@ Imports GTA.Native
 Partial Public Class IronmanV
     Inherits Script
 
-    Partial Private Class IronmanRig
+    Partial Public Class TIronMan
 
-        Public user As Ped
-        Public bPlayer As Boolean
-        Dim gm As Prop
-        Public bFlying As Boolean
-        Public flightEntity As Entity
-        Public armor As IronmanV.a
-        Dim jw As Integer
 
         Dim B5AAA As Prop
         ''' <summary>
@@ -48,16 +41,6 @@ Partial Public Class IronmanV
             B5AAA = Nothing
         End Sub
 
-        Private gp As Boolean
-        Private gq As Boolean
-        Private gr As Boolean
-        Private gs As Boolean
-        Private gt As DateTime
-        Private gu As Boolean
-        Private gv As Vector3
-        Private gw As DateTime
-        Public bArmorEquipped As Boolean
-        Dim C5AA0 As Entity
         ''' <summary>
         ''' Only one entity can be held at a time. This is true once C5AA0 is Nothing or no longer
         ''' exists.
@@ -83,7 +66,7 @@ Partial Public Class IronmanV
             If (THelper.isPed(ent) AndAlso ent.Health < 0) Then
                 Exit Sub
             End If
-            If (THelper.isObject(ent) AndAlso Not IronmanV.ex.Contains(ent.Model.Hash)) Then
+            If (THelper.isObject(ent) AndAlso Not IronmanV.listIgnoredHandles.Contains(ent.Model.Hash)) Then
                 Exit Sub
             End If
             C5AA0 = ent
@@ -111,7 +94,7 @@ Partial Public Class IronmanV
             Else
                 user.Task.ClearAllImmediately()
                 gy = target
-                THelper.anim_playPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+                THelper.anim_playPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
                 gr = True
                 gt = Now
                 ' gt times the release at 100 ms. gs later clears the throw animation.
@@ -120,20 +103,6 @@ Partial Public Class IronmanV
             End If
         End Sub
 
-        Private gx As Entity
-        Private gy As Vector3
-        Dim B6AAA As Vector3
-        Dim C6AA0 As Boolean
-        Private gz As THelper.TAnimDict
-        Private ha As String
-        Private hb As Double
-        Private hc As Double
-        Private hd As Double
-        Private Shared kc As DateTime
-        Dim kk As Vector3
-        Private he As Short
-        Private hf As DateTime
-        Private hg As Vector3
 
 
         ''' <summary>
@@ -187,13 +156,13 @@ Partial Public Class IronmanV
                                 End If
                                 user.Task.ClearAllImmediately()
                                 If (THelper.isPed(C5AA0) OrElse THelper.isObject(C5AA0)) Then
-                                    gz = IronmanV.fp
+                                    gz = IronmanV.animDictLanding
                                     ha = "plyr_knife_rear_takedown"
                                     hb = 0.15
                                     hc = 0.152
                                     hd = 2.0
                                 Else
-                                    gz = IronmanV.fn
+                                    gz = IronmanV.animDictFlyForward
                                     ha = "pickup"
                                     hb = 0.617
                                     hc = 0.94
@@ -317,7 +286,7 @@ Partial Public Class IronmanV
                                         ' A listed object becomes the lamp pole. If it is still
                                         ' attached 10 ms after Detach, it is deleted and recreated
                                         ' at the same position.
-                                        If IronmanV.ex.Contains(C5AA0.Model.Hash) Then
+                                        If IronmanV.listIgnoredHandles.Contains(C5AA0.Model.Hash) Then
                                             C5AA0.Detach()
                                             Script.Wait(10)
                                             If C5AA0.IsAttached() Then
@@ -342,7 +311,7 @@ Partial Public Class IronmanV
                                     ' The hands-up upper-body animation holds the vehicle. When it
                                     ' stops, the vehicle is dropped further down.
                                     If THelper.isVehicle(C5AA0) Then
-                                        THelper.anim_playPedAnim(user, IronmanV.fo.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
+                                        THelper.anim_playPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
                                     End If
                                 Else
                                     ' Between stages, the velocity is set to the full offset to a
@@ -368,7 +337,7 @@ Partial Public Class IronmanV
                             ' Release happens after at least 100 ms and once the check at 0.185
                             ' fails. C6AA0 restores the user 1000 ms after gt.
                             If ((elapsed > 100) AndAlso
-                                Not THelper.anim_isPlayingPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 0.185)) Then
+                                Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.185)) Then
                                 gr = False
                                 gu = True
                                 gw = Now
@@ -382,18 +351,18 @@ Partial Public Class IronmanV
                                     THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", C5AA0, "")
                                 End If
                             Else
-                                Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.fm.dict, "throw_m_fb_left")
+                                Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
                                 ' Within 0.012 of animation time 0.07, the animation slows to 0.35
                                 ' and a held ped is pushed back, right and down relative to the
                                 ' user. Outside that window, speed returns to 1.
                                 If (System.Math.Abs((animTime - 0.07)) < 0.012) Then
-                                    THelper.anim_setAnimSpeed(user, IronmanV.fm.dict, "throw_m_fb_left", 0.35)
+                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.35)
                                     If THelper.isPed(C5AA0) Then
                                         Dim throwOffset As Vector3 = user.GetOffsetInWorldCoords((Vector3.RelativeBack * 2.0F) + (Vector3.RelativeRight * 2.0F) + (Vector3.RelativeTop * -0.5F))
                                         C5AA0.ApplyForce((Vector3.Normalize(throwOffset - user.Position) * 10.0F))
                                     End If
                                 Else
-                                    THelper.anim_setAnimSpeed(user, IronmanV.fm.dict, "throw_m_fb_left", 1)
+                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 1)
                                 End If
                             End If
                         Else
@@ -439,10 +408,10 @@ Partial Public Class IronmanV
                                     End If
                                 End If
                                 If ((Not gp) AndAlso (Not gq) AndAlso THelper.isVehicle(C5AA0) AndAlso
-                                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.fo.dict, "handsup_standing_base", 1)) Then
+                                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 1)) Then
                                     C5AA0.Detach()
                                     C5AA0 = Nothing
-                                    user.Task.ClearAnimation(IronmanV.fo.dict, "handsup_standing_base")
+                                    user.Task.ClearAnimation(IronmanV.animDictHover.dict, "handsup_standing_base")
                                     Exit Sub
                                 End If
                             End If
@@ -459,9 +428,9 @@ Partial Public Class IronmanV
                 ' After the 0.45 check fails, the throw animation is cleared and 25% of the
                 ' velocity is kept.
                 If (gs AndAlso (Now.Subtract(gt).TotalMilliseconds > 100) AndAlso
-                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.fm.dict, "throw_m_fb_left", 0.45)) Then
+                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.45)) Then
                     gs = False
-                    user.Task.ClearAnimation(IronmanV.fm.dict, "throw_m_fb_left")
+                    user.Task.ClearAnimation(IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
                     user.Velocity = (user.Velocity * 0.25F)
                     kc = Now
                 End If
@@ -513,7 +482,6 @@ Partial Public Class IronmanV
             End If
         End Sub
 
-        Dim hi As Short
         Public Sub toggleNightVision()
             If Not bPlayer Then
                 Exit Sub

@@ -6,26 +6,7 @@ Partial Public Class IronmanV
     Inherits Script
 
 
-    Partial Private Class ᙄ
-        Dim B7AAA As Date
-        Dim C7AA0 As Double
-        Dim hj As Vector3
-        Dim hk As Boolean
-        Dim hl As Boolean
-        Dim hm As Boolean
-        Dim hn As Date
-        Dim ho As Double
-        Dim hr As Entity
-        Dim hs As Vector3
-        Dim B8AAA As Vector3
-        Dim ht As Date
-        Dim hu As Double
-        Dim hv As Vector3
-        Dim hw As Boolean
-        Dim hx As Double
-        Dim kk As Vector3
-        Dim kx As Date
-        Dim ky As Date
+    Partial Public Class TIronMan
 
         ''' <summary>
         ''' Spins and aims the arm minigun each tick while jz is set and the gun is firing or ds
@@ -33,11 +14,11 @@ Partial Public Class IronmanV
         ''' eases the gun back to rest.
         ''' </summary>
         Private Sub CAAA0()
-            If armor.bHaveMinigun Then
+            If armor.bHaveMinigunGun Then
                 ' Counts as firing only while B7AAA was set in the last 200 ms, so the trigger
                 ' must keep refreshing it.
                 Dim firing = Now.Subtract(B7AAA).TotalMilliseconds < 200
-                If jz AndAlso (firing OrElse ds) Then
+                If jz AndAlso (firing OrElse ubIsModBusy) Then
                     C7AA0 += 35
                     ' While idle, the player's gun tracks a point 25 units ahead of the camera, so
                     ' it already points there when firing starts.
@@ -55,8 +36,8 @@ Partial Public Class IronmanV
                     Dim adjust = New Vector3(0, 0, ho)
                     ' Bases get pitch only. The same bases later supply the muzzle positions, so
                     ' shots leave only from parts that still exist.
-                    Dim pitched As New List(Of a.TArmorPart)
-                    For Each armorPart As a.TArmorPart In armor.armorParts
+                    Dim pitched As New List(Of TArmor.TArmorPart)
+                    For Each armorPart As TArmor.TArmorPart In armor.armorParts
                         If armorPart.bMGBase AndAlso THelper.Exists(armorPart.objPart) Then
                             THelper.attachEntToEnt(armorPart.objPart, user, 0, THelper.getPedBoneIndex(user, armorPart.destBoneId), armorPart.posOffset, armorPart.rotOffset + adjust, False, False, False, False, True)
                             pitched.Add(armorPart)
@@ -64,7 +45,7 @@ Partial Public Class IronmanV
                     Next
                     ' Barrels get the spin angle on Y as well as the base pitch.
                     adjust = New Vector3(0, C7AA0, ho)
-                    For Each armorPart As a.TArmorPart In armor.armorParts
+                    For Each armorPart As TArmor.TArmorPart In armor.armorParts
                         If armorPart.bMGBarrel AndAlso THelper.Exists(armorPart.objPart) Then THelper.attachEntToEnt(armorPart.objPart, user, 0, THelper.getPedBoneIndex(user, armorPart.destBoneId), armorPart.posOffset, armorPart.rotOffset + adjust, False, False, False, False, True)
                     Next
 
@@ -76,7 +57,7 @@ Partial Public Class IronmanV
                            Now.Subtract(kx).TotalMilliseconds > 50 * THelper.getTimeCoef() Then
                             kx = Now
                             drawFire = True
-                            For Each tArmorPart As a.TArmorPart In pitched
+                            For Each tArmorPart As TArmor.TArmorPart In pitched
                                 ' A part removed after the existence check only skips its own
                                 ' muzzle and does not stop the others.
                                 Try
@@ -85,7 +66,7 @@ Partial Public Class IronmanV
                                     ' the distance to hj.
                                     Dim targetPos = muzzlePos + Vector3.Normalize(hj - muzzlePos) * 100
                                     THelper.ptfx_triggerOnEntity(tArmorPart.objPart, "muz_assault_rifle", "scr_fbi5a", tArmorPart.mgFXOffset, tArmorPart.mgFXRotOffset, 1.0)
-                                    Native.Function.Call(CType(&H867654CBC7606F2CUL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, targetPos.X, targetPos.Y, targetPos.Z, 25, True, cs, user, 1, 1, 100 + speed.Length())
+                                    Native.Function.Call(CType(&H867654CBC7606F2CUL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, targetPos.X, targetPos.Y, targetPos.Z, 25, True, uselessHelmet, user, 1, 1, 100 + speed.Length())
                                     Native.Function.Call(CType(&HF2A1B2771A01DBD4UL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, 255, 225, 150, 0.75, 5.0)
                                     Native.Function.Call(CType(&HF2A1B2771A01DBD4UL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, 255, 225, 150, 1.0, 0.5)
                                     If Not C10A0 Then THelper.playSoundFromEntity(-1, "Pimp_Gunshot_Mic", user, "CAR_STEAL_2_SOUNDSET")
@@ -101,20 +82,20 @@ Partial Public Class IronmanV
                         If Not hm Then
                             hm = True
                             B10AA.Stop()
-                            If ds Then
+                            If ubIsModBusy Then
                                 hl = False
-                                co.PlayLooping()
+                                jarvisRepairSucessAudio.PlayLooping()
                             End If
                         End If
                     End If
                     If C10A0 Then
                         ' hk is set again only by ll, so cn plays once per wind-up. After 300 ms
                         ' the co loop takes over.
-                        If hk Then hk = False : hn = Now : hl = True : cn.Play()
+                        If hk Then hk = False : hn = Now : hl = True : jarvisLoopAudio.Play()
                         If hl AndAlso Now.Subtract(hn).TotalMilliseconds > 300 Then
                             hl = False
                             hm = True
-                            co.PlayLooping()
+                            jarvisRepairSucessAudio.PlayLooping()
                         End If
                         ' Switches to the B10AA loop on the first shot only, because hm is cleared
                         ' here.
@@ -128,19 +109,19 @@ Partial Public Class IronmanV
 
                     ' Eases 10% toward -35 per tick, e.g. 0 becomes -3.5, and stops reattaching
                     ' once within 1 degree.
-                    If Math.Abs(-35 - ho) > 1 Then
+                    If System.Math.Abs(-35 - ho) > 1 Then
                         ho += (-35 - ho) * 0.1
 
                         Dim adjust = New Vector3(0, 0, ho)
-                        Dim pitched As New List(Of a.TArmorPart)
-                        For Each armorPart As a.TArmorPart In armor.armorParts
+                        Dim pitched As New List(Of TArmor.TArmorPart)
+                        For Each armorPart As TArmor.TArmorPart In armor.armorParts
                             If armorPart.bMGBase AndAlso THelper.Exists(armorPart.objPart) Then
                                 THelper.attachEntToEnt(armorPart.objPart, user, 0, THelper.getPedBoneIndex(user, armorPart.destBoneId), armorPart.posOffset, armorPart.rotOffset + adjust, False, False, False, False, True)
                                 pitched.Add(armorPart)
                             End If
                         Next
                         adjust = New Vector3(0, C7AA0, ho)
-                        For Each armorPart As a.TArmorPart In armor.armorParts
+                        For Each armorPart As TArmor.TArmorPart In armor.armorParts
                             If armorPart.bMGBarrel AndAlso THelper.Exists(armorPart.objPart) Then THelper.attachEntToEnt(armorPart.objPart, user, 0, THelper.getPedBoneIndex(user, armorPart.destBoneId), armorPart.posOffset, armorPart.rotOffset + adjust, False, False, False, False, True)
                         Next
                     End If
@@ -158,7 +139,7 @@ Partial Public Class IronmanV
                 hm = False
                 If Not hl OrElse force Then
                     hl = True
-                    co.Stop()
+                    jarvisRepairSucessAudio.Stop()
                     B10AA.Stop()
                     hm = True
                 End If
@@ -187,13 +168,13 @@ Partial Public Class IronmanV
                     flightEntity.ApplyForce(hs * -0.5 * THelper.getFPSCoef())
                     flightEntity.Heading = hu
                     kk.Z = THelper.directionToRotation(hs, 0).Z
-                    Dim animTime = THelper.anim_getAnimTime(user, fm.dict, "throw_m_fb_left")
-                    If animTime < 0.08 Then THelper.anim_setAnimSpeed(user, fm.dict, "throw_m_fb_left", 0.5) Else THelper.anim_setAnimSpeed(user, fm.dict, "throw_m_fb_left", 0.1)
+                    Dim animTime = THelper.anim_getAnimTime(user, animDictFlyIdle.dict, "throw_m_fb_left")
+                    If animTime < 0.08 Then THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.5) Else THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.1)
                     kc = Now
                     ' Melee skips the wait. Otherwise the dash starts 200 ms in, once the helper
                     ' stops reporting the throw anim at 0.091.
-                    If hw OrElse (Now.Subtract(ht).TotalMilliseconds > 200 AndAlso Not THelper.anim_isPlayingPedAnim(user, fm.dict, "throw_m_fb_left", 0.091)) Then
-                        THelper.anim_setAnimSpeed(user, fm.dict, "throw_m_fb_left", 1)
+                    If hw OrElse (Now.Subtract(ht).TotalMilliseconds > 200 AndAlso Not THelper.anim_isPlayingPedAnim(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.091)) Then
+                        THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 1)
                         C8AA0 = 1
                         If bPlayer Then
                             GameplayCamera.Shake(CameraShake.SkyDiving, 1.5)
@@ -217,10 +198,10 @@ Partial Public Class IronmanV
                     End If
                     flightEntity.Heading = hu
                     kk.Z = THelper.directionToRotation(hs, 0).Z
-                    Dim animTime = THelper.anim_getAnimTime(user, fm.dict, "throw_m_fb_left")
+                    Dim animTime = THelper.anim_getAnimTime(user, animDictFlyIdle.dict, "throw_m_fb_left")
                     ' AndAlso binds tighter than OrElse, so the 0.1 threshold applies only to
                     ' melee.
-                    If animTime > 0.209 OrElse hw AndAlso animTime > 0.1 Then THelper.anim_setAnimSpeed(user, fm.dict, "throw_m_fb_left", 0.01)
+                    If animTime > 0.209 OrElse hw AndAlso animTime > 0.1 Then THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.01)
                     dist = user.Position.DistanceTo(B8AAA)
                     ' The user is nearer the point one unit past the aim point than the aim point
                     ' itself once past it, which ends the dash on overshoot.
@@ -228,7 +209,7 @@ Partial Public Class IronmanV
                     Dim timedOut = Now.Subtract(ht).TotalMilliseconds > 3000 * THelper.getTimeCoef(), minDist = 1.0
                     ' Melee stop radius scales with the starting distance, e.g. 10 gives 1.6, and
                     ' 25 or more gives the cap of 4.
-                    If hw Then minDist = Math.Min(4, hx * 4 / 25)
+                    If hw Then minDist = System.Math.Min(4, hx * 4 / 25)
                     If dist < minDist OrElse distPast < dist OrElse timedOut OrElse (THelper.Exists(hr) AndAlso flightEntity.IsTouching(hr)) Then
                         If bFlying AndAlso user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then toggleFlight(True)
                         If bPlayer Then GameplayCamera.StopShaking()
@@ -243,7 +224,7 @@ Partial Public Class IronmanV
                             ' Melee ends the attack here and hands over to meleeAttack, skipping
                             ' the blast and states 2 and 3.
                             If Not hw Then
-                                THelper.anim_playPedAnim(user, fl.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
+                                THelper.anim_playPedAnim(user, animDictAttackHand.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
                                 THelper.playSoundFromEntity(-1, "FAMILY3_REAR_END_MASTER", user, "")
                             Else
                                 C8AA0 = 0
@@ -340,22 +321,22 @@ Partial Public Class IronmanV
                     If user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then user.Velocity += Vector3.WorldDown * 0.2
                     user.Heading = hu
                     ' Holds the landing pose at 0.749 for 500 ms, scaled by the time coefficient.
-                    THelper.anim_setAnimSpeed(user, fl.dict, "crash_exit_roof", 0.01)
-                    THelper.anim_setAnimTime(user, fl.dict, "crash_exit_roof", 0.749)
+                    THelper.anim_setAnimSpeed(user, animDictAttackHand.dict, "crash_exit_roof", 0.01)
+                    THelper.anim_setAnimTime(user, animDictAttackHand.dict, "crash_exit_roof", 0.749)
                     flightEntity.Heading = hu
                     If Now.Subtract(ht).TotalMilliseconds > 500 * THelper.getTimeCoef() Then
-                        THelper.anim_setAnimSpeed(user, fl.dict, "crash_exit_roof", 1.5)
+                        THelper.anim_setAnimSpeed(user, animDictAttackHand.dict, "crash_exit_roof", 1.5)
                         C8AA0 = 3
                     End If
                 ElseIf C8AA0 = 3 Then
                     If user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then user.Velocity += Vector3.WorldDown * 0.3
                     ' Ends once the anim is no longer reported past 0.85, and resumes flight if
                     ' still more than 3 units up.
-                    If Not THelper.anim_isPlayingPedAnim(user, fl.dict, "crash_exit_roof", 0.85) Then
+                    If Not THelper.anim_isPlayingPedAnim(user, animDictAttackHand.dict, "crash_exit_roof", 0.85) Then
                         hq = False
                         Native.Function.Call(CType(&H68E835A1D0DC0E3UL, Hash), "RaceTurbo")
                         C8AA0 = 0
-                        user.Task.ClearAnimation(fl.dict, "crash_exit_roof")
+                        user.Task.ClearAnimation(animDictAttackHand.dict, "crash_exit_roof")
                         user.IsInvincible = False
                         If user.Position.Z - THelper.getGroundPos(user.Position).Z > 3 Then
                             If Not bFlying Then
@@ -380,7 +361,7 @@ Partial Public Class IronmanV
             hr = target
             If Not bFlying Then toggleFlight(True)
             user.Task.ClearAllImmediately()
-            THelper.anim_playPedAnim(user, fm.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+            THelper.anim_playPedAnim(user, animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
             ht = Now
             ' Sets the direction now, so the wind-up has one even if the target is gone on its
             ' first tick.

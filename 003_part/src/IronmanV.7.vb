@@ -6,45 +6,12 @@ Imports GTA.Native
 Partial Public Class IronmanV
     Inherits Script
 
-    Partial Private Class ᙄ
-        Private Shared kd As List(Of THelper.TVictim)
-        Private C5AA0 As Entity
-        Private gp As Boolean
-        Private hh As Boolean
-        Private ih As Date
-        Private ii As Boolean
-        Public timerMovingFwd As Date
-        Public timerMovingBwd As Date
-        Public timerMovingLeft As Date
-        Public timerMovingRight As Date
-        Public timerMovingUp As Date
-        Public timerMovingDown As Date
-        Private io As Boolean
-        Private ip As Boolean
-        Private BBAAA As Boolean
-        Private CBAA0 As Boolean
-        Private iq As Boolean
-        Private ir As Boolean
-        Private it As Vector3
-        Private jm As Double
-        Private jr As Date
-        Private js As Date
-        Private jt As Date
-        Private jw As Integer
-        Private jx As Double
-        Private jy As Double
-        Private ke As Double
-        Private CFAA0 As Boolean
-        Private km As Double
-        Private kn As Boolean
-        Private kt As Double
-        Private BHAAA As Date
-        Private CHAA0 As Integer
+    Partial Public Class TIronMan
 
         Public Sub tick()
             ' jw wraps after passing 1000, and the "jw Mod N = 0" checks below fire only on ticks
             ' where jw lands exactly on a multiple, so how often they run depends on the step dn.
-            jw += dn
+            jw += delayDefault
             If jw > 1000 Then jw = 0
             ' While armor is equipped and lj() returns False, the whole tick is skipped.
             If bArmorEquipped AndAlso Not lj() Then
@@ -124,7 +91,7 @@ Partial Public Class IronmanV
                 ' bClearAttackAnims is an Object. CBool turns Nothing into False.
                 If CBool(bClearAttackAnims) AndAlso (Not bAttackInProgress) Then
                     bClearAttackAnims = False
-                    me()
+                    mc(False)
                 End If
                 If bArmorEquipped Then
                     lk()
@@ -176,7 +143,7 @@ Partial Public Class IronmanV
                             ' Example: Armor 50 and C50A0 = 1 add 0.5 per trigger, so 1 point is
                             ' added every second trigger. Once ke reaches 1 it is rounded into
                             ' Armor and any fraction is dropped.
-                            ke += Math.Max(0.1R, CDbl(user.Armor) / 100) * C50A0
+                            ke += System.Math.Max(0.1R, CDbl(user.Armor) / 100) * C50A0
                             If ke >= 1.0R Then
                                 Dim obj As Ped = user
                                 obj.Armor = CInt(obj.Armor + ke)
@@ -191,7 +158,7 @@ Partial Public Class IronmanV
                     End If
                     mg()
                     If jw Mod 500 = 0 Then
-                        If armor.isArmorParts() AndAlso armor.MustChangeModel() Then Native.Function.Call(CType(&HAF8A94EDE7712BEFUL, Hash), user, ff.dict, 1.0R)
+                        If armor.isArmorParts() AndAlso armor.MustChangeModel() Then Native.Function.Call(CType(&HAF8A94EDE7712BEFUL, Hash), user, animDictTakeOff.dict, 1.0R)
                         If user.Weapons.Current.Hash <> WeaponHash.Unarmed Then user.Weapons.Select(user.Weapons(WeaponHash.Unarmed))
                         If bAttackInProgress Then
                             Native.Function.Call(CType(&HA01B8075D8B92DF4UL, Hash), Game.Player, 0)
@@ -235,7 +202,7 @@ Partial Public Class IronmanV
                         If Not bHighSpeedAttach Then fwdSpeed.Z = 0.0F
                         Dim vector As Vector3 = flightEntity.Rotation
                         If bPlayer Then vector = GameplayCamera.Rotation
-                        If Not dt Then it = THelper.RotationToDirection(vector)
+                        If Not ubIsModBusy2 Then it = THelper.RotationToDirection(vector)
                     Else
                         speed = user.Velocity
                     End If
@@ -255,7 +222,7 @@ Partial Public Class IronmanV
                         End If
                         ' Shake amplitude is 1% of speed, capped at 1.5. Speed 100 gives 1.0, and
                         ' speed 200 or more gives 1.5.
-                        GameplayCamera.Shake(CameraShake.SkyDiving, CSng(Math.Min(speed.Length() * 0.01R, 1.5R)))
+                        GameplayCamera.Shake(CameraShake.SkyDiving, CSng(System.Math.Min(speed.Length() * 0.01R, 1.5R)))
                         Native.Function.Call(CType(&H4A4722448F18EEF5UL, Hash), flightEntity, False)
                         Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), flightEntity, armor.maxSpeed)
                         If THelper.Exists(flightObj) Then
@@ -279,7 +246,7 @@ Partial Public Class IronmanV
                     Dim vector2 As Vector3 = GameplayCamera.Rotation
                     ' When the camera must not drive the suit, the last cached rotation kk is
                     ' reused. Otherwise the cache is refreshed from the camera.
-                    If dt OrElse Not bPlayer OrElse hq OrElse gp Then
+                    If ubIsModBusy2 OrElse Not bPlayer OrElse hq OrElse gp Then
                         vector2 = kk
                     Else
                         kk = vector2
@@ -295,9 +262,9 @@ Partial Public Class IronmanV
                         vector2.Y = CSng(vector2.Y + (jy - CDbl(vector2.Y)) * 0.9R)
                         ' jr or js is stamped only after the bank has exceeded 10 degrees for over
                         ' 100 ms, because jt is reset whenever the roll is near level.
-                        If vector2.Y < -10.0F AndAlso Math.Abs(jy) > 10.0R Then
+                        If vector2.Y < -10.0F AndAlso System.Math.Abs(jy) > 10.0R Then
                             If Now.Subtract(jt).TotalMilliseconds > 100.0R Then jr = Now
-                        ElseIf vector2.Y > 10.0F AndAlso Math.Abs(jy) > 10.0R Then
+                        ElseIf vector2.Y > 10.0F AndAlso System.Math.Abs(jy) > 10.0R Then
                             If Now.Subtract(jt).TotalMilliseconds > 100.0R Then js = Now
                         Else
                             jt = Now
@@ -305,7 +272,7 @@ Partial Public Class IronmanV
                     End If
                     ' The offset kt eases to -15 at 0.5 per tick during an attack without a
                     ' minigun, which takes 30 ticks, and eases back to 0 otherwise.
-                    If armor.bHaveMinigun OrElse (Not bAttackInProgress) Then
+                    If armor.bHaveMinigunGun OrElse (Not bAttackInProgress) Then
                         If kt < 0.0R Then
                             kt += 0.5R
                             If kt > 0.0R Then kt = 0.0R
@@ -330,7 +297,7 @@ Partial Public Class IronmanV
                     ' In that case the previous jy is kept instead of a spike, and jx catches up
                     ' 20% faster.
                     Dim diff As Double = THelper.headingDiff(jx, rotZ)
-                    If Math.Abs(jx - rotZ) > 35.0R Then
+                    If System.Math.Abs(jx - rotZ) > 35.0R Then
                         diff = jy
                         jx += (rotZ - jx) * 0.2R
                     End If
@@ -338,7 +305,7 @@ Partial Public Class IronmanV
                     jx += (rotZ - jx) * 0.1R
                     ' The forward window grows by 10 ms per unit of speed, clamped to 200–1500 ms.
                     ' Speed 50 gives 500 ms.
-                    io = Now.Subtract(timerMovingFwd).TotalMilliseconds < Math.Min(Math.Max(200.0F, speed.Length() * 10.0F), 1500.0F)
+                    io = Now.Subtract(timerMovingFwd).TotalMilliseconds < System.Math.Min(System.Math.Max(200.0F, speed.Length() * 10.0F), 1500.0F)
                     ip = Now.Subtract(timerMovingBwd).TotalMilliseconds < 200.0R
                     BBAAA = Now.Subtract(timerMovingLeft).TotalMilliseconds < 200.0R
                     CBAA0 = Now.Subtract(timerMovingRight).TotalMilliseconds < 200.0R
@@ -362,17 +329,17 @@ Partial Public Class IronmanV
             Else
                 Dim length As Double = user.Velocity.Length()
                 If iq AndAlso length > 4.0R Then
-                    B0AAA(km, 0.0015, 1.4)
+                    incrementVal(km, 0.0015, 1.4)
                 Else
-                    B0AAA(km, -0.1R, 0.5R)
+                    incrementVal(km, -0.1R, 0.5R)
                 End If
                 ' Whatever value km holds, the multiplier passed here stays within 1.0–1.2.
-                Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, Math.Max(1.0R, Math.Min(1.2R, km)))
+                Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, System.Math.Max(1.0R, System.Math.Min(1.2R, km)))
                 ' The push applies only between speeds 3 and 15. It is scaled by km / 1.4 and
                 ' fades as |jy| grows, reaching zero at 20. Example: jy 10 halves it.
                 If length > 3.0R AndAlso length < 15.0R Then
                     Dim obj As Ped = user
-                    obj.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(km / 1.4R) * 0.5F * CSng(Math.Max(0.0R, (20.0R - Math.Abs(jy)) / 20.0R))
+                    obj.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(km / 1.4R) * 0.5F * CSng(System.Math.Max(0.0R, (20.0R - System.Math.Abs(jy)) / 20.0R))
                 End If
                 kn = True
             End If

@@ -6,7 +6,7 @@ Imports GTA.Native
 Partial Public Class IronmanV
     Inherits Script
 
-    Partial Private Class ᙄ
+    Partial Public Class TIronMan
 
         ''' <summary>
         ''' Draws the HUD and plays the hit effects. The fade counters only move once per call, so
@@ -46,8 +46,8 @@ Partial Public Class IronmanV
                 If tookDamage Then
                     Dim boneArg As OutputArgument = New OutputArgument()
                     Dim boneIndex As Integer = 31086
-                    If THelper.Exists(ey) Then
-                        Dim attackerHeading As Double = THelper.directionToHeading(Vector3.Normalize(ey.Position - user.Position))
+                    If THelper.Exists(lockedTarget) Then
+                        Dim attackerHeading As Double = THelper.directionToHeading(Vector3.Normalize(lockedTarget.Position - user.Position))
                         ' The sign of the heading difference between the attacker and the camera
                         ' chooses which damage overlay flashes: kq for damage2.png, kr for
                         ' damage.png.
@@ -58,7 +58,7 @@ Partial Public Class IronmanV
                         End If
                         ' ey is cleared so one hit's attacker sets the direction only once; a
                         ' later hit without a new ey shows no direction overlay.
-                        ey = Nothing
+                        lockedTarget = Nothing
                     End If
                     ' CGAA0 counts hits. On every sixth hit it resets to 0 and plays sparks in
                     ' place of the metal impact sounds and effect.
@@ -73,7 +73,7 @@ Partial Public Class IronmanV
                         CGAA0 = 0
                         If armor.metalFX Then
                             ' The spark scale is 0.5 plus half of ca.NextDouble.
-                            THelper.ptfx_triggerOnPedBone(user, boneIndex, "scr_fbi3_elec_sparks", "scr_fbi3", New Vector3(0F, 0F, 0F), New Vector3(0F, 0F, 0F), 0.5 + ca.NextDouble * 0.5)
+                            THelper.ptfx_triggerOnPedBone(user, boneIndex, "scr_fbi3_elec_sparks", "scr_fbi3", New Vector3(0F, 0F, 0F), New Vector3(0F, 0F, 0F), 0.5 + rand.NextDouble * 0.5)
                         End If
                     Else
                         If armor.metalFX Then
@@ -85,7 +85,7 @@ Partial Public Class IronmanV
                     End If
                 End If
                 If bPlayer Then
-                    If dx AndAlso Not [Function].Call(Of Boolean)(CType(1549119181875577954L, Hash)) Then
+                    If bDrawHUDCustomScript AndAlso Not [Function].Call(Of Boolean)(CType(1549119181875577954L, Hash)) Then
                         ' Red stays 255 while green and blue follow the flash. At 0.25 this gives
                         ' (255, 64, 64), and at 1.0 it gives plain white.
                         Dim healthFlash As Double = System.Math.Max(0.25, ko)
@@ -99,12 +99,12 @@ Partial Public Class IronmanV
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * healthFlash), 255, 255, 255), 100S, 0S, 0S, 1.0)
                         End If
-                        If Not dy Then
-                            If eo Then
+                        If Not bUseOldHUD Then
+                            If bFlightCamActive Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\first_person_extra.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, -999S, 1.0)
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\background.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, -999S, 1.0)
-                            If ev Then
+                            If bLanding Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\target_ind.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                 Dim targetPos As Vector3 = getTarget().Position
                                 ' The target distance is rounded to whole units.
@@ -115,14 +115,14 @@ Partial Public Class IronmanV
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\target_ind.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(50, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\heading.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
-                            If ep Then
+                            If bHovering Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\comunic.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                 ' The distance to eq is shown only while ep is set.
-                                TMenu.drawText(CStr(System.Math.Round(CDbl(eq.DistanceTo(user.Position)), 0)), 0.387, 0.961, Color.White, False, True, 0.409, 2)
+                                TMenu.drawText(CStr(System.Math.Round(CDbl(vHoverPosition.DistanceTo(user.Position)), 0)), 0.387, 0.961, Color.White, False, True, 0.409, 2)
                             Else
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\comunic.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(50, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             End If
-                            Dim elapsed As TimeSpan = Now.Subtract(cl)
+                            Dim elapsed As TimeSpan = Now.Subtract(timerSpeechJarvis)
                             ' For 3 seconds after cl, ks is set back to 1.0 each time it fades
                             ' below 0.3. This makes the diag overlay pulse instead of fading once.
                             If elapsed.TotalMilliseconds < 3000.0 Then
@@ -168,25 +168,25 @@ Partial Public Class IronmanV
                                 jarvisSpeech(1)
                             End If
                         End If
-                        If dw AndAlso Not dt Then
-                            If dy Then
-                                [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"darts", "dart_reticules", fd.X, fd.Y, 0.02, 0.035, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
-                                If ev Then
-                                    [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "common_medal", fd.X, fd.Y, 0.015, 0.03, 0, 255, 0, 0, 100})
+                        If bDrawCrosshair AndAlso Not ubIsModBusy2 Then
+                            If bUseOldHUD Then
+                                [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"darts", "dart_reticules", vCrosshairPosition.X, vCrosshairPosition.Y, 0.02, 0.035, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
+                                If bLanding Then
+                                    [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "common_medal", vCrosshairPosition.X, vCrosshairPosition.Y, 0.015, 0.03, 0, 255, 0, 0, 100})
                                 End If
                             Else
-                                If ev Then
+                                If bLanding Then
                                     ' The reticle is centred on fd. It is drawn brighter with a
                                     ' second overlay when there is a target, and dim (alpha 75)
                                     ' when there is not.
-                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(fd.X, fd.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
-                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair_ts.png", New Vector2(fd.X, fd.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(255, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
+                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
+                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair_ts.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(255, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
                                 Else
-                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(fd.X, fd.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(75, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
+                                    THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(75, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
                                 End If
                             End If
                         End If
-                        If dy Then
+                        If bUseOldHUD Then
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"heisthud", "main_gradient", 0.5, 0.965 * scaleY, 0.3, 0.15, 180.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hud_horiz", 0.5, 0.97 * scaleY, 0.3, 0.05, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                             ' The heading arrow sits at 0.50025 + 0.13875 x heading / 180. A
@@ -199,7 +199,7 @@ Partial Public Class IronmanV
                         If Not hq Then
                             ' offsetY lifts the whole left-hand height and speed gauge by 0.05.
                             Dim offsetY As Double = 0.05
-                            If dy Then
+                            If bUseOldHUD Then
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"heisthud", "main_gradient", 0.021 * scaleX, 0.478 - offsetY, 0.09, 0.52, -90.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hud_vert", 0.02 * scaleX, 0.5 - offsetY, 0.03, 0.4, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hudarrow", 0.012 * scaleX, 0.29 - offsetY, 0.02, 0.035, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
@@ -216,7 +216,7 @@ Partial Public Class IronmanV
                             ' with a true height of 100 it reads 10, then 19, then 27.1, which
                             ' smooths out jumps in the ground probe.
                             kl = kl + (heightAboveGround - kl) * 0.1
-                            If dy Then
+                            If bUseOldHUD Then
                                 ' The height scale covers 0 to 400. At 200 the marker sits at
                                 ' 0.687 - 0.397 x 0.5 - 0.05 = 0.4385. At 400 and above it is
                                 ' pinned at 0.31 - 0.05, the same place the else branch uses.
@@ -258,44 +258,44 @@ Partial Public Class IronmanV
                                 Next
                             End If
                         End If
-                        If dy Then
+                        If bUseOldHUD Then
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"heisthud", "main_gradient", 0.196 * scaleX, 0.924 * scaleY, 0.2, 0.2, -90.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
-                            If gl = TGunMode.machineGun Then
+                            If gunMode = TGunMode.machineGun Then
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "shop_ammo_icon_a", 0.16 * scaleX, 0.8525 * scaleY, 0.038, 0.073, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
-                            ElseIf gl = TGunMode.darts Then
+                            ElseIf gunMode = TGunMode.darts Then
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "mp_specitem_heroin", 0.16 * scaleX, 0.85 * scaleY, 0.02, 0.038, 45.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
-                            ElseIf gl = TGunMode.missiles Then
+                            ElseIf gunMode = TGunMode.missiles Then
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"timerbars", "rockets", 0.16 * scaleX, 0.855 * scaleY, 0.028, 0.059, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                             Else
                                 ' Both hand modes share one sprite, and "x2" marks handRep2x only
                                 ' while not flying.
-                                If gl = TGunMode.handRep OrElse gl = TGunMode.handRep2x Then
+                                If gunMode = TGunMode.handRep OrElse gunMode = TGunMode.handRep2x Then
                                     [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"mpinventory", "mp_specitem_safe", 0.16 * scaleX, 0.852 * scaleY, 0.027, 0.053, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                 Else
                                     [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"mpcarhud", "schyster", 0.16 * scaleX, 0.852 * scaleY, 0.027, 0.0525, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                 End If
                             End If
                             TMenu.drawText(getGunModeStr(), 0.175 * scaleX, 0.841 * scaleY, hudColor, False, True, 0.4, 4)
-                            If Not bFlying AndAlso gl = TGunMode.handRep2x Then
+                            If Not bFlying AndAlso gunMode = TGunMode.handRep2x Then
                                 TMenu.drawText("x2", 0.16 * scaleX, 0.844 * scaleY, hudColor, False, True, 0.45, 4)
                             End If
                         Else
                             ' In the image layout each gun mode has its own image. Any mode not
                             ' listed falls back to crep.png.
                             TMenu.drawText(getGunModeStr(), 0.932, 0.5939, Color.White, False, True, 0.2879, 2)
-                            If gl = TGunMode.machineGun Then
+                            If gunMode = TGunMode.machineGun Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\machinegun.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             Else
-                                If gl = TGunMode.darts Then
+                                If gunMode = TGunMode.darts Then
                                     THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\darts.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                 Else
-                                    If gl = TGunMode.missiles Then
+                                    If gunMode = TGunMode.missiles Then
                                         THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\rockets.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                     Else
-                                        If gl = TGunMode.handRep Then
+                                        If gunMode = TGunMode.handRep Then
                                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\hrep.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                         Else
-                                            If gl = TGunMode.handRep2x Then
+                                            If gunMode = TGunMode.handRep2x Then
                                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\threp.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                             Else
                                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crep.png", New Vector2(0.894F, 0.586F), New Vector2(0.1429F, 0.1429F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
@@ -305,7 +305,7 @@ Partial Public Class IronmanV
                                 End If
                             End If
                         End If
-                        If dy Then
+                        If bUseOldHUD Then
                             ' The armour label and bar flash on armour hits through BGAAA,
                             ' independently of the health flash that tints the rest of the HUD.
                             Dim armorFlash As Double = System.Math.Max(0.25, BGAAA)
@@ -337,7 +337,7 @@ Partial Public Class IronmanV
                                 TMenu.drawText("|", 0.9349 + CDbl(bar - 1S) * 0.0005, 0.347, Color.White, False, True, 0.55, 0)
                             Next
                         End If
-                        If dy Then
+                        If bUseOldHUD Then
                             Dim barColor As Color = hudColor
                             If CFAA0 Then
                                 ' When CFAA0 is set, the health label, icon and bars turn red,
@@ -368,7 +368,7 @@ Partial Public Class IronmanV
                                 TMenu.drawText("|", 0.9349 + CDbl(bar - 1S) * 0.0005, 0.416, Color.White, False, True, 0.55, 0)
                             Next
                         End If
-                        If Not dy Then
+                        If Not bUseOldHUD Then
                             TMenu.drawText("speed " & CStr(System.Math.Round(jm, 0)), 0.9349, 0.4639, Color.White, False, True, 0.409, 2)
                             Dim maxSpeed As Short = CShort(armor.maxSpeed)
                             ' The image layout shows jm here, while the sprite layout shows the

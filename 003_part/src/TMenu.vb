@@ -124,7 +124,7 @@ Public Class TMenu
 
                 ' The selection passed the last visible row. With 5 items and 25 rows, moving from
                 ' 4 to 5 wraps to 0.
-                If index > Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
+                If index > System.Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
                     If bLoopList AndAlso index < maxItensOnScreen - 1 Then ' No need to move it all if itens < maxScreenItems
                         index = 0
                     Else

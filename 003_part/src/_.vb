@@ -5,85 +5,35 @@ Imports GTA.Native
 Partial Public Class IronmanV
     Inherits Script
 
-    Private Partial Class ᙄ
+    Partial Public Class TIronMan
 
 #Region "app"
-        Public user As Ped
-        Public bPlayer As Boolean
-        Public flightObj As Prop
-        Public flightEntity As Entity
-        Public bArmorEquipped As Boolean
-        Public armor As a
 #End Region
 
 #Region "hands attach fields"
 
-        Private gl As TGunMode
-        Private gm As Prop
-        Private hi As Short
-        Private hp As DateTime
 
 #End Region
 
 #Region "melee attacks fields"
 
-        Public bAttackInProgress As Boolean
-        Private hq As Boolean
-        Private C8AA0 As Short
-        Public meleeAttacksRandomList As List(Of TMeleeAttack)
-        Public meleeAttacks As List(Of TMeleeAttack)
 
 #End Region
 
 #Region "missile launch fields"
 
-        Private hy As DateTime
-        Private hz As DateTime
-        Private ia As DateTime
-        Public bPrepareMissileLaunch As Boolean
-        Private ib As Vector3
 
 #End Region
 
 #Region "high speed"
 
-        Private ic As Boolean
-        Private B9AAA As Double
-        Private C9AA0 As Double
-        Private ie As Double
-        Private ig As Model
-        Public bFlying As Boolean
-        Private ij As Boolean
-        Public speed As Vector3
-        Public fwdSpeed As Vector3
-        Private iu As Double
-        Private ja As Double
         Private jj As Prop
-        Private jl As Double
-        Private jn As Boolean
-        Private ju As DateTime
-        Private BEAAA As Boolean
-        Private CEAA0 As Boolean
-        Private jv As Boolean
-        Public bHighSpeedAttach As Boolean
-        Private jz As Boolean
-        Private kf As Boolean
-        Private kg As Integer
 
 #End Region
 
 #Region "guns attach"
-        Public bClearAttackAnims As Object
-        Public bLaserBeamInProgress As Boolean
-        Public laserBeamType As Short
-        Public laserBeamTarget As Vector3
-        Private lg As Double
 #End Region
 
-        Private Shared ka As Integer
-        Private Shared kb As Integer
-        Private Shared kc As DateTime
-        Private Shared kw As List(Of TMissile)
 
         ''' <summary>
         ''' Far targets, or any target while flying, go to ln instead; bGACall skips the 6.5
@@ -160,12 +110,12 @@ Partial Public Class IronmanV
                 ' because Contains rejects a second reference to the same one.
                 If meleeAttacksRandomList.Count = 0 Then
                     Do While meleeAttacksRandomList.Count < meleeAttacks.Count
-                        index = CShort(IronmanV.ca.Next(0, meleeAttacks.Count))
+                        index = CShort(IronmanV.rand.Next(0, meleeAttacks.Count))
                         If Not meleeAttacksRandomList.Contains(meleeAttacks(index)) Then meleeAttacksRandomList.Add(meleeAttacks(index))
                     Loop
                 End If
 
-                If IronmanV.ch Then IronmanV.cu.play(True)
+                If IronmanV.bJarvisEnabled Then IronmanV.rNvHotkeySound.play(True)
                 camRot = GameplayCamera.Rotation
                 ' Pitches the camera rotation up by 35 degrees before turning it into the
                 ' direction passed to the attack.
@@ -223,22 +173,22 @@ Partial Public Class IronmanV
                 heading = THelper.directionToHeading(Vector3.Normalize(tmpTarget - user.Position))
                 setUserHeading(heading)
             Else
-                If bHighSpeedAttach AndAlso (gl = TGunMode.handRep OrElse gl = TGunMode.handRep2x OrElse gl = TGunMode.chestRep) Then Return
+                If bHighSpeedAttach AndAlso (gunMode = TGunMode.handRep OrElse gunMode = TGunMode.handRep2x OrElse gunMode = TGunMode.chestRep) Then Return
             End If
 
             ' Records when the guns were last used.
             hp = Now
-            If gl = TGunMode.machineGun Then
+            If gunMode = TGunMode.machineGun Then
                 mf(tmpTarget)
-            ElseIf gl = TGunMode.darts Then
+            ElseIf gunMode = TGunMode.darts Then
                 lp(tmpTarget)
-            ElseIf gl = TGunMode.missiles Then
+            ElseIf gunMode = TGunMode.missiles Then
                 lp(tmpTarget)
-            ElseIf gl = TGunMode.handRep OrElse gl = TGunMode.handRep2x Then
+            ElseIf gunMode = TGunMode.handRep OrElse gunMode = TGunMode.handRep2x Then
                 laserBeamTarget = tmpTarget
                 laserBeamType = 0
                 laserBeamAttack()
-            ElseIf gl = TGunMode.chestRep Then
+            ElseIf gunMode = TGunMode.chestRep Then
                 laserBeamTarget = tmpTarget
                 laserBeamType = 1
                 laserBeamAttack()
@@ -247,7 +197,7 @@ Partial Public Class IronmanV
 
         Public Sub resetMissiles()
             For Each missile As TMissile In kw
-                missile.reset(gl, False)
+                missile.reset(gunMode, False)
             Next
         End Sub
 
@@ -300,8 +250,8 @@ Partial Public Class IronmanV
                     bPrepareMissileLaunch = True
                     ' Locked targets take priority over the aimed point, and each locked target is
                     ' passed to setTarget in turn.
-                    If IronmanV.fb.Count > 0 Then
-                        For Each lockedTarget As ᙃ In IronmanV.fb
+                    If IronmanV.playerAttackingTargets.Count > 0 Then
+                        For Each lockedTarget As TMissileTarget In IronmanV.playerAttackingTargets
                             setTarget(lockedTarget.target)
                         Next
                     Else
@@ -314,7 +264,7 @@ Partial Public Class IronmanV
 
                     ' In missile mode a single bullet goes along too, at most once every 800 ms,
                     ' and only when no launched missile has a live target.
-                    If gl = TGunMode.missiles AndAlso Now.Subtract(hz).TotalMilliseconds > 800 Then
+                    If gunMode = TGunMode.missiles AndAlso Now.Subtract(hz).TotalMilliseconds > 800 Then
                         hz = Now
                         bHasTarget = False
                         For Each missile As TMissile In kw
@@ -337,17 +287,17 @@ Partial Public Class IronmanV
                             ' degrees, and other peds aim along their own rotation.
                             source = user.GetBoneCoord(Bone.SKEL_R_Hand) + direction
                             dest = source + direction * 50.0F
-                            [Function].Call(Hash.REQUEST_WEAPON_ASSET, IronmanV.ct)
+                            [Function].Call(Hash.REQUEST_WEAPON_ASSET, IronmanV.uselessHelmet2)
                             ' Shot speed is 1500 plus the user's speed, so for example 1530 when
                             ' moving at 30.
-                            [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, dest.X, dest.Y, dest.Z, 1, 1, IronmanV.ct, user, 1, 1, 1500.0 + speed.Length())
+                            [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, dest.X, dest.Y, dest.Z, 1, 1, IronmanV.uselessHelmet2, user, 1, 1, 1500.0 + speed.Length())
                         End If
                     End If
                 End If
             End If
         End Sub
 
-        Public Sub toggleArmor(bForceEquip As Boolean, Optional bForceUnequip As Boolean = False)
+        Public Sub toggleArmor(bForceEquip As Boolean, Optional bForceUnequip As Boolean = False, Optional bAIDeath As Boolean = False)
             Dim bHelmetOn As Boolean
             Dim restorePed As Ped
             Dim wantedLevel As Integer
@@ -370,8 +320,8 @@ Partial Public Class IronmanV
             C8AA0 = 0
             bLaserBeamInProgress = False
             If bPlayer Then
-                IronmanV.B60AA = [Function].Call(Of Integer)(CType(&H8D4D46230B2C353AUL, Hash))
-                IronmanV.em = Game.Player.WantedLevel
+                IronmanV.iLandingStage = [Function].Call(Of Integer)(CType(&H8D4D46230B2C353AUL, Hash))
+                IronmanV.iFlightMode = Game.Player.WantedLevel
             End If
 
             ' lj() runs again here, and the switch only goes ahead when it returns true and either
@@ -406,10 +356,10 @@ Partial Public Class IronmanV
                         C9AA0 = user.MaxHealth
                         If ig <> user.Model Then ig = user.Model
                         If bPlayer Then
-                            IronmanV.cw = Game.Player.Character.Model
+                            IronmanV.v_bensonModel = Game.Player.Character.Model
                             ' Only three models are accepted as the model to restore. Any other
                             ' model falls back to cy.
-                            If Not (IronmanV.cw.Hash = IronmanV.cx.Hash OrElse IronmanV.cw.Hash = IronmanV.cy.Hash OrElse IronmanV.cw.Hash = IronmanV.cz.Hash) Then IronmanV.cw = IronmanV.cy
+                            If Not (IronmanV.v_bensonModel.Hash = IronmanV.v_bensonModel2.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_avengerModel.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_myModel.Hash) Then IronmanV.v_bensonModel = IronmanV.v_avengerModel
                             If armor.MustChangeModel() Then
                                 ' Clothes and weapons are stored under the current model hash
                                 ' before the swap, and restored under the same hash at unequip.
@@ -460,7 +410,7 @@ Partial Public Class IronmanV
                             If armor.MustChangeModel() Then
                                 ' cw is the model checked at equip time, so the player returns to
                                 ' one of the three accepted models.
-                                [Function].Call(Hash.SET_PLAYER_MODEL, Game.Player, IronmanV.cw.Hash)
+                                [Function].Call(Hash.SET_PLAYER_MODEL, Game.Player, IronmanV.v_bensonModel.Hash)
                                 Script.Wait(500)
                                 THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
@@ -520,13 +470,13 @@ Partial Public Class IronmanV
                 ' Flight animations are cleared and ragdoll turned back on only if ij was set.
                 If ij Then
                     ij = False
-                    user.Task.ClearAnimation(IronmanV.fi.dict, "chute_idle_alt")
-                    user.Task.ClearAnimation(IronmanV.fi.dict, "chute_idle")
-                    user.Task.ClearAnimation(IronmanV.B80AA.dict, "free_right")
-                    user.Task.ClearAnimation(IronmanV.B80AA.dict, "free_left")
-                    user.Task.ClearAnimation(IronmanV.B80AA.dict, "free_back")
-                    user.Task.ClearAnimation(IronmanV.B80AA.dict, "free_forward")
-                    user.Task.ClearAnimation(IronmanV.fh.dict, "idle")
+                    user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle_alt")
+                    user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle")
+                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_right")
+                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_left")
+                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_back")
+                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_forward")
+                    user.Task.ClearAnimation(IronmanV.animDictArmorUp.dict, "idle")
                     THelper.enablePedAmbAnims(user)
                     [Function].Call(CType(&H73518ECE2485412BUL, Hash), user, True)
                     user.CanRagdoll = True

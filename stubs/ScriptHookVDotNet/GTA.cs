@@ -162,8 +162,6 @@ namespace GTA
     {
         public Vehicle(Model model, Vector3 position) : base(model, position) { Health = 1000; }
 
-        public Entity AttachedTo { get; internal set; }
-
         bool engineRunning;
         public bool EngineRunning
         {

@@ -1,0 +1,363 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports System.Windows.Forms
+
+''' <summary>
+''' What no version holds: the first-tick start-up (fz), the suit loader, the laser-power key and
+''' the suit object's constructor, written from their callers.
+''' </summary>
+Partial Public Class IronmanV
+    Inherits GTA.Script
+
+    ''' <summary>
+    ''' Runs the start-up on the first tick; nothing below the call in onTick runs until it is done.
+    ''' </summary>
+    Private Function fz() As Boolean
+        If Not cFirstRun Then Return True
+        cFirstRun = False
+
+        menuDisplayIni = New CustomIniFile()
+        Menuini = New CustomIniFile(dirPath & scrFolder & ".ini")
+        bDrawCrosshair = Menuini.settingsGetString("bDrawCrosshair", "general", "1") = "1"
+        bDrawWaypoint = Menuini.settingsGetString("bShowWaypoint", "general", "1") = "1"
+        bDrawHUDCustomScript = Menuini.settingsGetString("bDrawHUD", "general", "1") = "1"
+        bUseOldHUD = Menuini.settingsGetString("bUseOldHUD", "general", "0") = "1"
+        bCrashCollision = Menuini.settingsGetString("bCrashCollision", "general", "1") = "1"
+        delayDefault = Menuini.settingsGetInt32("tickInterval", "general", 10)
+        Interval = delayDefault
+        rstartUpHotkey = Menuini.settingsGetKey("closeMenuKey", "hotkeys", rstartUpHotkey)
+        rstartUpModHotkey = Menuini.settingsGetKey("closeMenuModifier", "hotkeys", rstartUpModHotkey)
+        rEditHotkey = Menuini.settingsGetKey("armorHotkeyModifier", "hotkeys", rEditHotkey)
+        rNvHotkey = Menuini.settingsGetKey("nightVision", "hotkeys", rNvHotkey)
+        rarmor1 = Menuini.settingsGetKey("laserPower", "hotkeys", rarmor1)
+        rCreateEnemyHotkey = Menuini.settingsGetKey("createEnemy", "hotkeys", rCreateEnemyHotkey)
+        rCreateAllyHotkey = Menuini.settingsGetKey("createAlly", "hotkeys", rCreateAllyHotkey)
+        regenMultiplier = Menuini.settingsGetInt32("heavyWantedLevel", "wanted", 4)
+        regenDelay = Menuini.settingsGetInt32("heavyDelay", "wanted", regenDelay)
+        regenAmount = Menuini.settingsGetInt32("heavyCount", "wanted", regenAmount)
+
+        cd = New moddingMethods(scrFilesFolder)
+
+        bJarvisEnabled = True
+        listJarvisDammageSpeeches = New List(Of NIBSoundPlayer) From {New NIBSoundPlayer(dirPath & "jarvis_0.wav")}
+        listJarvisActionSpeeches = New List(Of NIBSoundPlayer) From {New NIBSoundPlayer(dirPath & "jarvis_1.wav")}
+        listjarvisDeathSpeeches = New List(Of NIBSoundPlayer) From {New NIBSoundPlayer(dirPath & "jarvis_2.wav")}
+        rNvHotkeySound = New NIBSoundPlayer(dirPath & "nightvision.wav")
+        rDisableNvHotkeySound = rNvHotkeySound
+        listOfIronmanEnemies = New List(Of TIronMan)
+        playerAttackingTargets = New List(Of TMissileTarget)
+        listIgnoredHandles = New List(Of Integer)
+        banisherArmor = New Model("s_m_y_blackops_01")
+        v_bensonModel2 = New Model("player_zero")
+        v_avengerModel = New Model("player_one")
+        v_myModel = New Model("player_two")
+        modelHelmet = New Model("w_lr_rpg_rocket")
+        modelHelmetOpen = New Model("prop_ld_test_01")
+        animDictArmorUp = New TAnimDict("move_m@generic")
+        animDictArmorDown = New TAnimDict("skydive@parachute@")
+        animDictHelmet = New TAnimDict("skydive@base")
+        animDictFlyIdle = New TAnimDict("melee@unarmed@streamed_variations")
+        animDictFlyForward = New TAnimDict("skydive@base")
+        animDictHover = New TAnimDict("mp_am_hold_up")
+        animDictLanding = New TAnimDict("skydive@parachute@")
+        animDictTakeOff = New TAnimDict("move_m@generic")
+        animDictAttackHand = New TAnimDict("veh@std@ds@base")
+        iLandingStage = -1
+
+        mMenu = New TMenu(scriptname)
+        mMenu.addItem("unequip", "Unequip armor")
+        mMenu.addItem("toggleHelmet", "Toggle helmet")
+        mMenu.addItem("bDrawCrosshair", "Draw crosshair: ", bDrawCrosshair)
+        mMenu.addItem("bShowWaypoint", "Show waypoint: ", bDrawWaypoint)
+        mMenu.addItem("bDrawHUD", "Draw HUD: ", bDrawHUDCustomScript)
+        mMenu.addItem("bUseOldHUD", "Use old HUD: ", bUseOldHUD)
+        mMenu.addItem("bCrashCollision", "Crash collision: ", bCrashCollision)
+        mMenu.addItem("createEnemy", "Create enemy")
+        mMenu.addItem("createAlly", "Create ally")
+        mMenu.addItem("clearEnemy", "Clear enemies")
+        mMenu.addItem("clearAlly", "Clear allies")
+        mMenu.addItem("close", "Close")
+        mArmorEdit = New TMenu("Armor editor")
+        mArmorEdit.addItem("name", "Name: ")
+        mArmorEdit.addItem("actualpart", "Part: ")
+        mArmorEdit.addItem("offset_x", "Offset X: ")
+        mArmorEdit.addItem("offset_y", "Offset Y: ")
+        mArmorEdit.addItem("offset_z", "Offset Z: ")
+        mArmorEdit.addItem("rotation_x", "Rotation X: ")
+        mArmorEdit.addItem("rotation_y", "Rotation Y: ")
+        mArmorEdit.addItem("rotation_z", "Rotation Z: ")
+        mArmorEdit.addItem("save", "Save")
+
+        loadArmorConfigsFromFiles()
+        armorEquipped = New TIronMan(Game.Player.Character, If(vStoredArmorSets.Count > 0, vStoredArmorSets(0), New TArmor))
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The inverse of TArmor.saveCfg: one suit per .ini under the suits folder, each with an id and
+    ''' a menu entry named by that id.
+    ''' </summary>
+    Private Sub loadArmorConfigsFromFiles()
+        vStoredArmorSets.Clear()
+        Dim folder As String = Kernel32.MapPath(dirPath & "armors")
+        If Not IO.Directory.Exists(folder) Then Return
+        For Each file In IO.Directory.GetFiles(folder, "*.ini").OrderBy(Function(f) f)
+            Dim ini As New CustomIniFile(file)
+            Dim a As New TArmor
+            a.fileName = file
+            a.id = vStoredArmorSets.Count + 1
+            a.armorParts = New List(Of TArmor.TArmorPart)
+            a.engineFXList = New List(Of TArmor.TEngineFX)
+            a.compVarList = New List(Of Integer)
+            a.sModel = ini.ReadINI("model", "general", "")
+            a.displayName = ini.ReadINI("name", "general", IO.Path.GetFileNameWithoutExtension(file))
+            a.hotkey = ini.settingsGetKey("hotkey", "general", Keys.None, False)
+            a.bCanLiftEntities = ini.ReadINI("bCanLiftEntities", "general", "1") = "1"
+            a.bStepSounds = ini.ReadINI("bStepSounds", "general", "1") = "1"
+            a.hand_R_Offset = New Vector3(ini.settingsGetDouble("hand_R_Offset_x", "general", 0, False), ini.settingsGetDouble("hand_R_Offset_y", "general", 0, False), ini.settingsGetDouble("hand_R_Offset_z", "general", 0, False))
+            a.bHidePlayerChar = ini.ReadINI("bHidePlayerChar", "general", "0") = "1"
+            a.bCanBeEnemy = ini.ReadINI("bCanBeEnemy", "general", "1") = "1"
+            a.bCanBeAlly = ini.ReadINI("bCanBeAlly", "general", "1") = "1"
+            a.maxSpeed = 60
+            a.maxHeight = 500
+            a.maxHealth = 1000
+            a.maxArmor = 100
+            a.camFOV = 50
+            a.camAttachOffset = New Vector3(0, 0.1, 0.05)
+            a.bHaveMachineGun = True
+            a.bHaveHandRepGun = True
+            a.bHave2xHandRepGun = True
+            a.bHaveDartsGun = True
+            a.bHaveMissileGun = True
+            a.bHaveChestRepGun = True
+            Dim i As Integer = 1
+            Do While ini.ReadINI("model", "parts_" & i, "") <> ""
+                Dim p As New TArmor.TArmorPart
+                Dim s As String = "parts_" & i
+                p.sName = ini.ReadINI("name", s, "")
+                p.sModel = ini.ReadINI("model", s, "")
+                p.destBoneId = ini.settingsGetInt32("boneID", s, 0, False)
+                p.posOffset = New Vector3(ini.settingsGetDouble("pos_offset_x", s, 0, False), ini.settingsGetDouble("pos_offset_y", s, 0, False), ini.settingsGetDouble("pos_offset_z", s, 0, False))
+                p.rotOffset = New Vector3(ini.settingsGetDouble("rot_offset_x", s, 0, False), ini.settingsGetDouble("rot_offset_y", s, 0, False), ini.settingsGetDouble("rot_offset_z", s, 0, False))
+                p.bMGBase = ini.ReadINI("bMGBase", s, "0") = "1"
+                p.bMGBarrel = ini.ReadINI("bMGBarrel", s, "0") = "1"
+                p.bHammerDroneGun = ini.ReadINI("bHammerDroneGun", s, "0") = "1"
+                p.mgFXOffset = New Vector3(ini.settingsGetDouble("mgFXOffset_x", s, 0, False), ini.settingsGetDouble("mgFXOffset_y", s, 0, False), ini.settingsGetDouble("mgFXOffset_z", s, 0, False))
+                p.mgFXRotOffset = New Vector3(ini.settingsGetDouble("mgFXRotOffset_x", s, 0, False), ini.settingsGetDouble("mgFXRotOffset_y", s, 0, False), ini.settingsGetDouble("mgFXRotOffset_z", s, 0, False))
+                a.armorParts.Add(p)
+                i += 1
+            Loop
+            vStoredArmorSets.Add(a)
+            mMenu.addItem(CStr(a.id), a.displayName)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' E while suited: the laser beam's power steps 1, 2, 3 and back to 1.
+    ''' </summary>
+    Private Sub toggleArmor1()
+        armorEquipped.laserBeamPower += 1
+        If armorEquipped.laserBeamPower > 3 Then armorEquipped.laserBeamPower = 1
+        UI.ShowSubtitle("Laser power: " & armorEquipped.laserBeamPower, 1000)
+    End Sub
+
+    Partial Public Class TArmor
+        ''' <summary>
+        ''' Creates each part's prop and attaches it to the user at its bone and offsets.
+        ''' </summary>
+        Public Sub equip(pUser As Ped, bHidden As Boolean)
+            user = pUser
+            For Each ap In armorParts
+                If Not Exists(ap.objPart) Then ap.objPart = World.CreateProp(New Model(ap.sModel), pUser.Position, False, False)
+                ap.attach(pUser)
+                ap.objPart.IsVisible = Not bHidden
+            Next
+        End Sub
+    End Class
+
+    Partial Public Class TIronMan
+        Public ai_enemy As Boolean
+        Public ai_target As Entity
+        Private timerDestruction As DateTime
+        Private bDestructionScheduled As Boolean
+        Public ai_targetPos As Vector3
+        Public ai_desiredPos As Vector3
+        Public aiBlip As Blip
+        Public laserBeamPower As Integer = 1
+
+        Public Sub New(pUser As Ped, pArmor As TArmor)
+            user = pUser
+            armor = pArmor
+            bPlayer = (pUser = Game.Player.Character)
+            meleeAttacks = New List(Of TMeleeAttack)
+            meleeAttacksRandomList = New List(Of TMeleeAttack)
+            ku = New List(Of Entity)
+        End Sub
+
+        ''' <summary>
+        ''' Calling this again restarts the destruction timer.
+        ''' </summary>
+        Public Sub scheduleDestruction()
+            bDestructionScheduled = True
+            timerDestruction = Now
+        End Sub
+
+        Public Sub delete()
+            If blipExists(aiBlip) Then aiBlip.Remove()
+            toggleArmor(False, True, True)
+        End Sub
+
+        ''' <summary>
+        ''' The user can act: it exists and is alive.
+        ''' </summary>
+        Private Function lj() As Boolean
+            Return Exists(user) AndAlso user.IsAlive
+        End Function
+
+        Private Function mg() As Boolean
+            Return lj()
+        End Function
+
+        Private C10A0 As Boolean
+        Private B10AA As New System.Media.SoundPlayer()
+        Private B50AA As Integer = 5
+        Private C50A0 As Double = 1
+
+        Private Sub incrementVal(ByRef val As Double, Optional ByVal incrementValue As Double = 0.01, Optional ByVal maxVal As Double = 1.0)
+            val += incrementValue
+            If incrementValue > 0 AndAlso val > maxVal OrElse incrementValue < 0 AndAlso val < maxVal Then
+                val = maxVal
+            End If
+        End Sub
+
+        Public Sub removeMissileTarget(pTarget As Entity)
+            For i As Integer = kw.Count - 1 To 0 Step -1
+                If Not kw(i).bLaunched Then
+                    Try
+                        If kw(i).target = pTarget Then
+                            kw(i).reset(gunMode, True)
+                            kw.RemoveAt(i)
+                        End If
+                    Catch ex As Exception
+                        kw(i).reset(gunMode, True)
+                        kw.RemoveAt(i)
+                    End Try
+                End If
+            Next
+        End Sub
+
+        Public Sub addMissile(pTarget As Entity)
+            For Each m As TMissile In kw
+                If THelper.Exists(m.target) AndAlso m.target = pTarget Then Return
+            Next
+            If gunMode = IronmanV.TGunMode.darts Then
+                If THelper.isVehicle(pTarget) Then
+                    Try
+                        Dim driver As Ped = CType(pTarget, Vehicle).GetPedOnSeat(VehicleSeat.Driver)
+                        If THelper.Exists(driver) Then pTarget = driver
+                    Catch ex As Exception
+                    End Try
+                End If
+                Dim dart As New TMissile(0, user)
+                dart.target = pTarget
+            ElseIf gunMode = IronmanV.TGunMode.missiles Then
+                Dim missile As New TMissile(1, user)
+                missile.target = pTarget
+            End If
+        End Sub
+
+        ' Points the missiles not yet launched at the entity or the point.
+        Private Sub setTarget(pTarget As Entity)
+            For Each m As TMissile In kw
+                If Not m.bLaunched Then m.target = pTarget
+            Next
+        End Sub
+
+        Private Sub setTarget(pTarget As Vector3)
+            For Each m As TMissile In kw
+                If Not m.bLaunched Then m.targetVec = pTarget
+            Next
+        End Sub
+
+        ' True while a missile is ready (not launched).
+        Private Function md() As Boolean
+            Return kw.Exists(Function(m) Not m.bLaunched)
+        End Function
+
+        ' Machine gun: one bullet from the right hand to the target.
+        Private Sub mf(target As Vector3)
+            Dim source As Vector3 = user.GetBoneCoord(Bone.SKEL_R_Hand)
+            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, target.X, target.Y, target.Z, 10, True, IronmanV.uselessHelmet2, user, True, False, 1500.0)
+        End Sub
+
+        ' Repulsor beam from the hand (type 0) or the chest (type 1) to laserBeamTarget; its damage
+        ' grows with laserBeamPower.
+        Private Sub laserBeamAttack()
+            Dim source As Vector3 = user.GetBoneCoord(If(laserBeamType = 0, Bone.SKEL_R_Hand, Bone.SKEL_ROOT))
+            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, laserBeamTarget.X, laserBeamTarget.Y, laserBeamTarget.Z, 50 * laserBeamPower, True, IronmanV.uselessHelmet2, user, True, False, 1500.0)
+        End Sub
+
+        ' Clears the attack animations on the user.
+        Private Sub mc(bForce As Boolean)
+            user.Task.ClearSecondary()
+        End Sub
+
+        ' Tick steps that tick calls; no version holds their bodies.
+        Private Sub lk()
+        End Sub
+        Private Sub lx()
+        End Sub
+        Private Sub lw()
+        End Sub
+        Private Sub ls()
+        End Sub
+        Private Sub lt()
+        End Sub
+        Private Sub lu()
+        End Sub
+        Private Sub lv()
+        End Sub
+        Private Sub C0AA0()
+        End Sub
+        Private Sub BAAAA(b As Boolean)
+        End Sub
+
+        Partial Public Class TMeleeAttack
+            Public Sub New(pUser As Ped)
+                user = pUser
+            End Sub
+
+            Public Sub setAnimSet(sDict As String)
+                mh = New TAnimDict(sDict)
+                mh.request()
+            End Sub
+        End Class
+
+        Partial Public Class TMissile
+            ' Sends the missile off the user towards its target entity or point.
+            Public Sub launch()
+                If bLaunched OrElse Not THelper.Exists(missile) Then Return
+                If Not THelper.Exists(target) AndAlso targetVec = Vector3.Zero Then Return
+                missile.Detach()
+                missile.IsVisible = True
+                bLaunched = True
+            End Sub
+
+            ' Moves a launched missile 20 units a tick; at the target it explodes and is reset.
+            Public Sub tick()
+                If Not bLaunched OrElse Not THelper.Exists(missile) Then Return
+                Dim dest As Vector3 = If(THelper.Exists(target), target.Position, targetVec)
+                If missile.Position.DistanceTo(dest) <= 20 Then
+                    World.AddOwnedExplosion(CType(user, Ped), dest, ExplosionType.Car, 2, 0.5)
+                    bLaunched = False
+                    targetVec = Vector3.Zero
+                    reset(TGunMode.missiles, False)
+                Else
+                    missile.Position += Vector3.Normalize(dest - missile.Position) * 20
+                End If
+            End Sub
+        End Class
+    End Class
+
+End Class
