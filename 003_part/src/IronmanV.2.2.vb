@@ -9,6 +9,8 @@ Partial Public Class IronmanV
 
     Private Sub updateArmorEditMenu()
         mArmorEdit.findItem("name").value = armorEquipped.armor.displayName
+
+        If armorEquipped.armor.armorParts.Count = 0 Then Return
         ' The part index is shown 1-based.
         mArmorEdit.findItem("actualpart").value = armorEquipped.armor.armorParts(tArmorActualEditingPart).sName & " (" & (tArmorActualEditingPart + 1) & ")"
         mArmorEdit.findItem("offset_x").value = CStr(armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.X)

@@ -277,7 +277,17 @@ namespace GTA
     public static partial class Game
     {
         public static System.Drawing.Size ScreenResolution => new System.Drawing.Size(1280, 720);
-        public static bool IsKeyPressed(System.Windows.Forms.Keys key) => Host.HeldKeys.Contains(key);
+        // ControlKey, ShiftKey and Menu stand for either the left or the right key, as on Windows.
+        public static bool IsKeyPressed(System.Windows.Forms.Keys key)
+        {
+            switch (key)
+            {
+                case System.Windows.Forms.Keys.ControlKey: return Host.HeldKeys.Overlaps(new[] { key, System.Windows.Forms.Keys.LControlKey, System.Windows.Forms.Keys.RControlKey });
+                case System.Windows.Forms.Keys.ShiftKey: return Host.HeldKeys.Overlaps(new[] { key, System.Windows.Forms.Keys.LShiftKey, System.Windows.Forms.Keys.RShiftKey });
+                case System.Windows.Forms.Keys.Menu: return Host.HeldKeys.Overlaps(new[] { key, System.Windows.Forms.Keys.LMenu, System.Windows.Forms.Keys.RMenu });
+            }
+            return Host.HeldKeys.Contains(key);
+        }
         public static void FadeScreenIn(int ms) => Host.Log($"[screen] fade in {ms}");
         public static void FadeScreenOut(int ms) => Host.Log($"[screen] fade out {ms}");
     }
