@@ -144,6 +144,11 @@ Partial Public Class IronmanV
         ' AI cannot stop the others.
         For i As Integer = listOfIronmanEnemies.Count - 1 To 0 Step -1
             Try
+                If listOfIronmanEnemies.Item(i).bDestructionScheduled Then
+                    listOfIronmanEnemies.Item(i).delete()
+                    listOfIronmanEnemies.RemoveAt(i)
+                    Continue For
+                End If
                 listOfIronmanEnemies.Item(i).tick()
             Catch exc As Exception
                 listOfIronmanEnemies.Item(i).delete()

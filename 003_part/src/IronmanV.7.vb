@@ -94,7 +94,7 @@ Partial Public Class IronmanV
                     mc(False)
                 End If
                 If bArmorEquipped Then
-                    lk()
+                    updateLiftedEntity()
                     lampPoleTick()
                     lx()
                     lw()

@@ -180,7 +180,7 @@ Partial Public Class IronmanV
         Public ai_enemy As Boolean
         Public ai_target As Entity
         Private timerDestruction As DateTime
-        Private bDestructionScheduled As Boolean
+        Public bDestructionScheduled As Boolean
         Public ai_targetPos As Vector3
         Public ai_desiredPos As Vector3
         Public aiBlip As Blip
@@ -190,6 +190,7 @@ Partial Public Class IronmanV
             user = pUser
             armor = pArmor
             bPlayer = (pUser = Game.Player.Character)
+            jz = Exists(pUser) AndAlso pUser.IsAlive
             meleeAttacks = New List(Of TMeleeAttack)
             meleeAttacksRandomList = New List(Of TMeleeAttack)
             ku = New List(Of Entity)
@@ -209,10 +210,10 @@ Partial Public Class IronmanV
         End Sub
 
         ''' <summary>
-        ''' The user can act: it exists and is alive.
+        ''' The user exists and its flight objects exist (they are created when missing).
         ''' </summary>
         Private Function lj() As Boolean
-            Return Exists(user) AndAlso user.IsAlive
+            Return Exists(user) AndAlso createFlightObjects()
         End Function
 
         Private Function mg() As Boolean
@@ -304,8 +305,6 @@ Partial Public Class IronmanV
         End Sub
 
         ' Tick steps that tick calls; no version holds their bodies.
-        Private Sub lk()
-        End Sub
         Private Sub lx()
         End Sub
         Private Sub lw()

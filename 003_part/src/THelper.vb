@@ -311,7 +311,7 @@ Public Module THelper
     End Sub
 
     Public Function anim_isPlayingPedAnim(ped As Ped, dict As String, name As String, maxTime As Double) As Boolean
-        Return Native.Function.Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, ped, dict, name, 3)
+        Return Native.Function.Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, ped, dict, name, 3) AndAlso anim_getAnimTime(ped, dict, name) < maxTime
     End Function
 
     Public Sub anim_setAnimSpeed(ped As Ped, dict As String, name As String, speed As Double)

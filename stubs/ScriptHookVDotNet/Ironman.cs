@@ -257,7 +257,11 @@ namespace GTA
     public partial class Tasks
     {
         public void ClearSecondary() => Set("clear secondary");
-        public void ClearAnimation(string animDict, string animName) => Set($"clear animation {animDict} {animName}");
+        public void ClearAnimation(string animDict, string animName)
+        {
+            IronmanNatives.ClearAnimation(ped, animDict, animName);
+            Set($"clear animation {animDict} {animName}");
+        }
     }
 
     public sealed partial class WeaponCollection
@@ -304,10 +308,39 @@ namespace GTA.Native
         static float F(InputArgument[] args, int i) => System.Convert.ToSingle(args[i].Value, System.Globalization.CultureInfo.InvariantCulture);
         static Vector3 V(InputArgument[] args, int i) => new Vector3(F(args, i), F(args, i + 1), F(args, i + 2));
 
+        // Animations play in game time: a clip lasts one second at speed 1 and is over at time 1.
+        sealed class Anim { public int Start; public float Speed = 1, From; public float Time => System.Math.Min(1, From + (Host.GameTime - Start) * Speed / 1000f); }
+        static readonly Dictionary<string, Anim> anims = new Dictionary<string, Anim>();
+
+        static string AnimKey(InputArgument[] args) => (E(args, 0)?.Handle ?? 0) + "/" + args[1].Value + "/" + args[2].Value;
+
+        internal static void ClearAnimation(Ped ped, string dict, string name) => anims.Remove(ped.Handle + "/" + dict + "/" + name);
+
+        static void Rebase(InputArgument[] args, float? speed, float? time)
+        {
+            if (!anims.TryGetValue(AnimKey(args), out Anim a)) return;
+            float now = a.Time;
+            a.From = time ?? now; a.Start = Host.GameTime; a.Speed = speed ?? a.Speed;
+        }
+
         internal static object Answer(Hash hash, InputArgument[] args)
         {
             switch (hash)
             {
+                case Hash.TASK_PLAY_ANIM:
+                    anims[AnimKey(args)] = new Anim { Start = Host.GameTime };
+                    if (E(args, 0) is Ped ped) ped.Task.Set($"play {args[1].Value} {args[2].Value}");
+                    return null;
+                case Hash.IS_ENTITY_PLAYING_ANIM:
+                    return anims.TryGetValue(AnimKey(args), out Anim playing) && playing.Time < 1;
+                case Hash.GET_ENTITY_ANIM_CURRENT_TIME:
+                    return anims.TryGetValue(AnimKey(args), out Anim current) ? current.Time : 0f;
+                case Hash.SET_ENTITY_ANIM_SPEED:
+                    Rebase(args, F(args, 3), null);
+                    return null;
+                case Hash.SET_ENTITY_ANIM_CURRENT_TIME:
+                    Rebase(args, null, F(args, 3));
+                    return null;
                 case Hash.GET_ENTITY_ALPHA:
                     return E(args, 0)?.Alpha ?? 0;
                 case Hash.SET_ENTITY_ALPHA:

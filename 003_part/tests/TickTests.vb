@@ -1,0 +1,127 @@
+Imports System.IO
+Imports System.Reflection
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports Xunit
+
+' Issue 9: what each tick does, the licence gate before the armour controls, allies and enemies,
+' and the wanted level.
+Public Class TickTests
+    Inherits Game
+
+    Private Function Suit() As Object
+        Return GetType(IronmanV).GetField("armorEquipped", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Host.Scripts(0))
+    End Function
+
+    Private Sub Wear(hotkey As String)
+        Run("sleep 550", "down LControlKey", "key " & hotkey, "up LControlKey", "tick")
+    End Sub
+
+    <Fact>
+    Public Sub ManyTicksWithASuitRunWithoutAnException()
+        Wear("F6")
+        Run("tick 600")
+        Assert.DoesNotContain("stopped", Output.ToString())
+        Assert.True(Suit().bArmorEquipped)
+    End Sub
+
+    <Fact>
+    Public Sub TheViewModeSwitchTogglesTheHeadCamera()
+        Wear("F6")
+        [Function].Call(Hash.SET_FOLLOW_PED_CAM_VIEW_MODE, 0)
+        Run("tick 2")
+        Assert.Contains("[camera] #1 attached to ped #1 (player_zero) at bone 31086", Output.ToString())
+        [Function].Call(Hash.SET_FOLLOW_PED_CAM_VIEW_MODE, 0)
+        Run("tick 2")
+        Assert.Contains("[camera] #1 destroyed", Output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub TheAttackButtonThrowsTheCarriedEntity()
+        Wear("F6")
+        Run("ped a_m_y_hipster_01 0.5 0 0")
+        Dim carried As Ped = Host.Entities.OfType(Of Ped)().Last()
+        Suit().pickupEntity(carried)
+        Run("tick 200", "down LButton", "tick", "up LButton", "tick 100")
+        Assert.Contains("task play", Output.ToString())
+        Assert.Contains("(a_m_y_hipster_01) pushed by", Output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ASuitThatHidesThePlayerKeepsItsPartsVisible()
+        Wear("F7")
+        Run("tick 3")
+        Assert.False(GTA.Game.Player.Character.IsVisible)
+        Assert.True(Host.Entities.OfType(Of Prop)().First(Function(p) p.Model.ToString() = "prop_mk2_helmet").IsVisible)
+    End Sub
+
+    <Fact>
+    Public Sub LosingControlWhileFlyingEndsTheFlight()
+        Wear("F6")
+        Suit().toggleFlight()
+        Assert.True(Suit().bFlying)
+        GTA.Game.Player.CanControlCharacter = False
+        Run("tick")
+        Assert.False(Suit().bFlying)
+    End Sub
+
+    ' The armour controls sit behind the licence gate in armorTick: holding the slow-motion key or
+    ' jump changes nothing while the licence is refused.
+    <Fact>
+    Public Sub TheArmourControlsStopAtTheLicenceGate()
+        Wear("F6")
+        Run("down RButton", "down Space", "tick 30", "up Space", "up RButton", "tick")
+        Assert.DoesNotContain("SET_TIME_SCALE", Output.ToString())
+        Assert.False(Suit().bFlying)
+    End Sub
+
+    <Fact>
+    Public Sub EnemiesAndAlliesAreCreatedTickedAndClearedByKind()
+        OpenMenu()
+        Run("key PageDown", "key PageDown", "key PageDown", "key PageDown", "key PageDown", "key PageDown", "key PageDown", "key Return", "key Down", "key Return", "tick 3")
+        Dim text As String = Output.ToString()
+        Dim enemy As String = System.Text.RegularExpressions.Regex.Match(text, "\[blip\] on (ped #\d+) \(s_m_y_blackops_01\) colour Red").Groups(1).Value
+        Dim ally As String = System.Text.RegularExpressions.Regex.Match(text, "\[blip\] on (ped #\d+) \(s_m_y_blackops_01\) colour Green").Groups(1).Value
+        Assert.NotEqual("", enemy)
+        Assert.NotEqual("", ally)
+        Assert.Contains("[subtitle] Enemy created!", text)
+        Assert.Contains("[subtitle] Ally created!", text)
+        Assert.Equal(2, CType(GetType(IronmanV).GetField("listOfIronmanEnemies", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
+        Run("key Down", "key Return", "tick")
+        Assert.Contains("[blip] on " & enemy & " (s_m_y_blackops_01) removed", Output.ToString())
+        Assert.DoesNotContain("[blip] on " & ally & " (s_m_y_blackops_01) removed", Output.ToString())
+        Run("key Down", "key Return", "tick")
+        Assert.Contains("[blip] on " & ally & " (s_m_y_blackops_01) removed", Output.ToString())
+        Assert.Equal(0, CType(GetType(IronmanV).GetField("listOfIronmanEnemies", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
+    End Sub
+
+    <Fact>
+    Public Sub TheWantedLevelDispatchesHeavyVehiclesJarvisSpeaksAndTheyAreClearedAtZero()
+        Wear("F6")
+        Run("wanted 4", "tick", "wanted 5", "tick", "wanted 0", "tick", "wanted 4", "tick")
+        Dim text As String = Output.ToString()
+        Assert.Contains("[sound] ./scripts/IronmanV Files/jarvis_2.wav", text)
+        Assert.Contains("(insurgent) at", text)
+        Assert.Equal(2, text.Split({"created vehicle"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("(insurgent) deleted", text)
+        Assert.Equal(1, text.Split({"[sound]"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    ' Dispatch limits: nothing below the threshold, at most the configured count alive, and no
+    ' second dispatch within the configured delay.
+    <Fact>
+    Public Sub DispatchKeepsToTheThresholdTheCountAndTheDelay()
+        File.WriteAllText("scripts/IronmanV Files/IronmanV.ini", "[wanted]" & vbLf & "heavyWantedLevel=3" & vbLf & "heavyDelay=1000" & vbLf & "heavyCount=3" & vbLf)
+        Start()
+        Wear("F6")
+        Run("wanted 2", "tick 5")
+        Assert.DoesNotContain("created vehicle", Output.ToString())
+        Run("wanted 3", "tick 5")
+        Assert.Equal(2, Output.ToString().Split({"created vehicle"}, StringSplitOptions.None).Length - 1)
+        Run("sleep 1050", "tick")
+        Assert.Equal(4, Output.ToString().Split({"created vehicle"}, StringSplitOptions.None).Length - 1)
+        Run("sleep 1050", "tick")
+        Assert.Equal(4, Output.ToString().Split({"created vehicle"}, StringSplitOptions.None).Length - 1)
+    End Sub
+End Class
