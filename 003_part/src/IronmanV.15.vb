@@ -558,8 +558,8 @@ Partial Public Class IronmanV
 
     Private Function isArmorItemSelected() As Boolean
         ' Returns False when the menu is closed or a fixed item is selected. Any other item counts
-        ' as an armour entry, including createEnemy, createAlly, clearEnemy and clearAlly.
-        If Not mMenu.bMenuOn OrElse mMenu.selectedItem.name = "unequip" OrElse mMenu.selectedItem.name = "toggleHelmet" OrElse mMenu.selectedItem.name = "bDrawCrosshair" OrElse mMenu.selectedItem.name = "bShowWaypoint" OrElse mMenu.selectedItem.name = "bDrawHUD" OrElse mMenu.selectedItem.name = "bUseOldHUD" OrElse mMenu.selectedItem.name = "bCrashCollision" OrElse mMenu.selectedItem.name = "close" Then
+        ' as an armour entry.
+        If Not mMenu.bMenuOn OrElse mMenu.selectedItem.name = "unequip" OrElse mMenu.selectedItem.name = "toggleHelmet" OrElse mMenu.selectedItem.name = "bDrawCrosshair" OrElse mMenu.selectedItem.name = "bShowWaypoint" OrElse mMenu.selectedItem.name = "bDrawHUD" OrElse mMenu.selectedItem.name = "bUseOldHUD" OrElse mMenu.selectedItem.name = "bCrashCollision" OrElse mMenu.selectedItem.name = "close" OrElse mMenu.selectedItem.name = "createEnemy" OrElse mMenu.selectedItem.name = "createAlly" OrElse mMenu.selectedItem.name = "clearEnemy" OrElse mMenu.selectedItem.name = "clearAlly" Then
             Return False
         End If
         Return True

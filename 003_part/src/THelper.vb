@@ -245,10 +245,6 @@ Public Module THelper
         Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, ped, time1, time2, ragdollType, b1, b2, b3)
     End Sub
 
-    Public Sub allowRagdoll(ped As Ped)
-        ped.CanRagdoll = True
-    End Sub
-
     Public Sub avoidRagdollTick()
     End Sub
 

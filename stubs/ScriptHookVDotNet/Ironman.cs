@@ -27,10 +27,8 @@ namespace GTA.Math
         public static Vector3 WorldEast => new Vector3(1, 0, 0);
         public static Vector3 RelativeFront => new Vector3(0, 1, 0);
         public static Vector3 RelativeBack => new Vector3(0, -1, 0);
-        public static Vector3 RelativeLeft => new Vector3(-1, 0, 0);
         public static Vector3 RelativeRight => new Vector3(1, 0, 0);
         public static Vector3 RelativeTop => new Vector3(0, 0, 1);
-        public static Vector3 RelativeBottom => new Vector3(0, 0, -1);
 
         public float LengthSquared() => X * X + Y * Y + Z * Z;
 
@@ -51,11 +49,11 @@ namespace GTA.Math
 
 namespace GTA
 {
-    public enum Bone { SKEL_ROOT = 0, SKEL_Head = 31086, SKEL_L_Foot = 14201, SKEL_R_Foot = 52301, SKEL_R_Hand = 57005 }
+    public enum Bone { SKEL_ROOT = 0, SKEL_Head = 31086, SKEL_R_Foot = 52301, SKEL_R_Hand = 57005 }
     public enum BlipColor { White = 0, Red = 1, Green = 2, Blue = 3 }
     public enum CameraShake { SmallExplosion = 2, LargeExplosion = 4, SkyDiving = 8 }
-    public enum ExplosionType { Car = 7, Boat = 14 }
-    [Flags] public enum IntersectOptions { Everything = -1, Map = 1 }
+    public enum ExplosionType { Car = 7 }
+    public enum IntersectOptions { Everything = -1 }
     public enum VehicleWindow { FrontRightWindow = 1, FrontLeftWindow = 0, BackRightWindow = 3, BackLeftWindow = 2 }
     public enum VehicleDoor { }
 
@@ -74,17 +72,14 @@ namespace GTA
         public bool IsInvincible { get; set; }
         public bool IsInAir => false;
         public bool IsInWater => false;
-        public bool IsOnFire => false;
         public bool IsOnScreen => true;
-        public int Alpha { get; set; } = 255;
+        internal int Alpha = 255;
         public Entity AttachedTo { get; internal set; }
         internal int AttachedBone;
         internal Vector3 AttachOffset;
         internal bool Deleted;
 
         public bool Exists() => !Deleted;
-
-        public void ResetAlpha() => Alpha = 255;
 
         public Blip AddBlip() => new Blip(this);
 
@@ -134,7 +129,6 @@ namespace GTA
     {
         public bool IsGettingUp => false;
         public bool IsGettingIntoAVehicle => false;
-        public bool IsHuman => true;
         public bool CanRagdoll { get; set; } = true;
         public int Armor { get; set; }
 
@@ -146,7 +140,6 @@ namespace GTA
 
     public partial class Vehicle
     {
-        public bool IsDriveable => Health > 0;
         public void SmashWindow(VehicleWindow window) => Host.Log($"[world] {this} window {window} smashed");
         public void BreakDoor(VehicleDoor door) => Host.Log($"[world] {this} door {(int)door} broken");
         public Ped GetPedOnSeat(VehicleSeat seat) => Host.Entities.OfType<Ped>().FirstOrDefault(p => p.CurrentVehicle == this);
@@ -165,7 +158,6 @@ namespace GTA
         public Vector3 GetDimensions() => new Vector3(1, 1, 1);
         public bool IsHelicopter => false;
         public bool IsPlane => false;
-        public bool IsTrain => false;
         public static bool operator ==(Model a, Model b) => a.Hash == b.Hash;
         public static bool operator !=(Model a, Model b) => a.Hash != b.Hash;
         public override bool Equals(object obj) => obj is Model m && m.Hash == Hash;
@@ -179,7 +171,7 @@ namespace GTA
         public int Handle { get; } = nextHandle++;
         public Vector3 Position { get; set; }
         public Vector3 Rotation { get; set; }
-        public float FieldOfView { get; set; }
+        internal float FieldOfView;
         public bool IsActive { get; set; } = true;
 
         public void AttachTo(Entity target, int boneIndex, Vector3 offset)
@@ -234,10 +226,8 @@ namespace GTA
                 float t = len2 == 0 ? 0 : System.Math.Max(0, System.Math.Min(1, ((e.Position.X - from.X) * d.X + (e.Position.Y - from.Y) * d.Y + (e.Position.Z - from.Z) * d.Z) / len2));
                 return new { e, t, dist = e.Position.DistanceTo(from + d * t) };
             }).Where(h => h.dist <= radius).OrderBy(h => h.t).FirstOrDefault();
-            return hits == null ? new RaycastResult() : new RaycastResult { HitEntity = hits.e, HitCoords = hits.e.Position };
+            return hits == null ? new RaycastResult() : new RaycastResult { HitEntity = hits.e };
         }
-
-        public static RaycastResult Raycast(Vector3 from, Vector3 to, IntersectOptions options, Entity ignore) => RaycastCapsule(from, to, 0.5f, options, ignore);
 
         public static void AddOwnedExplosion(Ped owner, Vector3 position, ExplosionType type, float radius, float cameraShake) =>
             Host.Log($"[world] explosion {type} at {position} radius {radius} by {owner}");
@@ -248,11 +238,9 @@ namespace GTA
 
     public struct RaycastResult
     {
-        public bool DitHitAnything => !(HitEntity is null);
         public bool DitHitEntity => !(HitEntity is null);
         public Entity HitEntity { get; internal set; }
-        public Vector3 HitCoords { get; internal set; }
-    }
+            }
 
     public partial class Tasks
     {
