@@ -198,7 +198,7 @@ Partial Public Class IronmanV : Inherits Script
 
         ' Lock-on runs only in darts or missiles mode, with no lamp pole in hand and canLiftEnt
         ' true. Otherwise the fire input just shoots at fc.
-        If Not armorEquipped.isUsingLampPole() AndAlso armorEquipped.canLiftEnt() AndAlso (armorEquipped.getGunModeID() = TGunMode.darts OrElse armorEquipped.getGunModeID() = TGunMode.missiles) Then
+        If Not armorEquipped.isUsingLampPole() AndAlso armorEquipped.canLiftEnt() AndAlso (armorEquipped.getGunModeID() = TGunMode.darts OrElse armorEquipped.getGunModeID() = TGunMode.missiles) AndAlso Not armorEquipped.armor.bHaveHammerDroneGun Then
             If timerRepair Mod 250 = 0 Then
 
                 Dim p1, p2 As Vector3
@@ -247,6 +247,19 @@ Partial Public Class IronmanV : Inherits Script
                             Exit For
                         End If
                     Next
+                    If Not i Then
+                        ' Users of non-enemy suits are never locked. A failing entry is
+                        ' skipped so one bad TIronMan does not stop the check.
+                        For Each ironMan As TIronMan In listOfIronmanEnemies
+                            Try
+                                If Not ironMan.ai_enemy AndAlso THelper.Exists(ironMan.user) AndAlso ironMan.user.Handle = GW.Handle Then
+                                    i = True
+                                    Exit For
+                                End If
+                            Catch ex As Exception
+                            End Try
+                        Next
+                    End If
                     If Not i Then
                         ' The constructor appends itself to fb, so creating it registers the lock.
                         Dim newTarget As New TMissileTarget(GW)
