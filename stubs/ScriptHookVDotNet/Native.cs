@@ -116,7 +116,7 @@ namespace GTA.Native
         public override string ToString() => Value is IFormattable f ? f.ToString(null, CultureInfo.InvariantCulture) : Value is string s ? "\"" + s + "\"" : Value?.ToString() ?? "null";
     }
 
-    public static partial class Function
+    public static class Function
     {
         // The game's one-at-a-time hash of a lower-cased name (GET_HASH_KEY, relationship groups, models).
         public static int Joaat(string text)
