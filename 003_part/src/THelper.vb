@@ -62,11 +62,14 @@ Public Module THelper
     ''' </summary>
     Public Class NIBSoundPlayer
         Public file As String
+        Private player As System.Media.SoundPlayer
         Public Sub New(sFile As String)
             file = sFile
+            player = New System.Media.SoundPlayer(Kernel32.MapPath(file))
         End Sub
         Public Sub play(bRestart As Boolean)
-            GTA.Host.Log("[sound] " & Kernel32.MapPath(file))
+            If bRestart Then player.Stop()
+            player.Play()
         End Sub
     End Class
 
@@ -261,7 +264,7 @@ Public Module THelper
     End Sub
 
     Public Sub clearObjects(modelHash As Integer, pos As Vector3, radius As Double, Optional except As Entity = Nothing)
-        For Each e As Entity In GTA.Host.Entities.OfType(Of Prop)().ToList()
+        For Each e As Entity In World.GetNearbyProps(pos, CSng(radius))
             If e.Model.Hash = modelHash AndAlso e.Position.DistanceTo(pos) <= radius AndAlso e <> except Then e.Delete()
         Next
     End Sub
@@ -391,11 +394,11 @@ Public Module THelper
     End Function
 
     Public Function getScriptname() As String
-        Return "IronmanV"
+        Return Reflection.Assembly.GetExecutingAssembly().GetName().Name
     End Function
 
     Public Sub logMsg(msg As String, b1 As Boolean, b2 As Boolean, b3 As Boolean)
-        GTA.Host.Log("[log] " & msg)
+        IO.File.AppendAllText(Kernel32.MapPath(".\scripts\" & getScriptname() & ".log"), Now.ToString() & " " & msg & vbCrLf)
     End Sub
 
     Public Sub toggleMenuControl(bEnable As Boolean)

@@ -10,7 +10,7 @@ Public Class MenuTests
     Public Sub StartsAndTheLicenceCheckRefuses()
         Run("tick 5")
         Dim text As String = Output.ToString()
-        Assert.Contains("[log] Error activating: ", text)
+        Assert.Contains(" Error activating: ", Ini("IronmanV.log"))
         Assert.DoesNotContain("stopped", text)
     End Sub
 

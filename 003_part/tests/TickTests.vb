@@ -98,14 +98,18 @@ Public Class TickTests
 
     <Fact>
     Public Sub TheWantedLevelDispatchesHeavyVehiclesJarvisSpeaksAndTheyAreClearedAtZero()
+        Dim spoke As FieldInfo = GetType(IronmanV).GetField("timerSpeechJarvis", BindingFlags.Static Or BindingFlags.NonPublic)
+        spoke.SetValue(Nothing, Date.MinValue)
         Wear("F6")
-        Run("wanted 4", "tick", "wanted 5", "tick", "wanted 0", "tick", "wanted 4", "tick")
+        Run("wanted 4", "tick")
+        Dim firstSpeech As Date = spoke.GetValue(Nothing)
+        Assert.NotEqual(Date.MinValue, firstSpeech)
+        Run("wanted 5", "tick", "wanted 0", "tick", "wanted 4", "tick")
         Dim text As String = Output.ToString()
-        Assert.Contains("[sound] ./scripts/IronmanV Files/jarvis_2.wav", text)
         Assert.Contains("(insurgent) at", text)
         Assert.Equal(2, text.Split({"created vehicle"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("(insurgent) deleted", text)
-        Assert.Equal(1, text.Split({"[sound]"}, StringSplitOptions.None).Length - 1)
+        Assert.Equal(firstSpeech, spoke.GetValue(Nothing))
     End Sub
 
     ' Dispatch limits: nothing below the threshold, at most the configured count alive, and no

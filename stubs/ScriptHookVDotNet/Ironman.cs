@@ -234,13 +234,16 @@ namespace GTA
 
         public static Ped[] GetNearbyPeds(Vector3 position, float radius) =>
             Host.Entities.OfType<Ped>().Where(p => p.Position.DistanceTo(position) <= radius).ToArray();
+
+        public static Prop[] GetNearbyProps(Vector3 position, float radius) =>
+            Host.Entities.OfType<Prop>().Where(p => p.Position.DistanceTo(position) <= radius).ToArray();
     }
 
     public struct RaycastResult
     {
         public bool DitHitEntity => !(HitEntity is null);
         public Entity HitEntity { get; internal set; }
-            }
+    }
 
     public partial class Tasks
     {
