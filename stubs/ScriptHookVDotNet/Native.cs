@@ -106,7 +106,6 @@ namespace GTA.Native
         public static implicit operator InputArgument(byte value) => new InputArgument(value);
         public static implicit operator InputArgument(int value) => new InputArgument(value);
         public static implicit operator InputArgument(uint value) => new InputArgument(value);
-        public static implicit operator InputArgument(long value) => new InputArgument(value);
         public static implicit operator InputArgument(float value) => new InputArgument(value);
         public static implicit operator InputArgument(double value) => new InputArgument(value);
         public static implicit operator InputArgument(bool value) => new InputArgument(value);
