@@ -214,6 +214,7 @@ Partial Public Class IronmanV
     End Sub
 
     Public Sub keyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
+        fz()
         ' The key acts alone when rstartUpModHotkey is Keys.None; otherwise the modifier must be
         ' held.
         If e.KeyCode = rstartUpHotkey Then

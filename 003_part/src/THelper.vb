@@ -13,7 +13,6 @@ Public Module THelper
     Public Enum controls
         INPUT_SCRIPTED_FLY_ZUP = 10
         INPUT_SCRIPTED_FLY_ZDOWN = 11
-        INPUT_SPRINT = 21
         INPUT_JUMP = 22
         INPUT_ATTACK = 24
         INPUT_AIM = 25
@@ -100,38 +99,13 @@ Public Module THelper
     Private timeScale As Double = 1
     Private entitiesAround As New List(Of Entity)
     Private heavyCars As New List(Of Vehicle)
-    Private lastJustPressed As New Dictionary(Of controls, Boolean)
-
-    ''' <summary>
-    ''' A game control is held while the key bound to it on the keyboard is held.
-    ''' </summary>
-    Private Function controlKey(c As controls) As Keys
-        Select Case c
-            Case controls.INPUT_ATTACK : Return Keys.LButton
-            Case controls.INPUT_AIM : Return Keys.RButton
-            Case controls.INPUT_JUMP : Return Keys.Space
-            Case controls.INPUT_SPRINT : Return Keys.LShiftKey
-            Case controls.INPUT_MELEE_ATTACK_LIGHT : Return Keys.R
-            Case controls.INPUT_LOOK_BEHIND : Return Keys.C
-            Case controls.INPUT_DETONATE : Return Keys.G
-            Case controls.INPUT_MOVE_UP_ONLY : Return Keys.W
-            Case controls.INPUT_MOVE_DOWN_ONLY : Return Keys.S
-            Case controls.INPUT_MOVE_LEFT_ONLY : Return Keys.A
-            Case controls.INPUT_MOVE_RIGHT_ONLY : Return Keys.D
-        End Select
-        Return Keys.None
-    End Function
 
     Public Function isButtonPressed(c As controls) As Boolean
-        Dim k As Keys = controlKey(c)
-        Return k <> Keys.None AndAlso Game.IsKeyPressed(k)
+        Return Native.Function.Call(Of Boolean)(Hash.IS_CONTROL_PRESSED, 0, CInt(c))
     End Function
 
     Public Function isButtonJustPressed(c As controls) As Boolean
-        Dim pressed As Boolean = isButtonPressed(c), before As Boolean = False
-        lastJustPressed.TryGetValue(c, before)
-        lastJustPressed(c) = pressed
-        Return pressed AndAlso Not before
+        Return Native.Function.Call(Of Boolean)(Hash.IS_CONTROL_JUST_PRESSED, 0, CInt(c))
     End Function
 
     Public Function RotationToDirection(rot As Vector3) As Vector3

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Windows.Forms
+Imports GTA
 Imports Xunit
 
 ' Issue 7: IronmanV starts, refuses its licence, and its menu opens, moves, toggles and closes.
@@ -12,6 +13,14 @@ Public Class MenuTests
         Dim text As String = Output.ToString()
         Assert.Contains(" Error activating: ", Ini("IronmanV.log"))
         Assert.DoesNotContain("stopped", text)
+    End Sub
+
+    <Fact>
+    Public Sub AKeyBeforeTheFirstTickRunsTheStartUpFirst()
+        Host.Reset()
+        Host.Load(GetType(IronmanV).Assembly.Location)
+        Run("key A", "tick")
+        Assert.DoesNotContain("stopped", Output.ToString())
     End Sub
 
     <Fact>

@@ -24,6 +24,8 @@ namespace GTA
         public static readonly List<string> Drawn = new List<string>();
         public static readonly Queue<string> UserInput = new Queue<string>();
         public static readonly HashSet<Keys> HeldKeys = new HashSet<Keys>();
+        // The keys held when the last frame ended, for the natives that ask what was just pressed.
+        public static HashSet<Keys> HeldLastFrame = new HashSet<Keys>();
         // The names behind the hashes seen so far, so that relationship groups print by name.
         public static readonly Dictionary<int, string> Names = new Dictionary<int, string>();
         internal static int nextHandle = 1;
@@ -33,7 +35,7 @@ namespace GTA
         // A new, empty world with the player standing at the origin.
         public static void Reset()
         {
-            Entities.Clear(); Scripts.Clear(); Natives.Clear(); Drawn.Clear(); UserInput.Clear(); HeldKeys.Clear();
+            Entities.Clear(); Scripts.Clear(); Natives.Clear(); Drawn.Clear(); UserInput.Clear(); HeldKeys.Clear(); HeldLastFrame.Clear();
             GameTime = 0; DayTime = TimeSpan.FromHours(12); AimTarget = null; nextHandle = 1;
             Player = new Player(new Ped(new Model("player_zero"), Vector3.Zero));
         }
@@ -73,6 +75,7 @@ namespace GTA
                     script.LastTick = GameTime;
                     Raise(script, s => s.OnTick());
                 }
+                HeldLastFrame = new HashSet<Keys>(HeldKeys);
             }
         }
 

@@ -295,6 +295,15 @@ namespace GTA.Native
     {
         static int viewMode = 1, nextSoundId = 1;
 
+        // The game's keyboard binding of the controls IronmanV reads (on foot).
+        static readonly Dictionary<int, System.Windows.Forms.Keys> Keyboard = new Dictionary<int, System.Windows.Forms.Keys>
+        {
+            [22] = System.Windows.Forms.Keys.Space, [24] = System.Windows.Forms.Keys.LButton,
+            [25] = System.Windows.Forms.Keys.RButton, [26] = System.Windows.Forms.Keys.C, [32] = System.Windows.Forms.Keys.W,
+            [33] = System.Windows.Forms.Keys.S, [34] = System.Windows.Forms.Keys.A, [35] = System.Windows.Forms.Keys.D,
+            [47] = System.Windows.Forms.Keys.G, [140] = System.Windows.Forms.Keys.R,
+        };
+
         static Entity E(InputArgument[] args, int i) => args[i].Value as Entity;
         static float F(InputArgument[] args, int i) => System.Convert.ToSingle(args[i].Value, System.Globalization.CultureInfo.InvariantCulture);
         static Vector3 V(InputArgument[] args, int i) => new Vector3(F(args, i), F(args, i + 1), F(args, i + 2));
@@ -353,6 +362,10 @@ namespace GTA.Native
                     return (E(args, 0)?.Position ?? Vector3.Zero) + V(args, 2);
                 case Hash.GET_SOUND_ID:
                     return nextSoundId++;
+                case Hash.IS_CONTROL_PRESSED:
+                    return Keyboard.TryGetValue(System.Convert.ToInt32(args[1].Value), out var held) && Host.HeldKeys.Contains(held);
+                case Hash.IS_CONTROL_JUST_PRESSED:
+                    return Keyboard.TryGetValue(System.Convert.ToInt32(args[1].Value), out var key) && Host.HeldKeys.Contains(key) && !Host.HeldLastFrame.Contains(key);
             }
             return null;
         }
