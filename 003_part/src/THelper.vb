@@ -131,7 +131,9 @@ Public Module THelper
     End Function
 
     Public Function getGroundPos(pos As Vector3) As Vector3
-        Return New Vector3(pos.X, pos.Y, 0)
+        Dim z As New OutputArgument()
+        Native.Function.Call(Hash.GET_GROUND_Z_FOR_3D_COORD, pos.X, pos.Y, pos.Z, z, False)
+        Return New Vector3(pos.X, pos.Y, z.GetResult(Of Single)())
     End Function
 
     Public Function getCreationPos(a As Double, b As Double) As Vector3
@@ -192,7 +194,9 @@ Public Module THelper
 
     Public Function getTargetedEntity(ignore As Entity, n As Double, bPeds As Boolean, bVehicles As Boolean, bObjects As Boolean, Optional x As Object = Nothing) As Entity
         Dim from As Vector3 = GameplayCamera.Position
-        Return getTargetedDistEntity(from, from + RotationToDirection(GameplayCamera.Rotation) * 200, 200, If(ignore, Game.Player.Character), n)
+        Dim ent As Entity = getTargetedDistEntity(from, from + RotationToDirection(GameplayCamera.Rotation) * 200, 200, If(ignore, Game.Player.Character), n)
+        If (bPeds AndAlso isPed(ent)) OrElse (bVehicles AndAlso isVehicle(ent)) OrElse (bObjects AndAlso isObject(ent)) Then Return ent
+        Return Nothing
     End Function
 
     Public Sub reloadEntitiesAround(center As Entity, radius As Double, bPeds As Boolean, bVehicles As Boolean)

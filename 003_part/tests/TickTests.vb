@@ -112,8 +112,8 @@ Public Class TickTests
         Assert.Equal(firstSpeech, spoke.GetValue(Nothing))
     End Sub
 
-    ' Dispatch limits: nothing below the threshold, at most the configured count alive, and no
-    ' second dispatch within the configured delay.
+    ' Dispatch limits: nothing below the threshold, a round (two vehicles) only while fewer than the
+    ' configured count exist, and no second round within the configured delay.
     <Fact>
     Public Sub DispatchKeepsToTheThresholdTheCountAndTheDelay()
         File.WriteAllText("scripts/IronmanV Files/IronmanV.ini", "[wanted]" & vbLf & "heavyWantedLevel=3" & vbLf & "heavyDelay=1000" & vbLf & "heavyCount=3" & vbLf)

@@ -1,6 +1,7 @@
 // Stands in for the game's script host: the members of its .NET API that IronmanV (003) calls, on the
-// in-memory world of Host. Props, cameras and blips are plain objects; attaching, hiding, health and
-// positions change the world; everything else that the game would draw or play is printed.
+// in-memory world of Host, whose ground is flat at height 0. Props, cameras and blips are plain objects;
+// attaching, hiding, health and positions change the world; everything else that the game would draw or
+// play is printed.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -362,6 +363,9 @@ namespace GTA.Native
                     return (E(args, 0)?.Position ?? Vector3.Zero) + V(args, 2);
                 case Hash.GET_SOUND_ID:
                     return nextSoundId++;
+                case Hash.GET_GROUND_Z_FOR_3D_COORD:
+                    ((OutputArgument)args[3].Value).Result = 0f;
+                    return true;
                 case Hash.IS_CONTROL_PRESSED:
                     return Keyboard.TryGetValue(System.Convert.ToInt32(args[1].Value), out var held) && Host.HeldKeys.Contains(held);
                 case Hash.IS_CONTROL_JUST_PRESSED:
