@@ -91,7 +91,7 @@ Partial Public Class IronmanV
                 ' bClearAttackAnims is an Object. CBool turns Nothing into False.
                 If CBool(bClearAttackAnims) AndAlso (Not bAttackInProgress) Then
                     bClearAttackAnims = False
-                    mc(False)
+                    [me]()
                 End If
                 If bArmorEquipped Then
                     updateLiftedEntity()

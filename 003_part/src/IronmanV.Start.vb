@@ -153,13 +153,8 @@ Partial Public Class IronmanV
         Next
     End Sub
 
-    ''' <summary>
-    ''' E while suited: the laser beam's power steps 1, 2, 3 and back to 1.
-    ''' </summary>
     Private Sub toggleArmor1()
-        armorEquipped.laserBeamPower += 1
-        If armorEquipped.laserBeamPower > 3 Then armorEquipped.laserBeamPower = 1
-        UI.ShowSubtitle("Laser power: " & armorEquipped.laserBeamPower, 1000)
+        armorEquipped.stepBeamPower()
     End Sub
 
     Partial Public Class TArmor
@@ -184,7 +179,6 @@ Partial Public Class IronmanV
         Public ai_targetPos As Vector3
         Public ai_desiredPos As Vector3
         Public aiBlip As Blip
-        Public laserBeamPower As Integer = 1
 
         Public Sub New(pUser As Ped, pArmor As TArmor)
             user = pUser
@@ -214,10 +208,6 @@ Partial Public Class IronmanV
         ''' </summary>
         Private Function lj() As Boolean
             Return Exists(user) AndAlso createFlightObjects()
-        End Function
-
-        Private Function mg() As Boolean
-            Return lj()
         End Function
 
         Private C10A0 As Boolean
@@ -268,42 +258,6 @@ Partial Public Class IronmanV
             End If
         End Sub
 
-        ' Points the missiles not yet launched at the entity or the point.
-        Private Sub setTarget(pTarget As Entity)
-            For Each m As TMissile In kw
-                If Not m.bLaunched Then m.target = pTarget
-            Next
-        End Sub
-
-        Private Sub setTarget(pTarget As Vector3)
-            For Each m As TMissile In kw
-                If Not m.bLaunched Then m.targetVec = pTarget
-            Next
-        End Sub
-
-        ' True while a missile is ready (not launched).
-        Private Function md() As Boolean
-            Return kw.Exists(Function(m) Not m.bLaunched)
-        End Function
-
-        ' Machine gun: one bullet from the right hand to the target.
-        Private Sub mf(target As Vector3)
-            Dim source As Vector3 = user.GetBoneCoord(Bone.SKEL_R_Hand)
-            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, target.X, target.Y, target.Z, 10, True, IronmanV.uselessHelmet2, user, True, False, 1500.0)
-        End Sub
-
-        ' Repulsor beam from the hand (type 0) or the chest (type 1) to laserBeamTarget; its damage
-        ' grows with laserBeamPower.
-        Private Sub laserBeamAttack()
-            Dim source As Vector3 = user.GetBoneCoord(If(laserBeamType = 0, Bone.SKEL_R_Hand, Bone.SKEL_ROOT))
-            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, laserBeamTarget.X, laserBeamTarget.Y, laserBeamTarget.Z, 50 * laserBeamPower, True, IronmanV.uselessHelmet2, user, True, False, 1500.0)
-        End Sub
-
-        ' Clears the attack animations on the user.
-        Private Sub mc(bForce As Boolean)
-            user.Task.ClearSecondary()
-        End Sub
-
         ' Tick steps that tick calls; no version holds their bodies.
         Private Sub lx()
         End Sub
@@ -333,30 +287,6 @@ Partial Public Class IronmanV
             End Sub
         End Class
 
-        Partial Public Class TMissile
-            ' Sends the missile off the user towards its target entity or point.
-            Public Sub launch()
-                If bLaunched OrElse Not THelper.Exists(missile) Then Return
-                If Not THelper.Exists(target) AndAlso targetVec = Vector3.Zero Then Return
-                missile.Detach()
-                missile.IsVisible = True
-                bLaunched = True
-            End Sub
-
-            ' Moves a launched missile 20 units a tick; at the target it explodes and is reset.
-            Public Sub tick()
-                If Not bLaunched OrElse Not THelper.Exists(missile) Then Return
-                Dim dest As Vector3 = If(THelper.Exists(target), target.Position, targetVec)
-                If missile.Position.DistanceTo(dest) <= 20 Then
-                    World.AddOwnedExplosion(CType(user, Ped), dest, ExplosionType.Car, 2, 0.5)
-                    bLaunched = False
-                    targetVec = Vector3.Zero
-                    reset(TGunMode.missiles, False)
-                Else
-                    missile.Position += Vector3.Normalize(dest - missile.Position) * 20
-                End If
-            End Sub
-        End Class
     End Class
 
 End Class

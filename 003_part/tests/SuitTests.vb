@@ -82,7 +82,12 @@ Public Class SuitTests
         Run("key D3", "key I", "key E", "tick")
         Assert.Equal(2, CInt(Suit().getGunModeID()))
         Assert.Contains("[native] SET_NIGHTVISION(1)", Output.ToString())
-        Assert.Contains("[subtitle] Laser power: 2", Output.ToString())
-        Assert.Equal(2, Suit().laserBeamPower)
+        ' E steps the beam power that the beam reads: its lights (DRAW_LIGHT_WITH_RANGE) reach 10
+        ' times the power. The beam is started behind the licence gate, so it is drawn here directly.
+        Suit().laserBeam(New GTA.Math.Vector3(0, 10, 0))
+        Assert.Contains(Host.Natives, Function(n) n.StartsWith("0xF2A1B2771A01DBD4(") AndAlso n.EndsWith(", 1.2, 12)"))
+        Run("key E")
+        Suit().laserBeam(New GTA.Math.Vector3(0, 10, 0))
+        Assert.Contains(Host.Natives, Function(n) n.StartsWith("0xF2A1B2771A01DBD4(") AndAlso n.EndsWith(", 1.75, 17.5)"))
     End Sub
 End Class
