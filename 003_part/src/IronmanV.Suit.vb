@@ -7,9 +7,10 @@ Imports GTA.Native
 ''' <summary>
 ''' Suit routines whose bodies stand in files left out of the build, joined here under the names
 ''' the built files call: mc, md, me from IronmanV.11.2.vb (nh, ni, nj); mf, setTarget,
-''' laserBeamAttack, refreshNearbyEntities and mg (updateLaserBeam) from IronmanV.9.vb; laserBeam
-''' from IronmanV.10.vb; TMissile.tick, explode and launch from IronmanV.12.vb. The field names
-''' are those IronmanV.3.vb declares.
+''' laserBeamAttack, refreshNearbyEntities and mg (updateLaserBeam) from IronmanV.9.vb, mg with
+''' the player check of its twin nl (IronmanV.11.2.vb); laserBeam from IronmanV.10.vb;
+''' TMissile.tick, explode and launch from IronmanV.12.vb. The field names are those
+''' IronmanV.3.vb declares.
 ''' </summary>
 Partial Public Class IronmanV
     Inherits Script
@@ -271,7 +272,8 @@ Partial Public Class IronmanV
                     End If
                 Else
                     [Function].Call(CType(&HAA74EC0CB0AAEA2CUL, Hash), user, 1.0)
-                    GameplayCamera.StopShaking()
+                    ' Only the current player character's camera shake is stopped.
+                    If user.Handle = Game.Player.Character.Handle Then GameplayCamera.StopShaking()
                     If Not bFlying Then [me]()
                     ' laserBeam runs once more here, after the flag has already gone False.
                     laserBeam(laserBeamTarget)
