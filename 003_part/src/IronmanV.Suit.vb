@@ -19,6 +19,8 @@ Partial Public Class IronmanV
     Shared sndLaserStart, sndLaserLoop As NIBSoundPlayer
 
     Partial Public Class TIronMan
+        ' IronmanV.10.vb:19; no version sets it, and 3.vb's list shows no name for it.
+        Private bAltMode As Boolean
 
         Private Sub mc(ByVal pForce As Boolean)
 
@@ -298,7 +300,7 @@ Partial Public Class IronmanV
                     v3Start = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, &HDEAD, 0.1 + armor.hand_R_Offset.X, 0.02 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
                 End If
             Else
-                If BDAAA AndAlso bFlying Then
+                If bAltMode AndAlso bFlying Then
                     v3Start = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, &H60F1, -0.15, 0, 0)
                 Else
                     v3Start = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, &H60F1, 0.05, 0, 0)
@@ -484,7 +486,7 @@ Partial Public Class IronmanV
             Dim initSize As Double = 0.01
             Dim initAlpha As Double = 0.5
             Dim initSizeIncr As Double = 0.01
-            If BDAAA Then
+            If bAltMode Then
                 initSize = 0.005
                 initSizeIncr = 0.005
             End If
