@@ -63,6 +63,10 @@ Partial Public Class IronmanV
         animDictLanding = New TAnimDict("skydive@parachute@")
         animDictTakeOff = New TAnimDict("move_m@generic")
         animDictAttackHand = New TAnimDict("veh@std@ds@base")
+        animDictAttackChest = New TAnimDict("mini@strip_club@lap_dance@ld_girl_a_approach")
+        animDictAttackBoth = New TAnimDict("melee@unarmed@streamed_core")
+        animDictMissiles = New TAnimDict("anim@heists@humane_labs@finale@keycards")
+        animDictRepair = New TAnimDict("mp_player_int_upperrock")
         iLandingStage = -1
 
         mMenu = New TMenu(scriptname)
@@ -146,6 +150,24 @@ Partial Public Class IronmanV
                 p.mgFXOffset = New Vector3(ini.settingsGetDouble("mgFXOffset_x", s, 0, False), ini.settingsGetDouble("mgFXOffset_y", s, 0, False), ini.settingsGetDouble("mgFXOffset_z", s, 0, False))
                 p.mgFXRotOffset = New Vector3(ini.settingsGetDouble("mgFXRotOffset_x", s, 0, False), ini.settingsGetDouble("mgFXRotOffset_y", s, 0, False), ini.settingsGetDouble("mgFXRotOffset_z", s, 0, False))
                 a.armorParts.Add(p)
+                i += 1
+            Loop
+            i = 1
+            Do While ini.ReadINI("fxName", "fx_" & i, "") <> ""
+                Dim s As String = "fx_" & i
+                Dim fx As New TArmor.TEngineFX(Nothing, ini.ReadINI("name", s, ""))
+                fx.bEnabled = ini.ReadINI("bEnabled", s, "0") = "1"
+                fx.boneID = ini.settingsGetInt32("boneID", s, 0, False)
+                fx.fxSizeCoef = ini.settingsGetDouble("fxSizeCoef", s, 1.0, False)
+                fx.fxName = ini.ReadINI("fxName", s, fx.fxName)
+                fx.fxAsset = ini.ReadINI("fxAsset", s, fx.fxAsset)
+                fx.bDisabledForHandBeam = ini.ReadINI("bDisabledForHandBeam", s, "0") = "1"
+                fx.bDisabledForMeleeAttack = ini.ReadINI("bDisabledForMeleeAttack", s, "0") = "1"
+                fx.offset = New Vector3(ini.settingsGetDouble("pos_offset_x", s, 0, False), ini.settingsGetDouble("pos_offset_y", s, 0, False), ini.settingsGetDouble("pos_offset_z", s, 0, False))
+                fx.rotation = New Vector3(ini.settingsGetDouble("rot_offset_x", s, 0, False), ini.settingsGetDouble("rot_offset_y", s, 0, False), ini.settingsGetDouble("rot_offset_z", s, 0, False))
+                fx.offsetHighSpeed = New Vector3(ini.settingsGetDouble("pos_offset_x_hs", s, 0, False), ini.settingsGetDouble("pos_offset_y_hs", s, 0, False), ini.settingsGetDouble("pos_offset_z_hs", s, 0, False))
+                fx.rotationHighSpeed = New Vector3(ini.settingsGetDouble("rot_offset_x_hs", s, 0, False), ini.settingsGetDouble("rot_offset_y_hs", s, 0, False), ini.settingsGetDouble("rot_offset_z_hs", s, 0, False))
+                a.engineFXList.Add(fx)
                 i += 1
             Loop
             vStoredArmorSets.Add(a)
