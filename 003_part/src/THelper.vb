@@ -30,12 +30,9 @@ Public Module THelper
 
     Public Enum animFlags
         normal = 0
-        [repeat] = 1
         upperBody = 16
         upper_body = 16
         secondary = 32
-        loopAndUpperbodyOnly = 17
-        onlyAnimateUpperBody_enablePlayerControl = 48
     End Enum
 
     Public Enum HeavyCarType
