@@ -42,7 +42,7 @@ Partial Public Class IronmanV
                     Catch
                     End Try
                 Next
-                BAAAA(False)
+                applyNightVision(False)
                 ' If the player character was swapped, rebind to the new ped and tear down flight
                 ' and armor so no state carries over from the old ped.
                 If bPlayer AndAlso user <> Game.Player.Character Then
@@ -96,8 +96,8 @@ Partial Public Class IronmanV
                 If bArmorEquipped Then
                     updateLiftedEntity()
                     lampPoleTick()
-                    lx()
-                    lw()
+                    updateStepSounds()
+                    pushTouchingVehicles()
                     ' Low health means below 30% of maxHealth, for example below 300 when
                     ' maxHealth is 1000.
                     CFAA0 = CType(user, Entity).Health < armor.maxHealth * 0.3R
@@ -176,7 +176,7 @@ Partial Public Class IronmanV
                         THelper.setEntityProofs(user, False, True, True, armor.bCanLiftEntities, True, False, False, False)
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), user)
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), flightEntity)
-                        Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), jj)
+                        Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), flightObj2)
                         If THelper.Exists(gm) Then Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), gm)
                         If THelper.Exists(gm) Then gm.IsVisible = (Not hh)
                         If armor.metalFX Then Native.Function.Call(CType(&H8FE22675A5A45817UL, Hash), user)
@@ -211,8 +211,8 @@ Partial Public Class IronmanV
                 ' from 0 at speed 20, the values go to 2 and then 3.8.
                 jl += (speed.Length() - jl) * 0.1R
                 jm += (speed.Length() - jm) * 0.1R
-                lu()
-                C0AA0()
+                toggleFx()
+                checkCrash()
                 If bFlying Then
                     If CEAA0 Then CEAA0 = False
                     If jw Mod 500 = 0 Then
@@ -236,7 +236,7 @@ Partial Public Class IronmanV
                             armor.keepPartsVisisble()
                             hideMissiles()
                             If THelper.Exists(gm) Then gm.IsVisible = (Not hh)
-                            If THelper.Exists(jj) Then jj.IsVisible = False
+                            If THelper.Exists(flightObj2) Then flightObj2.IsVisible = False
                             If THelper.Exists(armor.handObject) Then
                                 CType(armor.handObject, Entity).IsVisible = False
                                 If THelper.Exists(C5AA0) Then C5AA0.IsVisible = True
@@ -282,8 +282,8 @@ Partial Public Class IronmanV
                     End If
                     vector2.Z = CSng(CDbl(vector2.Z) + kt)
                     Native.Function.Call(CType(&H8524A8B0171D5E07UL, Hash), flightEntity, vector2.X, vector2.Y, vector2.Z, 0, 1)
-                    ls()
-                    lv()
+                    updateSpeed()
+                    updateFlightAnim()
                 End If
                 If bArmorEquipped Then
                     Dim rotZ As Double

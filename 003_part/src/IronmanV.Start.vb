@@ -210,6 +210,8 @@ Partial Public Class IronmanV
             meleeAttacks = New List(Of TMeleeAttack)
             meleeAttacksRandomList = New List(Of TMeleeAttack)
             ku = New List(Of Entity)
+            ' -1 marks a sound id not yet obtained: toggleFx's two and tick's low-health warning.
+            jb = -1 : jc = -1 : kg = -1
         End Sub
 
         ''' <summary>
@@ -278,24 +280,6 @@ Partial Public Class IronmanV
                 Dim missile As New TMissile(1, user)
                 missile.target = pTarget
             End If
-        End Sub
-
-        ' Tick steps that tick calls; no version holds their bodies.
-        Private Sub lx()
-        End Sub
-        Private Sub lw()
-        End Sub
-        Private Sub ls()
-        End Sub
-        Private Sub lt()
-        End Sub
-        Private Sub lu()
-        End Sub
-        Private Sub lv()
-        End Sub
-        Private Sub C0AA0()
-        End Sub
-        Private Sub BAAAA(b As Boolean)
         End Sub
 
         Partial Public Class TMeleeAttack

@@ -3,8 +3,8 @@ Imports GTA.Math
 Imports GTA.Native
 
 ''' <summary>
-''' The helpers that the suit's joined laser and missile routines (IronmanV.Suit.vb) call and no
-''' version holds, written from those callers.
+''' The helpers that the suit's joined laser, missile and tick-step routines (IronmanV.Suit.vb,
+''' IronmanV.Flight.vb) call and no version holds, written from those callers.
 ''' </summary>
 Partial Public Module THelper
 
@@ -38,8 +38,16 @@ Partial Public Module THelper
         Return Native.Function.Call(Of Integer)(CType(&H1AE42C1660FD6517UL, Hash), fx, ent, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, scale, False, False, False)
     End Function
 
+    Public Function ptfx_startOnPedBone(ped As Ped, boneId As Integer, fx As String, asset As String, offset As Vector3, rot As Vector3, scale As Double) As Integer
+        Return Native.Function.Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE, fx, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, boneId, scale, False, False, False)
+    End Function
+
     Public Sub ptfx_stop(handle As Integer)
         Native.Function.Call(CType(&H8F75998877616996UL, Hash), handle, False)
+    End Sub
+
+    Public Sub playSoundFromCoord(soundId As Integer, name As String, pos As Vector3, soundSet As String)
+        Native.Function.Call(Hash.PLAY_SOUND_FROM_COORD, soundId, name, pos.X, pos.Y, pos.Z, soundSet, False, 0, False)
     End Sub
 
     Public Sub releaseSoundID(id As Integer, bStop As Boolean)

@@ -30,9 +30,11 @@ Public Module THelper
 
     Public Enum animFlags
         normal = 0
+        [repeat] = 1
         upperBody = 16
         upper_body = 16
         secondary = 32
+        enablePlayerControl = 32
     End Enum
 
     Public Enum HeavyCarType

@@ -515,7 +515,7 @@ Partial Public Class IronmanV
                     ' Sets the flight object's mass to 500.
                     [Function].Call(Hash.SET_OBJECT_PHYSICS_PARAMS, flightObj, 500.0, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F)
                     user.AttachTo(flightObj, 0, New Vector3(0.0F, -0.15F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F))
-                    If THelper.Exists(jj) Then jj.FreezePosition = False
+                    If THelper.Exists(flightObj2) Then flightObj2.FreezePosition = False
                     THelper.setCollision(user, False, True)
                     jv = True
                     bHighSpeedAttach = False
@@ -537,7 +537,7 @@ Partial Public Class IronmanV
                         iu = 0.1
                     End If
                 End If
-                lt()
+                updateFall()
                 [Function].Call(CType(&HA50A1EEDAD01E65UL, Hash), flightObj, False)
                 [Function].Call(CType(&HA50A1EEDAD01E65UL, Hash), flightObj, True)
             End If

@@ -82,6 +82,9 @@ Public Class SuitTests
         Run("key D3", "key I", "key E", "tick")
         Assert.Equal(2, CInt(Suit().getGunModeID()))
         Assert.Contains("[native] SET_NIGHTVISION(1)", Output.ToString())
+        ' The suit's tick applies the mode again, not only the key.
+        Run("tick 100")
+        Assert.True(Host.Natives.Where(Function(n) n = "SET_NIGHTVISION(1)").Count() > 1)
         ' E steps the beam power that the beam reads: its lights (DRAW_LIGHT_WITH_RANGE) reach 10
         ' times the power. The beam is started behind the licence gate, so it is drawn here directly.
         Suit().laserBeam(New GTA.Math.Vector3(0, 10, 0))

@@ -76,6 +76,57 @@ Public Class TickTests
         Assert.False(Suit().bFlying)
     End Sub
 
+    ' Issue 12: on foot the suit pushes a touching vehicle and sounds a step when a foot comes down,
+    ' each only as the suit's file says.
+    <Fact>
+    Public Sub OnFootTheSuitPushesTouchingVehiclesAndSoundsStepsAsItsFileSays()
+        Dim steps As String() = {"vehicle adder 0.5 0 0", "player 0 0 1", "tick", "player 0 0 0", "tick"}
+        Wear("F6")
+        Run(steps)
+        Assert.Contains("(adder) pushed by (3, 0, -3)", Output.ToString())
+        Assert.Contains("PLAY_SOUND_FROM_COORD(-1, ""Release_Crate""", Output.ToString())
+        Dim file As String = "scripts/IronmanV Files/armors/mark1.ini"
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("bCanLiftEntities=1", "bCanLiftEntities=0").Replace("bStepSounds=1", "bStepSounds=0"))
+        Start()
+        Dim before As Integer = Output.ToString().Length
+        Wear("F6")
+        Run(steps)
+        Assert.DoesNotContain("pushed by", Output.ToString().Substring(before))
+        Assert.DoesNotContain("Release_Crate", Output.ToString().Substring(before))
+    End Sub
+
+    ' Issue 12: in flight the engine effects and sounds run until the flight ends, forward movement
+    ' thrusts the flight entity, and a hit that loses more than 20 of speed ends the flight and
+    ' ragdolls the user only while crash collision is on.
+    <Fact>
+    Public Sub InFlightTheEffectsRunThrustMovesAndAHitCrashesOnlyWithCrashCollision()
+        Dim crashCollision As FieldInfo = GetType(IronmanV).GetField("bCrashCollision", BindingFlags.Static Or BindingFlags.NonPublic)
+        crashCollision.SetValue(Nothing, False)
+        Wear("F6")
+        GTA.Game.Player.Character.Velocity = New Vector3(0, 30, 0)
+        Suit().toggleFlight()
+        Run("tick")
+        Assert.Contains("""Woosh_01"", prop #3", Output.ToString())
+        Assert.Contains("START_PARTICLE_FX_LOOPED_ON_PED_BONE(""scr_trev4_747_engine_heathaze""", Output.ToString())
+        Assert.Contains("task play skydive@base free_forward", Output.ToString())
+        Dim flight As Entity = Suit().flightEntity
+        Dim coasting As Single = flight.Velocity.Y
+        Suit().timerMovingFwd = Now
+        Run("tick", "tick")
+        Assert.True(flight.Velocity.Y > coasting)
+        Dim wall As New Vehicle(New Model("adder"), flight.Position)
+        flight.Velocity = Vector3.Zero
+        Run("tick")
+        Assert.True(Suit().bFlying)
+        crashCollision.SetValue(Nothing, True)
+        flight.Velocity = Vector3.Zero
+        Run("tick", "tick")
+        Assert.False(Suit().bFlying)
+        Assert.True(GTA.Game.Player.Character.IsRagdoll)
+        Assert.Contains("STOP_SOUND(", Output.ToString())
+        Assert.Contains("STOP_PARTICLE_FX_LOOPED(", Output.ToString())
+    End Sub
+
     <Fact>
     Public Sub EnemiesAndAlliesAreCreatedTickedAndClearedByKind()
         OpenMenu()

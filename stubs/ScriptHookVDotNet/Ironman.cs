@@ -29,6 +29,7 @@ namespace GTA.Math
         public static Vector3 RelativeFront => new Vector3(0, 1, 0);
         public static Vector3 RelativeBack => new Vector3(0, -1, 0);
         public static Vector3 RelativeRight => new Vector3(1, 0, 0);
+        public static Vector3 RelativeLeft => new Vector3(-1, 0, 0);
         public static Vector3 RelativeTop => new Vector3(0, 0, 1);
 
         public float LengthSquared() => X * X + Y * Y + Z * Z;
@@ -50,7 +51,7 @@ namespace GTA.Math
 
 namespace GTA
 {
-    public enum Bone { SKEL_ROOT = 0, SKEL_Head = 31086, SKEL_R_Foot = 52301, SKEL_R_Hand = 57005 }
+    public enum Bone { SKEL_ROOT = 0, SKEL_Head = 31086, SKEL_R_Foot = 52301, SKEL_L_Foot = 14201, SKEL_R_Hand = 57005 }
     public enum BlipColor { White = 0, Red = 1, Green = 2, Blue = 3 }
     public enum CameraShake { SmallExplosion = 2, LargeExplosion = 4, SkyDiving = 8 }
     public enum ExplosionType { Car = 7 }
@@ -294,7 +295,7 @@ namespace GTA.Native
     // The natives whose result or effect IronmanV reads, answered from the world.
     static class IronmanNatives
     {
-        static int viewMode = 1, nextSoundId = 1;
+        static int viewMode = 1, nextSoundId = 1, nextFxHandle = 1;
 
         // The game's keyboard binding of the controls IronmanV reads (on foot).
         static readonly Dictionary<int, System.Windows.Forms.Keys> Keyboard = new Dictionary<int, System.Windows.Forms.Keys>
@@ -363,6 +364,11 @@ namespace GTA.Native
                     return (E(args, 0)?.Position ?? Vector3.Zero) + V(args, 2);
                 case Hash.GET_SOUND_ID:
                     return nextSoundId++;
+                case Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE:
+                    return nextFxHandle++;
+                // A contact is another free entity (attached ones move with what they hang on) within touching distance.
+                case Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING:
+                    return E(args, 0) is Entity hit && Host.Entities.Any(o => o != hit && o.AttachedTo is null && hit.AttachedTo != o && o.IsTouching(hit));
                 case Hash.GET_GROUND_Z_FOR_3D_COORD:
                     ((OutputArgument)args[3].Value).Result = 0f;
                     return true;
