@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports GTA
 Imports Xunit
 
@@ -36,6 +37,16 @@ Public MustInherit Class Game
         For Each c As String In commands
             Runner.Execute(c)
         Next
+    End Sub
+
+    ' The player's suit object, as the script holds it.
+    Protected Function Suit() As Object
+        Return GetType(IronmanV).GetField("armorEquipped", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Host.Scripts(0))
+    End Function
+
+    ' Wears a suit by its hotkey with Ctrl, once TMenu's key pause is over.
+    Protected Sub Wear(hotkey As String)
+        Run("sleep 550", "down LControlKey", "key " & hotkey, "up LControlKey", "tick")
     End Sub
 
     Protected Function Ini(name As String) As String

@@ -7,18 +7,6 @@ Imports Xunit
 Public Class SuitTests
     Inherits Game
 
-    Private Shared Function Field(o As Object, name As String) As Object
-        Return o.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(o)
-    End Function
-
-    Private Function Suit() As Object
-        Return Field(Host.Scripts(0), "armorEquipped")
-    End Function
-
-    Private Sub Wear(hotkey As String)
-        Run("sleep 550", "down LControlKey", "key " & hotkey, "up LControlKey", "tick")
-    End Sub
-
     <Fact>
     Public Sub ChoosingASuitWearsItSwapsItAndTakesItOff()
         OpenMenu()

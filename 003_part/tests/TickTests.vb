@@ -10,14 +10,6 @@ Imports Xunit
 Public Class TickTests
     Inherits Game
 
-    Private Function Suit() As Object
-        Return GetType(IronmanV).GetField("armorEquipped", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Host.Scripts(0))
-    End Function
-
-    Private Sub Wear(hotkey As String)
-        Run("sleep 550", "down LControlKey", "key " & hotkey, "up LControlKey", "tick")
-    End Sub
-
     <Fact>
     Public Sub ManyTicksWithASuitRunWithoutAnException()
         Wear("F6")
