@@ -16,6 +16,10 @@ public partial class TowTruck : GTA.Script
             GTA.Math.Vector3 posofPed = playerPed.Position;
             Vehicle towableVehicle = Function.Call<Vehicle>(Hash.GET_CLOSEST_VEHICLE, posofPed.X, posofPed.Y, posofPed.Z, distance, 0, 70);
             Vehicle realTowableVehicle = towableVehicle;
+            if (realTowableVehicle == null)
+            {
+                return;
+            }
             Vehicle towtruck = World.CreateVehicle("TowTruck", realTowableVehicle.Position + realTowableVehicle.ForwardVector * 7.0f);
             towtruck.Heading = realTowableVehicle.Heading;
             towtruck.EngineRunning = true;

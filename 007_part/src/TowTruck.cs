@@ -55,6 +55,11 @@ public partial class TowTruck : Script
             Vector3 playerCord = player.Position;
             Vehicle foundVeh = Function.Call<Vehicle>(Hash.GET_CLOSEST_VEHICLE, playerCord.X, playerCord.Y, playerCord.Z, searchRadius, 0, 70);
             Vehicle tempvehi = foundVeh;
+            if (tempvehi == null)
+            {
+                timerStarted = false;
+                return;
+            }
             Vehicle towtruck = World.CreateVehicle("TowTruck", tempvehi.Position + tempvehi.ForwardVector * 7);
             towtruck.Heading = tempvehi.Heading;
             

@@ -40,6 +40,16 @@ public class TowTruckTests : Game
     }
 
     [Fact]
+    public void TOnFootWithNoVehicleNearbyDoesNothingAndStartsNoWait()
+    {
+        Start(typeof(TowTruck));
+        Run("vehicle blista 0 25 0", "key T");
+        Assert.DoesNotContain("stopped", Output.ToString());
+        Run("player 0 15 0", "key T");
+        Assert.Contains("[world] created vehicle #3 (TowTruck)", Output.ToString());
+    }
+
+    [Fact]
     public void TInAVehicleTowsItAway()
     {
         Start(typeof(TowTruck));
