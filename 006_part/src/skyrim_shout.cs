@@ -97,7 +97,7 @@ public class Skyrim_Shout : Script
     }
     private void shoutVeh(Ped player, Vehicle veh)
     {
-        float modVelocity = this.shout_strength - 10;
+        float modVelocity = Math.Max(0, this.shout_strength - 10);
         veh.ApplyForce(player.ForwardVector * modVelocity);
     }
 
