@@ -88,8 +88,8 @@ namespace Cop_Surrender
             Function.Call(Hash.SET_AUDIO_FLAG, "IsDirectorModeActive" , 0);
 
         }
+        private Random rad = new Random();
         public int rannum(int min,int max){
-            Random rad = new Random();
             return rad.Next(min,max+1);
         }
     }
