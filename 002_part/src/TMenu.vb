@@ -25,9 +25,6 @@ Public Class TMenu
         Public obj As Object
 
         Public Sub New(sName As String, sCaption As String)
-            ' Creating an item adds it to the shared list itself, so every TMenu instance sees the
-            ' same items.
-            itens.Add(Me)
             name = sName
             caption = sCaption
         End Sub
@@ -43,7 +40,7 @@ Public Class TMenu
 
     Public title As String
     Public index As Short = 0
-    Private Shared itens As New List(Of TMenuItem)
+    Private itens As New List(Of TMenuItem)
     Public bLoopList As Boolean = True
     Public userInputTimer As Date = Now
     Public bMenuOn As Boolean = False
@@ -87,6 +84,7 @@ Public Class TMenu
                     Return menuResult.navigate
                 Case Keys.Enter, Keys.NumPad5
                     ' A "close" item closes the menu but still reports its own answerMode.
+                    If selectedItem() Is Nothing Then Return menuResult.none
                     If selectedItem().name = "close" Then closeMenu()
                     Return itens(index).answerMode
                 Case Keys.NumPad0
@@ -216,6 +214,7 @@ Public Class TMenu
         End If
 
         latestItemCreated = New TMenuItem(sName, sCaption)
+        itens.Add(latestItemCreated)
         latestItemCreated.value = sValue
         Return latestItemCreated
     End Function

@@ -1,12 +1,9 @@
-Imports System.Reflection
 Imports Xunit
 
 Public Class TMenuTests
     Inherits Game
 
-    ' The items live in one list shared by every menu; each test starts, as the runner does, with none.
     Public Sub New()
-        GetType(TMenu).GetField("itens", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
         Start(GetType(Example))
     End Sub
 
@@ -22,18 +19,19 @@ Public Class TMenuTests
 
     <Fact>
     Public Sub AddItemKeepsTheValueInTheCaptionAndRefusesARepeatedName()
+        Dim menu As New TMenu("Other")
+        Assert.NotNull(menu.addItem("one", "Other one"))
         Run("key Insert", "key Insert", "key Insert", "key Insert", "key F5", "tick")
         Assert.Contains("[subtitle] one is already in the menu", Output.ToString())
         Assert.Equal("[screen] Item two #2 | Item close #3 | [Item one #1] | [Example menu]", Screens().Single())
-        Dim menu As New TMenu("Other")
-        Assert.Equal("Item two #2", menu.findItem("two").getCaption())
-        Assert.Null(menu.findItem("three"))
+        Assert.Null(menu.findItem("two"))
     End Sub
 
     <Fact>
     Public Sub AnOpenMenuWithNoItemsSaysSoAndDrawsNothing()
-        Run("key F5", "tick")
+        Run("key F5", "tick", "sleep 600", "key Return")
         Assert.Contains("[subtitle] No itens to show.", Output.ToString())
+        Assert.DoesNotContain("stopped", Output.ToString())
         Assert.Empty(Screens())
         Assert.Null(New TMenu("Other").selectedItem())
     End Sub
