@@ -13,9 +13,8 @@ Public Class CustomIniFile
 
     Private Function getMainIniFile() As String
         Try
-            Dim iniName As String = IO.Path.GetFileName(Assembly.GetExecutingAssembly().GetName().Name)
-            ' Always drops the last four characters, extension or not. "Menu.dll" becomes "Menu",
-            ' then "Menu.ini". Names of four characters or fewer are kept whole.
+            Dim iniName As String = IO.Path.GetFileName(Assembly.GetExecutingAssembly().Location)
+            ' Drops the last four characters, the ".dll". "Menu.dll" becomes "Menu", then "Menu.ini".
             If iniName.Length > 4 Then
                 iniName = iniName.Substring(0, iniName.Length - 4)
             End If
@@ -231,6 +230,7 @@ Public Class TMenu
             If e = Keys.Return OrElse e = Keys.NumPad5 Then
                 ' selectedItem clamps an out-of-range index to 0 before itens(index) reads it. An
                 ' item named "close" shuts the menu and still returns its answer mode.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem.name = "close" Then
                     closeMenu()
                 End If
@@ -304,13 +304,13 @@ Public Class TMenu
     Public latestItemCreated As TMenuItem = Nothing
     Public Sub menuTick()
         Try
-            ' Queued names are never removed. The two calls repeat on every tick where the check
-            ' returns true.
+            ' A queued name is removed once the check returns true and its two calls have run.
             For i As Integer = sCheckScriptLoaded.Count - 1 To 0 Step -1
                 Dim name = sCheckScriptLoaded(i)
                 If (Native.Function.Call(Of Boolean)(-1815901471284420879, name)) Then
                     Native.Function.Call(&HE81651AD79516E48, name)
                     Native.Function.Call(&HC90D2DCACD56184C, name)
+                    sCheckScriptLoaded.RemoveAt(i)
                 End If
             Next
         Catch ex As Exception

@@ -13,14 +13,18 @@ Public Class CustomIniFileTests
     End Sub
 
     <Theory>
-    <InlineData("0.3")>
-    <InlineData("0,3")>
-    Public Sub PresentSettingsAreReadWhateverTheirCaseOrDecimalSeparator(width As String)
+    <InlineData("0.3", "en-US")>
+    <InlineData("0,3", "en-US")>
+    <InlineData("0.3", "de-DE")>
+    Public Sub PresentSettingsAreReadWhateverTheirCaseOrDecimalSeparator(width As String, culture As String)
+        Dim previous = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
         Ini("App.ini", "[example]" & vbLf & "menukey=F6" & vbLf & "TITLE=Mine" & vbLf & "Count=4" & vbLf & "Width=" & width & vbLf)
         Start(GetType(Example))
         Run("key F6", "tick")
-        Assert.Contains("[subtitle] Menu key F6, width 0.3, chosen 4", Output.ToString())
+        Assert.Contains("[subtitle] Menu key F6, width " & 0.3 & ", chosen 4", Output.ToString())
         Assert.Equal("[screen] Item one | Loop: True | Close | [Chosen: 4] | [Mine]", Screens().Single())
+        Threading.Thread.CurrentThread.CurrentCulture = previous
     End Sub
 
     <Fact>

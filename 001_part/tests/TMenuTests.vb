@@ -47,5 +47,8 @@ Public Class TMenuTests
         menu.addItem("", "Y")
         menu.addItem("b", "B", "1", 0)
         Assert.Equal({"B1", "A", "X", "Y"}, menu.itens.Select(Function(i) i.getCaption()))
+        Dim empty As New TMenu("Empty") With {.userInputTimer = Now.AddSeconds(-1)}
+        empty.showMenu()
+        Assert.Equal(TMenu.menuResult.none, empty.keyDown(Windows.Forms.Keys.Return))
     End Sub
 End Class
