@@ -320,9 +320,9 @@ Partial Public Class IronmanV
                 End If
             End If
             If Not flightCam Is Nothing AndAlso flightCam.IsActive Then
-                ' Unit vector from the player toward the gameplay camera. The look-behind branch
-                ' below places the camera 3 units on the opposite side.
-                objRotPos = Vector3.Normalize(GameplayCamera.Position - Game.Player.Character.Position)
+                ' Unit vector from the player toward the gameplay camera, in the player's own frame.
+                ' The look-behind branch below places the camera 3 units on the opposite side.
+                objRotPos = Vector3.Normalize(Game.Player.Character.GetOffsetFromWorldCoords(GameplayCamera.Position))
                 If bFlightCamActive Then
                     flightCam.Rotation = GameplayCamera.Rotation
                 ElseIf ubIsModBusy2 Then

@@ -165,7 +165,7 @@ Partial Public Class IronmanV
             End If
         End If
         If actualCam?.IsActive Then
-            Dim tmpChacRot = Vector3.Normalize(GameplayCamera.Position - Game.Player.Character.Position)
+            Dim tmpChacRot = Vector3.Normalize(Game.Player.Character.GetOffsetFromWorldCoords(GameplayCamera.Position))
             If bCameraActive Then
                 actualCam.Rotation = GameplayCamera.Rotation
             Else

@@ -125,7 +125,7 @@ Public Class TMenu
                 ' The selection passed the last visible row. With 5 items and 25 rows, moving from
                 ' 4 to 5 wraps to 0.
                 If index > System.Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
-                    If bLoopList AndAlso index < maxItensOnScreen - 1 Then ' No need to move it all if itens < maxScreenItems
+                    If bLoopList AndAlso itens.Count < maxItensOnScreen Then ' No need to move it all if itens < maxScreenItems
                         index = 0
                     Else
                         ' With 30 items and 25 rows, the window scrolls up to firstIndexToShow =
@@ -144,6 +144,7 @@ Public Class TMenu
             ElseIf e = Keys.Enter OrElse e = Keys.NumPad5 Then
                 ' An entry named "close" hides the menu, but its answerMode is still returned so
                 ' the caller sees the selection.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem().name = "close" Then closeMenu()
                 Return itens(index).answerMode
             ElseIf e = Keys.NumPad0 Then

@@ -69,6 +69,21 @@ Public Class MenuTests
         Assert.False(menu.bMenuOn)
     End Sub
 
+    ' A list one row short of the screen still wraps from its last entry; Enter on an empty menu chooses nothing.
+    <Fact>
+    Public Sub AListOneShortOfTheScreenWrapsAndAnEmptyMenuChoosesNothing()
+        Dim menu As Object = Activator.CreateInstance(GetType(IronmanV).Assembly.GetType("TMenu"), "Short")
+        menu.userInputTimer = Date.MinValue
+        menu.showMenu()
+        Assert.Equal(CObj([Enum].Parse(menu.GetType().GetNestedType("menuResult"), "none")), CObj(menu.keyDown(Keys.Enter)))
+        For i = 1 To 24
+            menu.addItem("i" & i, "Item " & i)
+        Next
+        menu.keyDown(Keys.PageUp)
+        menu.keyDown(Keys.PageDown)
+        Assert.Equal(0S, menu.index)
+    End Sub
+
     Private Shared Function TMenu_selectItem(menu As Object) As Object
         Return [Enum].Parse(menu.GetType().GetNestedType("menuResult"), "selectItem")
     End Function

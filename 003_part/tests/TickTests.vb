@@ -27,6 +27,12 @@ Public Class TickTests
         [Function].Call(Hash.SET_FOLLOW_PED_CAM_VIEW_MODE, 0)
         Run("tick 2")
         Assert.Contains("[camera] #1 destroyed", Output.ToString())
+        Run("player 0 0 0 90")
+        Dim lookBehind As FieldInfo = GetType(IronmanV).GetField("ubIsModBusy2", BindingFlags.Static Or BindingFlags.NonPublic)
+        lookBehind.SetValue(Nothing, True)
+        Run("tick 2")
+        lookBehind.SetValue(Nothing, False)
+        Assert.Contains("[camera] #2 attached to ped #1 (player_zero) at bone 0 offset (2.91", Output.ToString())
     End Sub
 
     <Fact>
