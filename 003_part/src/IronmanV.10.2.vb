@@ -279,7 +279,7 @@ Partial Public Class IronmanV
                         TMenu.drawText("height " & Round(heightT, 0), 0.9349, 0.53, Color.White, False, True, 0.409, 2)
 
                         Dim t1eachSpace As Double = 0.0005
-                        Dim t1eachSpace2 As Double = 0.01
+                        Dim t1eachSpace2 As Double = 0.000125
 
                         ' hd_i takes 1, 11, ..., 91, which puts ten ticks 0.005 apart.
                         For hd_i = 1 To 100 Step 10

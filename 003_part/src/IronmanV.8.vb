@@ -253,8 +253,9 @@ Partial Public Class IronmanV
                                     TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.553, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)
                                     tick = CShort(tick + 10S)
                                 End While
+                                ' A mark each 20 of height, at 0.0005 per percent of 400 as on the other bars.
                                 For mark As Integer = 0 To CInt(System.Math.Min(400.0, kl)) Step 20
-                                    TMenu.drawText("|", 0.9349 + CDbl(mark) * 0.01, 0.553, Color.White, False, True, 0.55, 0)
+                                    TMenu.drawText("|", 0.9349 + CDbl(mark) * 0.000125, 0.553, Color.White, False, True, 0.55, 0)
                                 Next
                             End If
                         End If

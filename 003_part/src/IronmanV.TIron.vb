@@ -353,7 +353,7 @@ Partial Public Class IronmanV
                 v = RotationToDirection(flightEntity.Rotation) * -1
             ElseIf topRayHit Then
                 Dim userDir = RotationToDirection(user.Rotation)
-                userDir.Z = 0
+                userDir.Z = -0.2
                 v = userDir
             End If
             Dim maxSpeed As Double = 45
