@@ -98,6 +98,8 @@ Partial Public Class IronmanV
 
                         End If
 
+                        Return
+
                     End If
 
                     Dim bIsAnimPlaying As Boolean = THelper.anim_isPlayingPedAnim(user, mh.dict, anim, 1)
@@ -145,7 +147,10 @@ Partial Public Class IronmanV
 
                             Else
 
-                                If mk < 1 Then mk += 0.1 Else mk = 1
+                                ' Near holdTime the hold check below lowers mk, so it is not raised here.
+                                If holdTime <= -1 OrElse System.Math.Abs(aniTime - holdTime) >= 0.017 Then
+                                    If mk < 1 Then mk += 0.1 Else mk = 1
+                                End If
 
                                 ' Until the hit, the user is pulled toward the target while more
                                 ' than 0.5 m away. A ped target's velocity is halved each tick so
@@ -183,8 +188,9 @@ Partial Public Class IronmanV
                                 ' instead of the 0.05 used at the charge point.
                                 If mk > 0.01 Then mk -= 0.1 Else mk = 0.01
 
-                            Else
+                            ElseIf chargeTime <= -1 Then
 
+                                ' With a charge point, the charge check above raises mk instead.
                                 If mk < 1 Then mk += 0.1 Else mk = 1
 
                             End If

@@ -38,6 +38,7 @@ Partial Public Class IronmanV
                             user.Task.ClearAnimation(nm.dict, anim)
                             THelper.enablePedAmbAnims(user)
                         End If
+                        Return
                     End If
                     Dim bPlayingAnim As Boolean = THelper.anim_isPlayingPedAnim(user, nm.dict, anim, 1)
                     Dim timeSinceMelee As Double = Now.Subtract(nq).TotalMilliseconds
@@ -73,7 +74,7 @@ Partial Public Class IronmanV
                         animTime = THelper.anim_getAnimTime(user, nm.dict, anim)
                         If chargeTime > -1 Then ' rampup fist attack
                             ' The window of 0.017 around chargeTime counts as "at the charge
-                            ' pose". Outside it, np climbs back toward 1 at 0.1 per tick.
+                            ' pose". Outside it and the hold window, np climbs back toward 1 at 0.1 per tick.
                             If Math.Abs(animTime - chargeTime) < 0.017 Then
                                 If np > 0.05 Then
                                     np -= 0.1
@@ -81,10 +82,13 @@ Partial Public Class IronmanV
                                     np = 0.05
                                 End If
                             Else
-                                If np < 1 Then
-                                    np += 0.1
-                                Else
-                                    np = 1
+                                ' Near holdTime the hold check below lowers np, so it is not raised here.
+                                If holdTime <= -1 OrElse Math.Abs(animTime - holdTime) >= 0.017 Then
+                                    If np < 1 Then
+                                        np += 0.1
+                                    Else
+                                        np = 1
+                                    End If
                                 End If
                                 ' Before the hit, the user is pulled toward the target's position,
                                 ' scaled by the FPS coefficient, until within 0.5. A targeted
@@ -117,7 +121,8 @@ Partial Public Class IronmanV
                                 Else
                                     np = 0.01
                                 End If
-                            Else
+                            ElseIf chargeTime <= -1 Then
+                                ' With a charge point, the charge check above raises np instead.
                                 If np < 1 Then
                                     np += 0.1
                                 Else

@@ -285,6 +285,10 @@ Partial Public Class IronmanV
         Partial Public Class TMeleeAttack
             Public Sub New(pUser As Ped)
                 user = pUser
+                ' The starting values IronmanV.10.vb's declarations give the same fields.
+                chargeTime = 0.15 : hitTime = 0.25 : holdTime = 0.255 : endTime = 0.6 : playSpeed = 1.1
+                mk = 1.0 : ml = Now : mn = New List(Of Int32) : stunTime = 3000 : damage = 150
+                fxBone = Bone.SKEL_R_Hand : speedCoef = 1.0 : mm = 1.0
             End Sub
 
             Public Sub setAnimSet(sDict As String)

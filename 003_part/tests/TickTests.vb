@@ -36,6 +36,18 @@ Public Class TickTests
     End Sub
 
     <Fact>
+    Public Sub AMeleeAttackSlowsAtItsChargePointAndHitsThePed()
+        Wear("F6")
+        Run("ped a_m_y_hipster_01 1 0 0")
+        Suit().meleeAttack(Host.Entities.OfType(Of Ped)().Last())
+        Run("sleep 150", "tick 60")
+        Assert.Contains("SET_PED_TO_RAGDOLL(ped #6 (a_m_y_hipster_01), 3000", Output.ToString())
+        Dim speeds = Host.Natives.Where(Function(n) n.StartsWith("SET_ENTITY_ANIM_SPEED(ped #1")).Select(Function(n) Double.Parse(n.Split(","c).Last().TrimEnd(")"c), Globalization.CultureInfo.InvariantCulture))
+        Assert.Equal(1.5, speeds.First())
+        Assert.True(speeds.Min() < 1.3)
+    End Sub
+
+    <Fact>
     Public Sub TheAttackButtonThrowsTheCarriedEntity()
         Wear("F6")
         Run("ped a_m_y_hipster_01 0.5 0 0")
