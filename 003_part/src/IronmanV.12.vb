@@ -53,10 +53,10 @@ Partial Public Class IronmanV
                         ' Two points sit 0.25 units behind and ahead of the aim point along the
                         ' flight direction. While approaching, the point behind is nearer (1 unit
                         ' short: 0.75 against 1.25). Once the missile passes the aim point the
-                        ' order flips, which counts as a hit, as does coming within 0.5 units.
+                        ' order flips, which counts as a hit on a live target, as does coming within 0.5 units.
                         Dim distBehind As Double = missile.Position.DistanceTo(targetVec - direction * 0.25F)
                         Dim distAhead As Double = missile.Position.DistanceTo(targetVec + direction * 0.25F)
-                        If distBehind > distAhead OrElse distBehind < 0.5 Then
+                        If Exists(target) AndAlso (distBehind > distAhead OrElse distBehind < 0.5) Then
                             explode(missile.Position, targetDir, False)
                             ' Throwing is the common exit to the cleanup in the Catch block. Any
                             ' failing game call also ends up there and retires the missile.
@@ -66,9 +66,9 @@ Partial Public Class IronmanV
                         targetDir = Vector3.Normalize(targetVec - missile.Position)
                         If missileType = TMissileType.dart Then
                             ' The direction moves a fraction 'steering' of the way toward the
-                            ' target. Darts use double the fraction, so above steering 0.5 their
-                            ' step passes beyond targetDir.
-                            direction += (targetDir - direction) * CSng(steering) * 2.0F
+                            ' target. Darts use double the fraction, at most the whole way to
+                            ' targetDir.
+                            direction += (targetDir - direction) * CSng(System.Math.Min(1.0, steering * 2.0))
                         Else
                             direction += (targetDir - direction) * CSng(steering)
                         End If

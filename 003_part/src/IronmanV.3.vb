@@ -93,7 +93,7 @@ Partial Public Class IronmanV : Inherits Script
         End If
 
         ubBulletTimeBusy = _iskeyPressed(rarmor2) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
-        If ubBulletTimeBusy Then
+        If ubBulletTimeBusy AndAlso Now.Subtract(sScope1).TotalMilliseconds <= 250 Then
             ' C40A0 is still false only on the first frame of a press, so the lamp pole is
             ' detached once per press and not on every held frame.
             If armorEquipped.isUsingLampPole() AndAlso Not ubbulletTimeVisionCo Then

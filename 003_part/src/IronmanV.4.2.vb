@@ -127,7 +127,7 @@ Public Partial Class IronmanV
 
             If Not iGrenadeLauncherInUse Then tickGrenadeLauncherPressed = Now
             iGrenadeLauncherInUse = THelper._iskeyPressed(toggleQuietKey) OrElse THelper.isButtonPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT)
-            If iGrenadeLauncherInUse Then
+            If iGrenadeLauncherInUse AndAlso Now.Subtract(tickGrenadeLauncherPressed).TotalMilliseconds <= 250 Then
                 ' bMeleeHeld is still False only on the first tick of a press, so a held lamp pole
                 ' is dropped once per press, not every tick.
                 If guyStatic.isUsingLampPole() AndAlso Not bMeleeHeld Then guyStatic.detachLampPole()

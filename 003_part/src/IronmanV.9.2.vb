@@ -146,7 +146,7 @@ Partial Public Class IronmanV
 
                     Dim vecEntityOld As Vector3 = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, srcPos.X, srcPos.Y, srcPos.Z)
 
-                    Dim vecEntityVelocity As Vector3 = Vector3.Normalize(veh.Velocity)
+                    Dim vecEntityVelocity As Vector3 = veh.Velocity
                     If ((vecEntityVelocity.Length > 10.0F) AndAlso
                             (Math.Abs(THelper.headingDiff(THelper.directionToHeading(vecEntityVelocity),
                         THelper.directionToHeading(Vector3.Normalize(vForce)))) > 90.0)) Then

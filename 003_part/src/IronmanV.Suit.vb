@@ -568,10 +568,10 @@ Partial Public Class IronmanV
                         ' Two points sit 0.25 units behind and ahead of the aim point along the
                         ' flight direction. While approaching, the point behind is nearer (1 unit
                         ' short: 0.75 against 1.25). Once the missile passes the aim point the
-                        ' order flips, which counts as a hit, as does coming within 0.5 units.
+                        ' order flips, which counts as a hit on a live target, as does coming within 0.5 units.
                         Dim distBehind As Double = missile.Position.DistanceTo(targetVec - mt * 0.25F)
                         Dim distAhead As Double = missile.Position.DistanceTo(targetVec + mt * 0.25F)
-                        If distBehind > distAhead OrElse distBehind < 0.5 Then
+                        If Exists(target) AndAlso (distBehind > distAhead OrElse distBehind < 0.5) Then
                             explode(missile.Position, mu, False)
                             ' Throwing is the common exit to the cleanup in the Catch block. Any
                             ' failing game call also ends up there and retires the missile.
@@ -581,9 +581,8 @@ Partial Public Class IronmanV
                         mu = Vector3.Normalize(targetVec - missile.Position)
                         If C4AA0 = TMissileType.dart Then
                             ' The direction moves a fraction my of the way toward the target.
-                            ' Darts use double the fraction, so above 0.5 their step passes beyond
-                            ' mu.
-                            mt += (mu - mt) * CSng(my) * 2.0F
+                            ' Darts use double the fraction, at most the whole way to mu.
+                            mt += (mu - mt) * CSng(Min(1.0, my * 2.0))
                         Else
                             mt += (mu - mt) * CSng(my)
                         End If

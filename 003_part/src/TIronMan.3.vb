@@ -63,12 +63,12 @@ Partial Public Class IronmanV
                         Dim dStart = missile.Position.DistanceTo(targetVec - baseDirectionToTarget * 0.25F)
                         Dim dEnd = missile.Position.DistanceTo(targetVec + baseDirectionToTarget * 0.25F)
 
-                        ' A hit counts when the missile is closer to the point 0.25 past the aim
+                        ' With a target, a hit counts when the missile is closer to the point 0.25 past the aim
                         ' than to the point 0.25 before it, meaning it has crossed the target
                         ' plane, or when it is within 1.5 units. Without bAnimLoaded nothing
                         ' explodes here: the target is dropped and the missile flies straight on
                         ' until timeout or collision.
-                        If dStart > dEnd OrElse (mtype = TMissileType.dart AndAlso dStart < 0.5) OrElse dStart < 1.5 Then
+                        If Exists(target) AndAlso (dStart > dEnd OrElse (mtype = TMissileType.dart AndAlso dStart < 0.5) OrElse dStart < 1.5) Then
                             '-------oooooo----------------
                             '--------------oooooo--------
                             '---------------we are moving away maybe---
@@ -86,8 +86,8 @@ Partial Public Class IronmanV
                             ' The heading is blended toward the true direction and not
                             ' renormalised. With accuracy 0.5, base (1,0,0) and current (0,1,0),
                             ' it becomes (0.5,0.5,0), so speed dips while turning. Darts blend
-                            ' twice as fast.
-                            baseDirectionToTarget = baseDirectionToTarget + (currentDirection - baseDirectionToTarget) * currentHomingAccuracy * 2.0
+                            ' twice as fast, at most the whole way.
+                            baseDirectionToTarget = baseDirectionToTarget + (currentDirection - baseDirectionToTarget) * System.Math.Min(1.0, currentHomingAccuracy * 2.0)
                         Else
                             If bAnimLoaded Then
                                 baseDirectionToTarget = baseDirectionToTarget + (currentDirection - baseDirectionToTarget) * currentHomingAccuracy
