@@ -210,7 +210,7 @@ Partial Public Class IronmanV
                 Dim decalRadius2 As Double = 0.6
                 If laserBeamType = 1 Then
                     decalRadius += 0.2
-                    decalRadius += 0.2
+                    decalRadius2 += 0.2
                 End If
                 If frameCounter Mod 50 = 0 Then
                     addDecal(v3VictimPos, TDecalTypes.burn2, decalRadius + 0.2 * rnd.NextDouble(), decalRadius + 0.2 * rnd.NextDouble(), 20.0, 0.5, 0.1, 0.1, 0.1)

@@ -359,6 +359,7 @@ Partial Public Class IronmanV
             hq = True
             C8AA0 = 0
             hr = target
+            hv = Vector3.Zero
             If Not bFlying Then toggleFlight(True)
             user.Task.ClearAllImmediately()
             THelper.anim_playPedAnim(user, animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)

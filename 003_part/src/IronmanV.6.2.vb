@@ -369,6 +369,7 @@ Partial Public Class IronmanV
             liftStabilizerEnabled = True
             liftStabilizerState = 0
             liftStabilizerEntity = targetEntity
+            liftStabilizerEntityDimension = Vector3.Zero
             If Not bFlying Then toggleFlight(True)
 
             user.Task.ClearAllImmediately()

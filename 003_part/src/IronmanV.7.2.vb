@@ -242,6 +242,7 @@ Partial Public Class IronmanV
                                 THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 pedToRestore = Game.Player.Character
+                                resetUser(Game.Player.Character)
                             End If
                             ' A model swap may lower the wanted level, so it is raised back to the
                             ' value read before the swap.

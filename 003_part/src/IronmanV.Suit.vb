@@ -463,7 +463,7 @@ Partial Public Class IronmanV
                 Dim decalRadius2 As Double = 0.6
                 If laserBeamType = 1 Then
                     decalRadius += 0.2
-                    decalRadius += 0.2
+                    decalRadius2 += 0.2
                 End If
                 If jw Mod 50 = 0 Then
                     addDecal(v3VictimPos, TDecalTypes.burn2, decalRadius + 0.2 * rand.NextDouble(), decalRadius + 0.2 * rand.NextDouble(), 20.0, 0.5, 0.1, 0.1, 0.1)

@@ -66,7 +66,7 @@ Partial Public Class IronmanV
                         ' With a target, a hit counts when the missile is closer to the point 0.25 past the aim
                         ' than to the point 0.25 before it, meaning it has crossed the target
                         ' plane, or when it is within 1.5 units. Without bAnimLoaded nothing
-                        ' explodes here: the target is dropped and the missile flies straight on
+                        ' explodes here: the target and its fg entry are dropped and the missile flies straight on
                         ' until timeout or collision.
                         If Exists(target) AndAlso (dStart > dEnd OrElse (mtype = TMissileType.dart AndAlso dStart < 0.5) OrElse dStart < 1.5) Then
                             '-------oooooo----------------
@@ -77,6 +77,7 @@ Partial Public Class IronmanV
                                 Throw New Exception("dart_ahead")
                             End If
                             '--------------------------------
+                            fg.Remove(fg.Find(Function(t) t.target.Handle = target.Handle))
                             target = Nothing
                         End If
 

@@ -415,6 +415,7 @@ Partial Public Class IronmanV
                                 THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 restorePed = Game.Player.Character
+                                resetUser(Game.Player.Character)
                             End If
                             If Game.Player.WantedLevel < wantedLevel Then Game.Player.WantedLevel = wantedLevel
                         End If
