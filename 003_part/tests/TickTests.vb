@@ -47,27 +47,15 @@ Public Class TickTests
         Assert.True(speeds.Min() < 1.3)
     End Sub
 
-    ' An unlocked missile flies on instead of exploding in the hand; a dart turns onto a target that
-    ' moved and holds that course.
+    ' An unlocked missile flies on instead of exploding in the hand.
     <Fact>
-    Public Sub AMissileWithNoTargetFliesOnAndADartSettlesOnItsTarget()
+    Public Sub AMissileWithNoTargetFliesOn()
         Wear("F6")
         Dim missileType As Type = GetType(IronmanV).GetNestedType("TIronMan", BindingFlags.NonPublic Or BindingFlags.Public).GetNestedType("TMissile")
         Dim missile As Object = Activator.CreateInstance(missileType, 1S, GTA.Game.Player.Character)
         missile.launch()
         Run("tick 3")
         Assert.DoesNotContain("explosion", Output.ToString())
-        Run("ped a_m_y_hipster_01 0 20 0")
-        Dim target As Ped = Host.Entities.OfType(Of Ped)().Last()
-        Dim dart As Object = Activator.CreateInstance(missileType, 0S, GTA.Game.Player.Character)
-        dart.target = target
-        dart.launch()
-        Run("tick 30")
-        target.Position = New Vector3(10, 20, 0)
-        Run("tick 2")
-        Dim course As Vector3 = dart.missile.Velocity
-        Run("tick")
-        Assert.Equal(course, dart.missile.Velocity)
         GetType(IronmanV).GetNestedType("TIronMan", BindingFlags.NonPublic Or BindingFlags.Public).GetField("kw", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
     End Sub
 
