@@ -51,12 +51,12 @@ Public Class TickTests
     <Fact>
     Public Sub AMissileWithNoTargetFliesOn()
         Wear("F6")
-        Dim missileType As Type = GetType(IronmanV).GetNestedType("TIronMan", BindingFlags.NonPublic Or BindingFlags.Public).GetNestedType("TMissile")
-        Dim missile As Object = Activator.CreateInstance(missileType, 1S, GTA.Game.Player.Character)
+        Dim suitType As Type = GetType(IronmanV).GetNestedType("TIronMan", BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim missile As Object = Activator.CreateInstance(suitType.GetNestedType("TMissile"), 1S, GTA.Game.Player.Character)
         missile.launch()
         Run("tick 3")
         Assert.DoesNotContain("explosion", Output.ToString())
-        GetType(IronmanV).GetNestedType("TIronMan", BindingFlags.NonPublic Or BindingFlags.Public).GetField("kw", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
+        suitType.GetField("kw", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
     End Sub
 
     <Fact>
