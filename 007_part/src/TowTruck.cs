@@ -46,22 +46,19 @@ public partial class TowTruck : Script
     {
         OnKeyUpInVehicle(sender, e);
         Ped player = Game.Player.Character;
-        Player player1 = Game.Player;
         if (e.KeyCode == Keys.T && !player.IsInVehicle() && !timerStarted)
         {
             StartTimer();
             float searchRadius = 20;
-            Vehicle disabledVehicle = Game.Player.Character.CurrentVehicle;
             Vector3 playerCord = player.Position;
             Vehicle foundVeh = Function.Call<Vehicle>(Hash.GET_CLOSEST_VEHICLE, playerCord.X, playerCord.Y, playerCord.Z, searchRadius, 0, 70);
-            Vehicle tempvehi = foundVeh;
-            if (tempvehi == null)
+            if (foundVeh == null)
             {
                 timerStarted = false;
                 return;
             }
-            Vehicle towtruck = World.CreateVehicle("TowTruck", tempvehi.Position + tempvehi.ForwardVector * 7);
-            towtruck.Heading = tempvehi.Heading;
+            Vehicle towtruck = World.CreateVehicle("TowTruck", foundVeh.Position + foundVeh.ForwardVector * 7);
+            towtruck.Heading = foundVeh.Heading;
             
             towtruck.EngineRunning = true;
             List<string> npcModels = new List<string>();
@@ -71,12 +68,12 @@ public partial class TowTruck : Script
             npcModels.Add("s_m_y_winclean_01");
             npcModels.Add("hc_driver");
             var rdm = new Random();
-            Ped npcHelper = World.CreatePed(npcModels[rdm.Next(0, npcModels.Count)], tempvehi.Position + tempvehi.RightVector * -12);
+            Ped npcHelper = World.CreatePed(npcModels[rdm.Next(0, npcModels.Count)], foundVeh.Position + foundVeh.RightVector * -12);
             Script.Wait(300);
             npcHelper.Task.WarpIntoVehicle(towtruck, VehicleSeat.Driver);
             Script.Wait(300);
 
-            Function.Call(Hash.ATTACH_VEHICLE_TO_TOW_TRUCK, towtruck, tempvehi, -1, 0d, 1.50d, 0d);
+            Function.Call(Hash.ATTACH_VEHICLE_TO_TOW_TRUCK, towtruck, foundVeh, -1, 0d, 1.50d, 0d);
             
             Script.Wait(1000);
             npcHelper.Task.LeaveVehicle();

@@ -12,24 +12,22 @@ public partial class TowTruck : GTA.Script
         {
             UI.ShowSubtitle("TowTruck spawned!");
             float distance = 20.0f;
-            Vehicle veh = GTA.Game.Player.Character.CurrentVehicle;
             GTA.Math.Vector3 posofPed = playerPed.Position;
             Vehicle towableVehicle = Function.Call<Vehicle>(Hash.GET_CLOSEST_VEHICLE, posofPed.X, posofPed.Y, posofPed.Z, distance, 0, 70);
-            Vehicle realTowableVehicle = towableVehicle;
-            if (realTowableVehicle == null)
+            if (towableVehicle == null)
             {
                 return;
             }
-            Vehicle towtruck = World.CreateVehicle("TowTruck", realTowableVehicle.Position + realTowableVehicle.ForwardVector * 7.0f);
-            towtruck.Heading = realTowableVehicle.Heading;
+            Vehicle towtruck = World.CreateVehicle("TowTruck", towableVehicle.Position + towableVehicle.ForwardVector * 7.0f);
+            towtruck.Heading = towableVehicle.Heading;
             towtruck.EngineRunning = true;
-            Ped towpedturck = World.CreateRandomPed(realTowableVehicle.Position + realTowableVehicle.RightVector * -12.0f);
+            Ped towTruckDriver = World.CreateRandomPed(towableVehicle.Position + towableVehicle.RightVector * -12.0f);
             Wait(300);
-            towpedturck.Task.WarpIntoVehicle(towtruck, VehicleSeat.Driver);
+            towTruckDriver.Task.WarpIntoVehicle(towtruck, VehicleSeat.Driver);
             Wait(300);
-            Function.Call(Hash.ATTACH_VEHICLE_TO_TOW_TRUCK, towtruck, realTowableVehicle, -1, 0.0, 1.5, 0.0);
+            Function.Call(Hash.ATTACH_VEHICLE_TO_TOW_TRUCK, towtruck, towableVehicle, -1, 0.0, 1.5, 0.0);
             Wait(1000);
-            towpedturck.Task.CruiseWithVehicle(towtruck, 10.0f);
+            towTruckDriver.Task.CruiseWithVehicle(towtruck, 10.0f);
             UI.ShowSubtitle("Vehicle attached and drived off!");
         }
     }
