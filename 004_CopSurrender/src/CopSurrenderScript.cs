@@ -13,7 +13,7 @@ namespace Cop_Surrender
         private int surrender;
         private int chance = 30;
         private int dropgun = 1;
-        private int during = -1;
+        private int surrenderDuration = -1;
         private String[] copdialogue = 
         new String[] {
         "GENERIC_SHOCKED_MED",
@@ -36,47 +36,47 @@ namespace Cop_Surrender
             config = ScriptSettings.Load("scripts\\Cop_Surrender.ini");
             chance = config.GetValue( "Config", "Chance_for_cop_surrender" , 30);
             dropgun = config.GetValue( "Config", "Drop_weapon" , 1 );
-            during = config.GetValue( "Config", "Surrender_Cower_duration",-1 );
+            surrenderDuration = config.GetValue( "Config", "Surrender_Cower_duration",-1 );
 
         }
         public void OnTick(Object sender, EventArgs e)
         {
-            Ped[] players = World.GetNearbyPeds(Game.Player.Character, 5000f); 
+            Ped[] nearbyPeds = World.GetNearbyPeds(Game.Player.Character, 5000f); 
             if(Game.Player.IsAiming == true) {  
                 int i;
-                for(i = 0; i < players.Length;i ++) {
-                    if(Game.Player.IsTargetting(players[i]) 
-                    && players[i].Weapons.Current.Hash.Equals(WeaponHash.Unarmed) 
-                    && players[i].RelationshipGroup == Function.Call<int>(Hash.GET_HASH_KEY, "COP")
-                    && World.GetDistance(players[i].Position, Game.Player.Character.Position) < 50f){
+                for(i = 0; i < nearbyPeds.Length;i ++) {
+                    if(Game.Player.IsTargetting(nearbyPeds[i]) 
+                    && nearbyPeds[i].Weapons.Current.Hash.Equals(WeaponHash.Unarmed) 
+                    && nearbyPeds[i].RelationshipGroup == Function.Call<int>(Hash.GET_HASH_KEY, "COP")
+                    && World.GetDistance(nearbyPeds[i].Position, Game.Player.Character.Position) < 50f){
                         PlayDialogue(Game.Player.Character, playerdialogue[rannum(0,2)]);
-                        PlayDialogue(players[i], copdialogue[rannum(0,3)]);
-                        players[i].RelationshipGroup = surrender;
+                        PlayDialogue(nearbyPeds[i], copdialogue[rannum(0,3)]);
+                        nearbyPeds[i].RelationshipGroup = surrender;
                         if(rannum(0,100) > chance){
                             return;
                         }
-                        players[i].BlockPermanentEvents = true;
-                        players[i].Task.ClearAllImmediately();
-                        players[i].Task.TurnTo(Game.Player.Character);
+                        nearbyPeds[i].BlockPermanentEvents = true;
+                        nearbyPeds[i].Task.ClearAllImmediately();
+                        nearbyPeds[i].Task.TurnTo(Game.Player.Character);
                         Script.Wait(1000);
                         if(dropgun == 1){
-                            players[i].Weapons.Select(players[i].Weapons.BestWeapon.Hash,true);
+                            nearbyPeds[i].Weapons.Select(nearbyPeds[i].Weapons.BestWeapon.Hash,true);
                             Script.Wait(500);
-                            players[i].Weapons.Drop();
+                            nearbyPeds[i].Weapons.Drop();
                             Script.Wait(100);
                         }
                         int action = rannum(0,2);
                         if(action == 0){
-                            players[i].Task.Cower(during);
+                            nearbyPeds[i].Task.Cower(surrenderDuration);
                         }
                         else if(action == 1){
-                            players[i].Task.HandsUp(during);
+                            nearbyPeds[i].Task.HandsUp(surrenderDuration);
                         }
                         else{
-                            players[i].Task.FleeFrom(Game.Player.Character);
+                            nearbyPeds[i].Task.FleeFrom(Game.Player.Character);
                         }
-                        players[i].AlwaysKeepTask = true;
-                        players[i].MarkAsNoLongerNeeded();
+                        nearbyPeds[i].AlwaysKeepTask = true;
+                        nearbyPeds[i].MarkAsNoLongerNeeded();
                         
                     }
                 }
@@ -88,9 +88,9 @@ namespace Cop_Surrender
             Function.Call(Hash.SET_AUDIO_FLAG, "IsDirectorModeActive" , 0);
 
         }
-        private Random rad = new Random();
+        private Random random = new Random();
         public int rannum(int min,int max){
-            return rad.Next(min,max+1);
+            return random.Next(min,max+1);
         }
     }
 }
