@@ -25,7 +25,6 @@ namespace RealTimeMod.Classes.Systems
 		{
 			ModSettings settings = new ModSettings();
 
-			XmlSerializer xs = new XmlSerializer(typeof(ModSettings));
 			using (TextWriter writer = new StreamWriter(path))
 			{
 				xs.Serialize(writer, settings);
@@ -39,7 +38,7 @@ namespace RealTimeMod.Classes.Systems
 		{
 			if (File.Exists(path))
 			{
-				ModSettings output = new ModSettings();
+				ModSettings output;
 				using (StreamReader reader = new StreamReader(path))
 				{
 					output = (ModSettings)xs.Deserialize(reader);
