@@ -92,7 +92,6 @@ public class Skyrim_Shout : Script
     {
         Function.Call(Hash.SET_PED_TO_RAGDOLL, ped, 8000, 8000, 0, 1, 1, 1);
 
-        ped.Velocity.Equals(shout_strength);
         ped.ApplyForce(Player.ForwardVector * shout_strength);
     }
     private void shoutVeh(Ped player, Vehicle veh)
