@@ -49,8 +49,7 @@ Public Class CustomIniFile
         Try
             ' Case-sensitive, so "f5" does not match F5. Numeric text is also accepted. A failed
             ' parse returns kDefault without writing it back.
-            Dim kVal As Keys = [Enum].Parse(GetType(Keys), val, False)
-            Return kVal
+            Return [Enum].Parse(GetType(Keys), val, False)
         Catch ex As Exception
         End Try
         Return kDefault
@@ -112,7 +111,7 @@ Public Class CustomIniFile
         ' Values longer than 499 characters come back cut to the buffer size.
         Dim tmpStr As New StringBuilder(500)
         tmpStr.Clear()
-        Dim count As Integer = GetPrivateProfileString(section_name, key_name, default_value, tmpStr, 500, iniFile)
+        GetPrivateProfileString(section_name, key_name, default_value, tmpStr, 500, iniFile)
         Return tmpStr.ToString
     End Function
 
@@ -287,7 +286,7 @@ Public Class TMenu
             col = System.Drawing.Color.White
         End If
         Native.Function.Call(&H66E0276CC5F6B9DA, font)
-        Native.Function.Call(&H7C837F9A01C34C9, 0.0# + 0, CDbl(sizeCoef))
+        Native.Function.Call(&H7C837F9A01C34C9, 0.0#, sizeCoef)
         Native.Function.Call(&HBE6B23FFA53FB442, col.R, col.G, col.B, col.A)
         Native.Function.Call(&HC02F4DBFB51D988B, centered)
         If (dropShadow) Then
@@ -336,7 +335,6 @@ Public Class TMenu
                 Dim menuPadding As Double = 0.015
                 Dim lineHeight As Double = 0.028
                 Dim x, y, w, h, xOff, yOff, tempYPointer, titleX, titleY As Double
-                xOff = 0
                 x = menuPadding
                 y = 0.025
                 w = width
@@ -347,10 +345,8 @@ Public Class TMenu
                 xOff = w * 0.5 - 0.003
                 yOff = h * 0.5 - 0.002
                 tempYPointer = y
-                ' titleX holds the top y (0.025) and titleY holds the left x (0.015). The title
-                ' block uses them that way.
-                titleX = y
-                titleY = x
+                titleY = y
+                titleX = x
 
                 If title <> "" Then
                     ' The title takes one and a half lines, so the first item starts at 0.025 +
@@ -382,9 +378,9 @@ Public Class TMenu
 
                 'title
                 If title <> "" Then
-                    drawRect(x + xOff, titleX + yOff, w * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + xOff, titleX + yOff, w * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
-                    drawText(title, titleY - (xOff * 0.02), titleX - (yOff * 0.3), Color.Black,,, 0.4, 0)
+                    drawRect(x + xOff, titleY + yOff, w * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + xOff, titleY + yOff, w * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
+                    drawText(title, titleX - (xOff * 0.02), titleY - (yOff * 0.3), Color.Black,,, 0.4, 0)
                 End If
             End If
         Catch
@@ -404,14 +400,14 @@ Public Class TMenu
                 End If
             Next
         End If
-        Dim nOBJ As New TMenuItem(sName, sCaption)
+        Dim newItem As New TMenuItem(sName, sCaption)
         If index < 0 Then
-            itens.Add(nOBJ)
+            itens.Add(newItem)
         Else
             ' Insert throws if index is greater than itens.Count.
-            itens.Insert(index, nOBJ)
+            itens.Insert(index, newItem)
         End If
-        latestItemCreated = nOBJ
+        latestItemCreated = newItem
         latestItemCreated.value = sValue
         Return latestItemCreated
     End Function
