@@ -15,8 +15,6 @@ Public Class TMenu
 
     Public Class TMenuItem
 
-        Private Shared latestItemCreated As TMenuItem = Nothing
-
         Public name As String
         Public caption As String
         Public value As String
@@ -74,12 +72,12 @@ Public Class TMenu
                     index -= 1
                     ' The Else belongs to the inner If: with looping, moving up from the first
                     ' item goes to the last, otherwise it stays at 0.
-                    If index < 0 Then If bLoopList Then index = CType(itens.Count - 1, Short) Else index = 0
+                    If index < 0 Then If bLoopList Then index = itens.Count - 1 Else index = 0
 
                     Return menuResult.navigate
                 Case Keys.Next, Keys.NumPad2
                     index += 1
-                    If index > itens.Count - 1 Then If bLoopList Then index = 0 Else index = CType(itens.Count - 1, Short)
+                    If index > itens.Count - 1 Then If bLoopList Then index = 0 Else index = itens.Count - 1
 
                     Return menuResult.navigate
                 Case Keys.Enter, Keys.NumPad5
@@ -141,15 +139,15 @@ Public Class TMenu
         Try
             If bMenuOn Then
                 Dim xP As Double = 0.015
-                Dim yP As Double = 0.028
+                Dim lineHeight As Double = 0.028
                 Dim yBase As Double = 0.025
                 Dim ySave As Double = yBase
                 Dim w As Double = 0.2
                 Dim h As Double = 0.027
                 ' Roughly half the box size (0.2 * 0.5 - 0.003 = 0.097, 0.027 * 0.5 - 0.002 =
                 ' 0.0115), added to the text position of each box.
-                Dim bigW As Double = w * 0.5 - 0.003
-                Dim bigH As Double = h * 0.5 - 0.002
+                Dim xOff As Double = w * 0.5 - 0.003
+                Dim yOff As Double = h * 0.5 - 0.002
                 Dim yTitle As Double = yBase
                 Dim xTitle As Double = xP
                 Dim m As TMenuItem
@@ -157,39 +155,39 @@ Public Class TMenu
                 'title
                 If title <> "" Then
                     ' The title takes 1.5 rows, so the first item starts at 0.025 + 0.042 = 0.067.
-                    yBase += yP * 1.5
+                    yBase += lineHeight * 1.5
                 End If
 
                 'itens
-                For n As Short = 0 To CType(itens.Count - 1, Short)
+                For n As Short = 0 To itens.Count - 1
                     m = itens(n)
 
                     ' The selected row is skipped here and its position kept, so it can be drawn
                     ' last, over its neighbours.
                     If index <> n Then
-                        drawRect(xP + bigW, yBase + bigH, w, h, Color.FromArgb(150, 0, 0, 0))
+                        drawRect(xP + xOff, yBase + yOff, w, h, Color.FromArgb(150, 0, 0, 0))
                         drawText(m.getCaption(), xP, yBase)
                     Else
                         ySave = yBase
                     End If
 
-                    yBase += yP
+                    yBase += lineHeight
                 Next
 
                 yBase = ySave
 
                 ' Boxes shrink from largest to smallest, each drawn over the last, leaving black,
                 ' blue and black rims around a white row.
-                drawRect(xP + bigW, yBase + bigH, w + 0.0085, h + 0.017, Color.FromArgb(200, 0, 0, 0))
-                drawRect(xP + bigW, yBase + bigH, w + 0.005, h + 0.01, Color.FromArgb(200, 25, 200, 255))
-                drawRect(xP + bigW, yBase + bigH, w + 0.0025, h + 0.005, Color.FromArgb(200, 0, 0, 0))
-                drawRect(xP + bigW, yBase + bigH, w, h, Color.FromArgb(200, 255, 255, 255))
+                drawRect(xP + xOff, yBase + yOff, w + 0.0085, h + 0.017, Color.FromArgb(200, 0, 0, 0))
+                drawRect(xP + xOff, yBase + yOff, w + 0.005, h + 0.01, Color.FromArgb(200, 25, 200, 255))
+                drawRect(xP + xOff, yBase + yOff, w + 0.0025, h + 0.005, Color.FromArgb(200, 0, 0, 0))
+                drawRect(xP + xOff, yBase + yOff, w, h, Color.FromArgb(200, 255, 255, 255))
                 drawText(selectedItem().getCaption(), xP, yBase, Color.Black)
 
                 If title <> "" Then
-                    drawRect(xP + bigW, yTitle + bigH, w * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(xP + bigW, yTitle + bigH, w * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
-                    drawText(title, xTitle - bigW * 0.02, yTitle - bigH * 0.3, Color.Black, False, True, 0.4)
+                    drawRect(xP + xOff, yTitle + yOff, w * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(xP + xOff, yTitle + yOff, w * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
+                    drawText(title, xTitle - xOff * 0.02, yTitle - yOff * 0.3, Color.Black, False, True, 0.4)
                 End If
             End If
 
