@@ -27,7 +27,7 @@ Partial Public Class IronmanV
             Public user As Ped
             Public anim As String
 
-            Dim mh As THelper.TAnimDict
+            Dim animDict As THelper.TAnimDict
 
             Public chargeTime As Double
             Public hitTime As Double
@@ -35,7 +35,7 @@ Partial Public Class IronmanV
             Public endTime As Double
 
             Public target As Entity
-            Dim mi As Vector3
+            Dim v3TargetPos As Vector3
 
             Public playSpeed As Double
             Public flags As Int32
@@ -44,21 +44,21 @@ Partial Public Class IronmanV
             ''' Guards the cleanup so that the animation is cleared and ambient animations are
             ''' restored only once per attack. attack() sets it back to False.
             ''' </summary>
-            Dim mj As Boolean
+            Dim bStopped As Boolean
             ''' <summary>
             ''' Multiplier on the play speed. It drops near chargeTime or holdTime to slow the swing
             ''' and climbs back to 1 elsewhere.
             ''' </summary>
-            Dim mk As Double
+            Dim playSpeedCoef As Double
 
-            Dim ml As DateTime
+            Dim timerAttackStart As DateTime
             Public hitDir As Vector3
 
             ''' <summary>
             ''' Handles already struck in this attack. The hit window lasts several ticks, so
             ''' without this list each entity would be hit again on every tick.
             ''' </summary>
-            Dim mn As List(Of Int32)
+            Dim hitHandles As List(Of Int32)
 
             Public stunTime As Int32
             Public damage As Int32
@@ -67,14 +67,14 @@ Partial Public Class IronmanV
             ''' Shared by every instance. attack() resets it to additionalDir, and each hit adds one
             ''' unit vector, so the flight direction grows with every hit in one attack.
             ''' </summary>
-            Shared mo As Vector3
+            Shared victimFlightDir As Vector3
 
             Public extraAttackerPush As Double
             Public fxBone As Bone
 
             Public speedCoef As Double
 
-            Shared mm As Double
+            Shared victimForceCoef As Double
 
             Public Sub tick()
 
@@ -88,12 +88,12 @@ Partial Public Class IronmanV
 
                         user.CanRagdoll = True
 
-                        If mj = False Then
+                        If bStopped = False Then
 
-                            mj = True
+                            bStopped = True
                             bPerformingMeleeAttack = False
-                            mn.Clear()
-                            user.Task.ClearAnimation(mh.dict, anim)
+                            hitHandles.Clear()
+                            user.Task.ClearAnimation(animDict.dict, anim)
                             THelper.enablePedAmbAnims(user)
 
                         End If
@@ -102,17 +102,17 @@ Partial Public Class IronmanV
 
                     End If
 
-                    Dim bIsAnimPlaying As Boolean = THelper.anim_isPlayingPedAnim(user, mh.dict, anim, 1)
-                    Dim elapsedTime As Double = Now.Subtract(ml).TotalMilliseconds
+                    Dim bIsAnimPlaying As Boolean = THelper.anim_isPlayingPedAnim(user, animDict.dict, anim, 1)
+                    Dim elapsedTime As Double = Now.Subtract(timerAttackStart).TotalMilliseconds
 
                     ' Failsafe. The attack ends after 10 s scaled by the time coefficient, or
                     ' after 1 s if the animation has stopped playing.
                     If elapsedTime > 10 * 1000 * THelper.getTimeCoef OrElse (elapsedTime > 1000 AndAlso bIsAnimPlaying = False) Then
 
                         bPerformingMeleeAttack = False
-                        mj = True
-                        mn.Clear()
-                        user.Task.ClearAnimation(mh.dict, anim)
+                        bStopped = True
+                        hitHandles.Clear()
+                        user.Task.ClearAnimation(animDict.dict, anim)
                         THelper.enablePedAmbAnims(user)
                         Return
 
@@ -122,42 +122,42 @@ Partial Public Class IronmanV
                     ' steps run.
                     If elapsedTime < 100 OrElse bIsAnimPlaying = False Then Return
 
-                    If THelper.anim_isPlayingPedAnim(user, mh.dict, anim, endTime) Then
+                    If THelper.anim_isPlayingPedAnim(user, animDict.dict, anim, endTime) Then
 
                         user.CanRagdoll = False
 
                         ' The target position is refreshed every tick, so the pull and turn follow
                         ' a moving target.
-                        If THelper.Exists(target) Then mi = target.Position
-                        TIronMan.kc = (Now.Subtract(New TimeSpan(0, 0, 1)))
+                        If THelper.Exists(target) Then v3TargetPos = target.Position
+                        TIronMan.timerNoRagdoll = (Now.Subtract(New TimeSpan(0, 0, 1)))
 
-                        ' Example: with playSpeed 1, speedCoef 1 and mk at 0.05, the animation
+                        ' Example: with playSpeed 1, speedCoef 1 and playSpeedCoef at 0.05, the animation
                         ' runs at 5% speed.
-                        THelper.anim_setAnimSpeed(user, mh.dict, anim, playSpeed * mk * speedCoef)
+                        THelper.anim_setAnimSpeed(user, animDict.dict, anim, playSpeed * playSpeedCoef * speedCoef)
 
-                        Dim aniTime As Double = THelper.anim_getAnimTime(user, mh.dict, anim)
+                        Dim aniTime As Double = THelper.anim_getAnimTime(user, animDict.dict, anim)
 
                         If chargeTime > -1 Then
 
-                            ' A window of ±0.017 around chargeTime holds the wind-up pose. mk
+                            ' A window of ±0.017 around chargeTime holds the wind-up pose. playSpeedCoef
                             ' falls by 0.1 per tick.
                             If System.Math.Abs(aniTime - chargeTime) < 0.017 Then
 
-                                If mk > 0.05 Then mk -= 0.1 Else mk = 0.05
+                                If playSpeedCoef > 0.05 Then playSpeedCoef -= 0.1 Else playSpeedCoef = 0.05
 
                             Else
 
-                                ' Near holdTime the hold check below lowers mk, so it is not raised here.
+                                ' Near holdTime the hold check below lowers playSpeedCoef, so it is not raised here.
                                 If holdTime <= -1 OrElse System.Math.Abs(aniTime - holdTime) >= 0.017 Then
-                                    If mk < 1 Then mk += 0.1 Else mk = 1
+                                    If playSpeedCoef < 1 Then playSpeedCoef += 0.1 Else playSpeedCoef = 1
                                 End If
 
                                 ' Until the hit, the user is pulled toward the target while more
                                 ' than 0.5 m away. A ped target's velocity is halved each tick so
                                 ' it cannot outrun the pull.
-                                If aniTime < hitTime AndAlso THelper.Exists(target) AndAlso mi.DistanceTo(user.Position) > 0.5 Then
+                                If aniTime < hitTime AndAlso THelper.Exists(target) AndAlso v3TargetPos.DistanceTo(user.Position) > 0.5 Then
 
-                                    user.ApplyForce((mi - user.Position) * THelper.getFPSCoef)
+                                    user.ApplyForce((v3TargetPos - user.Position) * THelper.getFPSCoef)
                                     If THelper.isPed(target) Then
                                         Dim targetPed As Ped = target
                                         targetPed.Velocity *= 0.5
@@ -171,7 +171,7 @@ Partial Public Class IronmanV
 
                         If aniTime < hitTime AndAlso THelper.Exists(target) Then
 
-                            Dim effectiveTVec = Vector3.Normalize(mi - user.Position)
+                            Dim effectiveTVec = Vector3.Normalize(v3TargetPos - user.Position)
                             Dim effectiveHeading As Vector3 = THelper.RotationToDirection(user.Rotation)
                             ' Turns 25% of the way toward the target per tick instead of snapping
                             ' to it.
@@ -186,12 +186,12 @@ Partial Public Class IronmanV
 
                                 ' Near holdTime the animation almost freezes, with a floor of 0.01
                                 ' instead of the 0.05 used at the charge point.
-                                If mk > 0.01 Then mk -= 0.1 Else mk = 0.01
+                                If playSpeedCoef > 0.01 Then playSpeedCoef -= 0.1 Else playSpeedCoef = 0.01
 
                             ElseIf chargeTime <= -1 Then
 
-                                ' With a charge point, the charge check above raises mk instead.
-                                If mk < 1 Then mk += 0.1 Else mk = 1
+                                ' With a charge point, the charge check above raises playSpeedCoef instead.
+                                If playSpeedCoef < 1 Then playSpeedCoef += 0.1 Else playSpeedCoef = 1
 
                             End If
 
@@ -207,9 +207,9 @@ Partial Public Class IronmanV
 
                             If THelper.Exists(target) Then
 
-                                If mn.Contains(target.Handle) = False Then
+                                If hitHandles.Contains(target.Handle) = False Then
 
-                                    mn.Add(target.Handle)
+                                    hitHandles.Add(target.Handle)
 
                                     If (THelper.isVehicle(target)) Then
 
@@ -233,7 +233,7 @@ Partial Public Class IronmanV
 
                                 GameplayCamera.Shake(CameraShake.LargeExplosion, 0.02)
 
-                                Dim effectiveTVec = Vector3.Normalize(mi - user.Position)
+                                Dim effectiveTVec = Vector3.Normalize(v3TargetPos - user.Position)
                                 Dim effectiveHeading As Vector3 = THelper.RotationToDirection(user.Rotation)
                                 effectiveHeading += (effectiveTVec - effectiveHeading) * 0.25
                                 user.Heading = THelper.directionToHeading(effectiveHeading)
@@ -244,16 +244,16 @@ Partial Public Class IronmanV
 
                             ' Any ped within 2 m of the user is hit if it stands within 1 m of the
                             ' point 1 m in front of the user.
-                            Dim pa As Ped() = World.GetNearbyPeds(user, 2)
-                            For Each p In pa
+                            Dim closePeds As Ped() = World.GetNearbyPeds(user, 2)
+                            For Each p In closePeds
                                 Try
                                     If THelper.Exists(p) Then
-                                        If mn.Contains(p.Handle) = False Then
+                                        If hitHandles.Contains(p.Handle) = False Then
 
                                             Dim pVel As Vector3 = p.Position
                                             If pVel.DistanceTo(vWep) < 1 Then
 
-                                                mn.Add(p.Handle)
+                                                hitHandles.Add(p.Handle)
 
                                                 applyPedHit(p)
                                                 IronmanV.screenFX(0.4)
@@ -275,24 +275,24 @@ Partial Public Class IronmanV
                             Dim vTarget As Vector3 = vPos + heading * 1.5
                             Dim voffseti As Double = -0.3
 
-                            Dim ee As Entity
+                            Dim probedEnt As Entity
 
                             ' Sweeps the probe end height from -0.3 to 0.4 in steps of 0.1, which
                             ' gives 8 probes. The sweep stops at the first vehicle. Other entities
                             ' do not stop it.
                             Do
 
-                                ee = THelper.getTargetedDistEntity(vPos - (heading * 0.2) + Vector3.WorldUp, vTarget + Vector3.WorldUp * voffseti, 2.5, Game.Player.Character)
-                                If THelper.Exists(ee) Then
+                                probedEnt = THelper.getTargetedDistEntity(vPos - (heading * 0.2) + Vector3.WorldUp, vTarget + Vector3.WorldUp * voffseti, 2.5, Game.Player.Character)
+                                If THelper.Exists(probedEnt) Then
 
-                                    If (THelper.isVehicle(ee)) Then
+                                    If (THelper.isVehicle(probedEnt)) Then
 
-                                        Dim veh As Vehicle = ee
+                                        Dim veh As Vehicle = probedEnt
                                         If THelper.Exists(veh) Then
 
-                                            If (mn.Contains(veh.Handle) = False) Then
+                                            If (hitHandles.Contains(veh.Handle) = False) Then
 
-                                                mn.Add(veh.Handle)
+                                                hitHandles.Add(veh.Handle)
 
                                                 victimProcessMeleeHitHandler(veh)
                                                 IronmanV.screenFX(0.8)
@@ -322,12 +322,12 @@ Partial Public Class IronmanV
                         ' This branch also ends the attack once the endTime check above fails.
                         user.CanRagdoll = True
 
-                        If mj = False Then
+                        If bStopped = False Then
 
-                            mj = True
+                            bStopped = True
                             bPerformingMeleeAttack = False
-                            mn.Clear()
-                            user.Task.ClearAnimation(mh.dict, anim)
+                            hitHandles.Clear()
+                            user.Task.ClearAnimation(animDict.dict, anim)
                             THelper.enablePedAmbAnims(user)
 
                         End If
@@ -338,12 +338,12 @@ Partial Public Class IronmanV
 
                     user.CanRagdoll = True
 
-                    If mj = False Then
+                    If bStopped = False Then
 
-                        mj = True
+                        bStopped = True
                         bPerformingMeleeAttack = False
-                        mn.Clear()
-                        user.Task.ClearAnimation(mh.dict, anim)
+                        hitHandles.Clear()
+                        user.Task.ClearAnimation(animDict.dict, anim)
                         THelper.enablePedAmbAnims(user)
 
                     End If
@@ -373,13 +373,13 @@ Partial Public Class IronmanV
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
                 hp = Vector3.Normalize(targetPos - tmp)
 
-                mo += hp
+                victimFlightDir += hp
 
                 Dim victim As New THelper.TVictim(p)
-                victim.flightDir = mo
-                victim.hitForceCoef = mm
+                victim.flightDir = victimFlightDir
+                victim.hitForceCoef = victimForceCoef
 
-                TIronMan.kd.Add(victim)
+                TIronMan.victimList.Add(victim)
 
                 ' Every ped within 15 m that sits in the struck ped's vehicle is told to leave it
                 ' and is ragdolled for 3000 ms.
@@ -416,7 +416,7 @@ Partial Public Class IronmanV
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
                 hp = Vector3.Normalize(targetPos - tmp)
 
-                mo += hp
+                victimFlightDir += hp
 
                 ' Each of the 8 door indices 0 to 7 breaks with a 50% chance.
                 For v1 As Int16 = 0 To 7
@@ -431,10 +431,10 @@ Partial Public Class IronmanV
                 v.SmashWindow(VehicleWindow.FrontRightWindow)
 
                 Dim victim As New THelper.TVictim(v)
-                victim.flightDir = mo
-                victim.hitForceCoef = mm
+                victim.flightDir = victimFlightDir
+                victim.hitForceCoef = victimForceCoef
 
-                TIronMan.kd.Add(victim)
+                TIronMan.victimList.Add(victim)
 
                 THelper.ptfx_triggerOnPedBone(user, fxBone, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
@@ -474,20 +474,20 @@ Partial Public Class IronmanV
                 Native.Function.Call(CType(&HC9156DC11411A9EAUL, Hash), targetPos.X, targetPos.Y, targetPos.Z)
                 Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, targetPos.X, targetPos.Y, targetPos.Z, 10, 0.3, 0, 1, 0)
 
-                TIronMan.kc = Now
+                TIronMan.timerNoRagdoll = Now
 
                 Dim hp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
                 Dim targetPos2 As Vector3 = hp
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
                 hp = Vector3.Normalize(targetPos2 - tmp)
 
-                mo += hp
+                victimFlightDir += hp
 
                 Dim victim As New THelper.TVictim(p)
-                victim.flightDir = mo
-                victim.hitForceCoef = mm
+                victim.flightDir = victimFlightDir
+                victim.hitForceCoef = victimForceCoef
 
-                TIronMan.kd.Add(victim)
+                TIronMan.victimList.Add(victim)
 
                 THelper.ptfx_triggerOnPedBone(user, fxBone, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
@@ -497,19 +497,19 @@ Partial Public Class IronmanV
 
                 target = eTarget
 
-                mj = False
+                bStopped = False
                 bPerformingMeleeAttack = True
                 ' Start time for the 100 ms, 1 s and 10 s checks in tick().
-                ml = Now
-                mn.Clear()
+                timerAttackStart = Now
+                hitHandles.Clear()
                 user.CanRagdoll = False
                 ' Clears any running task so that the attack animation starts at once.
                 user.Task.ClearAllImmediately()
 
                 THelper.disablePedAmbAnims(user)
-                THelper.anim_playPedAnim(user, mh.dict, anim, 8, flags, False)
+                THelper.anim_playPedAnim(user, animDict.dict, anim, 8, flags, False)
 
-                If THelper.Exists(target) Then mi = target.Position
+                If THelper.Exists(target) Then v3TargetPos = target.Position
 
                 If THelper.Exists(target) Then
                     ' This is the raw offset, not a unit vector. A target 5 m away gives the user
@@ -521,7 +521,7 @@ Partial Public Class IronmanV
                     target = Nothing
                 End If
 
-                mo = additionalDir
+                victimFlightDir = additionalDir
 
             End Sub
 
@@ -536,26 +536,26 @@ Partial Public Class IronmanV
             Public targetVec As Vector3 = Vector3.Zero
             Public bLaunched As Boolean = False
 
-            Private mr As DateTime
-            Private ms As Boolean = True
+            Private launchTime As DateTime
+            Private bResetCollisionRecords As Boolean = True
 
-            Dim B4AAA As Double = 55
+            Dim missileSpeed As Double = 55
 
-            Private C4AA0 As TMissileType = TMissileType.dart
+            Private missileType As TMissileType = TMissileType.dart
 
-            Private mt As Vector3
-            Private mu As Vector3
+            Private currentDirection As Vector3
+            Private targetDir As Vector3
 
-            Private mv As Int32 = -1
-            Private mw As Int32 = -1
-            Private mx As Int32 = 0
+            Private fxHandle As Int32 = -1
+            Private flightSoundID As Int32 = -1
+            Private flightTimeCounter As Int32 = 0
 
-            Dim my As Double = 0
+            Dim steering As Double = 0
 
             Public Sub New(pType As Int16, pUser As Entity)
 
                 ' pType is converted to TMissileType as given, without range checking.
-                C4AA0 = pType
+                missileType = pType
                 user = pUser
 
                 missile = World.CreateProp(IronmanV.modelHelmet, THelper.getCreationPos(15, 15), False, False)
@@ -565,7 +565,7 @@ Partial Public Class IronmanV
 
                     attachMissile()
 
-                    TIronMan.kw.Add(Me)
+                    TIronMan.missileList.Add(Me)
 
                     If user = Game.Player.Character Then THelper.playSoundFromEntity(-1, "FRANKLINS_HOUSE_SECURITY_LIGHT_OFF", user, "")
 
@@ -584,9 +584,9 @@ Partial Public Class IronmanV
                         ' Only the first marked entry with the same target is removed. The index
                         ' is taken inside the loop and removed after it, so the list is not
                         ' changed while it is being enumerated.
-                        For Each md As TMissileTarget In playerAttackingTargets
-                            If md.target = target Then
-                                ind = playerAttackingTargets.IndexOf(md)
+                        For Each lockEntry As TMissileTarget In playerAttackingTargets
+                            If lockEntry.target = target Then
+                                ind = playerAttackingTargets.IndexOf(lockEntry)
                                 Exit For
                             End If
                         Next
@@ -599,9 +599,9 @@ Partial Public Class IronmanV
 
                     ' Any other gun mode keeps the previous missile type.
                     If tmpGunMode = TGunMode.darts Then
-                        C4AA0 = TMissileType.dart
+                        missileType = TMissileType.dart
                     ElseIf tmpGunMode = TGunMode.missiles Then
-                        C4AA0 = TMissileType.missile
+                        missileType = TMissileType.missile
                     End If
 
                     bLaunched = False

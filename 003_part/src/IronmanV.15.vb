@@ -214,7 +214,7 @@ Partial Public Class IronmanV
     End Sub
 
     Public Sub keyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
-        fz()
+        runStartUp()
         ' The key acts alone when rstartUpModHotkey is Keys.None; otherwise the modifier must be
         ' held.
         If e.KeyCode = rstartUpHotkey Then
@@ -398,12 +398,12 @@ Partial Public Class IronmanV
                 ' indexes armorParts.
                 If mArmorEdit.selectedItem.name = "offset_x" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
+                    Dim parsedValue As Double = -1
                     ' Double.TryParse uses the current culture, so the decimal separator follows
                     ' the system locale. On failure the offset is unchanged, but the part is still
                     ' re-attached.
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.X = fs
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.X = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.X
                     End If
                     mArmorEdit.userInputTimer = Now
@@ -413,9 +413,9 @@ Partial Public Class IronmanV
                     updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "offset_y" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Y = fs
+                    Dim parsedValue As Double = -1
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Y = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Y
                     End If
                     mArmorEdit.userInputTimer = Now
@@ -423,9 +423,9 @@ Partial Public Class IronmanV
                     updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "offset_z" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Z = fs
+                    Dim parsedValue As Double = -1
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Z = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).posOffset.Z
                     End If
                     mArmorEdit.userInputTimer = Now
@@ -433,9 +433,9 @@ Partial Public Class IronmanV
                     updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_x" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.X = fs
+                    Dim parsedValue As Double = -1
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.X = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.X
                     End If
                     mArmorEdit.userInputTimer = Now
@@ -443,9 +443,9 @@ Partial Public Class IronmanV
                     updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_y" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Y = fs
+                    Dim parsedValue As Double = -1
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Y = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Y
                     End If
                     mArmorEdit.userInputTimer = Now
@@ -453,9 +453,9 @@ Partial Public Class IronmanV
                     updateArmorEditMenu()
                 ElseIf mArmorEdit.selectedItem.name = "rotation_z" Then
                     Dim s As String = Game.GetUserInput(10)
-                    Dim fs As Double = -1
-                    If Double.TryParse(s, fs) Then
-                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Z = fs
+                    Dim parsedValue As Double = -1
+                    If Double.TryParse(s, parsedValue) Then
+                        armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Z = parsedValue
                         mArmorEdit.selectedItem.value = armorEquipped.armor.armorParts(tArmorActualEditingPart).rotOffset.Z
                     End If
                     mArmorEdit.userInputTimer = Now

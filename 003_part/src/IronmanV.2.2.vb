@@ -108,7 +108,7 @@ Partial Public Class IronmanV
     End Function
 
     ''' <summary>
-    ''' fb takes priority while it exists. Otherwise du is returned, which may itself be Nothing.
+    ''' grabbedEntity takes priority while it exists. Otherwise lastTargetEntity is returned, which may itself be Nothing.
     ''' </summary>
     Public Shared Function getTarget() As Entity
         If THelper.Exists(grabbedEntity) Then Return grabbedEntity
@@ -179,7 +179,7 @@ Partial Public Class IronmanV
                         If rand.NextDouble() < 0.25 OrElse vStoredArmorSets.IndexOf(av) = vStoredArmorSets.Count - 1 Then Exit For
                     End If
                 Next
-                ' Falls back to the first armor when none is flagged as an enemy, so fx must not
+                ' Falls back to the first armor when none is flagged as an enemy, so vStoredArmorSets must not
                 ' be empty.
                 If ai_armor Is Nothing Then ai_armor = vStoredArmorSets(0)
             End If
@@ -268,7 +268,7 @@ Partial Public Class IronmanV
     End Sub
 
     Public Shared Sub deactivateCam()
-        ' er is cleared even when no active camera exists.
+        ' bFlightCamActive is cleared even when no active camera exists.
         If Not flightCam Is Nothing AndAlso flightCam.IsActive Then
             World.RenderingCamera = Nothing
             flightCam.Destroy()
@@ -278,10 +278,10 @@ Partial Public Class IronmanV
     End Sub
 
     Private Function getCamOffset() As Vector3
-        ' Shifts the gameplay camera position sideways along the flight entity's right axis by et
+        ' Shifts the gameplay camera position sideways along the flight entity's right axis by dFlightAltitude
         ' units. The result is then turned into an offset local to that entity.
         Dim offset As Vector3 = armorEquipped.flightEntity.GetOffsetFromWorldCoords(GameplayCamera.Position + Vector3.Normalize(armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.RelativeRight) - armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.Zero)) * CSng(dFlightAltitude))
-        ' et eases toward 1 when not attached at high speed, and toward 0 when attached. At 0.02
+        ' dFlightAltitude eases toward 1 when not attached at high speed, and toward 0 when attached. At 0.02
         ' per call, a full change takes 50 calls.
         If Not armorEquipped.bHighSpeedAttach Then
             If dFlightAltitude < 1 Then
@@ -363,8 +363,8 @@ Partial Public Class IronmanV
     End Function
 
     Private Sub onTick(sender As Object, e As EventArgs) Handles Me.Tick
-        ' When fz fails, nothing below runs this tick: no menus, no AI and no player tick.
-        If Not fz() Then
+        ' When runStartUp fails, nothing below runs this tick: no menus, no AI and no player tick.
+        If Not runStartUp() Then
             Exit Sub
         Else
             checkMenuDisplay()
@@ -381,7 +381,7 @@ Partial Public Class IronmanV
             drawSelectedPartIndicator()
         End If
 
-        ' dq builds up dr each tick and resets after passing 1000. dr must stay well below the
+        ' timerRepair builds up delayDefault each tick and resets after passing 1000. delayDefault must stay well below the
         ' Short limit of 32767.
         timerRepair += delayDefault
         Dim isevery_sec As Boolean = timerRepair > 1000
@@ -440,14 +440,14 @@ Partial Public Class IronmanV
                 End If
             End If
 
-            ' Heavy dispatch starts at eg stars. It runs at most once per max(1000, eh) ms, and
-            ' only while fewer than ef heavy cars exist.
+            ' Heavy dispatch starts at regenMultiplier stars. It runs at most once per max(1000, regenDelay) ms, and
+            ' only while fewer than regenAmount heavy cars exist.
             If Game.Player.WantedLevel >= regenMultiplier Then
                 If Now.Subtract(timerRegen).TotalMilliseconds > System.Math.Max(1000, regenDelay) Then
                     timerRegen = Now
                     If THelper.getHeavyCarsList(Nothing).Count < regenAmount Then
-                        ' One roll picks the extra vehicle. Above eg stars: under 0.3 tank, under
-                        ' 0.63 valkyrie, otherwise savage. At exactly eg stars: insurgent,
+                        ' One roll picks the extra vehicle. Above regenMultiplier stars: under 0.3 tank, under
+                        ' 0.63 valkyrie, otherwise savage. At exactly regenMultiplier stars: insurgent,
                         ' valkyrie or buzzard on the same bands. An insurgent is always sent as
                         ' well.
                         Dim tmp As Double = rand.NextDouble()
@@ -485,7 +485,7 @@ Partial Public Class IronmanV
             THelper.resetTimeOut()
             armorTick()
 
-            ' The laser target is refreshed from fh before imtick uses it.
+            ' The laser target is refreshed from vAimPosition before tick uses it.
             If armorEquipped.bLaserBeamInProgress Then armorEquipped.laserBeamTarget = vAimPosition
             armorEquipped.tick()
         End If

@@ -38,12 +38,12 @@ Partial Public Class IronmanV : Inherits Script
         If ubIsModBusy2 Then
             utimerBulletTime = Now
         Else
-            ' Keeps dt true for 500 ms after look-behind is released, so the aim point stays
-            ' frozen through that window as well (see the check on dt below).
+            ' Keeps ubIsModBusy2 true for 500 ms after look-behind is released, so the aim point stays
+            ' frozen through that window as well (see the check on ubIsModBusy2 below).
             ubIsModBusy2 = Now.Subtract(utimerBulletTime).TotalMilliseconds < 500
         End If
 
-        ' Time runs at half speed only while key de is held.
+        ' Time runs at half speed only while key raimAttack is held.
         If _iskeyPressed(raimAttack) Then
             changeTimeStale(0.5)
         Else
@@ -56,7 +56,7 @@ Partial Public Class IronmanV : Inherits Script
         If timerRepair Mod 1000 = 0 Then
             For Each ent As Entity In getEntitiesAround()
                 Try
-                    ' Peds within 25 m are made untargetable. This runs only on ticks where dm is
+                    ' Peds within 25 m are made untargetable. This runs only on ticks where timerRepair is
                     ' a multiple of 1000.
                     If Exists(ent) AndAlso isPed(ent) AndAlso ent.Position.DistanceTo(Game.Player.Character.Position) < 25 Then
                         Native.Function.Call(Hash.SET_PED_CAN_BE_TARGETTED, ent, False)
@@ -80,13 +80,13 @@ Partial Public Class IronmanV : Inherits Script
             Next
         End If
 
-        ' While not high-speed attached, dr is refreshed every tick. Otherwise it is refreshed
+        ' While not high-speed attached, lastTargetEntity is refreshed every tick. Otherwise it is refreshed
         ' only on every 100th tick, and only when not flying.
         If (timerRepair Mod 100 = 0 AndAlso Not armorEquipped.bFlying) OrElse Not armorEquipped.bHighSpeedAttach Then
             lastTargetEntity = getTargetedEntity(Nothing, 2, True, True, False)
         End If
 
-        ' dv is refreshed only while the punch input is up, so it ends up holding the moment the
+        ' sScope1 is refreshed only while the punch input is up, so it ends up holding the moment the
         ' current press began.
         If Not ubBulletTimeBusy Then
             sScope1 = Now
@@ -94,7 +94,7 @@ Partial Public Class IronmanV : Inherits Script
 
         ubBulletTimeBusy = _iskeyPressed(rarmor2) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
         If ubBulletTimeBusy AndAlso Now.Subtract(sScope1).TotalMilliseconds <= 250 Then
-            ' C40A0 is still false only on the first frame of a press, so the lamp pole is
+            ' ubbulletTimeVisionCo is still false only on the first frame of a press, so the lamp pole is
             ' detached once per press and not on every held frame.
             If armorEquipped.isUsingLampPole() AndAlso Not ubbulletTimeVisionCo Then
                 armorEquipped.detachLampPole()
@@ -103,7 +103,7 @@ Partial Public Class IronmanV : Inherits Script
         End If
 
         If (timerRepair Mod 200 = 0) OrElse ubBulletTimeBusy Then
-            ' Flying with high-speed attach leaves ew unchanged.
+            ' Flying with high-speed attach leaves grabbedEntity unchanged.
             If armorEquipped.bFlying AndAlso armorEquipped.bHighSpeedAttach Then
             ElseIf Not armorEquipped.bFlying Then
                 grabbedEntity = getEntInFrontOff(Game.Player.Character, 4)
@@ -115,11 +115,11 @@ Partial Public Class IronmanV : Inherits Script
             End If
         End If
 
-        ' Melee needs either ew, or dr within 15 m or touching the player.
+        ' Melee needs either grabbedEntity, or lastTargetEntity within 15 m or touching the player.
         bLanding = Exists(grabbedEntity) OrElse (Exists(lastTargetEntity) AndAlso (lastTargetEntity.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse lastTargetEntity.IsTouching(Game.Player.Character)))
 
         ' A press held longer than 250 ms picks the entity up. A release before that melee-attacks
-        ' instead. Clearing C40A0 in both branches makes each press fire only one of these
+        ' instead. Clearing ubbulletTimeVisionCo in both branches makes each press fire only one of these
         ' actions.
         If ubbulletTimeVisionCo AndAlso Now.Subtract(sScope1).TotalMilliseconds > 250 Then
             ubbulletTimeVisionCo = False
@@ -138,12 +138,12 @@ Partial Public Class IronmanV : Inherits Script
         End If
 
 
-        ' er is computed after the lookups above, so those lookups use the previous tick's
+        ' vLastVelocity is computed after the lookups above, so those lookups use the previous tick's
         ' direction. Adding 0.13 to Z tilts it upward, so it is no longer unit length.
         vLastVelocity = RotationToDirection(GameplayCamera.Rotation)
         vLastVelocity.Z += 0.13
 
-        ' es is a one-shot flag that snaps fc and fd to 35 m ahead instead of easing.
+        ' bForceUnEquip is a one-shot flag that snaps vAimPosition and vCrosshairPosition to 35 m ahead instead of easing.
         If bForceUnEquip Then
             bForceUnEquip = False
             vAimPosition = GameplayCamera.Position + (vLastVelocity * 35)
@@ -165,8 +165,8 @@ Partial Public Class IronmanV : Inherits Script
         End If
 
         If Not ubIsModBusy2 Then
-            ' Eases fc 70% of the way toward l each tick, or 35% while B2AAA exists. For a gap of
-            ' 10 m that is a 7 m step, or a 3.5 m step with a target. fd follows the screen
+            ' Eases vAimPosition 70% of the way toward l each tick, or 35% while getAimDownTarget exists. For a gap of
+            ' 10 m that is a 7 m step, or a 3.5 m step with a target. vCrosshairPosition follows the screen
             ' projection at 50% per tick.
             vAimPosition += (l - vAimPosition) * 0.7 * h
             vCrosshairPosition += (convert3dTo2d(vAimPosition) - vCrosshairPosition) * 0.5
@@ -179,7 +179,7 @@ Partial Public Class IronmanV : Inherits Script
             uvlastHitTime = Now
         End If
 
-        ' Jump has to be held without a break for over 150 ms, because dq is reset on every frame
+        ' Jump has to be held without a break for over 150 ms, because uvlastHitTime is reset on every frame
         ' it is up. Flight then toggles at most once per 1000 ms.
         If (e AndAlso Now.Subtract(uvlastHitTime).TotalMilliseconds > 150) AndAlso (Now.Subtract(sexecuteAutoRepair).TotalMilliseconds > 1000) Then
             sexecuteAutoRepair = Now
@@ -197,7 +197,7 @@ Partial Public Class IronmanV : Inherits Script
         c = (_iskeyPressed(rattack) OrElse isButtonPressed(controls.INPUT_SCRIPT_RB)) OrElse (Not armorEquipped.bFlying AndAlso isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN))
 
         ' Lock-on runs only in darts or missiles mode, with no lamp pole in hand and canLiftEnt
-        ' true. Otherwise the fire input just shoots at fc.
+        ' true. Otherwise the fire input just shoots at vAimPosition.
         If Not armorEquipped.isUsingLampPole() AndAlso armorEquipped.canLiftEnt() AndAlso (armorEquipped.getGunModeID() = TGunMode.darts OrElse armorEquipped.getGunModeID() = TGunMode.missiles) AndAlso Not armorEquipped.armor.bHaveHammerDroneGun Then
             If timerRepair Mod 250 = 0 Then
 
@@ -205,44 +205,44 @@ Partial Public Class IronmanV : Inherits Script
                 p1 = GameplayCamera.Position + (vLastVelocity * 2)
                 p2 = GameplayCamera.Position + (vLastVelocity * 100)
 
-                Dim GW As Entity = getTargetedDistEntity(p1, p2, 100, Nothing)
+                Dim missileTarget As Entity = getTargetedDistEntity(p1, p2, 100, Nothing)
 
                 removeInvalidTargets()
 
                 ' Darts accept only peds, and dead peds are never locked.
-                If Exists(GW) AndAlso ((Not isPed(GW) AndAlso armorEquipped.getGunModeID() = TGunMode.darts) OrElse (isPed(GW) AndAlso GW.IsDead)) Then
-                    GW = Nothing
+                If Exists(missileTarget) AndAlso ((Not isPed(missileTarget) AndAlso armorEquipped.getGunModeID() = TGunMode.darts) OrElse (isPed(missileTarget) AndAlso missileTarget.IsDead)) Then
+                    missileTarget = Nothing
                 End If
-                If Not Exists(GW) Then
+                If Not Exists(missileTarget) Then
                     ' Widens the entity cache to 100 m before falling back to the screen-based
                     ' pick.
                     reloadEntitiesAround(Game.Player.Character, 100, True, True)
-                    GW = getTargetedEntity(Nothing, 4, True, True, True)
+                    missileTarget = getTargetedEntity(Nothing, 4, True, True, True)
                 End If
-                If Exists(GW) AndAlso Not isPed(GW) AndAlso armorEquipped.getGunModeID() = TGunMode.darts Then
-                    GW = Nothing
+                If Exists(missileTarget) AndAlso Not isPed(missileTarget) AndAlso armorEquipped.getGunModeID() = TGunMode.darts Then
+                    missileTarget = Nothing
                 End If
-                If Exists(GW) AndAlso Not isPed(GW) AndAlso Not isVehicle(GW) Then
-                    GW = Nothing
+                If Exists(missileTarget) AndAlso Not isPed(missileTarget) AndAlso Not isVehicle(missileTarget) Then
+                    missileTarget = Nothing
                 End If
-                If Exists(GW) AndAlso Not isValidTarget(GW) Then
-                    GW = Nothing
+                If Exists(missileTarget) AndAlso Not isValidTarget(missileTarget) Then
+                    missileTarget = Nothing
                 End If
-                ' These fallbacks to dr and ew skip the ped, vehicle and validity filters above.
-                If Not Exists(GW) AndAlso Exists(lastTargetEntity) Then
-                    GW = lastTargetEntity
+                ' These fallbacks to lastTargetEntity and grabbedEntity skip the ped, vehicle and validity filters above.
+                If Not Exists(missileTarget) AndAlso Exists(lastTargetEntity) Then
+                    missileTarget = lastTargetEntity
                 End If
-                If Not Exists(GW) AndAlso Exists(grabbedEntity) Then
-                    GW = grabbedEntity
+                If Not Exists(missileTarget) AndAlso Exists(grabbedEntity) Then
+                    missileTarget = grabbedEntity
                 End If
 
                 ' Caps the list at 10 locks and rejects an entity that is already locked, compared
                 ' by reference.
-                If Exists(GW) AndAlso playerAttackingTargets.Count < 10 Then
+                If Exists(missileTarget) AndAlso playerAttackingTargets.Count < 10 Then
                     Dim i As Boolean
                     i = False
                     For Each target In playerAttackingTargets
-                        If target.target Is GW Then
+                        If target.target Is missileTarget Then
                             i = True
                             Exit For
                         End If
@@ -252,7 +252,7 @@ Partial Public Class IronmanV : Inherits Script
                         ' skipped so one bad TIronMan does not stop the check.
                         For Each ironMan As TIronMan In listOfIronmanEnemies
                             Try
-                                If Not ironMan.ai_enemy AndAlso THelper.Exists(ironMan.user) AndAlso ironMan.user.Handle = GW.Handle Then
+                                If Not ironMan.ai_enemy AndAlso THelper.Exists(ironMan.user) AndAlso ironMan.user.Handle = missileTarget.Handle Then
                                     i = True
                                     Exit For
                                 End If
@@ -261,9 +261,9 @@ Partial Public Class IronmanV : Inherits Script
                         Next
                     End If
                     If Not i Then
-                        ' The constructor appends itself to fb, so creating it registers the lock.
-                        Dim newTarget As New TMissileTarget(GW)
-                        armorEquipped.addMissile(GW)
+                        ' The constructor appends itself to playerAttackingTargets, so creating it registers the lock.
+                        Dim newTarget As New TMissileTarget(missileTarget)
+                        armorEquipped.addMissile(missileTarget)
                     End If
                 End If
             End If
@@ -313,7 +313,7 @@ Partial Public Class IronmanV : Inherits Script
                 End Try
             Next
 
-            ' Moves B70AA back and forth between about 50 and 255, and ez between 0 and 225. These
+            ' Moves iMissileCapacity back and forth between about 50 and 255, and iShotCounter between 0 and 225. These
             ' drive the pulsing colour of the lock sprite.
             iMissileCapacity += iDartCapacity
             If iMissileCapacity < 50 OrElse iMissileCapacity > 255 Then
@@ -397,139 +397,139 @@ Partial Public Class IronmanV : Inherits Script
         Public bArmorEquipped As Boolean
         Public armor As TArmor
         Private gunMode As TGunMode
-        Private gm As Prop
+        Private helmetProp As Prop
         Public bEnemy As Boolean
         Public mainTarget As Entity
         Private targetBlip As Blip
         Private go As Boolean
         Private lampPole As Prop
-        Private C5AA0 As Entity
-        Private gp As Boolean
-        Private gq, gr As Boolean
-        Private gs As Boolean
-        Private gt As DateTime
-        Private gu As Boolean
+        Private liftedEntity As Entity
+        Private bPickupAnim As Boolean
+        Private bLiftAnim, bThrowWindUp As Boolean
+        Private bThrowAnimActive As Boolean
+        Private timerThrowStart As DateTime
+        Private bThrowPush As Boolean
 
-        Private gv As Vector3
-        Private gw As DateTime
+        Private throwDirection As Vector3
+        Private timerThrowRelease As DateTime
         Private gx As Entity
-        Private gy, B6AAA As Vector3
-        Private C6AA0 As Boolean
-        Private gz As TAnimDict
-        Private ha As String
-        Private hb, hc, hd As Double
-        Private he As Int16
-        Private hf As DateTime
-        Private hg As Vector3
-        Private hh As Boolean
-        Private hi As Int16
+        Private throwTargetPos, liftAttachOffset As Vector3
+        Private bRestoreAfterThrow As Boolean
+        Private liftAnimDict As TAnimDict
+        Private liftAnimName As String
+        Private pickupAnimEnd, liftAnimEnd, liftAnimSpeed As Double
+        Private iLiftStage As Int16
+        Private timerLiftStart As DateTime
+        Private liftApproachPoint As Vector3
+        Private bCamInsideHead As Boolean
+        Private iNightVisionMode As Int16
 
-        Private B7AAA As DateTime
-        Private C7AA0 As Double
-        Private hj As Vector3
-        Private hk As Boolean
-        Private hl, hm As Boolean
-        Private hn As DateTime
-        Private ho As Double
-        Private hp As DateTime
+        Private timerMinigunTrigger As DateTime
+        Private minigunSpinAngle As Double
+        Private minigunTargetPos As Vector3
+        Private bMinigunSpinUpArmed As Boolean
+        Private bMinigunSpinLoopOff, bMinigunFireLoopOff As Boolean
+        Private timerMinigunSpinUp As DateTime
+        Private minigunPitch As Double
+        Private timerLastAttack As DateTime
 
 
         Public bAttackInProgress As Boolean
-        Private hq As Boolean
-        Private hr As Entity
-        Private hs, B8AAA As Vector3
-        Private C8AA0 As Int16
-        Private ht As DateTime
-        Private hu As Double
-        Private hv As Vector3
-        Private hw As Boolean
-        Private hx As Double
+        Private bDashAttack As Boolean
+        Private dashTarget As Entity
+        Private dashDirection, dashAimPos As Vector3
+        Private iDashStage As Int16
+        Private timerDashStage As DateTime
+        Private dashHeading As Double
+        Private dashTargetSize As Vector3
+        Private bDashMelee As Boolean
+        Private dashStartDistance As Double
 
         Public meleeAttacksRandomList As List(Of TMeleeAttack)
         Public meleeAttacks As List(Of TMeleeAttack)
 
-        Private hy, hz, ia As DateTime
+        Private timerMissilesLaunched, timerMissileBullet, timerMissileArmed As DateTime
         Public bPrepareMissileLaunch As Boolean
-        Private ib As Vector3
-        Private ic As Boolean
-        Private B9AAA, C9AA0, ie As Double
-        Private ig As Model
-        Private ih As DateTime
-        Private ii As Boolean
+        Private missileTargetPos As Vector3
+        Private bStatsSaved As Boolean
+        Private savedHealth, savedMaxHealth, savedArmor As Double
+        Private savedModel As Model
+        Private timerAliveGrace As DateTime
+        Private bAliveGrace As Boolean
         Public bFlying As Boolean
-        Private ij As Boolean
+        Private bFlightAnimStarted As Boolean
         Public speed, fwdSpeed As Vector3
-        Private ik As String, il As String
-        Private im As TAnimDict
+        Private actionAnim As String, flightAnim As String
+        Private flightDict As TAnimDict
         Public timerMovingFwd, timerMovingBwd, timerMovingLeft, timerMovingRight, timerMovingUp, timerMovingDown As DateTime
-        Private io, ip, BBAAA, CBAA0 As Boolean
-        Private iq As Boolean
-        Private ir As Boolean
-        Private it As Vector3
-        Private iu, iv, iw As Double
-        Private ix, iy, iz As Double
-        Private ja As Double
-        Private BCAAA As Double
-        Private CCAA0 As Vector3
+        Private bGoForward, bGoBack, bGoLeft, bGoRight As Boolean
+        Private bGoUp As Boolean
+        Private bGoDown As Boolean
+        Private flightDirection As Vector3
+        Private iGoForward, iGoBack, iGoUp As Double
+        Private iGoDown, iGoLeft, iGoRight As Double
+        Private fSpeed As Double
+        Private fTargetHeight As Double
+        Private curForce As Vector3
 
-        Private jb, jc, jd, je, jf, jg, jh As Int32
-        Private ji As Boolean
+        Private tempSoundID1, tempSoundID2, ptfxID2, ptfxID3, ptfxID4, ptfxID5, ptfxID1 As Int32
+        Private bFxPlayed As Boolean
         Private flightObj2 As Prop
-        Private jk As Double
-        Private BDAAA, CDAA0 As Boolean
-        Private jl, jm As Double
-        Private jn As Boolean
-        Private jo As DateTime
-        Private jp, jq As Double
-        Private jr, js, jt, ju As DateTime
-        Private BEAAA, CEAA0 As Boolean
-        Private jv As Boolean
+        Private fEngineFxSize As Double
+        Private bHSA_deploy, bActionAnimPlayed As Boolean
+        Private lastSpeed, displaySpeed As Double
+        Private bCrashed As Boolean
+        Private crashTime As DateTime
+        Private crashRagdollTime, flightAnimSpeed As Double
+        Private lastLeftTime, lastRightTime, lastLevelTime, lastBoostTime As DateTime
+        Private bParachuteRemoved, bLandingCleanupDone As Boolean
+        Private bHSA_paused As Boolean
         Public bHighSpeedAttach As Boolean
-        Private jw As Int32
-        Private jx, jy As Double
-        Private jz As Boolean
-        Private ke As Double
-        Private BFAAA, CFAA0 As Boolean
-        Private kf As Boolean
-        Private kg As Int32
-        Private kh, ki As Boolean
+        Private tickCounter As Int32
+        Private smoothedHeading, smoothedTurnRate As Double
+        Private bUserAlive As Boolean
+        Private armorRegenAccum As Double
+        Private BFAAA, bLowHealth As Boolean
+        Private bLowHealthSound As Boolean
+        Private lowHealthSoundID As Int32
+        Private bRightStepReady, bLeftStepReady As Boolean
         Private kj As Prop
-        Private kk As Vector3
-        Private kl, km As Double
-        Private kn As Boolean
-        Private ko As Double
-        Private BGAAA As Double
-        Private CGAA0 As Int16
-        Private kp, kq, kr, ks, kt As Double
+        Private lastFlightRotation As Vector3
+        Private displayHeight, sprintMultiplier As Double
+        Private bSprintBoostSet As Boolean
+        Private healthFlashLevel As Double
+        Private armorFlashLevel As Double
+        Private hitCount As Int16
+        Private speedDialAngle, damage2Alpha, damageAlpha, diagAlpha, attackYawOffset As Double
 
-        Private ku As List(Of Entity)
+        Private nearbyEntities As List(Of Entity)
         Private kv As DateTime
-        Private kx As DateTime
-        Private ky As DateTime
+        Private timerLastShot As DateTime
+        Private timerGunPoseStart As DateTime
         Public timeBetweenMGShots As Int32
         Public bClearAttackAnims
         Public bLaserBeamInProgress As Boolean
-        Private BHAAA As DateTime
-        Private CHAA0 As Int32
+        Private timerLaserBeamStart As DateTime
+        Private laserBeamDuration As Int32
         Public laserBeamType As Int16
         Public laserBeamTarget As Vector3
 
 
-        Private kz, la As DateTime
-        Private lb As Boolean
+        Private timerLaserPoseStart, timerLastBeamExplosion As DateTime
+        Private bLaserLoopPending As Boolean
 
-        Private lc As TAnimDict
-        Private ld As String 'anim dict name
-        Private le As Boolean 'prepare mode on
-        Private lf, lg, lh As Double 'anim precision factor vars
-        Private li As Boolean
+        Private poseAnimDict As TAnimDict
+        Private poseAnimName As String 'anim dict name
+        Private bLaserStartFx As Boolean 'prepare mode on
+        Private poseAnimTime, poseHeadingOffset, beamPower As Double 'anim precision factor vars
+        Private bBothHandsPose As Boolean
 
 
-        Private Shared ka As Int32 = 0
-        Private Shared kb As Int32 = 0
-        Private Shared kc As DateTime = Now
-        Private Shared kd As New List(Of TVictim)
-        Private Shared kw As New List(Of TMissile)
+        Private Shared lastHealth As Int32 = 0
+        Private Shared lastArmor As Int32 = 0
+        Private Shared timerNoRagdoll As DateTime = Now
+        Private Shared victimList As New List(Of TVictim)
+        Private Shared missileList As New List(Of TMissile)
 
         Public Function getGunModeID() As TGunMode
             Return gunMode

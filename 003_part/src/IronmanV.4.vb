@@ -8,45 +8,45 @@ Partial Public Class IronmanV
     Partial Public Class TIronMan
 
 
-        Dim B5AAA As Prop
+        Dim heldLampPole As Prop
         ''' <summary>
         ''' Drops the held pole. A pole whose model hash is not -1063472968 is attached to a new,
-        ''' invisible prop of that model, and that carrier then takes the force. B5AAA is always
+        ''' invisible prop of that model, and that carrier then takes the force. heldLampPole is always
         ''' Nothing on exit.
         ''' </summary>
         Public Sub detachLampPole()
             If Not isUsingLampPole() Then
                 Exit Sub
             End If
-            B5AAA.Detach()
-            If (B5AAA.Model.Hash <> -1063472968) Then
+            heldLampPole.Detach()
+            If (heldLampPole.Model.Hash <> -1063472968) Then
                 Dim poleModel As Model = New Model(-1063472968)
                 Dim newPole As Prop = GTA.World.CreateProp(poleModel, THelper.getCreationPos(15, 15), False, False)
                 If THelper.Exists(newPole) Then
                     ' The pose is read before AttachTo because attaching moves the pole to the
                     ' carrier, which still sits at its spawn point.
-                    Dim polePos As Vector3 = B5AAA.Position
-                    Dim poleRot As Vector3 = B5AAA.Rotation
-                    B5AAA.AttachTo(newPole, 0)
+                    Dim polePos As Vector3 = heldLampPole.Position
+                    Dim poleRot As Vector3 = heldLampPole.Rotation
+                    heldLampPole.AttachTo(newPole, 0)
                     newPole.IsVisible = False
                     newPole.Position = polePos
                     newPole.Rotation = poleRot
                     ' After the swap the visible prop is the old pole, riding on the hidden
                     ' carrier.
-                    B5AAA.IsVisible = True
-                    B5AAA = newPole
+                    heldLampPole.IsVisible = True
+                    heldLampPole = newPole
                 End If
             End If
-            B5AAA.ApplyForce(Vector3.WorldDown)
-            B5AAA = Nothing
+            heldLampPole.ApplyForce(Vector3.WorldDown)
+            heldLampPole = Nothing
         End Sub
 
         ''' <summary>
-        ''' Only one entity can be held at a time. This is true once C5AA0 is Nothing or no longer
+        ''' Only one entity can be held at a time. This is true once liftedEntity is Nothing or no longer
         ''' exists.
         ''' </summary>
         Public Function canLiftEnt() As Boolean
-            Return Not THelper.Exists(C5AA0)
+            Return Not THelper.Exists(liftedEntity)
         End Function
         Public Sub pickupEntity(ent As Entity)
             If Not armor.bCanLiftEntities Then
@@ -62,43 +62,43 @@ Partial Public Class IronmanV
                 Exit Sub
             End If
             ' Dead peds (Health below 0) are refused. Objects are accepted only if their hash is
-            ' in IronmanV.ex.
+            ' in listIgnoredHandles.
             If (THelper.isPed(ent) AndAlso ent.Health < 0) Then
                 Exit Sub
             End If
             If (THelper.isObject(ent) AndAlso Not IronmanV.listIgnoredHandles.Contains(ent.Model.Hash)) Then
                 Exit Sub
             End If
-            C5AA0 = ent
-            ' gp is set only if the entity exists. updateLiftedEntity starts the pickup animation
-            ' only while gp is set.
-            gp = THelper.Exists(ent)
-            ' he = 0 means approaching. hf starts both the 2000 ms approach timeout and the 4000
+            liftedEntity = ent
+            ' bPickupAnim is set only if the entity exists. updateLiftedEntity starts the pickup animation
+            ' only while bPickupAnim is set.
+            bPickupAnim = THelper.Exists(ent)
+            ' iLiftStage = 0 means approaching. timerLiftStart starts both the 2000 ms approach timeout and the 4000
             ' ms lift timeout.
-            he = 0
-            hf = Now
-            ' hg is a point 0.5 m past the entity on the line from the user. With the user at the
-            ' origin and the entity at (4,0,0), hg = (4.5,0,0).
-            hg = C5AA0.Position + Vector3.Normalize(C5AA0.Position - user.Position) * 0.5F
+            iLiftStage = 0
+            timerLiftStart = Now
+            ' liftApproachPoint is a point 0.5 m past the entity on the line from the user. With the user at the
+            ' origin and the entity at (4,0,0), liftApproachPoint = (4.5,0,0).
+            liftApproachPoint = liftedEntity.Position + Vector3.Normalize(liftedEntity.Position - user.Position) * 0.5F
         End Sub
 
         Public Sub throwPickupEnt(target As Vector3)
-            ' Ignored while picking up or lifting (gp, gq), before the approach ends (he = 0),
-            ' during wind-up (gr) or during the post-release push (gu).
-            If gp OrElse gq OrElse he = 0 OrElse gr OrElse gu Then
+            ' Ignored while picking up or lifting (bPickupAnim, bLiftAnim), before the approach ends (iLiftStage = 0),
+            ' during wind-up (bThrowWindUp) or during the post-release push (bThrowPush).
+            If bPickupAnim OrElse bLiftAnim OrElse iLiftStage = 0 OrElse bThrowWindUp OrElse bThrowPush Then
                 Return
             End If
-            If (Not THelper.Exists(C5AA0) OrElse gp OrElse gq) Then
+            If (Not THelper.Exists(liftedEntity) OrElse bPickupAnim OrElse bLiftAnim) Then
                 gx = Nothing
-                gy = Vector3.Zero
+                throwTargetPos = Vector3.Zero
             Else
                 user.Task.ClearAllImmediately()
-                gy = target
+                throwTargetPos = target
                 THelper.anim_playPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
-                gr = True
-                gt = Now
-                ' gt times the release at 100 ms. gs later clears the throw animation.
-                gs = True
+                bThrowWindUp = True
+                timerThrowStart = Now
+                ' timerThrowStart times the release at 100 ms. bThrowAnimActive later clears the throw animation.
+                bThrowAnimActive = True
                 user.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(target - user.Position)))
             End If
         End Sub
@@ -106,8 +106,8 @@ Partial Public Class IronmanV
 
 
         ''' <summary>
-        ''' Runs each tick as a staged sequence: approach (he = 0), pickup animation (gp), lift
-        ''' animation (gq), throw wind-up (gr), then push (gu). Any exception resets the stages,
+        ''' Runs each tick as a staged sequence: approach (iLiftStage = 0), pickup animation (bPickupAnim), lift
+        ''' animation (bLiftAnim), throw wind-up (bThrowWindUp), then push (bThrowPush). Any exception resets the stages,
         ''' detaches the entity and unfreezes the user.
         ''' </summary>
         Private Sub updateLiftedEntity()
@@ -115,12 +115,12 @@ Partial Public Class IronmanV
                 Exit Sub
             End If
             Try
-                If THelper.Exists(C5AA0) Then
-                    kc = Now
-                    If he = 0 Then
-                        Dim elapsed As Double = Now.Subtract(hf).TotalMilliseconds
+                If THelper.Exists(liftedEntity) Then
+                    timerNoRagdoll = Now
+                    If iLiftStage = 0 Then
+                        Dim elapsed As Double = Now.Subtract(timerLiftStart).TotalMilliseconds
                         If elapsed > 2000 Then
-                            C5AA0 = Nothing
+                            liftedEntity = Nothing
                             If bFlying Then
                                 toggleFlight(True)
                             End If
@@ -129,61 +129,61 @@ Partial Public Class IronmanV
                         ' Reach is 1 m, or for vehicles 0.3 of the model's diagonal. A diagonal of
                         ' 5 gives 1.5 m.
                         Dim reachDistance As Double = 1.0
-                        If THelper.isVehicle(C5AA0) Then
-                            Dim entModel As Model = C5AA0.Model
+                        If THelper.isVehicle(liftedEntity) Then
+                            Dim entModel As Model = liftedEntity.Model
                             Dim dimensions As Vector3 = entModel.GetDimensions()
                             reachDistance = dimensions.Length * 0.3
                         End If
-                        Dim toEntity As Vector3 = C5AA0.Position - user.Position
-                        Dim distance As Double = C5AA0.Position.DistanceTo(user.Position)
-                        ' hg is re-aimed only beyond 2 m. Once it is fixed, a user closer to hg
+                        Dim toEntity As Vector3 = liftedEntity.Position - user.Position
+                        Dim distance As Double = liftedEntity.Position.DistanceTo(user.Position)
+                        ' liftApproachPoint is re-aimed only beyond 2 m. Once it is fixed, a user closer to liftApproachPoint
                         ' than to the entity has overshot and counts as arrived.
                         If (distance > 2) Then
-                            hg = C5AA0.Position + Vector3.Normalize(C5AA0.Position - user.Position) *
+                            liftApproachPoint = liftedEntity.Position + Vector3.Normalize(liftedEntity.Position - user.Position) *
                                  0.5F
                         End If
-                        If (((distance < reachDistance) OrElse (hg.DistanceTo(user.Position) < distance)) OrElse
-                            user.IsTouching(C5AA0)) Then
+                        If (((distance < reachDistance) OrElse (liftApproachPoint.DistanceTo(user.Position) < distance)) OrElse
+                            user.IsTouching(liftedEntity)) Then
                             ' All three velocities are zeroed so the approach force does not carry
                             ' anything past the grab point.
-                            he = 1
+                            iLiftStage = 1
                             flightEntity.Velocity = Vector3.Zero
                             user.Velocity = Vector3.Zero
-                            C5AA0.Velocity = Vector3.Zero
-                            If gp Then
+                            liftedEntity.Velocity = Vector3.Zero
+                            If bPickupAnim Then
                                 If bFlying Then
                                     toggleFlight(True)
                                 End If
                                 user.Task.ClearAllImmediately()
-                                If (THelper.isPed(C5AA0) OrElse THelper.isObject(C5AA0)) Then
-                                    gz = IronmanV.animDictLanding
-                                    ha = "plyr_knife_rear_takedown"
-                                    hb = 0.15
-                                    hc = 0.152
-                                    hd = 2.0
+                                If (THelper.isPed(liftedEntity) OrElse THelper.isObject(liftedEntity)) Then
+                                    liftAnimDict = IronmanV.animDictLanding
+                                    liftAnimName = "plyr_knife_rear_takedown"
+                                    pickupAnimEnd = 0.15
+                                    liftAnimEnd = 0.152
+                                    liftAnimSpeed = 2.0
                                 Else
-                                    gz = IronmanV.animDictFlyForward
-                                    ha = "pickup"
-                                    hb = 0.617
-                                    hc = 0.94
-                                    hd = 1.5
+                                    liftAnimDict = IronmanV.animDictFlyForward
+                                    liftAnimName = "pickup"
+                                    pickupAnimEnd = 0.617
+                                    liftAnimEnd = 0.94
+                                    liftAnimSpeed = 1.5
                                 End If
-                                THelper.anim_playPedAnim(user, gz.dict, ha, 8, THelper.animFlags.normal, False)
+                                THelper.anim_playPedAnim(user, liftAnimDict.dict, liftAnimName, 8, THelper.animFlags.normal, False)
                             End If
                         Else
                             ' On foot, a gap over 5 m switches to flight.
                             If ((Not bFlying) AndAlso
-                                (C5AA0.Position.DistanceTo(user.Position) > 5)) Then
+                                (liftedEntity.Position.DistanceTo(user.Position) > 5)) Then
                                 toggleFlight(True)
                             End If
-                            If THelper.isPed(C5AA0) Then
-                                CType(C5AA0, Ped).CanRagdoll = False
+                            If THelper.isPed(liftedEntity) Then
+                                CType(liftedEntity, Ped).CanRagdoll = False
                             End If
                             If bFlying Then
                                 ' toEntity is not normalized, so the pull grows with distance. At
                                 ' 6 m it is twice that at 3 m.
                                 flightEntity.ApplyForce(toEntity)
-                                kk.Z = THelper.directionToRotation(toEntity, 0).Z
+                                lastFlightRotation.Z = THelper.directionToRotation(toEntity, 0).Z
                             Else
                                 user.ApplyForce(toEntity)
                                 user.Rotation = THelper.directionToRotation(toEntity, 0)
@@ -191,92 +191,92 @@ Partial Public Class IronmanV
                             Exit Sub
                         End If
                     End If
-                    If (gp OrElse gq) Then
-                        ' This is measured from hf, so approach time counts against the 4000 ms.
-                        Dim elapsed As Double = Now.Subtract(hf).TotalMilliseconds
+                    If (bPickupAnim OrElse bLiftAnim) Then
+                        ' This is measured from timerLiftStart, so approach time counts against the 4000 ms.
+                        Dim elapsed As Double = Now.Subtract(timerLiftStart).TotalMilliseconds
                         If (elapsed > 4000) Then
-                            C5AA0 = Nothing
+                            liftedEntity = Nothing
                             If bFlying Then
                                 toggleFlight(True)
                             End If
                             Exit Sub
                         End If
                     End If
-                    If THelper.anim_isPlayingPedAnim(user, gz.dict, ha, 1) Then
-                        ' hd speeds the animation: 2.0 for peds and objects, 1.5 for vehicles.
-                        THelper.anim_setAnimSpeed(user, gz.dict, ha, hd)
-                        ' The pickup stage ends on the first tick the check against hb fails. The
-                        ' lift stage ends the same way against hc.
-                        If gp Then
-                            If Not THelper.anim_isPlayingPedAnim(user, gz.dict, ha, hb) Then
-                                gp = False
-                                Dim entModel As Model = C5AA0.Model
-                                If ((C5AA0.Position.DistanceTo(user.Position) > (entModel.GetDimensions.LengthSquared * 0.5))) Then
-                                    C5AA0 = Nothing
+                    If THelper.anim_isPlayingPedAnim(user, liftAnimDict.dict, liftAnimName, 1) Then
+                        ' liftAnimSpeed speeds the animation: 2.0 for peds and objects, 1.5 for vehicles.
+                        THelper.anim_setAnimSpeed(user, liftAnimDict.dict, liftAnimName, liftAnimSpeed)
+                        ' The pickup stage ends on the first tick the check against pickupAnimEnd fails. The
+                        ' lift stage ends the same way against liftAnimEnd.
+                        If bPickupAnim Then
+                            If Not THelper.anim_isPlayingPedAnim(user, liftAnimDict.dict, liftAnimName, pickupAnimEnd) Then
+                                bPickupAnim = False
+                                Dim entModel As Model = liftedEntity.Model
+                                If ((liftedEntity.Position.DistanceTo(user.Position) > (entModel.GetDimensions.LengthSquared * 0.5))) Then
+                                    liftedEntity = Nothing
                                     Exit Sub
                                 End If
-                                If (THelper.isVehicle(C5AA0) OrElse THelper.isObject(C5AA0)) Then
-                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", C5AA0, "")
+                                If (THelper.isVehicle(liftedEntity) OrElse THelper.isObject(liftedEntity)) Then
+                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", liftedEntity, "")
                                     THelper.ptfx_triggerOnPedBone(user, &HDEAD, "bul_carmetal", "scr_fbi5a", Nothing, Nothing,
                                                                   1.0)
-                                    If THelper.isVehicle(C5AA0) Then
+                                    If THelper.isVehicle(liftedEntity) Then
                                         THelper.ptfx_triggerOnPedBone(user, 18905, "bul_carmetal", "scr_fbi5a", Nothing, Nothing,
                                                                       1.0)
                                     End If
                                 Else
-                                    THelper.playSoundFromEntity(-1, "Architect_Fall", C5AA0, "FBI_HEIST_SOUNDSET")
-                                    THelper.ptfx_triggerOnPedBone(C5AA0, 39317, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero,
+                                    THelper.playSoundFromEntity(-1, "Architect_Fall", liftedEntity, "FBI_HEIST_SOUNDSET")
+                                    THelper.ptfx_triggerOnPedBone(liftedEntity, 39317, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero,
                                                                   1.0)
                                 End If
-                                ' B6AAA is zeroed, so the attach offset below is half the model
+                                ' liftAttachOffset is zeroed, so the attach offset below is half the model
                                 ' height. A height of 1.6 gives 0.8.
-                                B6AAA = Vector3.Zero
-                                C5AA0.ApplyForce(Vector3.WorldUp)
-                                gq = True
+                                liftAttachOffset = Vector3.Zero
+                                liftedEntity.ApplyForce(Vector3.WorldUp)
+                                bLiftAnim = True
                             End If
                         Else
-                            If gq Then
-                                If Not THelper.anim_isPlayingPedAnim(user, gz.dict, ha, hc) Then
-                                    gq = False
-                                    user.Task.ClearAnimation(gz.dict, ha)
+                            If bLiftAnim Then
+                                If Not THelper.anim_isPlayingPedAnim(user, liftAnimDict.dict, liftAnimName, liftAnimEnd) Then
+                                    bLiftAnim = False
+                                    user.Task.ClearAnimation(liftAnimDict.dict, liftAnimName)
                                     ' If GetDimensions throws, Z stays 0 and the offset is 0.
                                     Dim dims As New Vector3(0.5, 0, 0)
                                     Try
-                                        Dim entModel As Model = C5AA0.Model
+                                        Dim entModel As Model = liftedEntity.Model
                                         dims = entModel.GetDimensions()
                                     Catch dimsError As Exception
                                     End Try
-                                    If THelper.isVehicle(C5AA0) Then
-                                        C5AA0.Detach()
-                                        THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, 24818),
-                                                               New Vector3((B6AAA.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
+                                    If THelper.isVehicle(liftedEntity) Then
+                                        liftedEntity.Detach()
+                                        THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, 24818),
+                                                               New Vector3((liftAttachOffset.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
                                                                False, False, False, False, True)
                                         ' Collision is turned off for the carried vehicle so it
                                         ' does not push against the user.
-                                        THelper.setCollision(C5AA0, False, True)
-                                    ElseIf THelper.isPed(C5AA0) Then
+                                        THelper.setCollision(liftedEntity, False, True)
+                                    ElseIf THelper.isPed(liftedEntity) Then
                                         ' Peds hang from the hidden hand object at their bone
                                         ' 39317. The ped is ragdolled first, with a short yield
                                         ' before the physical attach. Without a hand object, the
                                         ' ped is bone-attached like a vehicle.
                                         checkHandObject(False)
-                                        CType(C5AA0, Ped).Task.ClearAllImmediately()
-                                        C5AA0.Detach()
+                                        CType(liftedEntity, Ped).Task.ClearAllImmediately()
+                                        liftedEntity.Detach()
                                         If THelper.Exists(armor.handObject) Then
-                                            THelper.setPedToRagdoll(CType(C5AA0, Ped), -1, -1, 0, False, False, False)
+                                            THelper.setPedToRagdoll(CType(liftedEntity, Ped), -1, -1, 0, False, False, False)
                                             Script.Wait(10)
-                                            THelper.attachEntToEntPhysically(C5AA0, armor.handObject, THelper.getPedBoneIndex(CType(C5AA0, Ped), 39317),
+                                            THelper.attachEntToEntPhysically(liftedEntity, armor.handObject, THelper.getPedBoneIndex(CType(liftedEntity, Ped), 39317),
                                                                              0, Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0, False, False, False, 0)
                                         Else
-                                            THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, 24818),
-                                                                   New Vector3((B6AAA.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
+                                            THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, 24818),
+                                                                   New Vector3((liftAttachOffset.Z + (dims.Z * 0.5)), 0, 0), New Vector3(0, 90, 0),
                                                                    False, False, False, False, True)
-                                            THelper.setCollision(C5AA0, False, True)
+                                            THelper.setCollision(liftedEntity, False, True)
                                         End If
                                         ' If attaching failed, the lift is abandoned and flight
                                         ' ends.
-                                        If Not C5AA0.IsAttached() Then
-                                            C5AA0 = Nothing
+                                        If Not liftedEntity.IsAttached() Then
+                                            liftedEntity = Nothing
                                             If bFlying Then
                                                 toggleFlight(True)
                                             End If
@@ -286,42 +286,42 @@ Partial Public Class IronmanV
                                         ' A listed object becomes the lamp pole. If it is still
                                         ' attached 10 ms after Detach, it is deleted and recreated
                                         ' at the same position.
-                                        If IronmanV.listIgnoredHandles.Contains(C5AA0.Model.Hash) Then
-                                            C5AA0.Detach()
+                                        If IronmanV.listIgnoredHandles.Contains(liftedEntity.Model.Hash) Then
+                                            liftedEntity.Detach()
                                             Script.Wait(10)
-                                            If C5AA0.IsAttached() Then
-                                                Dim propModel As Model = C5AA0.Model
-                                                Dim propPos As Vector3 = C5AA0.Position
-                                                C5AA0.Delete()
-                                                C5AA0 = GTA.World.CreateProp(propModel, propPos, False, False)
+                                            If liftedEntity.IsAttached() Then
+                                                Dim propModel As Model = liftedEntity.Model
+                                                Dim propPos As Vector3 = liftedEntity.Position
+                                                liftedEntity.Delete()
+                                                liftedEntity = GTA.World.CreateProp(propModel, propPos, False, False)
                                             End If
-                                            If THelper.Exists(C5AA0) Then
-                                                THelper.attachEntToEnt(C5AA0, user, 0, THelper.getPedBoneIndex(user, &H6E5C),
+                                            If THelper.Exists(liftedEntity) Then
+                                                THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, &H6E5C),
                                                                        New Vector3(0, 0, -1.0), New Vector3(0, 0, 0),
                                                                        False, False, False, False, True)
-                                                THelper.setCollision(C5AA0, True, True)
-                                                B5AAA = CType(C5AA0, Prop)
+                                                THelper.setCollision(liftedEntity, True, True)
+                                                heldLampPole = CType(liftedEntity, Prop)
                                             End If
                                         End If
                                         ' Cleared so the new pole is not also treated as the
                                         ' lifted entity.
-                                        C5AA0 = Nothing
+                                        liftedEntity = Nothing
                                         Exit Sub
                                     End If
                                     ' The hands-up upper-body animation holds the vehicle. When it
                                     ' stops, the vehicle is dropped further down.
-                                    If THelper.isVehicle(C5AA0) Then
+                                    If THelper.isVehicle(liftedEntity) Then
                                         THelper.anim_playPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
                                     End If
                                 Else
                                     ' Between stages, the velocity is set to the full offset to a
                                     ' point 1.9 ahead of the right hand and 2.2 up, so larger gaps
                                     ' close faster.
-                                    If THelper.Exists(C5AA0) Then
+                                    If THelper.Exists(liftedEntity) Then
                                         Dim lookDir As Vector3 = THelper.RotationToDirection(user.Rotation)
-                                        C5AA0.Velocity =
+                                        liftedEntity.Velocity =
                                             ((user.GetBoneCoord(Bone.SKEL_R_Hand) + (lookDir * 1.9F)) +
-                                             (Vector3.WorldUp * 2.2F)) - C5AA0.Position
+                                             (Vector3.WorldUp * 2.2F)) - liftedEntity.Position
                                     End If
                                 End If
                             End If
@@ -329,26 +329,26 @@ Partial Public Class IronmanV
                     Else
                         ' During wind-up the user is frozen without collision, and velocity is cut
                         ' to 10% each tick.
-                        If gr Then
+                        If bThrowWindUp Then
                             user.Velocity = (user.Velocity * 0.1F)
                             user.FreezePosition = True
                             THelper.setCollision(user, False, True)
-                            Dim elapsed As Double = Now.Subtract(gt).TotalMilliseconds
+                            Dim elapsed As Double = Now.Subtract(timerThrowStart).TotalMilliseconds
                             ' Release happens after at least 100 ms and once the check at 0.185
-                            ' fails. C6AA0 restores the user 1000 ms after gt.
+                            ' fails. bRestoreAfterThrow restores the user 1000 ms after timerThrowStart.
                             If ((elapsed > 100) AndAlso
                                 Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.185)) Then
-                                gr = False
-                                gu = True
-                                gw = Now
-                                C6AA0 = True
-                                If THelper.Exists(C5AA0) Then
-                                    C5AA0.Detach()
-                                    C5AA0.IsVisible = True
+                                bThrowWindUp = False
+                                bThrowPush = True
+                                timerThrowRelease = Now
+                                bRestoreAfterThrow = True
+                                If THelper.Exists(liftedEntity) Then
+                                    liftedEntity.Detach()
+                                    liftedEntity.IsVisible = True
                                     ' The direction is fixed at release, from the entity to the
                                     ' target.
-                                    gv = Vector3.Normalize(gy - C5AA0.Position)
-                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", C5AA0, "")
+                                    throwDirection = Vector3.Normalize(throwTargetPos - liftedEntity.Position)
+                                    THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", liftedEntity, "")
                                 End If
                             Else
                                 Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
@@ -357,60 +357,60 @@ Partial Public Class IronmanV
                                 ' user. Outside that window, speed returns to 1.
                                 If (System.Math.Abs((animTime - 0.07)) < 0.012) Then
                                     THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.35)
-                                    If THelper.isPed(C5AA0) Then
+                                    If THelper.isPed(liftedEntity) Then
                                         Dim throwOffset As Vector3 = user.GetOffsetInWorldCoords((Vector3.RelativeBack * 2.0F) + (Vector3.RelativeRight * 2.0F) + (Vector3.RelativeTop * -0.5F))
-                                        C5AA0.ApplyForce((Vector3.Normalize(throwOffset - user.Position) * 10.0F))
+                                        liftedEntity.ApplyForce((Vector3.Normalize(throwOffset - user.Position) * 10.0F))
                                     End If
                                 Else
                                     THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 1)
                                 End If
                             End If
                         Else
-                            If gu Then
+                            If bThrowPush Then
                                 user.Velocity = (user.Velocity * 0.1F)
-                                If THelper.Exists(C5AA0) Then
+                                If THelper.Exists(liftedEntity) Then
                                     ' The push lasts 50 ms, or 100 ms for peds.
                                     Dim pushDuration As Double = 50.0
-                                    Dim isPedEnt As Boolean = THelper.isPed(C5AA0)
+                                    Dim isPedEnt As Boolean = THelper.isPed(liftedEntity)
                                     If isPedEnt Then
                                         pushDuration = 100.0
                                     End If
-                                    Dim elapsed As Double = Now.Subtract(gw).TotalMilliseconds
+                                    Dim elapsed As Double = Now.Subtract(timerThrowRelease).TotalMilliseconds
                                     If (elapsed < pushDuration) Then
                                         If isPedEnt Then
-                                            C5AA0.ApplyForce((gv * 25.0F))
+                                            liftedEntity.ApplyForce((throwDirection * 25.0F))
                                         Else
                                             ' Non-peds are scaled by getMassCoef and pushed at a
                                             ' north-east offset rather than at the centre.
-                                            C5AA0.ApplyForce((gv * 25.0F * CSng(THelper.getMassCoef(C5AA0))),
+                                            liftedEntity.ApplyForce((throwDirection * 25.0F * CSng(THelper.getMassCoef(liftedEntity))),
                                                              (Vector3.WorldNorth + Vector3.WorldEast))
                                         End If
-                                        C5AA0.IsVisible = True
+                                        liftedEntity.IsVisible = True
                                     Else
-                                        C5AA0 = Nothing
-                                        gy = Vector3.Zero
-                                        gu = False
+                                        liftedEntity = Nothing
+                                        throwTargetPos = Vector3.Zero
+                                        bThrowPush = False
                                     End If
                                 Else
-                                    C5AA0 = Nothing
-                                    gy = Vector3.Zero
-                                    gu = False
+                                    liftedEntity = Nothing
+                                    throwTargetPos = Vector3.Zero
+                                    bThrowPush = False
                                 End If
                             Else
                                 ' More than 1000 ms after the last release, a held ped is
                                 ' ragdolled and a held vehicle copies the user's rotation each
                                 ' tick.
-                                If ((Not gp) AndAlso (Now.Subtract(gw).TotalMilliseconds > 1000)) Then
-                                    If THelper.isPed(C5AA0) Then
-                                        THelper.setPedToRagdoll(CType(C5AA0, Ped), -1, -1, 0, False, False, False)
-                                    ElseIf THelper.isVehicle(C5AA0) Then
-                                        C5AA0.Rotation = user.Rotation
+                                If ((Not bPickupAnim) AndAlso (Now.Subtract(timerThrowRelease).TotalMilliseconds > 1000)) Then
+                                    If THelper.isPed(liftedEntity) Then
+                                        THelper.setPedToRagdoll(CType(liftedEntity, Ped), -1, -1, 0, False, False, False)
+                                    ElseIf THelper.isVehicle(liftedEntity) Then
+                                        liftedEntity.Rotation = user.Rotation
                                     End If
                                 End If
-                                If ((Not gp) AndAlso (Not gq) AndAlso THelper.isVehicle(C5AA0) AndAlso
+                                If ((Not bPickupAnim) AndAlso (Not bLiftAnim) AndAlso THelper.isVehicle(liftedEntity) AndAlso
                                     Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 1)) Then
-                                    C5AA0.Detach()
-                                    C5AA0 = Nothing
+                                    liftedEntity.Detach()
+                                    liftedEntity = Nothing
                                     user.Task.ClearAnimation(IronmanV.animDictHover.dict, "handsup_standing_base")
                                     Exit Sub
                                 End If
@@ -420,30 +420,30 @@ Partial Public Class IronmanV
                 End If
                 ' Runs outside the staged branches, so the user is restored even if the entity is
                 ' already gone.
-                If C6AA0 AndAlso Now.Subtract(gt).TotalMilliseconds > 1000 Then
-                    C6AA0 = False
+                If bRestoreAfterThrow AndAlso Now.Subtract(timerThrowStart).TotalMilliseconds > 1000 Then
+                    bRestoreAfterThrow = False
                     user.FreezePosition = False
                     THelper.setCollision(user, True, True)
                 End If
                 ' After the 0.45 check fails, the throw animation is cleared and 25% of the
                 ' velocity is kept.
-                If (gs AndAlso (Now.Subtract(gt).TotalMilliseconds > 100) AndAlso
+                If (bThrowAnimActive AndAlso (Now.Subtract(timerThrowStart).TotalMilliseconds > 100) AndAlso
                     Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.45)) Then
-                    gs = False
+                    bThrowAnimActive = False
                     user.Task.ClearAnimation(IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
                     user.Velocity = (user.Velocity * 0.25F)
-                    kc = Now
+                    timerNoRagdoll = Now
                 End If
             Catch liftError As Exception
                 ' All stages are reset, so a failing entity handle cannot leave the user frozen or
                 ' without collision.
-                gp = False
-                gq = False
-                gr = False
-                gu = False
+                bPickupAnim = False
+                bLiftAnim = False
+                bThrowWindUp = False
+                bThrowPush = False
                 Try
-                    If THelper.Exists(C5AA0) Then
-                        C5AA0.Detach()
+                    If THelper.Exists(liftedEntity) Then
+                        liftedEntity.Detach()
                     End If
                 Catch detachError As Exception
                 End Try
@@ -473,8 +473,8 @@ Partial Public Class IronmanV
             Else
                 If bJustReAttach Then
                     armor.handObject.IsVisible = False
-                    If THelper.Exists(C5AA0) Then
-                        C5AA0.IsVisible = True
+                    If THelper.Exists(liftedEntity) Then
+                        liftedEntity.IsVisible = True
                     End If
                     armor.handObject.AttachTo(user, THelper.getPedBoneIndex(user, &HDEAD), New Vector3(0.18, 0, 0.37),
                                               Vector3.Zero)
@@ -490,11 +490,11 @@ Partial Public Class IronmanV
             ' The mode cycles 0, 1, 2, 0 only while armor is equipped. Without armor it is always
             ' 0.
             If Not bArmorEquipped Then
-                hi = 0
+                iNightVisionMode = 0
             Else
-                hi += 1
-                If (hi > 2) Then
-                    hi = 0
+                iNightVisionMode += 1
+                If (iNightVisionMode > 2) Then
+                    iNightVisionMode = 0
                 End If
             End If
             ' Both hashes get 0 first, so afterwards applyNightVision passes 1 to at most one of
@@ -510,14 +510,14 @@ Partial Public Class IronmanV
             If Not bPlayer Then
                 Exit Sub
             End If
-            ' Without bForce, the mode is reapplied only when jw is a multiple of 500.
-            If Not (bForce OrElse ((jw Mod 500) = 0)) Then
+            ' Without bForce, the mode is reapplied only when tickCounter is a multiple of 500.
+            If Not (bForce OrElse ((tickCounter Mod 500) = 0)) Then
                 Exit Sub
             End If
-            If hi = 1 Then
+            If iNightVisionMode = 1 Then
                 Native.Function.Call(CType(1798662448701634653L, Hash),
                                      New Native.InputArgument(1))
-            ElseIf hi = 2 Then
+            ElseIf iNightVisionMode = 2 Then
                 Native.Function.Call(CType(9081669462265990368L, Hash),
                                      New Native.InputArgument(1))
             End If
@@ -525,7 +525,7 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub toggleHelmet()
-            If THelper.Exists(gm) Then
+            If THelper.Exists(helmetProp) Then
                 removeHelmet()
             Else
                 enableHelmet()
@@ -539,9 +539,9 @@ Partial Public Class IronmanV
             Dim helmetModel As New Model("prop_welding_mask_01")
             THelper.clearObjects(helmetModel.Hash, user.Position, 1)
             helmetModel.Request()
-            gm = World.CreateProp(helmetModel, user.Position + THelper.RotationToDirection(user.Rotation), False, False)
-            If THelper.Exists(gm) Then
-                gm.AttachTo(user, THelper.getPedBoneIndex(user, 31086), New Vector3(0.115, 0.015, 0),
+            helmetProp = World.CreateProp(helmetModel, user.Position + THelper.RotationToDirection(user.Rotation), False, False)
+            If THelper.Exists(helmetProp) Then
+                helmetProp.AttachTo(user, THelper.getPedBoneIndex(user, 31086), New Vector3(0.115, 0.015, 0),
                             New Vector3(180, 90, 0))
             End If
             Native.Function.Call(CType(12083797222263021272UL, Hash),
@@ -549,13 +549,13 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub removeHelmet()
-            If THelper.Exists(gm) Then
-                gm.Detach()
-                gm.MarkAsNoLongerNeeded()
+            If THelper.Exists(helmetProp) Then
+                helmetProp.Detach()
+                helmetProp.MarkAsNoLongerNeeded()
                 ' The released prop is moved to the origin rather than left on the user.
-                gm.Position = Vector3.Zero
+                helmetProp.Position = Vector3.Zero
             End If
-            gm = Nothing
+            helmetProp = Nothing
         End Sub
 
 

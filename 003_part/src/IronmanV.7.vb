@@ -9,20 +9,20 @@ Partial Public Class IronmanV
     Partial Public Class TIronMan
 
         Public Sub tick()
-            ' jw wraps after passing 1000, and the "jw Mod N = 0" checks below fire only on ticks
-            ' where jw lands exactly on a multiple, so how often they run depends on the step dn.
-            jw += delayDefault
-            If jw > 1000 Then jw = 0
-            ' While armor is equipped and lj() returns False, the whole tick is skipped.
-            If bArmorEquipped AndAlso Not lj() Then
+            ' tickCounter wraps after passing 1000, and the "tickCounter Mod N = 0" checks below fire only on ticks
+            ' where tickCounter lands exactly on a multiple, so how often they run depends on the step delayDefault.
+            tickCounter += delayDefault
+            If tickCounter > 1000 Then tickCounter = 0
+            ' While armor is equipped and isUserValid() returns False, the whole tick is skipped.
+            If bArmorEquipped AndAlso Not isUserValid() Then
             Else
                 If bPlayer AndAlso bArmorEquipped Then Native.Function.Call(CType(&HDE2EF5DA284CC8DFUL, Hash))
-                lm()
-                CAAA0()
-                If jw Mod 500 = 0 Then
+                dashAttackTick()
+                handleMinigun()
+                If tickCounter Mod 500 = 0 Then
                     If THelper.Exists(armor.handObject) Then
                         CType(armor.handObject, Entity).IsVisible = False
-                        If THelper.Exists(C5AA0) Then C5AA0.IsVisible = True
+                        If THelper.Exists(liftedEntity) Then liftedEntity.IsVisible = True
                     End If
                 End If
                 For Each v In meleeAttacks
@@ -30,15 +30,15 @@ Partial Public Class IronmanV
                 Next
                 ' This runs backwards so that RemoveAt does not shift an unvisited entry into the
                 ' current index.
-                For i As Short = kd.Count - 1 To 0 Step -1
-                    kd(i).tick()
-                    If kd(i).bDone Then kd.RemoveAt(i)
+                For i As Short = victimList.Count - 1 To 0 Step -1
+                    victimList(i).tick()
+                    If victimList(i).bDone Then victimList.RemoveAt(i)
                 Next
                 ' An exception from one missile is swallowed so the remaining missiles still tick
                 ' this frame.
-                For i As Short = 0 To kw.Count - 1
+                For i As Short = 0 To missileList.Count - 1
                     Try
-                        kw(i).tick()
+                        missileList(i).tick()
                     Catch
                     End Try
                 Next
@@ -52,17 +52,17 @@ Partial Public Class IronmanV
                         toggleArmor(False, True)
                         toggleNightVision()
                     End If
-                    jv = False
+                    bHSA_paused = False
                     bHighSpeedAttach = False
                 End If
-                ' ii keeps the user counted as alive for a grace period. With getTimeCoef() = 1 it
-                ' ends 1000 ms after ih.
-                Dim flag As Boolean = user.IsAlive OrElse user.Health > 0 OrElse ii
-                If ii Then ii = Now.Subtract(ih).TotalMilliseconds < 1000 * THelper.getTimeCoef()
+                ' bAliveGrace keeps the user counted as alive for a grace period. With getTimeCoef() = 1 it
+                ' ends 1000 ms after timerAliveGrace.
+                Dim flag As Boolean = user.IsAlive OrElse user.Health > 0 OrElse bAliveGrace
+                If bAliveGrace Then bAliveGrace = Now.Subtract(timerAliveGrace).TotalMilliseconds < 1000 * THelper.getTimeCoef()
                 If Not flag OrElse Native.Function.Call(Of Boolean)(CType(&H90A09F3A45FED688UL, Hash), user) Then
                     If bArmorEquipped Then
                         toggleArmor(False, True)
-                        jv = False
+                        bHSA_paused = False
                         bHighSpeedAttach = False
                         toggleNightVision()
                         If bPlayer Then
@@ -73,25 +73,25 @@ Partial Public Class IronmanV
                     End If
                     If bPlayer Then deactivateCam()
                 End If
-                jz = flag
-                If Not jz AndAlso bFlying Then toggleFlight(True)
-                ' Refreshing hp here keeps bAttackInProgress true for the whole beam, and for up
-                ' to 600 + 250 = 850 ms after ia when the time coefficient is 1.
-                If bLaserBeamInProgress OrElse Now.Subtract(ia).TotalMilliseconds < 600 * THelper.getTimeCoef() Then
-                    hp = Now
+                bUserAlive = flag
+                If Not bUserAlive AndAlso bFlying Then toggleFlight(True)
+                ' Refreshing timerLastAttack here keeps bAttackInProgress true for the whole beam, and for up
+                ' to 600 + 250 = 850 ms after timerMissileArmed when the time coefficient is 1.
+                If bLaserBeamInProgress OrElse Now.Subtract(timerMissileArmed).TotalMilliseconds < 600 * THelper.getTimeCoef() Then
+                    timerLastAttack = Now
                 End If
-                bAttackInProgress = Now.Subtract(hp).TotalMilliseconds < 250 * THelper.getTimeCoef()
+                bAttackInProgress = Now.Subtract(timerLastAttack).TotalMilliseconds < 250 * THelper.getTimeCoef()
                 If bAttackInProgress AndAlso bLaserBeamInProgress AndAlso Not bFlying Then
                     ' On the ground the user is turned to face the beam target. In flight the
                     ' rotation code below sets the heading.
                     Dim heading As Double = THelper.directionToHeading(Vector3.Normalize(laserBeamTarget - CType(user, Entity).Position))
                     setUserHeading(heading)
                 End If
-                lq()
+                launchPreparedMissiles()
                 ' bClearAttackAnims is an Object. CBool turns Nothing into False.
                 If CBool(bClearAttackAnims) AndAlso (Not bAttackInProgress) Then
                     bClearAttackAnims = False
-                    [me]()
+                    releaseAttackAnim()
                 End If
                 If bArmorEquipped Then
                     updateLiftedEntity()
@@ -100,64 +100,64 @@ Partial Public Class IronmanV
                     pushTouchingVehicles()
                     ' Low health means below 30% of maxHealth, for example below 300 when
                     ' maxHealth is 1000.
-                    CFAA0 = CType(user, Entity).Health < armor.maxHealth * 0.3R
-                    If CFAA0 Then
-                        If Not kf Then
-                            ' kg = -1 means no sound ID yet. kf is set only when an ID above 0 was
+                    bLowHealth = CType(user, Entity).Health < armor.maxHealth * 0.3R
+                    If bLowHealth Then
+                        If Not bLowHealthSound Then
+                            ' lowHealthSoundID = -1 means no sound ID yet. bLowHealthSound is set only when an ID above 0 was
                             ' obtained, so a failed attempt is retried on the next tick.
-                            If kg = -1 Then kg = THelper.getSoundID(kg)
-                            kf = kg > 0
-                            If kg > 0 Then THelper.playSoundFromEntity(kg, "Missile_Warning_Sound", user, "EXILE_2_SOUNDS")
+                            If lowHealthSoundID = -1 Then lowHealthSoundID = THelper.getSoundID(lowHealthSoundID)
+                            bLowHealthSound = lowHealthSoundID > 0
+                            If lowHealthSoundID > 0 Then THelper.playSoundFromEntity(lowHealthSoundID, "Missile_Warning_Sound", user, "EXILE_2_SOUNDS")
                         End If
-                    ElseIf kf Then
+                    ElseIf bLowHealthSound Then
                         ' This runs only once per low-health episode, when health rises back over
                         ' the threshold.
-                        kf = False
-                        Native.Function.Call(CType(&HA3B0C41BA5CC0BB5UL, Hash), kg)
+                        bLowHealthSound = False
+                        Native.Function.Call(CType(&HA3B0C41BA5CC0BB5UL, Hash), lowHealthSoundID)
                     End If
-                    If Not jn AndAlso Not bFlying Then Native.Function.Call(CType(&HB8BEC0CA6F0EDB0FUL, Hash), user)
+                    If Not bCrashed AndAlso Not bFlying Then Native.Function.Call(CType(&HB8BEC0CA6F0EDB0FUL, Hash), user)
                 End If
-                If bArmorEquipped AndAlso jz Then
+                If bArmorEquipped AndAlso bUserAlive Then
                     If bPlayer AndAlso Native.Function.Call(Of Boolean)(CType(&H388A47C51ABDAC8EUL, Hash), Game.Player) Then
                         toggleArmor(False, True)
                         toggleNightVision()
                         THelper.clearHeavyEnemy()
                         Return
                     End If
-                    lz()
+                    boostSprint()
                     Try
-                        ma()
+                        drawHUD()
                     Catch
                     End Try
-                    hh = (bPlayer AndAlso GameplayCamera.Position.DistanceTo(user.Position) < 1.0F AndAlso THelper.getDistance2D(GameplayCamera.Position, user.Position) < 1.0R)
-                    ' Health regenerates by B50AA per trigger, but only while below 90% of
+                    bCamInsideHead = (bPlayer AndAlso GameplayCamera.Position.DistanceTo(user.Position) < 1.0F AndAlso THelper.getDistance2D(GameplayCamera.Position, user.Position) < 1.0R)
+                    ' Health regenerates by healthRegenAmount per trigger, but only while below 90% of
                     ' maxHealth.
-                    If jw Mod 100 = 0 AndAlso user.Health < armor.maxHealth * 0.9R Then user.Health += B50AA
-                    If jw Mod 200 = 0 Then
+                    If tickCounter Mod 100 = 0 AndAlso user.Health < armor.maxHealth * 0.9R Then user.Health += healthRegenAmount
+                    If tickCounter Mod 200 = 0 Then
                         If Not armor.ignoreWater AndAlso bFlying AndAlso flightEntity.IsInWater Then toggleFlight(True)
                         If user.Armor < 100 Then
-                            ' When Armor sits more than 1 below kb, the ped takes 25 damage on
+                            ' When Armor sits more than 1 below lastArmor, the ped takes 25 damage on
                             ' each 200-step trigger.
-                            If kb - user.Armor > 1 Then THelper.damagePed(user, 25, 1)
+                            If lastArmor - user.Armor > 1 Then THelper.damagePed(user, 25, 1)
                             ' Regeneration scales with the current armor, with a floor of 0.1.
-                            ' Example: Armor 50 and C50A0 = 1 add 0.5 per trigger, so 1 point is
-                            ' added every second trigger. Once ke reaches 1 it is rounded into
+                            ' Example: Armor 50 and armorRegenCoef = 1 add 0.5 per trigger, so 1 point is
+                            ' added every second trigger. Once armorRegenAccum reaches 1 it is rounded into
                             ' Armor and any fraction is dropped.
-                            ke += System.Math.Max(0.1R, CDbl(user.Armor) / 100) * C50A0
-                            If ke >= 1.0R Then
+                            armorRegenAccum += System.Math.Max(0.1R, CDbl(user.Armor) / 100) * armorRegenCoef
+                            If armorRegenAccum >= 1.0R Then
                                 Dim obj As Ped = user
-                                obj.Armor = CInt(obj.Armor + ke)
-                                ke = 0.0R
+                                obj.Armor = CInt(obj.Armor + armorRegenAccum)
+                                armorRegenAccum = 0.0R
                             End If
                         End If
                     End If
-                    If armor.bResetCompVariation AndAlso jw Mod 100 = 0 Then
+                    If armor.bResetCompVariation AndAlso tickCounter Mod 100 = 0 Then
                         For compID As Short = 0 To armor.compVarList.Count - 1
                             Native.Function.Call(CType(&H262B14F48D29DE80UL, Hash), user, CInt(compID), armor.compVarList.Item(compID), 0, 1)
                         Next
                     End If
-                    mg()
-                    If jw Mod 500 = 0 Then
+                    updateLaserBeam()
+                    If tickCounter Mod 500 = 0 Then
                         If armor.isArmorParts() AndAlso armor.MustChangeModel() Then Native.Function.Call(CType(&HAF8A94EDE7712BEFUL, Hash), user, animDictTakeOff.dict, 1.0R)
                         If user.Weapons.Current.Hash <> WeaponHash.Unarmed Then user.Weapons.Select(user.Weapons(WeaponHash.Unarmed))
                         If bAttackInProgress Then
@@ -166,9 +166,9 @@ Partial Public Class IronmanV
                             Native.Function.Call(CType(&HA01B8075D8B92DF4UL, Hash), Game.Player, 1)
                         End If
                         If bPlayer Then Native.Function.Call(CType(&HD465A8599DFF6814UL, Hash), Game.Player, False)
-                        ' For 2000 ms after kc the user cannot ragdoll. This window is not scaled
+                        ' For 2000 ms after timerNoRagdoll the user cannot ragdoll. This window is not scaled
                         ' by getTimeCoef().
-                        If Now.Subtract(kc).TotalMilliseconds > 2000.0R Then
+                        If Now.Subtract(timerNoRagdoll).TotalMilliseconds > 2000.0R Then
                             user.CanRagdoll = Not armor.bCanLiftEntities
                         Else
                             user.CanRagdoll = False
@@ -177,15 +177,15 @@ Partial Public Class IronmanV
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), user)
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), flightEntity)
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), flightObj2)
-                        If THelper.Exists(gm) Then Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), gm)
-                        If THelper.Exists(gm) Then gm.IsVisible = (Not hh)
+                        If THelper.Exists(helmetProp) Then Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), helmetProp)
+                        If THelper.Exists(helmetProp) Then helmetProp.IsVisible = (Not bCamInsideHead)
                         If armor.metalFX Then Native.Function.Call(CType(&H8FE22675A5A45817UL, Hash), user)
                     End If
-                    Dim msSinceExplosion As Double = Now.Subtract(BHAAA).TotalMilliseconds
-                    ' A knockdown needs three things: at least 2000 ms (time-scaled) since kc, a
-                    ' real explosion within 10 units, and more than CHAA0 + 1000 ms since BHAAA.
+                    Dim msSinceExplosion As Double = Now.Subtract(timerLaserBeamStart).TotalMilliseconds
+                    ' A knockdown needs three things: at least 2000 ms (time-scaled) since timerNoRagdoll, a
+                    ' real explosion within 10 units, and more than laserBeamDuration + 1000 ms since timerLaserBeamStart.
                     ' An already ragdolled user is not knocked down again.
-                    If Now.Subtract(kc).TotalMilliseconds >= 2000.0R * THelper.getTimeCoef() AndAlso THelper.realExplosionInArea(user.Position, 10.0R) AndAlso msSinceExplosion > (CHAA0 + 1000) * THelper.getTimeCoef() AndAlso Not user.IsRagdoll Then
+                    If Now.Subtract(timerNoRagdoll).TotalMilliseconds >= 2000.0R * THelper.getTimeCoef() AndAlso THelper.realExplosionInArea(user.Position, 10.0R) AndAlso msSinceExplosion > (laserBeamDuration + 1000) * THelper.getTimeCoef() AndAlso Not user.IsRagdoll Then
                         If bFlying Then toggleFlight(True)
                         If Not user.IsRagdoll Then THelper.setPedToRagdoll(user, 500, 500, 3, False, False, False)
                         ' By operator precedence, only the east component is multiplied by the FPS
@@ -194,7 +194,7 @@ Partial Public Class IronmanV
                         THelper.damagePed(user, 100, 1)
                     End If
                 End If
-                If jz Then
+                If bUserAlive Then
                     If bFlying AndAlso THelper.Exists(flightEntity) Then
                         speed = flightEntity.Velocity
                         fwdSpeed = speed
@@ -202,22 +202,22 @@ Partial Public Class IronmanV
                         If Not bHighSpeedAttach Then fwdSpeed.Z = 0.0F
                         Dim vector As Vector3 = flightEntity.Rotation
                         If bPlayer Then vector = GameplayCamera.Rotation
-                        If Not ubIsModBusy2 Then it = THelper.RotationToDirection(vector)
+                        If Not ubIsModBusy2 Then flightDirection = THelper.RotationToDirection(vector)
                     Else
                         speed = user.Velocity
                     End If
                 End If
                 ' These are exponential smoothing steps closing 10% of the gap each tick. Example:
                 ' from 0 at speed 20, the values go to 2 and then 3.8.
-                jl += (speed.Length() - jl) * 0.1R
-                jm += (speed.Length() - jm) * 0.1R
+                lastSpeed += (speed.Length() - lastSpeed) * 0.1R
+                displaySpeed += (speed.Length() - displaySpeed) * 0.1R
                 toggleFx()
                 checkCrash()
                 If bFlying Then
-                    If CEAA0 Then CEAA0 = False
-                    If jw Mod 500 = 0 Then
+                    If bLandingCleanupDone Then bLandingCleanupDone = False
+                    If tickCounter Mod 500 = 0 Then
                         If Native.Function.Call(Of Boolean)(CType(&H8DECB02F88F428BCUL, Hash), user, THelper.parachuteHash()) Then
-                            BEAAA = True
+                            bParachuteRemoved = True
                             Native.Function.Call(CType(&H4899CB088EDF59B8UL, Hash), user, THelper.parachuteHash())
                         End If
                         ' Shake amplitude is 1% of speed, capped at 1.5. Speed 100 gives 1.0, and
@@ -235,52 +235,52 @@ Partial Public Class IronmanV
                             End If
                             armor.keepPartsVisisble()
                             hideMissiles()
-                            If THelper.Exists(gm) Then gm.IsVisible = (Not hh)
+                            If THelper.Exists(helmetProp) Then helmetProp.IsVisible = (Not bCamInsideHead)
                             If THelper.Exists(flightObj2) Then flightObj2.IsVisible = False
                             If THelper.Exists(armor.handObject) Then
                                 CType(armor.handObject, Entity).IsVisible = False
-                                If THelper.Exists(C5AA0) Then C5AA0.IsVisible = True
+                                If THelper.Exists(liftedEntity) Then liftedEntity.IsVisible = True
                             End If
                         End If
                     End If
                     Dim vector2 As Vector3 = GameplayCamera.Rotation
-                    ' When the camera must not drive the suit, the last cached rotation kk is
+                    ' When the camera must not drive the suit, the last cached rotation lastFlightRotation is
                     ' reused. Otherwise the cache is refreshed from the camera.
-                    If ubIsModBusy2 OrElse Not bPlayer OrElse hq OrElse gp Then
-                        vector2 = kk
+                    If ubIsModBusy2 OrElse Not bPlayer OrElse bDashAttack OrElse bPickupAnim Then
+                        vector2 = lastFlightRotation
                     Else
-                        kk = vector2
+                        lastFlightRotation = vector2
                     End If
                     If bPlayer AndAlso bHighSpeedAttach Then vector2.X += 20.0F
                     ' Pitch drops 0.75 per unit of forward speed. Example: speed 20 lowers X by
                     ' 15.
-                    If jv Then vector2.X = CSng(vector2.X - fwdSpeed.Length() * 0.75R)
-                    If jv Then
-                        jt = Now
+                    If bHSA_paused Then vector2.X = CSng(vector2.X - fwdSpeed.Length() * 0.75R)
+                    If bHSA_paused Then
+                        lastLevelTime = Now
                     Else
-                        ' Roll moves 90% of the way toward jy each tick.
-                        vector2.Y = CSng(vector2.Y + (jy - CDbl(vector2.Y)) * 0.9R)
-                        ' jr or js is stamped only after the bank has exceeded 10 degrees for over
-                        ' 100 ms, because jt is reset whenever the roll is near level.
-                        If vector2.Y < -10.0F AndAlso System.Math.Abs(jy) > 10.0R Then
-                            If Now.Subtract(jt).TotalMilliseconds > 100.0R Then jr = Now
-                        ElseIf vector2.Y > 10.0F AndAlso System.Math.Abs(jy) > 10.0R Then
-                            If Now.Subtract(jt).TotalMilliseconds > 100.0R Then js = Now
+                        ' Roll moves 90% of the way toward smoothedTurnRate each tick.
+                        vector2.Y = CSng(vector2.Y + (smoothedTurnRate - CDbl(vector2.Y)) * 0.9R)
+                        ' lastLeftTime or lastRightTime is stamped only after the bank has exceeded 10 degrees for over
+                        ' 100 ms, because lastLevelTime is reset whenever the roll is near level.
+                        If vector2.Y < -10.0F AndAlso System.Math.Abs(smoothedTurnRate) > 10.0R Then
+                            If Now.Subtract(lastLevelTime).TotalMilliseconds > 100.0R Then lastLeftTime = Now
+                        ElseIf vector2.Y > 10.0F AndAlso System.Math.Abs(smoothedTurnRate) > 10.0R Then
+                            If Now.Subtract(lastLevelTime).TotalMilliseconds > 100.0R Then lastRightTime = Now
                         Else
-                            jt = Now
+                            lastLevelTime = Now
                         End If
                     End If
-                    ' The offset kt eases to -15 at 0.5 per tick during an attack without a
+                    ' The offset attackYawOffset eases to -15 at 0.5 per tick during an attack without a
                     ' minigun, which takes 30 ticks, and eases back to 0 otherwise.
                     If armor.bHaveMinigunGun OrElse (Not bAttackInProgress) Then
-                        If kt < 0.0R Then
-                            kt += 0.5R
-                            If kt > 0.0R Then kt = 0.0R
+                        If attackYawOffset < 0.0R Then
+                            attackYawOffset += 0.5R
+                            If attackYawOffset > 0.0R Then attackYawOffset = 0.0R
                         End If
-                    ElseIf kt > -15.0R Then
-                        kt -= 0.5R
+                    ElseIf attackYawOffset > -15.0R Then
+                        attackYawOffset -= 0.5R
                     End If
-                    vector2.Z = CSng(CDbl(vector2.Z) + kt)
+                    vector2.Z = CSng(CDbl(vector2.Z) + attackYawOffset)
                     Native.Function.Call(CType(&H8524A8B0171D5E07UL, Hash), flightEntity, vector2.X, vector2.Y, vector2.Z, 0, 1)
                     updateSpeed()
                     updateFlightAnim()
@@ -292,56 +292,56 @@ Partial Public Class IronmanV
                     Else
                         rotZ = user.Rotation.Z
                     End If
-                    ' jx is a smoothed heading and jy is a smoothed turn rate. The raw difference
-                    ' is not wrapped, so a jump such as jx 179 against rotZ -179 (358) exceeds 35.
-                    ' In that case the previous jy is kept instead of a spike, and jx catches up
+                    ' smoothedHeading is a smoothed heading and smoothedTurnRate is a smoothed turn rate. The raw difference
+                    ' is not wrapped, so a jump such as smoothedHeading 179 against rotZ -179 (358) exceeds 35.
+                    ' In that case the previous smoothedTurnRate is kept instead of a spike, and smoothedHeading catches up
                     ' 20% faster.
-                    Dim diff As Double = THelper.headingDiff(jx, rotZ)
-                    If System.Math.Abs(jx - rotZ) > 35.0R Then
-                        diff = jy
-                        jx += (rotZ - jx) * 0.2R
+                    Dim diff As Double = THelper.headingDiff(smoothedHeading, rotZ)
+                    If System.Math.Abs(smoothedHeading - rotZ) > 35.0R Then
+                        diff = smoothedTurnRate
+                        smoothedHeading += (rotZ - smoothedHeading) * 0.2R
                     End If
-                    jy += (diff - jy) * 0.1R
-                    jx += (rotZ - jx) * 0.1R
+                    smoothedTurnRate += (diff - smoothedTurnRate) * 0.1R
+                    smoothedHeading += (rotZ - smoothedHeading) * 0.1R
                     ' The forward window grows by 10 ms per unit of speed, clamped to 200–1500 ms.
                     ' Speed 50 gives 500 ms.
-                    io = Now.Subtract(timerMovingFwd).TotalMilliseconds < System.Math.Min(System.Math.Max(200.0F, speed.Length() * 10.0F), 1500.0F)
-                    ip = Now.Subtract(timerMovingBwd).TotalMilliseconds < 200.0R
-                    BBAAA = Now.Subtract(timerMovingLeft).TotalMilliseconds < 200.0R
-                    CBAA0 = Now.Subtract(timerMovingRight).TotalMilliseconds < 200.0R
-                    iq = Now.Subtract(timerMovingUp).TotalMilliseconds < 200.0R
-                    ir = Now.Subtract(timerMovingDown).TotalMilliseconds < 200.0R
+                    bGoForward = Now.Subtract(timerMovingFwd).TotalMilliseconds < System.Math.Min(System.Math.Max(200.0F, speed.Length() * 10.0F), 1500.0F)
+                    bGoBack = Now.Subtract(timerMovingBwd).TotalMilliseconds < 200.0R
+                    bGoLeft = Now.Subtract(timerMovingLeft).TotalMilliseconds < 200.0R
+                    bGoRight = Now.Subtract(timerMovingRight).TotalMilliseconds < 200.0R
+                    bGoUp = Now.Subtract(timerMovingUp).TotalMilliseconds < 200.0R
+                    bGoDown = Now.Subtract(timerMovingDown).TotalMilliseconds < 200.0R
                 End If
             End If
         End Sub
 
-        Private Sub lz()
+        Private Sub boostSprint()
             ' Only the player gets the sprint boost.
             If Not bPlayer Then
-            ElseIf bFlying OrElse bAttackInProgress OrElse (Not io) OrElse lo() OrElse user.IsRagdoll Then
-                ' The kn latch makes the reset run once: km returns to 0.5 and the multiplier to
+            ElseIf bFlying OrElse bAttackInProgress OrElse (Not bGoForward) OrElse isPerformingMeleeAttack() OrElse user.IsRagdoll Then
+                ' The bSprintBoostSet latch makes the reset run once: sprintMultiplier returns to 0.5 and the multiplier to
                 ' 1.0.
-                If kn Then
-                    kn = False
-                    km = 0.5R
+                If bSprintBoostSet Then
+                    bSprintBoostSet = False
+                    sprintMultiplier = 0.5R
                     Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, 1.0R)
                 End If
             Else
                 Dim length As Double = user.Velocity.Length()
-                If iq AndAlso length > 4.0R Then
-                    incrementVal(km, 0.0015, 1.4)
+                If bGoUp AndAlso length > 4.0R Then
+                    incrementVal(sprintMultiplier, 0.0015, 1.4)
                 Else
-                    incrementVal(km, -0.1R, 0.5R)
+                    incrementVal(sprintMultiplier, -0.1R, 0.5R)
                 End If
-                ' Whatever value km holds, the multiplier passed here stays within 1.0–1.2.
-                Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, System.Math.Max(1.0R, System.Math.Min(1.2R, km)))
-                ' The push applies only between speeds 3 and 15. It is scaled by km / 1.4 and
-                ' fades as |jy| grows, reaching zero at 20. Example: jy 10 halves it.
+                ' Whatever value sprintMultiplier holds, the multiplier passed here stays within 1.0–1.2.
+                Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, System.Math.Max(1.0R, System.Math.Min(1.2R, sprintMultiplier)))
+                ' The push applies only between speeds 3 and 15. It is scaled by sprintMultiplier / 1.4 and
+                ' fades as |smoothedTurnRate| grows, reaching zero at 20. Example: smoothedTurnRate 10 halves it.
                 If length > 3.0R AndAlso length < 15.0R Then
                     Dim obj As Ped = user
-                    obj.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(km / 1.4R) * 0.5F * CSng(System.Math.Max(0.0R, (20.0R - System.Math.Abs(jy)) / 20.0R))
+                    obj.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(sprintMultiplier / 1.4R) * 0.5F * CSng(System.Math.Max(0.0R, (20.0R - System.Math.Abs(smoothedTurnRate)) / 20.0R))
                 End If
-                kn = True
+                bSprintBoostSet = True
             End If
         End Sub
     End Class

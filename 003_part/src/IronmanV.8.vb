@@ -12,7 +12,7 @@ Partial Public Class IronmanV
         ''' Draws the HUD and plays the hit effects. The fade counters only move once per call, so
         ''' they rely on this being called repeatedly.
         ''' </summary>
-        Private Sub ma()
+        Private Sub drawHUD()
             If cd IsNot Nothing AndAlso cd.bLoaded Then
                 ' Both scales are always 1.0 here, so multiplying by them does not move anything.
                 Dim scaleX As Double = 1.0
@@ -21,27 +21,27 @@ Partial Public Class IronmanV
                 Dim currentHealth As Integer = user.Health
                 ' A drop of more than one point counts as a hit, so a one-point loss (100 to 99)
                 ' gives no flash or sound; healing never triggers a flash.
-                If ka - currentHealth > 1 Then
-                    ko = -0.5
+                If lastHealth - currentHealth > 1 Then
+                    healthFlashLevel = -0.5
                     tookDamage = True
                 End If
-                ' ka and kb are updated on every call, so each hit is measured against the
+                ' lastHealth and lastArmor are updated on every call, so each hit is measured against the
                 ' previous call's value and not against the maximum.
-                ka = currentHealth
-                ' After a hit, ko climbs from -0.5 by 0.025 per call and reaches 1.0 after 60
+                lastHealth = currentHealth
+                ' After a hit, healthFlashLevel climbs from -0.5 by 0.025 per call and reaches 1.0 after 60
                 ' calls. The flash colour clamps it at 0.25, so the HUD stays at its reddest for
                 ' the first 30 of those calls.
-                If ko < 1.0 Then
-                    ko = ko + 0.025
+                If healthFlashLevel < 1.0 Then
+                    healthFlashLevel = healthFlashLevel + 0.025
                 End If
                 Dim currentArmor As Integer = user.Armor
-                If kb - currentArmor > 1 Then
-                    BGAAA = -0.5
+                If lastArmor - currentArmor > 1 Then
+                    armorFlashLevel = -0.5
                     tookDamage = True
                 End If
-                kb = currentArmor
-                If BGAAA < 1.0 Then
-                    BGAAA = BGAAA + 0.025
+                lastArmor = currentArmor
+                If armorFlashLevel < 1.0 Then
+                    armorFlashLevel = armorFlashLevel + 0.025
                 End If
                 If tookDamage Then
                     Dim boneArg As OutputArgument = New OutputArgument()
@@ -49,30 +49,30 @@ Partial Public Class IronmanV
                     If THelper.Exists(lockedTarget) Then
                         Dim attackerHeading As Double = THelper.directionToHeading(Vector3.Normalize(lockedTarget.Position - user.Position))
                         ' The sign of the heading difference between the attacker and the camera
-                        ' chooses which damage overlay flashes: kq for damage2.png, kr for
+                        ' chooses which damage overlay flashes: damage2Alpha for damage2.png, damageAlpha for
                         ' damage.png.
                         If THelper.headingDiff(attackerHeading, GameplayCamera.Rotation.Z) > 0.0 Then
-                            kq = 1.0
+                            damage2Alpha = 1.0
                         Else
-                            kr = 1.0
+                            damageAlpha = 1.0
                         End If
-                        ' ey is cleared so one hit's attacker sets the direction only once; a
-                        ' later hit without a new ey shows no direction overlay.
+                        ' lockedTarget is cleared so one hit's attacker sets the direction only once; a
+                        ' later hit without a new lockedTarget shows no direction overlay.
                         lockedTarget = Nothing
                     End If
-                    ' CGAA0 counts hits. On every sixth hit it resets to 0 and plays sparks in
+                    ' hitCount counts hits. On every sixth hit it resets to 0 and plays sparks in
                     ' place of the metal impact sounds and effect.
-                    CGAA0 = CGAA0 + 1S
+                    hitCount = hitCount + 1S
                     ' boneIndex keeps its default unless the game reports a last-damage bone. The
                     ' report is cleared so the next hit does not reuse it.
                     If [Function].Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, New InputArgument() {user, boneArg}) Then
                         boneIndex = boneArg.GetResult(Of Integer)()
                         [Function].Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, New InputArgument() {user})
                     End If
-                    If CGAA0 > 5 Then
-                        CGAA0 = 0
+                    If hitCount > 5 Then
+                        hitCount = 0
                         If armor.metalFX Then
-                            ' The spark scale is 0.5 plus half of ca.NextDouble.
+                            ' The spark scale is 0.5 plus half of rand.NextDouble.
                             THelper.ptfx_triggerOnPedBone(user, boneIndex, "scr_fbi3_elec_sparks", "scr_fbi3", New Vector3(0F, 0F, 0F), New Vector3(0F, 0F, 0F), 0.5 + rand.NextDouble * 0.5)
                         End If
                     Else
@@ -88,14 +88,14 @@ Partial Public Class IronmanV
                     If bDrawHUDCustomScript AndAlso Not [Function].Call(Of Boolean)(CType(1549119181875577954L, Hash)) Then
                         ' Red stays 255 while green and blue follow the flash. At 0.25 this gives
                         ' (255, 64, 64), and at 1.0 it gives plain white.
-                        Dim healthFlash As Double = System.Math.Max(0.25, ko)
+                        Dim healthFlash As Double = System.Math.Max(0.25, healthFlashLevel)
                         Dim hudColor As Color = Color.FromArgb(255, 255, CInt(255.0 * healthFlash), CInt(255.0 * healthFlash))
-                        ' Below a quarter of max health, ko is reset to -0.5 each time it passes
+                        ' Below a quarter of max health, healthFlashLevel is reset to -0.5 each time it passes
                         ' 0.9. The red flash and warning overlay then repeat about every 57 calls
                         ' for as long as health stays low.
                         If user.Health < armor.maxHealth * 0.25 Then
-                            If ko > 0.9 Then
-                                ko = -0.5
+                            If healthFlashLevel > 0.9 Then
+                                healthFlashLevel = -0.5
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * healthFlash), 255, 255, 255), 100S, 0S, 0S, 1.0)
                         End If
@@ -117,28 +117,28 @@ Partial Public Class IronmanV
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\heading.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             If bHovering Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\comunic.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
-                                ' The distance to eq is shown only while ep is set.
+                                ' The distance to vHoverPosition is shown only while bHovering is set.
                                 TMenu.drawText(CStr(System.Math.Round(CDbl(vHoverPosition.DistanceTo(user.Position)), 0)), 0.387, 0.961, Color.White, False, True, 0.409, 2)
                             Else
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\comunic.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(50, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             End If
                             Dim elapsed As TimeSpan = Now.Subtract(timerSpeechJarvis)
-                            ' For 3 seconds after cl, ks is set back to 1.0 each time it fades
+                            ' For 3 seconds after timerSpeechJarvis, diagAlpha is set back to 1.0 each time it fades
                             ' below 0.3. This makes the diag overlay pulse instead of fading once.
                             If elapsed.TotalMilliseconds < 3000.0 Then
-                                If ks < 0.3 Then
-                                    ks = 1.0
+                                If diagAlpha < 0.3 Then
+                                    diagAlpha = 1.0
                                 End If
                             End If
                             ' diag.png is tinted with the health flash colour, so it also reddens
                             ' on hits.
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\diag.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * ks), CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B)), 100S, 0S, 0S, 1.0)
-                            ' ks loses 0.1 per call and is clamped at 0.25, so the diag overlay
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\diag.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * diagAlpha), CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B)), 100S, 0S, 0S, 1.0)
+                            ' diagAlpha loses 0.1 per call and is clamped at 0.25, so the diag overlay
                             ' never drops below alpha 50 (200 x 0.25).
-                            If ks > 0.25 Then
-                                ks = ks - 0.1
-                                If ks < 0.25 Then
-                                    ks = 0.25
+                            If diagAlpha > 0.25 Then
+                                diagAlpha = diagAlpha - 0.1
+                                If diagAlpha < 0.25 Then
+                                    diagAlpha = 0.25
                                 End If
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\flight_mode.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(25, 255, 255, 255), 100S, 0S, 0S, 1.0)
@@ -153,18 +153,18 @@ Partial Public Class IronmanV
                             Else
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\flight_mode.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(25, 255, 255, 255), 100S, 0S, 0S, 1.0)
                             End If
-                            ' kq and kr lose 0.1 per call, so each direction overlay lasts about
+                            ' damage2Alpha and damageAlpha lose 0.1 per call, so each direction overlay lasts about
                             ' 10 calls. jarvisSpeech(1) is called on every one of those calls.
-                            If kq > 0.0 Then
-                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\damage2.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(100.0 * kq), 255, 255, 255), 100S, 0S, 0S, 1.0)
-                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * kq), 255, 255, 255), 100S, 0S, 0S, 1.0)
-                                kq = kq - 0.1
+                            If damage2Alpha > 0.0 Then
+                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\damage2.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(100.0 * damage2Alpha), 255, 255, 255), 100S, 0S, 0S, 1.0)
+                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * damage2Alpha), 255, 255, 255), 100S, 0S, 0S, 1.0)
+                                damage2Alpha = damage2Alpha - 0.1
                                 jarvisSpeech(1)
                             End If
-                            If kr > 0.0 Then
-                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\damage.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(100.0 * kr), 255, 255, 255), 100S, 0S, 0S, 1.0)
-                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * kr), 255, 255, 255), 100S, 0S, 0S, 1.0)
-                                kr = kr - 0.1
+                            If damageAlpha > 0.0 Then
+                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\damage.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(100.0 * damageAlpha), 255, 255, 255), 100S, 0S, 0S, 1.0)
+                                THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * damageAlpha), 255, 255, 255), 100S, 0S, 0S, 1.0)
+                                damageAlpha = damageAlpha - 0.1
                                 jarvisSpeech(1)
                             End If
                         End If
@@ -176,7 +176,7 @@ Partial Public Class IronmanV
                                 End If
                             Else
                                 If bLanding Then
-                                    ' The reticle is centred on fd. It is drawn brighter with a
+                                    ' The reticle is centred on vCrosshairPosition. It is drawn brighter with a
                                     ' second overlay when there is a target, and dim (alpha 75)
                                     ' when there is not.
                                     THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5F, 0.5F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0, New Vector2(0.5F, 0.5F))
@@ -196,7 +196,7 @@ Partial Public Class IronmanV
                             Dim arrowRange As Double = 0.13875
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hudarrow", 0.50025 + arrowRange * headingFrac, 0.955 * scaleY, 0.01, 0.03, 180.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                         End If
-                        If Not hq Then
+                        If Not bDashAttack Then
                             ' offsetY lifts the whole left-hand height and speed gauge by 0.05.
                             Dim offsetY As Double = 0.05
                             If bUseOldHUD Then
@@ -212,40 +212,40 @@ Partial Public Class IronmanV
                             ' above the camera. It is clamped at 0 so a negative height is never
                             ' shown.
                             Dim heightAboveGround As Double = System.Math.Max(minHeight, userZ - THelper.getGroundPos(probePos).Z)
-                            ' kl moves 10% of the way toward the new height on each call. From 0
+                            ' displayHeight moves 10% of the way toward the new height on each call. From 0
                             ' with a true height of 100 it reads 10, then 19, then 27.1, which
                             ' smooths out jumps in the ground probe.
-                            kl = kl + (heightAboveGround - kl) * 0.1
+                            displayHeight = displayHeight + (heightAboveGround - displayHeight) * 0.1
                             If bUseOldHUD Then
                                 ' The height scale covers 0 to 400. At 200 the marker sits at
                                 ' 0.687 - 0.397 x 0.5 - 0.05 = 0.4385. At 400 and above it is
                                 ' pinned at 0.31 - 0.05, the same place the else branch uses.
-                                If kl < 400.0 Then
-                                    Dim heightFrac As Double = kl / 400.0
+                                If displayHeight < 400.0 Then
+                                    Dim heightFrac As Double = displayHeight / 400.0
                                     Dim scaleRange As Double = 0.397
                                     [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hudarrow", 0.005 * scaleX, System.Math.Max(0.31, 0.687 - scaleRange * heightFrac) - offsetY, 0.012, 0.02, 90.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                     TMenu.drawText("_______", 0.0058 * scaleX, System.Math.Max(0.29, 0.666 - scaleRange * heightFrac) - offsetY, hudColor, False, True, 0.35, 4)
-                                    TMenu.drawText(CStr(System.Math.Round(kl, 0)), 0.034 * scaleX, System.Math.Max(0.3, 0.673 - scaleRange * heightFrac) - offsetY, hudColor, False, True, 0.35, 4)
+                                    TMenu.drawText(CStr(System.Math.Round(displayHeight, 0)), 0.034 * scaleX, System.Math.Max(0.3, 0.673 - scaleRange * heightFrac) - offsetY, hudColor, False, True, 0.35, 4)
                                 Else
                                     [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hudarrow", 0.005 * scaleX, 0.31 - offsetY, 0.012, 0.02, 90.0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                     TMenu.drawText("_______", 0.0058 * scaleX, 0.29 - offsetY, hudColor, False, True, 0.35, 4)
-                                    TMenu.drawText(CStr(System.Math.Round(kl, 0)), 0.034 * scaleX, 0.3 - offsetY, hudColor, False, True, 0.35, 4)
+                                    TMenu.drawText(CStr(System.Math.Round(displayHeight, 0)), 0.034 * scaleX, 0.3 - offsetY, hudColor, False, True, 0.35, 4)
                                 End If
                                 Dim currentSpeed As Double = CDbl(speed.Length())
                                 Dim speedFrac As Double = currentSpeed / CDbl(armor.maxSpeed)
                                 ' The hud_dest sprite turns by 45 degrees times the speed fraction
                                 ' on each call. At max speed it turns 45 degrees per call, and
                                 ' when stopped it holds still.
-                                kp = kp + 45.0 * speedFrac
+                                speedDialAngle = speedDialAngle + 45.0 * speedFrac
                                 ' The angle wraps only once it goes past 360, so a value of
                                 ' exactly 360 is kept.
-                                If kp > 360.0 Then
-                                    kp = kp Mod 360.0
+                                If speedDialAngle > 360.0 Then
+                                    speedDialAngle = speedDialAngle Mod 360.0
                                 End If
-                                [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hud_dest", 0.012 * scaleX, 0.24 - offsetY, 0.019, 0.031, kp, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
+                                [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "hud_dest", 0.012 * scaleX, 0.24 - offsetY, 0.019, 0.031, speedDialAngle, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
                                 TMenu.drawText(CStr(System.Math.Round(currentSpeed, 0)), 0.0199 * scaleX, 0.229 - offsetY, hudColor, False, True, 0.35, 4)
                             Else
-                                TMenu.drawText("height " & CStr(System.Math.Round(kl, 0)), 0.9349, 0.53, Color.White, False, True, 0.409, 2)
+                                TMenu.drawText("height " & CStr(System.Math.Round(displayHeight, 0)), 0.9349, 0.53, Color.White, False, True, 0.409, 2)
                                 Dim tick As Short = 1S
                                 ' tick runs 1, 11, ..., 91, which gives ten dim background marks
                                 ' 0.005 apart.
@@ -254,7 +254,7 @@ Partial Public Class IronmanV
                                     tick = CShort(tick + 10S)
                                 End While
                                 ' A mark each 20 of height, at 0.0005 per percent of 400 as on the other bars.
-                                For mark As Integer = 0 To CInt(System.Math.Min(400.0, kl)) Step 20
+                                For mark As Integer = 0 To CInt(System.Math.Min(400.0, displayHeight)) Step 20
                                     TMenu.drawText("|", 0.9349 + CDbl(mark) * 0.000125, 0.553, Color.White, False, True, 0.55, 0)
                                 Next
                             End If
@@ -307,9 +307,9 @@ Partial Public Class IronmanV
                             End If
                         End If
                         If bUseOldHUD Then
-                            ' The armour label and bar flash on armour hits through BGAAA,
+                            ' The armour label and bar flash on armour hits through armorFlashLevel,
                             ' independently of the health flash that tints the rest of the HUD.
-                            Dim armorFlash As Double = System.Math.Max(0.25, BGAAA)
+                            Dim armorFlash As Double = System.Math.Max(0.25, armorFlashLevel)
                             Dim barColor As Color = Color.FromArgb(255, 255, CInt(255.0 * armorFlash), CInt(255.0 * armorFlash))
                             TMenu.drawText("Armor", 0.175 * scaleX, 0.883 * scaleY, barColor, False, True, 0.295, 4)
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "shop_armour_icon_a", 0.16 * scaleX, 0.9125 * scaleY, 0.04, 0.07, 0, CInt(barColor.R), CInt(barColor.G), CInt(barColor.B), CInt(barColor.A)})
@@ -340,8 +340,8 @@ Partial Public Class IronmanV
                         End If
                         If bUseOldHUD Then
                             Dim barColor As Color = hudColor
-                            If CFAA0 Then
-                                ' When CFAA0 is set, the health label, icon and bars turn red,
+                            If bLowHealth Then
+                                ' When bLowHealth is set, the health label, icon and bars turn red,
                                 ' keeping the HUD's alpha, and the targetlost icon is shown.
                                 barColor = Color.FromArgb(CInt(hudColor.A), 255, 0, 0)
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "targetlost", 0.235 * scaleX, 0.975 * scaleY, 0.017, 0.029, 0, 255, 0, 0, 255})
@@ -370,11 +370,11 @@ Partial Public Class IronmanV
                             Next
                         End If
                         If Not bUseOldHUD Then
-                            TMenu.drawText("speed " & CStr(System.Math.Round(jm, 0)), 0.9349, 0.4639, Color.White, False, True, 0.409, 2)
+                            TMenu.drawText("speed " & CStr(System.Math.Round(displaySpeed, 0)), 0.9349, 0.4639, Color.White, False, True, 0.409, 2)
                             Dim maxSpeed As Short = CShort(armor.maxSpeed)
-                            ' The image layout shows jm here, while the sprite layout shows the
+                            ' The image layout shows displaySpeed here, while the sprite layout shows the
                             ' length of speed.
-                            Dim speedPercent As Double = jm / CDbl(maxSpeed) * 100.0
+                            Dim speedPercent As Double = displaySpeed / CDbl(maxSpeed) * 100.0
                             Dim tick As Short = 1S
                             While tick <= 100S
                                 TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.486, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)

@@ -6,16 +6,13 @@ Imports GTA.Native
 ''' The suit's tick steps, joined from TFlyer (IronmanV.6.vb) under its readable names, which tick
 ''' (IronmanV.7.vb) and toggleFlight (_.vb) call: updateStepSounds, pushTouchingVehicles, toggleFx,
 ''' checkCrash, updateSpeed (with updateFlightPos), updateFlightAnim and updateFall; increaseSpeed
-''' is the built incrementVal. TFlyer's fields stand under the names IronmanV.3.vb declares in the
-''' same order: hq bHoverEquipped, C8AA0 iHoverMode, ij bParachuteDeploy, ik il im actionAnim
-''' flightAnim flightDict, io ip BBAAA CBAA0 iq ir bMoving bGoBack bGoLeft bGoRight bGoUp bGoDown,
-''' it direction, iu iv iw ix iy iz ja iSpeed iGoBack iGoUp iGoDown iGoLeft iGoRight fSpeed, BCAAA
-''' fTargetHeight, CCAA0 curForce, jb jc tempSoundID1 tempSoundID2, jd je jf jg jh ptfxID2 to ptfxID5
-''' and ptfxID1, ji bFxPlayed, flightObj2 flightObjJet, jk fEngineFxSize, BDAAA CDAA0 bHSA_deploy
-''' bActionAnimPlayed, jl jm lastSpeed tempSpeed, jn bCrashed, jo crashTime, jp jq crashRagdollTime
-''' flightAnimSpeed, jr js ju lastLeftTime lastRightTime lastBoostTime, jv bHSA_paused, kh ki bSound1
-''' bSound2. bFlightCrashRagdoll is the menu's bCrashCollision; animDictParachute, animDictFreefall
-''' and animDictAction are the dictionaries toggleFlight clears the same animations from.
+''' is the built incrementVal. TFlyer's fields keep its names where the suit uses them the same
+''' way; the others are named for their use here: bHoverEquipped and iHoverMode are bDashAttack
+''' and iDashStage, bParachuteDeploy is bFlightAnimStarted, bMoving and iSpeed are bGoForward and
+''' iGoForward, direction is flightDirection, flightObjJet is flightObj2, tempSpeed is displaySpeed
+''' and bSound1, bSound2 are bRightStepReady, bLeftStepReady. bFlightCrashRagdoll is the menu's
+''' bCrashCollision; animDictParachute, animDictFreefall and animDictAction are the dictionaries
+''' toggleFlight clears the same animations from.
 ''' </summary>
 Partial Public Class IronmanV
     Inherits Script
@@ -34,9 +31,9 @@ Partial Public Class IronmanV
             ' 0.75.
             If groundDistance < 1 Then
                 flightEntity.ApplyForce(Vector3.WorldUp * (1 - groundDistance) * getFPSCoef())
-                BCAAA = flightEntity.Position.Z
+                fTargetHeight = flightEntity.Position.Z
             Else
-                BCAAA = flightEntity.Position.Z
+                fTargetHeight = flightEntity.Position.Z
             End If
             ' The tolerance tightens from 0.05 to 0.0025 for the player within 2 units of the
             ' ground.
@@ -44,8 +41,8 @@ Partial Public Class IronmanV
             If bPlayer AndAlso flightEntity.Position.Z - getGroundPos(flightEntity.Position).Z < 2 Then
                 eps = 0.25 / 100
             End If
-            If System.Math.Abs(BCAAA - flightEntity.Position.Z) > eps Then
-                If BCAAA - flightEntity.Position.Z > 0 Then
+            If System.Math.Abs(fTargetHeight - flightEntity.Position.Z) > eps Then
+                If fTargetHeight - flightEntity.Position.Z > 0 Then
                     flightEntity.ApplyForce(Vector3.WorldUp * 0.25 * getFPSCoef())
                 Else
                     flightEntity.ApplyForce(Vector3.WorldDown * 0.25 * getFPSCoef())
@@ -58,167 +55,167 @@ Partial Public Class IronmanV
             updateFlightPos()
 
             Dim curFrameForce = Vector3.Zero
-            If io Then
+            If bGoForward Then
 
                 'main speed
-                curFrameForce = (it * iu * ja * 0.5 * getFPSCoef)
+                curFrameForce = (flightDirection * iGoForward * fSpeed * 0.5 * getFPSCoef)
 
-                incrementVal(iu, 0.03)
+                incrementVal(iGoForward, 0.03)
 
                 ' speed turbo
                 If bPlayer AndAlso
                     (isButtonJustPressed(controls.INPUT_MOVE_UP_ONLY) OrElse
-                    (bFlightTurbo AndAlso (ja > 0.75 AndAlso isButtonPressed(controls.INPUT_MOVE_UP_ONLY)))) Then
-                    If bFlightTurbo AndAlso (ja > 0.75) Then
+                    (bFlightTurbo AndAlso (fSpeed > 0.75 AndAlso isButtonPressed(controls.INPUT_MOVE_UP_ONLY)))) Then
+                    If bFlightTurbo AndAlso (fSpeed > 0.75) Then
                         ' Turbo steps stack by speed band: above 200 a frame adds 1+1+2+4 = 8
                         ' steps, always capped at the armor's maxSpeed.
-                        ja += fFlightTurboSpeedIncreaseStep
-                        If speed.Length > 25 Then ja += fFlightTurboSpeedIncreaseStep
-                        If speed.Length > 100 Then ja += (fFlightTurboSpeedIncreaseStep * 2)
-                        If speed.Length > 200 Then ja += (fFlightTurboSpeedIncreaseStep * 4)
-                        If ja > armor.maxSpeed Then ja = armor.maxSpeed
+                        fSpeed += fFlightTurboSpeedIncreaseStep
+                        If speed.Length > 25 Then fSpeed += fFlightTurboSpeedIncreaseStep
+                        If speed.Length > 100 Then fSpeed += (fFlightTurboSpeedIncreaseStep * 2)
+                        If speed.Length > 200 Then fSpeed += (fFlightTurboSpeedIncreaseStep * 4)
+                        If fSpeed > armor.maxSpeed Then fSpeed = armor.maxSpeed
                     Else
                         ' Bands stack here too: above 100 a single press adds 0.2+0.3+0.5+1+3 = 5,
                         ' with each step capped at maxSpeed.
-                        incrementVal(ja, 0.2, armor.maxSpeed)
-                        If speed.Length > 20 Then incrementVal(ja, 0.3, armor.maxSpeed)
-                        If speed.Length > 30 Then incrementVal(ja, 0.5, armor.maxSpeed)
-                        If speed.Length > 60 Then incrementVal(ja, 1, armor.maxSpeed)
-                        If speed.Length > 100 Then incrementVal(ja, 3, armor.maxSpeed)
+                        incrementVal(fSpeed, 0.2, armor.maxSpeed)
+                        If speed.Length > 20 Then incrementVal(fSpeed, 0.3, armor.maxSpeed)
+                        If speed.Length > 30 Then incrementVal(fSpeed, 0.5, armor.maxSpeed)
+                        If speed.Length > 60 Then incrementVal(fSpeed, 1, armor.maxSpeed)
+                        If speed.Length > 100 Then incrementVal(fSpeed, 3, armor.maxSpeed)
                     End If
                 End If
             Else
-                incrementVal(iu, -0.005, 0.5)
+                incrementVal(iGoForward, -0.005, 0.5)
                 ' With no forward input, fSpeed follows actual forward speed, floored at 0.5:
                 ' moving at 40 gives 2.
-                ja = System.Math.Max(0.5, (fwdSpeed.Length * 0.05))
+                fSpeed = System.Math.Max(0.5, (fwdSpeed.Length * 0.05))
             End If
 
-            If ip Then
-                curFrameForce += it * -0.5 * iv * getFPSCoef()
-                incrementVal(iv, 0.02, 0.5)
+            If bGoBack Then
+                curFrameForce += flightDirection * -0.5 * iGoBack * getFPSCoef()
+                incrementVal(iGoBack, 0.02, 0.5)
             Else
-                incrementVal(iv, -0.005, 0.2)
+                incrementVal(iGoBack, -0.005, 0.2)
             End If
 
-            If iq Then
-                curFrameForce += Vector3.WorldUp * iw * 0.5 * getFPSCoef()
-                incrementVal(iw, 0.02, 0.5)
+            If bGoUp Then
+                curFrameForce += Vector3.WorldUp * iGoUp * 0.5 * getFPSCoef()
+                incrementVal(iGoUp, 0.02, 0.5)
             Else
-                incrementVal(iw, -0.005, 0.2)
+                incrementVal(iGoUp, -0.005, 0.2)
             End If
 
-            If ir Then
+            If bGoDown Then
                 ' Descent is not halved like climb and back, so the same input value pushes down
                 ' twice as hard.
-                curFrameForce += Vector3.WorldDown * ix * getFPSCoef()
-                incrementVal(ix, 0.02, 0.5)
+                curFrameForce += Vector3.WorldDown * iGoDown * getFPSCoef()
+                incrementVal(iGoDown, 0.02, 0.5)
             Else
-                incrementVal(ix, -0.005, 0.2)
+                incrementVal(iGoDown, -0.005, 0.2)
             End If
 
-            If BBAAA Then
+            If bGoLeft Then
                 ' The lateral unit vector comes from the user's own sideways offset, not from
                 ' flightEntity.
                 Dim newTmpCamPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, -1.0, 0, 0)
-                curFrameForce += Vector3.Normalize(newTmpCamPos - user.Position) * iy * 0.5 * getFPSCoef()
-                incrementVal(iy, 0.02, 0.5)
+                curFrameForce += Vector3.Normalize(newTmpCamPos - user.Position) * iGoLeft * 0.5 * getFPSCoef()
+                incrementVal(iGoLeft, 0.02, 0.5)
             Else
-                incrementVal(iy, -0.005, 0.2)
+                incrementVal(iGoLeft, -0.005, 0.2)
             End If
 
-            If CBAA0 Then
+            If bGoRight Then
                 Dim newTmpCamPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 1.0, 0, 0)
-                curFrameForce += Vector3.Normalize(newTmpCamPos - user.Position) * iz * 0.5 * getFPSCoef()
-                incrementVal(iz, 0.02, 0.5)
+                curFrameForce += Vector3.Normalize(newTmpCamPos - user.Position) * iGoRight * 0.5 * getFPSCoef()
+                incrementVal(iGoRight, 0.02, 0.5)
             Else
-                incrementVal(iz, -0.005, 0.2)
+                incrementVal(iGoRight, -0.005, 0.2)
             End If
 
             If bHighSpeedAttach Then
                 ' High speed attach moves the carried force halfway toward this frame's input, so
                 ' thrust changes ramp in over a few frames instead of jumping.
-                CCAA0 += (curFrameForce - CCAA0) * 0.5
+                curForce += (curFrameForce - curForce) * 0.5
             Else
-                CCAA0 = curFrameForce
+                curForce = curFrameForce
             End If
-            flightEntity.ApplyForce(CCAA0)
+            flightEntity.ApplyForce(curForce)
             ' Friction only carries into the next frame in high speed attach mode, because the
             ' other branch overwrites curForce at the start of each frame.
-            CCAA0 *= fFlightFrictionDecrement
+            curForce *= fFlightFrictionDecrement
 
             If bHighSpeedAttach Then
                 ' The carried force is steered 30% toward the entity's facing. Heading comes from
                 ' the rotation, pitch comes from the force itself, and the force length stays the
                 ' same.
                 Dim curFwd = RotationToDirection(flightEntity.Rotation)
-                Dim curForceNorm = Vector3.Normalize(CCAA0)
+                Dim curForceNorm = Vector3.Normalize(curForce)
                 curFwd.Z = curForceNorm.Z
-                curFwd = curFwd * CCAA0.Length
-                CCAA0 += (curFwd - CCAA0) * 0.3
+                curFwd = curFwd * curForce.Length
+                curForce += (curFwd - curForce) * 0.3
             End If
 
         End Sub
 
         Private Sub updateFall()
 
-            ja = 0.5
+            fSpeed = 0.5
 
             ' Falling resets speed to the floor and makes the current height the hover target.
-            BCAAA = user.Position.Z
+            fTargetHeight = user.Position.Z
         End Sub
 
         Private Sub toggleFx()
 
             If bFlying AndAlso bArmorEquipped Then
 
-                If Not ji Then
-                    ji = True
+                If Not bFxPlayed Then
+                    bFxPlayed = True
                     If exists(flightObj2) Then
                         ' -1 marks a sound ID not yet obtained. Once obtained, IDs are reused on
                         ' later takeoffs.
-                        If jb = -1 Then
-                            jb = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
+                        If tempSoundID1 = -1 Then
+                            tempSoundID1 = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
                         End If
-                        If jc = -1 Then
-                            jc = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
+                        If tempSoundID2 = -1 Then
+                            tempSoundID2 = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
                         End If
-                        If jb > -1 Then playSoundFromEntity(jb, "Woosh_01", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
-                        If jc > -1 Then playSoundFromEntity(jc, "Woosh_02", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                        If tempSoundID1 > -1 Then playSoundFromEntity(tempSoundID1, "Woosh_01", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                        If tempSoundID2 > -1 Then playSoundFromEntity(tempSoundID2, "Woosh_02", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                     End If
-                    jh = ptfx_startOnPedBone(user, 57597, "scr_trev4_747_engine_heathaze", "scr_solomon3", New Vector3(-0.8, 0, 0), New Vector3(0, 0, 90), 0.25)
+                    ptfxID1 = ptfx_startOnPedBone(user, 57597, "scr_trev4_747_engine_heathaze", "scr_solomon3", New Vector3(-0.8, 0, 0), New Vector3(0, 0, 90), 0.25)
                 End If
 
                 If bHighSpeedAttach Then
                     'attach trails
-                    If BDAAA Then
-                        BDAAA = False
-                        je = ptfx_startOnPedBone(user, 24806, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
-                        jd = ptfx_startOnPedBone(user, 57717, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
-                        jg = ptfx_startOnPedBone(user, 57005, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
-                        jf = ptfx_startOnPedBone(user, 18905, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
+                    If bHSA_deploy Then
+                        bHSA_deploy = False
+                        ptfxID3 = ptfx_startOnPedBone(user, 24806, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
+                        ptfxID2 = ptfx_startOnPedBone(user, 57717, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
+                        ptfxID5 = ptfx_startOnPedBone(user, 57005, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
+                        ptfxID4 = ptfx_startOnPedBone(user, 18905, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
                     End If
                 Else
                     'remove trails
-                    If Not BDAAA Then
-                        BDAAA = True
-                        If jd > 0 Then ptfx_stop(jd)
-                        If je > 0 Then ptfx_stop(je)
-                        If jg > 0 Then ptfx_stop(jg)
-                        If jf > 0 Then ptfx_stop(jf)
+                    If Not bHSA_deploy Then
+                        bHSA_deploy = True
+                        If ptfxID2 > 0 Then ptfx_stop(ptfxID2)
+                        If ptfxID3 > 0 Then ptfx_stop(ptfxID3)
+                        If ptfxID5 > 0 Then ptfx_stop(ptfxID5)
+                        If ptfxID4 > 0 Then ptfx_stop(ptfxID4)
                     End If
                 End If
 
                 ' Engine effect size follows forward speed within 0.8 to 1.5: speed 12 gives 1.2.
-                ' Hover mode 1 raises the top to 2.25.
-                jk = System.Math.Min(1.5, System.Math.Max(0.8, (fwdSpeed.Length * 0.1)))
-                If hq AndAlso C8AA0 = 1 Then
-                    jk *= 1.5
+                ' Dash stage 1 raises the top to 2.25.
+                fEngineFxSize = System.Math.Min(1.5, System.Math.Max(0.8, (fwdSpeed.Length * 0.1)))
+                If bDashAttack AndAlso iDashStage = 1 Then
+                    fEngineFxSize *= 1.5
                 End If
 
                 For Each engine In armor.engineFXList
                     engine.user = user
-                    engine.tick(Not jv, hq OrElse bAttackInProgress, bLaserBeamInProgress, jk)
+                    engine.tick(Not bHSA_paused, bDashAttack OrElse bAttackInProgress, bLaserBeamInProgress, fEngineFxSize)
                 Next
 
                 If exists(flightObj2) Then
@@ -228,19 +225,19 @@ Partial Public Class IronmanV
                     flightObj2.IsVisible = False
                 End If
             Else
-                If ji Then
-                    ji = False
-                    If jb > -1 Then
-                        Native.Function.Call(Hash.STOP_SOUND, jb)
+                If bFxPlayed Then
+                    bFxPlayed = False
+                    If tempSoundID1 > -1 Then
+                        Native.Function.Call(Hash.STOP_SOUND, tempSoundID1)
                     End If
-                    If jc > -1 Then
-                        Native.Function.Call(Hash.STOP_SOUND, jc)
+                    If tempSoundID2 > -1 Then
+                        Native.Function.Call(Hash.STOP_SOUND, tempSoundID2)
                     End If
-                    If jh > 0 Then ptfx_stop(jh)
-                    If jd > 0 Then ptfx_stop(jd)
-                    If je > 0 Then ptfx_stop(je)
-                    If jf > 0 Then ptfx_stop(jf)
-                    If jg > 0 Then ptfx_stop(jg)
+                    If ptfxID1 > 0 Then ptfx_stop(ptfxID1)
+                    If ptfxID2 > 0 Then ptfx_stop(ptfxID2)
+                    If ptfxID3 > 0 Then ptfx_stop(ptfxID3)
+                    If ptfxID4 > 0 Then ptfx_stop(ptfxID4)
+                    If ptfxID5 > 0 Then ptfx_stop(ptfxID5)
                     If exists(flightObj2) Then
                         flightObj2.Detach()
                         flightObj2.IsVisible = False
@@ -258,10 +255,10 @@ Partial Public Class IronmanV
 
             If Not bCrashCollision Then
                 ' With crash ragdoll disabled, the crashed state is cleared on every call.
-                jn = False
+                bCrashed = False
             Else
-                If Not jn AndAlso bFlying AndAlso Not hq Then
-                    speedLoss = jl - fwdSpeed.Length
+                If Not bCrashed AndAlso bFlying AndAlso Not bDashAttack Then
+                    speedLoss = lastSpeed - fwdSpeed.Length
                     bCollided = Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING, flightObj)
                     If bCollided Then
                         ' Collision recording is switched off and back on after a hit, so the next
@@ -273,18 +270,18 @@ Partial Public Class IronmanV
                     ' against the stored lastSpeed.
                     If speedLoss > 20 AndAlso bCollided Then
                         toggleFlight(True)
-                        jn = True
-                        jo = Now
+                        bCrashed = True
+                        crashTime = Now
                         ' Ragdoll time is 15 ms per unit of speed lost: a loss of 30 gives 450 ms
                         ' of ragdoll and 150 damage. CShort throws once the loss goes above about
                         ' 2184.
-                        jp = speedLoss * 15
-                        setPedToRagdoll(user, CShort(jp), CShort(jp), 3, False, False, False)
+                        crashRagdollTime = speedLoss * 15
+                        setPedToRagdoll(user, CShort(crashRagdollTime), CShort(crashRagdollTime), 3, False, False, False)
                         Native.Function.Call(Hash.PLAY_PAIN, user, 13, 0, 0)
-                        user.ApplyForce(it * jl * 0.5 * getFPSCoef())
+                        user.ApplyForce(flightDirection * lastSpeed * 0.5 * getFPSCoef())
                         damagePed(user, CInt(speedLoss * 5), 1)
-                        jl = 0
-                        jm = 0
+                        lastSpeed = 0
+                        displaySpeed = 0
                         If armor.metalFX Then
                             playSoundFromEntity(-1, "CAR_DROP_WRAP", user, "")
                             playSoundFromEntity(-1, "CRASH", user, "PAPARAZZO_03A")
@@ -292,79 +289,79 @@ Partial Public Class IronmanV
                         End If
                     End If
                 End If
-                If jn Then
+                If bCrashed Then
                     ' Crashed state lasts until the ragdoll time, scaled by the time coefficient,
                     ' has elapsed.
-                    jn = Now.Subtract(jo).TotalMilliseconds < jp * getTimeCoef()
+                    bCrashed = Now.Subtract(crashTime).TotalMilliseconds < crashRagdollTime * getTimeCoef()
                 End If
             End If
         End Sub
 
         Private Sub updateFlightAnim()
-            ' Hover modes 0 and 1 are excluded from flight animation.
-            If Not (hq AndAlso C8AA0 < 2) Then
-                ij = True
+            ' Dash stages 0 and 1 are excluded from flight animation.
+            If Not (bDashAttack AndAlso iDashStage < 2) Then
+                bFlightAnimStarted = True
 
                 ' Attacking, going slow, or losing speed for over 500 ms after a boost drops to
                 ' the parachute idle. This also suspends high speed attach so it can resume later.
-                If bAttackInProgress OrElse jl < 35 OrElse
-                    (speed.Length < 30 AndAlso Now.Subtract(ju).TotalMilliseconds > 500) Then
-                    ik = "idle"
-                    il = "chute_idle"
-                    im = animDictArmorDown
-                    jq = 3
+                If bAttackInProgress OrElse lastSpeed < 35 OrElse
+                    (speed.Length < 30 AndAlso Now.Subtract(lastBoostTime).TotalMilliseconds > 500) Then
+                    actionAnim = "idle"
+                    flightAnim = "chute_idle"
+                    flightDict = animDictArmorDown
+                    flightAnimSpeed = 3
                     If bHighSpeedAttach Then
                         bHighSpeedAttach = False
-                        jv = True
+                        bHSA_paused = True
                     End If
                 Else
-                    ik = ""
+                    actionAnim = ""
                     ' The speed is decided from the previous animation before flightAnim is
                     ' overwritten, so a finishing turn keeps speed 2.
-                    If il = "free_left" OrElse il = "free_right" Then
-                        jq = 2
+                    If flightAnim = "free_left" OrElse flightAnim = "free_right" Then
+                        flightAnimSpeed = 2
                     Else
-                        jq = 3
+                        flightAnimSpeed = 3
                     End If
-                    il = "free_forward"
+                    flightAnim = "free_forward"
                     ' Turn animations show only within 50 ms of the last left or right input.
-                    If Now.Subtract(jr).TotalMilliseconds < 50 Then
-                        il = "free_left"
-                        jq = 2
+                    If Now.Subtract(lastLeftTime).TotalMilliseconds < 50 Then
+                        flightAnim = "free_left"
+                        flightAnimSpeed = 2
                     End If
-                    If Now.Subtract(js).TotalMilliseconds < 50 Then
-                        il = "free_right"
-                        jq = 2
+                    If Now.Subtract(lastRightTime).TotalMilliseconds < 50 Then
+                        flightAnim = "free_right"
+                        flightAnimSpeed = 2
                     End If
-                    im = animDictHelmet
-                    If jv Then
+                    flightDict = animDictHelmet
+                    If bHSA_paused Then
                         ' Returning to freefall resumes a suspended high speed attach with a 5
                         ' boost to fSpeed.
-                        ja += 5
-                        jv = False
+                        fSpeed += 5
+                        bHSA_paused = False
                         bHighSpeedAttach = True
                     End If
                 End If
 
-                If Not anim_isPlayingPedAnim(user, im.dict, il, 1) Then
+                If Not anim_isPlayingPedAnim(user, flightDict.dict, flightAnim, 1) Then
                     disablePedAmbAnims(user)
                     Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, True)
-                    anim_playPedAnim(user, im.dict, il, jq, animFlags.repeat, False)
+                    anim_playPedAnim(user, flightDict.dict, flightAnim, flightAnimSpeed, animFlags.repeat, False)
                 Else
                     ' Playback rate tracks forward speed within 0.1 to 0.65: speed 100 gives 0.35.
-                    If bHighSpeedAttach Then anim_setAnimSpeed(user, im.dict, il, System.Math.Max(0.1, System.Math.Min(0.65, fwdSpeed.Length * 0.0035)))
+                    If bHighSpeedAttach Then anim_setAnimSpeed(user, flightDict.dict, flightAnim, System.Math.Max(0.1, System.Math.Min(0.65, fwdSpeed.Length * 0.0035)))
                 End If
 
-                If Not ik = "" Then
-                    If Not bAttackInProgress AndAlso Not anim_isPlayingPedAnim(user, animDictArmorUp.dict, ik, 1) Then
+                If Not actionAnim = "" Then
+                    If Not bAttackInProgress AndAlso Not anim_isPlayingPedAnim(user, animDictArmorUp.dict, actionAnim, 1) Then
                         disablePedAmbAnims(user)
                         Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, True)
-                        anim_playPedAnim(user, animDictArmorUp.dict, ik, jq, animFlags.repeat Or animFlags.upperBody Or animFlags.enablePlayerControl, False)
-                        CDAA0 = True
+                        anim_playPedAnim(user, animDictArmorUp.dict, actionAnim, flightAnimSpeed, animFlags.repeat Or animFlags.upperBody Or animFlags.enablePlayerControl, False)
+                        bActionAnimPlayed = True
                     End If
                 Else
-                    If CDAA0 Then
-                        CDAA0 = False
+                    If bActionAnimPlayed Then
+                        bActionAnimPlayed = False
                         ' Clearing all tasks also stops the flight animation, which the check
                         ' above restarts on the next call.
                         user.Task.ClearAllImmediately()
@@ -416,8 +413,8 @@ Partial Public Class IronmanV
                 ' Each foot fires once per ground contact and re-arms only after rising more than
                 ' 0.15 above the ground point sampled in front of the user.
                 If rightFootPos.Z - groundPos.Z < 0.15 Then
-                    If kh Then
-                        kh = False
+                    If bRightStepReady Then
+                        bRightStepReady = False
                         ' The sound sits 150 units below the foot at rest and rises to foot height
                         ' at speed 40.
                         soundPos = user.GetOffsetInWorldCoords(Vector3.RelativeRight * 1.3) + Vector3.WorldDown * soundOffset + Vector3.WorldUp * soundOffset * speedCoef
@@ -425,17 +422,17 @@ Partial Public Class IronmanV
                         ptfx_triggerOnPedBone(user, 52301, "scr_carsteal4_tyre_spiked", "scr_carsteal3", New Vector3(0, 0, 0), New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
                     End If
                 Else
-                    kh = True
+                    bRightStepReady = True
                 End If
 
                 If leftFootPos.Z - groundPos.Z < 0.15 Then
-                    If ki Then
-                        ki = False
+                    If bLeftStepReady Then
+                        bLeftStepReady = False
                         playSoundFromCoord(-1, "Release_Crate", user.GetOffsetInWorldCoords(Vector3.RelativeLeft * 1.3) + Vector3.WorldDown * soundOffset + Vector3.WorldUp * soundOffset * speedCoef, "FBI_05_SOUNDS")
                         ptfx_triggerOnPedBone(user, 14201, "scr_carsteal4_tyre_spiked", "scr_carsteal3", New Vector3(0, 0, 0), New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
                     End If
                 Else
-                    ki = True
+                    bLeftStepReady = True
                 End If
             End If
         End Sub

@@ -4,7 +4,7 @@ Imports GTA.Native
 Imports System.Windows.Forms
 
 ''' <summary>
-''' What no version holds: the first-tick start-up (fz), the suit loader, the laser-power key and
+''' What no version holds: the first-tick start-up (runStartUp), the suit loader, the laser-power key and
 ''' the suit object's constructor, written from their callers.
 ''' </summary>
 Partial Public Class IronmanV
@@ -13,7 +13,7 @@ Partial Public Class IronmanV
     ''' <summary>
     ''' Runs the start-up on the first tick; nothing below the call in onTick runs until it is done.
     ''' </summary>
-    Private Function fz() As Boolean
+    Private Function runStartUp() As Boolean
         If Not cFirstRun Then Return True
         cFirstRun = False
 
@@ -206,12 +206,12 @@ Partial Public Class IronmanV
             user = pUser
             armor = pArmor
             bPlayer = (pUser = Game.Player.Character)
-            jz = Exists(pUser) AndAlso pUser.IsAlive
+            bUserAlive = Exists(pUser) AndAlso pUser.IsAlive
             meleeAttacks = New List(Of TMeleeAttack)
             meleeAttacksRandomList = New List(Of TMeleeAttack)
-            ku = New List(Of Entity)
+            nearbyEntities = New List(Of Entity)
             ' -1 marks a sound id not yet obtained: toggleFx's two and tick's low-health warning.
-            jb = -1 : jc = -1 : kg = -1
+            tempSoundID1 = -1 : tempSoundID2 = -1 : lowHealthSoundID = -1
         End Sub
 
         ''' <summary>
@@ -230,14 +230,14 @@ Partial Public Class IronmanV
         ''' <summary>
         ''' The user exists and its flight objects exist (they are created when missing).
         ''' </summary>
-        Private Function lj() As Boolean
+        Private Function isUserValid() As Boolean
             Return Exists(user) AndAlso createFlightObjects()
         End Function
 
-        Private C10A0 As Boolean
-        Private B10AA As New System.Media.SoundPlayer()
-        Private B50AA As Integer = 5
-        Private C50A0 As Double = 1
+        Private bMinigunLoopSounds As Boolean
+        Private minigunFireLoopAudio As New System.Media.SoundPlayer()
+        Private healthRegenAmount As Integer = 5
+        Private armorRegenCoef As Double = 1
 
         Private Sub incrementVal(ByRef val As Double, Optional ByVal incrementValue As Double = 0.01, Optional ByVal maxVal As Double = 1.0)
             val += incrementValue
@@ -247,23 +247,23 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub removeMissileTarget(pTarget As Entity)
-            For i As Integer = kw.Count - 1 To 0 Step -1
-                If Not kw(i).bLaunched Then
+            For i As Integer = missileList.Count - 1 To 0 Step -1
+                If Not missileList(i).bLaunched Then
                     Try
-                        If kw(i).target = pTarget Then
-                            kw(i).reset(gunMode, True)
-                            kw.RemoveAt(i)
+                        If missileList(i).target = pTarget Then
+                            missileList(i).reset(gunMode, True)
+                            missileList.RemoveAt(i)
                         End If
                     Catch ex As Exception
-                        kw(i).reset(gunMode, True)
-                        kw.RemoveAt(i)
+                        missileList(i).reset(gunMode, True)
+                        missileList.RemoveAt(i)
                     End Try
                 End If
             Next
         End Sub
 
         Public Sub addMissile(pTarget As Entity)
-            For Each m As TMissile In kw
+            For Each m As TMissile In missileList
                 If THelper.Exists(m.target) AndAlso m.target = pTarget Then Return
             Next
             If gunMode = IronmanV.TGunMode.darts Then
@@ -287,13 +287,13 @@ Partial Public Class IronmanV
                 user = pUser
                 ' The starting values IronmanV.10.vb's declarations give the same fields.
                 chargeTime = 0.15 : hitTime = 0.25 : holdTime = 0.255 : endTime = 0.6 : playSpeed = 1.1
-                mk = 1.0 : ml = Now : mn = New List(Of Int32) : stunTime = 3000 : damage = 150
-                fxBone = Bone.SKEL_R_Hand : speedCoef = 1.0 : mm = 1.0
+                playSpeedCoef = 1.0 : timerAttackStart = Now : hitHandles = New List(Of Int32) : stunTime = 3000 : damage = 150
+                fxBone = Bone.SKEL_R_Hand : speedCoef = 1.0 : victimForceCoef = 1.0
             End Sub
 
             Public Sub setAnimSet(sDict As String)
-                mh = New TAnimDict(sDict)
-                mh.request()
+                animDict = New TAnimDict(sDict)
+                animDict.request()
             End Sub
         End Class
 

@@ -6,8 +6,8 @@ Imports GTA.Native
 
 ''' <summary>
 ''' Suit routines whose bodies stand in files left out of the build, joined here under the names
-''' the built files call: mc, md, me from IronmanV.11.2.vb (nh, ni, nj); mf, setTarget,
-''' laserBeamAttack, refreshNearbyEntities and mg (updateLaserBeam) from IronmanV.9.vb, mg with
+''' the built files call: playAttackAnim, holdAttackAnim, releaseAttackAnim from IronmanV.11.2.vb (nh, ni, nj); machineGunAttack, setTarget,
+''' laserBeamAttack, refreshNearbyEntities and updateLaserBeam from IronmanV.9.vb, updateLaserBeam with
 ''' the player check of its twin nl (IronmanV.11.2.vb); laserBeam from IronmanV.10.vb;
 ''' TMissile.tick, explode and launch from IronmanV.12.vb. The field names are those
 ''' IronmanV.3.vb declares.
@@ -22,60 +22,60 @@ Partial Public Class IronmanV
         ' IronmanV.10.vb:19; no version sets it, and 3.vb's list shows no name for it.
         Private bAltMode As Boolean
 
-        Private Sub mc(ByVal pForce As Boolean)
+        Private Sub playAttackAnim(ByVal pForce As Boolean)
 
             ' When not forced and the chosen pose is already playing, nothing is changed, so
             ' repeated calls don't restart the animation.
-            If Not pForce AndAlso Me.lc IsNot Nothing AndAlso Me.ld <> "" AndAlso THelper.anim_isPlayingPedAnim(Me.user, Me.lc.dict, Me.ld, 1.0) Then
+            If Not pForce AndAlso Me.poseAnimDict IsNot Nothing AndAlso Me.poseAnimName <> "" AndAlso THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0) Then
             Else
-                ' lf is the frame time the pose is frozen at by md. The branches below choose the
+                ' poseAnimTime is the frame time the pose is frozen at by holdAttackAnim. The branches below choose the
                 ' pose and override these defaults.
-                Me.lf = 0.34
-                Me.lg = 0
-                Me.lh = 1
-                Me.li = False
+                Me.poseAnimTime = 0.34
+                Me.poseHeadingOffset = 0
+                Me.beamPower = 1
+                Me.bBothHandsPose = False
 
                 If Me.bLaserBeamInProgress Then
 
                     If Me.laserBeamType = 0 Then
 
                         If Me.bFlying OrElse Me.gunMode = TGunMode.handRep Then
-                            Me.lc = animDictRepair
-                            Me.ld = "stop"
-                            Me.lg = -20
+                            Me.poseAnimDict = animDictRepair
+                            Me.poseAnimName = "stop"
+                            Me.poseHeadingOffset = -20
                         Else
-                            Me.lc = animDictAttackBoth
-                            Me.ld = "shove"
-                            Me.lf = 0.18
-                            Me.lh = 1.75
-                            Me.li = True
+                            Me.poseAnimDict = animDictAttackBoth
+                            Me.poseAnimName = "shove"
+                            Me.poseAnimTime = 0.18
+                            Me.beamPower = 1.75
+                            Me.bBothHandsPose = True
                         End If
 
                     Else
                         If Me.bFlying Then
-                            Me.lc = animDictArmorUp
-                            Me.ld = "idle"
+                            Me.poseAnimDict = animDictArmorUp
+                            Me.poseAnimName = "idle"
                         Else
-                            Me.lc = animDictAttackChest
-                            Me.ld = "gang_taunt_exit_lamar"
-                            Me.lf = 0.369
-                            Me.lg = 5
+                            Me.poseAnimDict = animDictAttackChest
+                            Me.poseAnimName = "gang_taunt_exit_lamar"
+                            Me.poseAnimTime = 0.369
+                            Me.poseHeadingOffset = 5
                         End If
 
-                        Me.lh = 1.2
+                        Me.beamPower = 1.2
                     End If
 
                 Else
 
                     If Me.armor.bHaveMinigunGun AndAlso Me.gunMode = TGunMode.machineGun OrElse Me.armor.bHaveHammerDroneGun AndAlso Me.gunMode = TGunMode.missiles Then
 
-                        Me.lc = animDictMissiles
-                        Me.ld = "idle"
-                        Me.lg = 0
+                        Me.poseAnimDict = animDictMissiles
+                        Me.poseAnimName = "idle"
+                        Me.poseHeadingOffset = 0
                     Else
-                        Me.lc = animDictRepair
-                        Me.ld = "stop"
-                        Me.lg = -20
+                        Me.poseAnimDict = animDictRepair
+                        Me.poseAnimName = "stop"
+                        Me.poseHeadingOffset = -20
                     End If
 
                 End If
@@ -85,7 +85,7 @@ Partial Public Class IronmanV
 
 
                 If Me.bFlying Then
-                    THelper.anim_playPedAnim(Me.user, Me.lc.dict, Me.ld, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
+                    THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
                 Else
                     ' On the ground, the type 0 beam also plays a full-body idle from
                     ' animDictTakeOff before the beam pose.
@@ -94,9 +94,9 @@ Partial Public Class IronmanV
                     End If
 
                     If Me.bLaserBeamInProgress Then
-                        THelper.anim_playPedAnim(Me.user, Me.lc.dict, Me.ld, 5.0, THelper.animFlags.normal, False)
+                        THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.normal, False)
                     Else
-                        THelper.anim_playPedAnim(Me.user, Me.lc.dict, Me.ld, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
+                        THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
                     End If
                 End If
 
@@ -104,18 +104,18 @@ Partial Public Class IronmanV
 
         End Sub
 
-        Private Function md() As Boolean
+        Private Function holdAttackAnim() As Boolean
 
             ' Returns False when no pose animation has been chosen yet.
-            If Me.lc Is Nothing OrElse Me.ld = "" Then
+            If Me.poseAnimDict Is Nothing OrElse Me.poseAnimName = "" Then
                 Return False
 
             Else
-                Dim isPlaying As Boolean = THelper.anim_isPlayingPedAnim(Me.user, Me.lc.dict, Me.ld, 1.0)
-                ' The pose animation is frozen at speed 0.01 and pinned to time lf, so the arm
+                Dim isPlaying As Boolean = THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0)
+                ' The pose animation is frozen at speed 0.01 and pinned to time poseAnimTime, so the arm
                 ' holds one frame instead of playing through.
-                THelper.anim_setAnimSpeed(Me.user, Me.lc.dict, Me.ld, 0.01)
-                THelper.anim_setAnimTime(Me.user, Me.lc.dict, Me.ld, Me.lf)
+                THelper.anim_setAnimSpeed(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 0.01)
+                THelper.anim_setAnimTime(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, Me.poseAnimTime)
                 If isPlaying Then
                     Return True
                 Else
@@ -125,30 +125,30 @@ Partial Public Class IronmanV
 
         End Function
 
-        Private Sub [me]()
-            If THelper.anim_isPlayingPedAnim(Me.user, Me.lc.dict, Me.ld, 1.0) Then
-                ' Speed is reset to 1.0 before clearing, undoing the freeze applied in md.
-                THelper.anim_setAnimSpeed(Me.user, Me.lc.dict, Me.ld, 1.0)
-                Me.user.Task.ClearAnimation(Me.lc.dict, Me.ld)
+        Private Sub releaseAttackAnim()
+            If THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0) Then
+                ' Speed is reset to 1.0 before clearing, undoing the freeze applied in holdAttackAnim.
+                THelper.anim_setAnimSpeed(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0)
+                Me.user.Task.ClearAnimation(Me.poseAnimDict.dict, Me.poseAnimName)
             End If
 
         End Sub
 
         Private Sub refreshNearbyEntities()
-            ku.Clear()
+            nearbyEntities.Clear()
             ' While flying attached at high speed, the list is left empty.
             If Not (bFlying AndAlso bHighSpeedAttach) Then
                 For Each p As Ped In World.GetNearbyPeds(user, 100)
                     ' Each entity is checked on its own so one failing entity does not end the
                     ' scan.
                     Try
-                        If THelper.Exists(p) AndAlso p <> user AndAlso Not p.IsDead Then ku.Add(p)
+                        If THelper.Exists(p) AndAlso p <> user AndAlso Not p.IsDead Then nearbyEntities.Add(p)
                     Catch ex As Exception
                     End Try
                 Next
                 For Each v As Vehicle In World.GetNearbyVehicles(user, 100)
                     Try
-                        If THelper.Exists(v) AndAlso v <> user.CurrentVehicle Then ku.Add(v)
+                        If THelper.Exists(v) AndAlso v <> user.CurrentVehicle Then nearbyEntities.Add(v)
                     Catch ex As Exception
                     End Try
                 Next
@@ -157,7 +157,7 @@ Partial Public Class IronmanV
 
         Public Sub setTarget(pTarget As Entity)
             ' Only the first missile without a live target receives the entity.
-            For Each m As TMissile In kw
+            For Each m As TMissile In missileList
                 If Not THelper.Exists(m.target) Then
                     m.target = pTarget
                     Exit For
@@ -166,34 +166,34 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub setTarget(pTarget As Vector3)
-            For Each m As TMissile In kw
+            For Each m As TMissile In missileList
                 ' A zero vector counts as unset, so every missile still at zero gets this
                 ' position.
                 If m.targetVec = Vector3.Zero Then m.targetVec = pTarget
             Next
         End Sub
 
-        Private Sub mf(targetPos As Vector3)
-            ' This is set before md so the minigun pose is pinned near the start of its clip.
-            If armor.bHaveMinigunGun Then lf = 0.035
+        Private Sub machineGunAttack(targetPos As Vector3)
+            ' This is set before holdAttackAnim so the minigun pose is pinned near the start of its clip.
+            If armor.bHaveMinigunGun Then poseAnimTime = 0.035
             If Not bClearAttackAnims Then
-                mc(True)
-                ky = Now
+                playAttackAnim(True)
+                timerGunPoseStart = Now
                 bClearAttackAnims = True
             End If
-            If md() Then
+            If holdAttackAnim() Then
                 ' With a minigun, only the aim time and target are recorded here. No bullet is
                 ' fired in this method.
                 If armor.bHaveMinigunGun Then
-                    B7AAA = Now
-                    hj = targetPos
+                    timerMinigunTrigger = Now
+                    minigunTargetPos = targetPos
                     Return
                 End If
                 ' Shots wait 300 ms after the pose starts, then are spaced by timeBetweenMGShots.
                 ' Both are scaled by the time coefficient, e.g. a 100 ms gap and a coefficient of
                 ' 2 give at most one shot per 200 ms.
-                If Now.Subtract(ky).TotalMilliseconds > 300 * THelper.getTimeCoef() AndAlso Now.Subtract(kx).TotalMilliseconds > timeBetweenMGShots * THelper.getTimeCoef() Then
-                    kx = Now
+                If Now.Subtract(timerGunPoseStart).TotalMilliseconds > 300 * THelper.getTimeCoef() AndAlso Now.Subtract(timerLastShot).TotalMilliseconds > timeBetweenMGShots * THelper.getTimeCoef() Then
+                    timerLastShot = Now
                     Dim handPos As Vector3 = [Function].Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, 57005, 0.1 + armor.hand_R_Offset.X, 0.02 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
                     ' The bullet path always ends 100 units from the hand along the aim direction,
                     ' whatever the target's distance.
@@ -210,16 +210,16 @@ Partial Public Class IronmanV
             ' A new beam starts only once 1.2 times the last duration has passed since the last
             ' start. With the 1000 ms set below and a time coefficient of 1, that is 1200 ms. On
             ' the first call the start time is still the DateTime default, so the check passes.
-            If Not bLaserBeamInProgress AndAlso Not (Now.Subtract(BHAAA).TotalMilliseconds < CHAA0 * 1.2 * THelper.getTimeCoef()) Then
+            If Not bLaserBeamInProgress AndAlso Not (Now.Subtract(timerLaserBeamStart).TotalMilliseconds < laserBeamDuration * 1.2 * THelper.getTimeCoef()) Then
                 If bArmorEquipped Then
-                    If Now.Subtract(BHAAA).TotalMilliseconds < CHAA0 * THelper.getTimeCoef() Then
+                    If Now.Subtract(timerLaserBeamStart).TotalMilliseconds < laserBeamDuration * THelper.getTimeCoef() Then
                         If Not bFlying Then user.Task.ClearAllImmediately()
                         Return
                     End If
                     ' This forces a refresh past the one-second throttle so the damage records
                     ' below cover the entities around the user now.
                     refreshNearbyEntities()
-                    For Each ent As Entity In ku
+                    For Each ent As Entity In nearbyEntities
                         Try
                             If THelper.Exists(ent) Then
                                 ' Each entity is made damageable, and any record of earlier damage
@@ -233,42 +233,42 @@ Partial Public Class IronmanV
                         Catch ex As Exception
                         End Try
                     Next
-                    ' The flag and type must be set before mc, because the pose choice reads
+                    ' The flag and type must be set before playAttackAnim, because the pose choice reads
                     ' bLaserBeamInProgress and laserBeamType.
                     bLaserBeamInProgress = True
-                    BHAAA = Now
-                    CHAA0 = 1000
-                    mc(True)
-                    kz = Now
+                    timerLaserBeamStart = Now
+                    laserBeamDuration = 1000
+                    playAttackAnim(True)
+                    timerLaserPoseStart = Now
                     [Function].Call(CType(&HAF8A94EDE7712BEFUL, Hash), user, IronmanV.animDictTakeOff.dict, 1.0)
                     If IronmanV.bSoundEnabled Then IronmanV.sndLaserStart.play(True)
-                    ' The loop sound is deferred until the beam first fires in mg, 300 ms after
+                    ' The loop sound is deferred until the beam first fires in updateLaserBeam, 300 ms after
                     ' the pose starts.
-                    lb = True
+                    bLaserLoopPending = True
                 End If
             End If
         End Sub
 
-        Private Sub mg()
+        Private Sub updateLaserBeam()
             If bLaserBeamInProgress Then
                 ' The in-progress flag is recomputed each tick from elapsed time. The beam ends
-                ' after CHAA0 times the time coefficient.
-                bLaserBeamInProgress = Now.Subtract(BHAAA).TotalMilliseconds < CHAA0 * THelper.getTimeCoef()
+                ' after laserBeamDuration times the time coefficient.
+                bLaserBeamInProgress = Now.Subtract(timerLaserBeamStart).TotalMilliseconds < laserBeamDuration * THelper.getTimeCoef()
                 If bLaserBeamInProgress Then
                     ' The movement clipset is reapplied every 500 ticks while the beam lasts.
-                    If jw Mod 500 = 0 Then
+                    If tickCounter Mod 500 = 0 Then
                         [Function].Call(CType(&HAF8A94EDE7712BEFUL, Hash), user, IronmanV.animDictTakeOff.dict, 1.0)
                     End If
-                    If md() Then
-                        If Now.Subtract(kz).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
+                    If holdAttackAnim() Then
+                        If Now.Subtract(timerLaserPoseStart).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
                             If bPlayer Then
-                                If jw Mod 200 = 0 Then GameplayCamera.Shake(CameraShake.SmallExplosion, 0.015F)
+                                If tickCounter Mod 200 = 0 Then GameplayCamera.Shake(CameraShake.SmallExplosion, 0.015F)
                             End If
                             laserBeam(laserBeamTarget)
-                            If lb Then
-                                lb = False
+                            If bLaserLoopPending Then
+                                bLaserLoopPending = False
                                 If IronmanV.bSoundEnabled Then IronmanV.sndLaserLoop.play(True)
-                                le = True
+                                bLaserStartFx = True
                             End If
                         End If
                     End If
@@ -276,7 +276,7 @@ Partial Public Class IronmanV
                     [Function].Call(CType(&HAA74EC0CB0AAEA2CUL, Hash), user, 1.0)
                     ' Only the current player character's camera shake is stopped.
                     If user.Handle = Game.Player.Character.Handle Then GameplayCamera.StopShaking()
-                    If Not bFlying Then [me]()
+                    If Not bFlying Then releaseAttackAnim()
                     ' laserBeam runs once more here, after the flag has already gone False.
                     laserBeam(laserBeamTarget)
                 End If
@@ -285,7 +285,7 @@ Partial Public Class IronmanV
 
         ''' <summary>
         ''' Draws one frame of the beam from the hand or chest to targetPos, and on some frames also
-        ''' picks, damages and pushes a victim. The frame-based steps depend on jw, which this
+        ''' picks, damages and pushes a victim. The frame-based steps depend on tickCounter, which this
         ''' method reads but never advances.
         ''' </summary>
         Public Sub laserBeam(targetPos As Vector3)
@@ -294,7 +294,7 @@ Partial Public Class IronmanV
             If laserBeamType = 0 Then
                 If Exists(armor.repulsorObject) Then
                     v3Start = armor.repulsorObject.Position
-                ElseIf li Then
+                ElseIf bBothHandsPose Then
                     v3Start = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, &HDEAD, 0.1 + armor.hand_R_Offset.X, 0.1 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
                 Else
                     v3Start = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, &HDEAD, 0.1 + armor.hand_R_Offset.X, 0.02 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
@@ -322,8 +322,8 @@ Partial Public Class IronmanV
             End If
             ' The flag is cleared right away, so the start burst plays only once until the flag is
             ' set again.
-            If le Then
-                le = False
+            If bLaserStartFx Then
+                bLaserStartFx = False
                 If laserBeamType = 1 Then
                     ptfx_triggerOnPedBone(user, &H60F2, "scr_trev1_trailer_boosh", "scr_trevor1", New Vector3(0.25, 0.3, 0.0), New Vector3(190, 0, 0), 0.55)
                 ElseIf laserBeamType = 0 Then
@@ -336,8 +336,8 @@ Partial Public Class IronmanV
             Dim v3VictimPos As Vector3
             ' The victim scan runs only on every 100th frame. One entity damaged by the user is
             ' taken per scan because of the Exit For.
-            If jw Mod 100 = 0 Then
-                For Each eEnt In ku
+            If tickCounter Mod 100 = 0 Then
+                For Each eEnt In nearbyEntities
                     ' The empty Catch lets one failing entity be skipped without ending the scan.
                     Try
                         If Exists(eEnt) Then
@@ -350,18 +350,18 @@ Partial Public Class IronmanV
                                     eVictim = eEnt
                                     ' victimExists keeps an entity from being added twice while it
                                     ' is still in the shared list.
-                                    If Not victimExists(kd, eEnt) Then
+                                    If Not victimExists(victimList, eEnt) Then
                                         Dim victim As New TVictim(eEnt)
                                         If isPed(eEnt) Then
                                             setPedToRagdoll(eEnt, 2000, 2000, 0, False, False, False)
-                                            ' Damage and launch speed scale with lh. For example,
-                                            ' an lh of 2 gives 50 damage and a desiredSpeed of 8.
-                                            damagePed(eEnt, 25 * lh, 1)
+                                            ' Damage and launch speed scale with beamPower. For example,
+                                            ' an beamPower of 2 gives 50 damage and a desiredSpeed of 8.
+                                            damagePed(eEnt, 25 * beamPower, 1)
                                         End If
                                         victim.flightDir = flightDir
                                         victim.bPlayVehCrashSound = False
-                                        victim.desiredSpeed = lh * 4
-                                        kd.Add(victim)
+                                        victim.desiredSpeed = beamPower * 4
+                                        victimList.Add(victim)
                                     End If
                                     Exit For
                                 End If
@@ -376,17 +376,17 @@ Partial Public Class IronmanV
                 If Not Exists(eVictim) Then eVictim = getTargetedDistEntity(v3Start + flightDir, v3End, 200.0, Nothing)
 
                 If Exists(eVictim) Then
-                    If Not victimExists(kd, eVictim) Then
+                    If Not victimExists(victimList, eVictim) Then
                         Dim victim As New TVictim(eVictim)
 
                         If isPed(eVictim) Then
                             setPedToRagdoll(eVictim, 2000, 2000, 0, False, False, False)
-                            damagePed(eVictim, 25 * lh, 1)
+                            damagePed(eVictim, 25 * beamPower, 1)
                         End If
                         victim.flightDir = flightDir
                         victim.bPlayVehCrashSound = False
-                        victim.desiredSpeed = lh * 4
-                        kd.Add(victim)
+                        victim.desiredSpeed = beamPower * 4
+                        victimList.Add(victim)
                     End If
                 End If
             End If
@@ -395,7 +395,7 @@ Partial Public Class IronmanV
             Dim v3Dst As Vector3 = v3Start + flightDir * 50.0
             ' Every 50th frame a real bullet owned by the user is fired from 1 to 50 units along
             ' the beam.
-            If jw Mod 50 = 0 Then Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v3Src.X, v3Src.Y, v3Src.Z, v3Dst.X, v3Dst.Y, v3Dst.Z, 1, 1, uselessHelmet, user, 1, 1, 100.0)
+            If tickCounter Mod 50 = 0 Then Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v3Src.X, v3Src.Y, v3Src.Z, v3Dst.X, v3Dst.Y, v3Dst.Z, 1, 1, uselessHelmet, user, 1, 1, 100.0)
 
             If Exists(eVictim) Then
                 v3VictimPos = eVictim.Position
@@ -437,7 +437,7 @@ Partial Public Class IronmanV
                 coefOpacity = 1.5
                 coefOpacity2 = 1.3
             End If
-            coefOpacity2 *= lh
+            coefOpacity2 *= beamPower
 
             ' The hand beam colour has alpha 10 to 15, red 255, green 25 to 75 and blue 25 to 50.
             ' The chest beam on the next line has blue 255.
@@ -446,17 +446,17 @@ Partial Public Class IronmanV
             ' A zero position means there is no impact point, so explosions, scorch marks and
             ' impact lights are all skipped.
             If v3VictimPos <> Vector3.Zero Then
-                If laserBeamType = 1 OrElse lh > 1.5 OrElse (Exists(eVictim) AndAlso isObject(eVictim)) Then
+                If laserBeamType = 1 OrElse beamPower > 1.5 OrElse (Exists(eVictim) AndAlso isObject(eVictim)) Then
                     ' Explosions are limited to one per 100 * getTimeCoef() ms for this user.
-                    ' kc is shared by all users.
-                    If (Now - la).TotalMilliseconds > (100 * getTimeCoef()) Then
-                        la = Now
+                    ' timerNoRagdoll is shared by all users.
+                    If (Now - timerLastBeamExplosion).TotalMilliseconds > (100 * getTimeCoef()) Then
+                        timerLastBeamExplosion = Now
                         If Exists(eVictim) Then
                             Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, v3VictimPos.X, v3VictimPos.Y, v3VictimPos.Z + 0.1, 10, 0.1 * coefOpacity, 0, 1, 0)
                         Else
                             Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, v3VictimPos.X, v3VictimPos.Y, v3VictimPos.Z + 0.1, 10, 0.1 * coefOpacity, 0, 1, 0)
                         End If
-                        kc = Now
+                        timerNoRagdoll = Now
                     End If
                 End If
                 Dim decalRadius As Double = 0.5
@@ -465,7 +465,7 @@ Partial Public Class IronmanV
                     decalRadius += 0.2
                     decalRadius2 += 0.2
                 End If
-                If jw Mod 50 = 0 Then
+                If tickCounter Mod 50 = 0 Then
                     addDecal(v3VictimPos, TDecalTypes.burn2, decalRadius + 0.2 * rand.NextDouble(), decalRadius + 0.2 * rand.NextDouble(), 20.0, 0.5, 0.1, 0.1, 0.1)
                     addDecal(v3VictimPos, TDecalTypes.bang_concrete_bang, decalRadius2 + 0.2 * rand.NextDouble(), decalRadius2 + 0.2 * rand.NextDouble(), 20.0, 0.5, 0, 0, 0)
                 End If
@@ -505,8 +505,8 @@ Partial Public Class IronmanV
             ' The beam is made of 101 segments. With no victim, the type 0 radius shrinks from 0.1
             ' to about 0.09 and the type 1 radius from 0.17 to about 0.155.
             For k As Integer = 0 To 100
-                Dim size As Double = (distorRadius + 0.03 * rand.NextDouble()) * lh
-                Dim size2 As Double = (distorRadius * 0.5 + 0.03 * rand.NextDouble()) * lh
+                Dim size As Double = (distorRadius + 0.03 * rand.NextDouble()) * beamPower
+                Dim size2 As Double = (distorRadius * 0.5 + 0.03 * rand.NextDouble()) * beamPower
                 ' The colour alpha of 10 to 15 becomes 60 to 65 here, then is halved by initAlpha,
                 ' giving about 30.
                 Dim alpha As Integer = Min(255, color.A + 50) * initAlpha
@@ -531,24 +531,24 @@ Partial Public Class IronmanV
         End Sub
 
         ''' <summary>
-        ''' E while suited: the beam power lh steps to the next of the values mc gives it for its
+        ''' E while suited: beamPower steps to the next of the values playAttackAnim gives it for its
         ''' poses, 1, 1.2 and 1.75, and back to 1. The next beam's pose sets it again.
         ''' </summary>
         Public Sub stepBeamPower()
-            lh = If(lh < 1.2, 1.2, If(lh < 1.75, 1.75, 1))
+            beamPower = If(beamPower < 1.2, 1.2, If(beamPower < 1.75, 1.75, 1))
         End Sub
 
         Partial Public Class TMissile
 
             Public Sub tick()
-                mx = mx + IronmanV.delayDefault
-                If mx > 1000 Then mx = 0
+                flightTimeCounter = flightTimeCounter + IronmanV.delayDefault
+                If flightTimeCounter > 1000 Then flightTimeCounter = 0
 
                 If bLaunched Then
                     Try
                         If Exists(target) Then
                             If isPed(target) Then
-                                If C4AA0 = TMissileType.dart Then
+                                If missileType = TMissileType.dart Then
                                     targetVec = [Function].Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, target, 31086, 0, 0, 0)
                                 Else
                                     targetVec = [Function].Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, target, 23553, 0, 0, 0)
@@ -569,54 +569,54 @@ Partial Public Class IronmanV
                         ' flight direction. While approaching, the point behind is nearer (1 unit
                         ' short: 0.75 against 1.25). Once the missile passes the aim point the
                         ' order flips, which counts as a hit on a live target, as does coming within 0.5 units.
-                        Dim distBehind As Double = missile.Position.DistanceTo(targetVec - mt * 0.25F)
-                        Dim distAhead As Double = missile.Position.DistanceTo(targetVec + mt * 0.25F)
+                        Dim distBehind As Double = missile.Position.DistanceTo(targetVec - currentDirection * 0.25F)
+                        Dim distAhead As Double = missile.Position.DistanceTo(targetVec + currentDirection * 0.25F)
                         If Exists(target) AndAlso (distBehind > distAhead OrElse distBehind < 0.5) Then
-                            explode(missile.Position, mu, False)
+                            explode(missile.Position, targetDir, False)
                             ' Throwing is the common exit to the cleanup in the Catch block. Any
                             ' failing game call also ends up there and retires the missile.
                             Throw New Exception("dart_ahead")
                         End If
 
-                        mu = Vector3.Normalize(targetVec - missile.Position)
-                        If C4AA0 = TMissileType.dart Then
-                            ' The direction moves a fraction my of the way toward the target.
-                            ' Darts use double the fraction, at most the whole way to mu.
-                            mt += (mu - mt) * CSng(Min(1.0, my * 2.0))
+                        targetDir = Vector3.Normalize(targetVec - missile.Position)
+                        If missileType = TMissileType.dart Then
+                            ' The direction moves a fraction steering of the way toward the target.
+                            ' Darts use double the fraction, at most the whole way to targetDir.
+                            currentDirection += (targetDir - currentDirection) * CSng(Min(1.0, steering * 2.0))
                         Else
-                            mt += (mu - mt) * CSng(my)
+                            currentDirection += (targetDir - currentDirection) * CSng(steering)
                         End If
-                        ' my starts at 0 on launch and grows 0.025 per tick, reaching full
+                        ' steering starts at 0 on launch and grows 0.025 per tick, reaching full
                         ' tracking after about 40 ticks. The first tick keeps the launch
                         ' direction.
-                        If my < 1 Then my += 0.025
+                        If steering < 1 Then steering += 0.025
 
-                        Dim newRot As Vector3 = directionToRotation(mt, 0)
+                        Dim newRot As Vector3 = directionToRotation(currentDirection, 0)
                         newRot.Z = newRot.Z + 90
                         missile.Rotation = newRot
                         ' The direction is not renormalized, so the actual speed is its length
-                        ' times B4AAA.
-                        missile.Velocity = mt * CSng(B4AAA)
+                        ' times missileSpeed.
+                        missile.Velocity = currentDirection * CSng(missileSpeed)
 
-                        Dim elapsed As Double = Now.Subtract(mr).TotalMilliseconds
+                        Dim elapsed As Double = Now.Subtract(launchTime).TotalMilliseconds
                         ' No timeout or collision checks run for the first 200 ms, so contact near
                         ' the launch point cannot detonate the missile.
                         If elapsed > 200 Then
                             ' Timeout is 2000 ms scaled by getTimeCoef(). Passing True makes a
                             ' dart vanish without a hit, while a missile still explodes.
                             If elapsed > 2000 * getTimeCoef() Then
-                                explode(missile.Position, mt, True)
+                                explode(missile.Position, currentDirection, True)
                                 Throw New Exception("timeout")
                             End If
                             ' Toggling collision recording happens at most once, after the 200 ms
                             ' mark, so contacts recorded earlier do not trip the check below.
-                            If ms Then
-                                ms = False
+                            If bResetCollisionRecords Then
+                                bResetCollisionRecords = False
                                 [Function].Call(CType(&HA50A1EEDAD01E65UL, Hash), missile, False)
                                 [Function].Call(CType(&HA50A1EEDAD01E65UL, Hash), missile, True)
                             End If
                             If [Function].Call(Of Boolean)(CType(&H8BAD02F0368D9E14UL, Hash), missile) Then
-                                explode(missile.Position, mt, False)
+                                explode(missile.Position, currentDirection, False)
                                 Throw New Exception("done")
                             End If
                         End If
@@ -625,9 +625,9 @@ Partial Public Class IronmanV
                         ' Clearing bLaunched first means later ticks take the idle branch instead
                         ' of re-running this cleanup.
                         bLaunched = False
-                        TIronMan.kw.Remove(Me)
-                        releaseSoundID(mw, True)
-                        If mv > -1 Then ptfx_stop(mv)
+                        TIronMan.missileList.Remove(Me)
+                        releaseSoundID(flightSoundID, True)
+                        If fxHandle > -1 Then ptfx_stop(fxHandle)
                         ' The prop may already be gone, so these calls are guarded separately.
                         ' Moving it to the origin takes it out of the scene even if it is not
                         ' removed at once.
@@ -649,7 +649,7 @@ Partial Public Class IronmanV
                     End Try
                 Else
                     ' An unlaunched prop is re-hidden periodically rather than every tick.
-                    If mx Mod 100 = 0 Then missile.IsVisible = False
+                    If flightTimeCounter Mod 100 = 0 Then missile.IsVisible = False
                 End If
             End Sub
 
@@ -658,7 +658,7 @@ Partial Public Class IronmanV
             ''' </summary>
             Private Sub explode(pPos As Vector3, pDir As Vector3, Optional bTimeout As Boolean = False)
                 Dim hitPos As Vector3 = pPos
-                If C4AA0 = TMissileType.dart Then
+                If missileType = TMissileType.dart Then
                     If Not bTimeout Then
                         Try
                             If Exists(target) AndAlso isPed(target) Then
@@ -684,24 +684,24 @@ Partial Public Class IronmanV
 
             Public Sub launch()
                 ' This is shared by all missiles, not kept per missile.
-                TIronMan.kc = Now
+                TIronMan.timerNoRagdoll = Now
                 bLaunched = True
                 missile.Detach()
                 ' With gravity off, the velocity set each tick is the only thing moving the prop.
                 [Function].Call(CType(&H4A4722448F18EEF5UL, Hash), missile, False)
                 setCollision(missile, True, True)
                 missile.IsVisible = True
-                mr = Now
-                my = 0
+                launchTime = Now
+                steering = 0
                 playSoundFromEntity(-1, "ARM_WRESTLING_ARM_IMPACT_MASTER", missile, "")
-                If C4AA0 = TMissileType.missile Then
+                If missileType = TMissileType.missile Then
                     ' This sound ID is stored and released in the tick cleanup. Effects for both
-                    ' types are stored in mv and stopped there when it is not -1.
-                    playSoundFromEntity(getSoundID(mw), "SPL_RPG_DIST_FLIGHT_MASTER", missile, "")
-                    mv = ptfx_startOnEntity(missile, "scr_ex2_rpg_trail", "scr_exile2", New Vector3(0.56F, 0, 0), New Vector3(0, 0, -90), 0.85)
+                    ' types are stored in fxHandle and stopped there when it is not -1.
+                    playSoundFromEntity(getSoundID(flightSoundID), "SPL_RPG_DIST_FLIGHT_MASTER", missile, "")
+                    fxHandle = ptfx_startOnEntity(missile, "scr_ex2_rpg_trail", "scr_exile2", New Vector3(0.56F, 0, 0), New Vector3(0, 0, -90), 0.85)
                 Else
                     playSoundFromEntity(-1, "Ride_Stop", missile, "DLC_IND_ROLLERCOASTER_SOUNDS")
-                    mv = ptfx_startOnEntity(missile, "scr_bio_cutter_flame", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 3.0)
+                    fxHandle = ptfx_startOnEntity(missile, "scr_bio_cutter_flame", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 3.0)
                 End If
                 Dim launchRot As Vector3 = user.Rotation
                 ' Launch yaw is the user's heading plus 15 degrees.
@@ -711,7 +711,7 @@ Partial Public Class IronmanV
                     ' degrees gives a 14 degree launch.
                     launchRot.X = CSng(GameplayCamera.Rotation.X * 0.7)
                 End If
-                mt = RotationToDirection(launchRot)
+                currentDirection = RotationToDirection(launchRot)
             End Sub
         End Class
     End Class

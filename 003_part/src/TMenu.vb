@@ -107,7 +107,7 @@ Public Class TMenu
                 If index < 0 Then
                     ' Wrapping to the last entry happens only when the whole list fits on screen.
                     ' Longer lists stop at 0 instead.
-                    If bLoopList AndAlso itens.Count < maxItensOnScreen Then ' No need to move it all if itens < maxScreenItems
+                    If bLoopList AndAlso itens.Count < maxItensOnScreen Then ' No need to move it all if itens < maxItensOnScreen
                         index = itens.Count - 1
                     Else
                         If firstIndexToShow > 0 Then
@@ -125,7 +125,7 @@ Public Class TMenu
                 ' The selection passed the last visible row. With 5 items and 25 rows, moving from
                 ' 4 to 5 wraps to 0.
                 If index > System.Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
-                    If bLoopList AndAlso itens.Count < maxItensOnScreen Then ' No need to move it all if itens < maxScreenItems
+                    If bLoopList AndAlso itens.Count < maxItensOnScreen Then ' No need to move it all if itens < maxItensOnScreen
                         index = 0
                     Else
                         ' With 30 items and 25 rows, the window scrolls up to firstIndexToShow =

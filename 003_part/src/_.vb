@@ -36,7 +36,7 @@ Partial Public Class IronmanV
 
 
         ''' <summary>
-        ''' Far targets, or any target while flying, go to ln instead; bGACall skips the 6.5
+        ''' Far targets, or any target while flying, go to startDashAttack instead; bGACall skips the 6.5
         ''' distance limit so a close takedown can be forced.
         ''' </summary>
         Public Sub meleeAttack(eTarget As Entity, Optional dSpeedCoef As Double = 1.0, Optional bGACall As Boolean = False)
@@ -47,10 +47,10 @@ Partial Public Class IronmanV
             If Not canLiftEnt() Then Return
 
             If bFlying OrElse (eTarget.Position.DistanceTo(user.Position) > 6.5 AndAlso Not bGACall) Then
-                ln(eTarget, Not bFlying)
+                startDashAttack(eTarget, Not bFlying)
             Else
                 If bFlying AndAlso bHighSpeedAttach Then Return
-                If lo() Then Return
+                If isPerformingMeleeAttack() Then Return
 
                 ' The takedown list is built on the first close attack only, and later calls reuse
                 ' the same five objects.
@@ -137,13 +137,13 @@ Partial Public Class IronmanV
             For Each meleeItem As TMeleeAttack In meleeAttacks
                 meleeItem.user = user
             Next
-            For Each missile As TMissile In kw
+            For Each missile As TMissile In missileList
                 missile.user = user
             Next
         End Sub
 
         Public Sub setUserHeading(heading As Double)
-            heading += lg
+            heading += poseHeadingOffset
             user.Heading = CSng(heading)
         End Sub
 
@@ -165,7 +165,7 @@ Partial Public Class IronmanV
 
             If Not canLiftEnt() Then Return
 
-            If userNotReady(False) OrElse hq OrElse lo() OrElse (bFlying AndAlso bHighSpeedAttach) Then Return
+            If userNotReady(False) OrElse bDashAttack OrElse isPerformingMeleeAttack() OrElse (bFlying AndAlso bHighSpeedAttach) Then Return
 
             ' On foot the user is turned to face the target before firing. In flight the heading
             ' is left alone.
@@ -177,13 +177,13 @@ Partial Public Class IronmanV
             End If
 
             ' Records when the guns were last used.
-            hp = Now
+            timerLastAttack = Now
             If gunMode = TGunMode.machineGun Then
-                mf(tmpTarget)
+                machineGunAttack(tmpTarget)
             ElseIf gunMode = TGunMode.darts Then
-                lp(tmpTarget)
+                attackWithMissiles(tmpTarget)
             ElseIf gunMode = TGunMode.missiles Then
-                lp(tmpTarget)
+                attackWithMissiles(tmpTarget)
             ElseIf gunMode = TGunMode.handRep OrElse gunMode = TGunMode.handRep2x Then
                 laserBeamTarget = tmpTarget
                 laserBeamType = 0
@@ -196,24 +196,24 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub resetMissiles()
-            For Each missile As TMissile In kw
+            For Each missile As TMissile In missileList
                 missile.reset(gunMode, False)
             Next
         End Sub
 
         Public Sub hideMissiles()
-            For Each missile As TMissile In kw
+            For Each missile As TMissile In missileList
                 missile.hideMissile()
             Next
         End Sub
 
         ''' <summary>
-        ''' Only arms a launch; lq does the firing. Nothing new is armed while any missile is still
+        ''' Only arms a launch; launchPreparedMissiles does the firing. Nothing new is armed while any missile is still
         ''' in flight.
         ''' </summary>
-        Private Sub lp(target As Vector3)
+        Private Sub attackWithMissiles(target As Vector3)
             Dim bAnyLaunched As Boolean = False
-            For Each missile As TMissile In kw
+            For Each missile As TMissile In missileList
                 If missile.bLaunched Then
                     bAnyLaunched = True
                     Exit For
@@ -225,28 +225,28 @@ Partial Public Class IronmanV
             If bPrepareMissileLaunch Then
                 bPrepareMissileLaunch = False
                 If Not bClearAttackAnims Then
-                    mc(True)
+                    playAttackAnim(True)
                     bClearAttackAnims = True
                 End If
-                ' lq waits at least 300 ms after this time before it launches.
-                ia = Now
+                ' launchPreparedMissiles waits at least 300 ms after this time before it launches.
+                timerMissileArmed = Now
             End If
             ' The aim point is stored even when no launch was armed, so the latest target wins.
-            ib = target
+            missileTargetPos = target
         End Sub
 
-        Private Sub lq()
+        Private Sub launchPreparedMissiles()
             Dim bHasTarget As Boolean
             Dim direction As Vector3
             Dim source As Vector3
             Dim dest As Vector3
             Dim camRot As Vector3
 
-            ' Fires only after lp has cleared bPrepareMissileLaunch. Setting the flag again here
-            ' lets the next lp call arm another launch.
-            If Not bPrepareMissileLaunch AndAlso md() Then
-                If Now.Subtract(ia).TotalMilliseconds > 300 Then
-                    hy = Now
+            ' Fires only after attackWithMissiles has cleared bPrepareMissileLaunch. Setting the flag again here
+            ' lets the next attackWithMissiles call arm another launch.
+            If Not bPrepareMissileLaunch AndAlso holdAttackAnim() Then
+                If Now.Subtract(timerMissileArmed).TotalMilliseconds > 300 Then
+                    timerMissilesLaunched = Now
                     bPrepareMissileLaunch = True
                     ' Locked targets take priority over the aimed point, and each locked target is
                     ' passed to setTarget in turn.
@@ -255,19 +255,19 @@ Partial Public Class IronmanV
                             setTarget(lockedTarget.target)
                         Next
                     Else
-                        setTarget(ib)
+                        setTarget(missileTargetPos)
                     End If
 
-                    For Each missile As TMissile In kw
+                    For Each missile As TMissile In missileList
                         missile.launch()
                     Next
 
                     ' In missile mode a single bullet goes along too, at most once every 800 ms,
                     ' and only when no launched missile has a live target.
-                    If gunMode = TGunMode.missiles AndAlso Now.Subtract(hz).TotalMilliseconds > 800 Then
-                        hz = Now
+                    If gunMode = TGunMode.missiles AndAlso Now.Subtract(timerMissileBullet).TotalMilliseconds > 800 Then
+                        timerMissileBullet = Now
                         bHasTarget = False
-                        For Each missile As TMissile In kw
+                        For Each missile As TMissile In missileList
                             If missile.bLaunched AndAlso THelper.Exists(missile.target) Then
                                 bHasTarget = True
                                 Exit For
@@ -303,40 +303,40 @@ Partial Public Class IronmanV
             Dim wantedLevel As Integer
 
             ' A sound still playing from an earlier toggle is stopped first.
-            If kf Then
-                kf = False
-                [Function].Call(Hash.STOP_SOUND, kg)
+            If bLowHealthSound Then
+                bLowHealthSound = False
+                [Function].Call(Hash.STOP_SOUND, lowHealthSoundID)
             End If
 
             ' A forced unequip skips the readiness check.
             If Not bForceUnequip AndAlso userNotReady(True) Then Return
 
-            bHelmetOn = THelper.Exists(gm)
+            bHelmetOn = THelper.Exists(helmetProp)
             removeHelmet()
-            lj()
-            jv = False
+            isUserValid()
+            bHSA_paused = False
             bHighSpeedAttach = False
-            hq = False
-            C8AA0 = 0
+            bDashAttack = False
+            iDashStage = 0
             bLaserBeamInProgress = False
             If bPlayer Then
                 IronmanV.iLandingStage = [Function].Call(Of Integer)(CType(&H8D4D46230B2C353AUL, Hash))
                 IronmanV.iFlightMode = Game.Player.WantedLevel
             End If
 
-            ' lj() runs again here, and the switch only goes ahead when it returns true and either
-            ' the armor is on or jz is set.
-            If Not (lj() AndAlso (bArmorEquipped OrElse jz)) Then Return
+            ' isUserValid() runs again here, and the switch only goes ahead when it returns true and either
+            ' the armor is on or bUserAlive is set.
+            If Not (isUserValid() AndAlso (bArmorEquipped OrElse bUserAlive)) Then Return
 
-            ' Clearing ic makes the equip branch save stats and set up the ped again, even if they
+            ' Clearing bStatsSaved makes the equip branch save stats and set up the ped again, even if they
             ' were set up before.
-            If bForceEquip Then ic = False
+            If bForceEquip Then bStatsSaved = False
             If bFlying Then toggleFlight(True)
             ' With bForceEquip the result is always equipped, since a toggle to off is turned
             ' straight back on.
             bArmorEquipped = Not bArmorEquipped
             If Not bArmorEquipped Then bArmorEquipped = bForceEquip
-            hi = 2
+            iNightVisionMode = 2
             toggleNightVision()
 
             Try
@@ -346,19 +346,19 @@ Partial Public Class IronmanV
                 Script.Wait(500)
                 If bArmorEquipped Then
                     If Not armor.isModelLoaded() Then UI.ShowSubtitle("Error requesting armor model. ", 5000)
-                    ' ic keeps the saved values from being overwritten by armor values. They are
+                    ' bStatsSaved keeps the saved values from being overwritten by armor values. They are
                     ' the health, armor and max health that unequip restores.
-                    If Not ic Then
-                        ic = True
+                    If Not bStatsSaved Then
+                        bStatsSaved = True
                         user.CanRagdoll = True
-                        B9AAA = user.Health
-                        ie = user.Armor
-                        C9AA0 = user.MaxHealth
-                        If ig <> user.Model Then ig = user.Model
+                        savedHealth = user.Health
+                        savedArmor = user.Armor
+                        savedMaxHealth = user.MaxHealth
+                        If savedModel <> user.Model Then savedModel = user.Model
                         If bPlayer Then
                             IronmanV.v_bensonModel = Game.Player.Character.Model
                             ' Only three models are accepted as the model to restore. Any other
-                            ' model falls back to cy.
+                            ' model falls back to IronmanV.v_avengerModel.
                             If Not (IronmanV.v_bensonModel.Hash = IronmanV.v_bensonModel2.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_avengerModel.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_myModel.Hash) Then IronmanV.v_bensonModel = IronmanV.v_avengerModel
                             If armor.MustChangeModel() Then
                                 ' Clothes and weapons are stored under the current model hash
@@ -376,11 +376,11 @@ Partial Public Class IronmanV
                         [Function].Call(Hash.SET_PED_MAX_HEALTH, user, armor.maxHealth)
                         ' Health is only raised to the armor maximum, never lowered.
                         If user.Health < armor.maxHealth Then user.Health = armor.maxHealth
-                        ka = user.Health
-                        kb = user.Armor
+                        lastHealth = user.Health
+                        lastArmor = user.Armor
                         [Function].Call(Hash.SET_PED_ARMOUR, user, armor.maxArmor)
-                        ' Within 2000 ms of kc ragdoll stays off, whatever the armor setting.
-                        If Now.Subtract(kc).TotalMilliseconds > 2000 Then
+                        ' Within 2000 ms of timerNoRagdoll ragdoll stays off, whatever the armor setting.
+                        If Now.Subtract(timerNoRagdoll).TotalMilliseconds > 2000 Then
                             user.CanRagdoll = Not armor.bCanLiftEntities
                         Else
                             user.CanRagdoll = False
@@ -395,20 +395,20 @@ Partial Public Class IronmanV
                         armor.equip(user, False)
                     End If
                 Else
-                    If ic Then
-                        ic = False
+                    If bStatsSaved Then
+                        bStatsSaved = False
                         ' Max health goes back to its saved value. Health is only lowered to the
                         ' saved value and armor only raised to it.
-                        user.MaxHealth = CInt(C9AA0)
-                        If user.Health > B9AAA Then user.Health = CInt(B9AAA)
-                        If user.Armor < ie Then user.Armor = CInt(ie)
+                        user.MaxHealth = CInt(savedMaxHealth)
+                        If user.Health > savedHealth Then user.Health = CInt(savedHealth)
+                        If user.Armor < savedArmor Then user.Armor = CInt(savedArmor)
                         restorePed = user
                         If bPlayer Then
                             ' The wanted level is read before the model swap and put back if it
                             ' dropped. It is never lowered here.
                             wantedLevel = Game.Player.WantedLevel
                             If armor.MustChangeModel() Then
-                                ' cw is the model checked at equip time, so the player returns to
+                                ' IronmanV.v_bensonModel is the model checked at equip time, so the player returns to
                                 ' one of the three accepted models.
                                 [Function].Call(Hash.SET_PLAYER_MODEL, Game.Player, IronmanV.v_bensonModel.Hash)
                                 Script.Wait(500)
@@ -422,9 +422,9 @@ Partial Public Class IronmanV
                         If THelper.Exists(restorePed) Then
                             THelper.setEntityProofs(restorePed, False, False, False, False, False, False, False, False)
                             [Function].Call(CType(&HAA74EC0CB0AAEA2CUL, Hash), restorePed, 1.0)
-                            ' Without jz the restored ped takes damage greater than its current
+                            ' Without bUserAlive the restored ped takes damage greater than its current
                             ' health.
-                            If Not jz Then THelper.damagePed(restorePed, restorePed.Health + 100, 1)
+                            If Not bUserAlive Then THelper.damagePed(restorePed, restorePed.Health + 100, 1)
                         End If
                         If bPlayer Then
                             [Function].Call(CType(&HA01B8075D8B92DF4UL, Hash), Game.Player, 1)
@@ -452,14 +452,14 @@ Partial Public Class IronmanV
             ' comes off.
             If Not (bForce OrElse (canLiftEnt() AndAlso Not isUsingLampPole())) Then Return
 
-            lj()
-            If Not bForce AndAlso (hq OrElse bAttackInProgress OrElse lo()) Then Return
+            isUserValid()
+            If Not bForce AndAlso (bDashAttack OrElse bAttackInProgress OrElse isPerformingMeleeAttack()) Then Return
             If Not bForce AndAlso userNotReady(True) Then Return
 
-            ' bFlying only changes when jn is clear and the armor is on. Without jz it is always
+            ' bFlying only changes when bCrashed is clear and the armor is on. Without bUserAlive it is always
             ' switched off.
-            If Not jn AndAlso bArmorEquipped Then
-                If Not jz Then
+            If Not bCrashed AndAlso bArmorEquipped Then
+                If Not bUserAlive Then
                     bFlying = False
                 Else
                     bFlying = Not bFlying
@@ -468,9 +468,9 @@ Partial Public Class IronmanV
 
             GameplayCamera.StopShaking()
             If Not bFlying Then
-                ' Flight animations are cleared and ragdoll turned back on only if ij was set.
-                If ij Then
-                    ij = False
+                ' Flight animations are cleared and ragdoll turned back on only if bFlightAnimStarted was set.
+                If bFlightAnimStarted Then
+                    bFlightAnimStarted = False
                     user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle_alt")
                     user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle")
                     user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_right")
@@ -482,11 +482,11 @@ Partial Public Class IronmanV
                     [Function].Call(CType(&H73518ECE2485412BUL, Hash), user, True)
                     user.CanRagdoll = True
                 End If
-                If Not CEAA0 Then
-                    CEAA0 = True
-                    If BEAAA Then
-                        BEAAA = False
-                        ' Gives back the parachute when BEAAA is set.
+                If Not bLandingCleanupDone Then
+                    bLandingCleanupDone = True
+                    If bParachuteRemoved Then
+                        bParachuteRemoved = False
+                        ' Gives back the parachute when bParachuteRemoved is set.
                         [Function].Call(Hash.GIVE_WEAPON_TO_PED, user, THelper.parachuteHash(), 1, 0, 0)
                     End If
                     [Function].Call(CType(&H4A4722448F18EEF5UL, Hash), flightEntity, True)
@@ -518,24 +518,24 @@ Partial Public Class IronmanV
                     user.AttachTo(flightObj, 0, New Vector3(0.0F, -0.15F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F))
                     If THelper.Exists(flightObj2) Then flightObj2.FreezePosition = False
                     THelper.setCollision(user, False, True)
-                    jv = True
+                    bHSA_paused = True
                     bHighSpeedAttach = False
                     ' Speed carried into flight is 1.5 times the take-off speed. For example, 20
-                    ' gives jl = 30.
+                    ' gives lastSpeed = 30.
                     flightObj.Velocity = velocity * 1.5F
-                    jl = velocity.Length() * 1.5
-                    ja = System.Math.Max(0.25, CDbl(fwdSpeed.Length()))
-                    iu = System.Math.Min(1.0, ja * 0.5)
+                    lastSpeed = velocity.Length() * 1.5
+                    fSpeed = System.Math.Max(0.25, CDbl(fwdSpeed.Length()))
+                    iGoForward = System.Math.Min(1.0, fSpeed * 0.5)
                     bHighSpeedAttach = False
-                    jv = True
-                    ' Above 30, for example when taking off at 25 (jl = 37.5), ju is stamped and
-                    ' ja gets 15 more. Otherwise ja drops to 1 and iu to 0.1.
-                    If jl > 30 Then
-                        ju = Now
-                        ja += 15
+                    bHSA_paused = True
+                    ' Above 30, for example when taking off at 25 (lastSpeed = 37.5), lastBoostTime is stamped and
+                    ' fSpeed gets 15 more. Otherwise fSpeed drops to 1 and iGoForward to 0.1.
+                    If lastSpeed > 30 Then
+                        lastBoostTime = Now
+                        fSpeed += 15
                     Else
-                        ja = 1
-                        iu = 0.1
+                        fSpeed = 1
+                        iGoForward = 0.1
                     End If
                 End If
                 updateFall()

@@ -56,7 +56,7 @@ Public Class TickTests
         missile.launch()
         Run("tick 3")
         Assert.DoesNotContain("explosion", Output.ToString())
-        suitType.GetField("kw", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
+        suitType.GetField("missileList", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
     End Sub
 
     <Fact>
