@@ -4,7 +4,7 @@ Imports GTA.Native
 
 ''' <summary>
 ''' The suit's tick steps, joined from TFlyer (IronmanV.6.vb) under its readable names, which tick
-''' (IronmanV.7.vb) and toggleFlight (_.vb) call: updateStepSounds, pushTouchingVehicles, toggleFx,
+''' (IronmanV.SuitTick.vb) and toggleFlight (IronmanV.SuitActions.vb) call: updateStepSounds, pushTouchingVehicles, toggleFx,
 ''' checkCrash, updateSpeed (with updateFlightPos), updateFlightAnim and updateFall; increaseSpeed
 ''' is the built incrementVal. TFlyer's fields keep its names where the suit uses them the same
 ''' way; the others are named for their use here: bHoverEquipped and iHoverMode are bDashAttack

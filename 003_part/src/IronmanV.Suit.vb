@@ -10,7 +10,7 @@ Imports GTA.Native
 ''' laserBeamAttack, refreshNearbyEntities and updateLaserBeam from IronmanV.9.vb, updateLaserBeam with
 ''' the player check of its twin nl (IronmanV.11.2.vb); laserBeam from IronmanV.10.vb;
 ''' TMissile.tick, explode and launch from IronmanV.12.vb. The field names are those
-''' IronmanV.3.vb declares.
+''' IronmanV.ArmorTick.vb declares.
 ''' </summary>
 Partial Public Class IronmanV
     Inherits Script
@@ -19,7 +19,7 @@ Partial Public Class IronmanV
     Shared sndLaserStart, sndLaserLoop As NIBSoundPlayer
 
     Partial Public Class TIronMan
-        ' IronmanV.10.vb:19; no version sets it, and 3.vb's list shows no name for it.
+        ' IronmanV.10.vb:19; no version sets it, and IronmanV.ArmorTick.vb's list shows no name for it.
         Private bAltMode As Boolean
 
         Private Sub playAttackAnim(ByVal pForce As Boolean)
