@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports GTA
 Imports Xunit
 
-' Issue 7: IronmanV starts, refuses its licence, and its menu opens, moves, toggles and closes.
+' IronmanV starts, refuses its licence, and its menu opens, moves, toggles and closes.
 Public Class MenuTests
     Inherits Game
 

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports GTA
 Imports Xunit
 
-' Issue 8: suits are loaded, worn, swapped, edited and saved; the keys that work while one is worn.
+' Suits are loaded, worn, swapped, edited and saved; the keys that work while one is worn.
 Public Class SuitTests
     Inherits Game
 

@@ -5,7 +5,7 @@ Imports GTA.Math
 Imports GTA.Native
 Imports Xunit
 
-' Issue 9: what each tick does, the licence gate before the armour controls, allies and enemies,
+' What each tick does, the licence gate before the armour controls, allies and enemies,
 ' and the wanted level.
 Public Class TickTests
     Inherits Game
@@ -98,7 +98,7 @@ Public Class TickTests
         Assert.False(Suit().bFlying)
     End Sub
 
-    ' Issue 12: on foot the suit pushes a touching vehicle and sounds a step when a foot comes down,
+    ' On foot the suit pushes a touching vehicle and sounds a step when a foot comes down,
     ' each only as the suit's file says.
     <Fact>
     Public Sub OnFootTheSuitPushesTouchingVehiclesAndSoundsStepsAsItsFileSays()
@@ -117,7 +117,7 @@ Public Class TickTests
         Assert.DoesNotContain("Release_Crate", Output.ToString().Substring(before))
     End Sub
 
-    ' Issue 12: in flight the engine effects and sounds run until the flight ends, forward movement
+    ' In flight the engine effects and sounds run until the flight ends, forward movement
     ' thrusts the flight entity, and a hit that loses more than 20 of speed ends the flight and
     ' ragdolls the user only while crash collision is on.
     <Fact>
