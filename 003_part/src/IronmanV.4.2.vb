@@ -82,10 +82,10 @@ Public Partial Class IronmanV
                 bLookBehind = Now.Subtract(tickLookBehind).TotalMilliseconds < 500
             End If
 
-            ' changeTimeStale(0.5) is called on every tick the key is held, and restoreTimeScale
+            ' changeTimeScale(0.5) is called on every tick the key is held, and restoreTimeScale
             ' on every tick it is not.
             If THelper._iskeyPressed(toggleHeliVisor_key) Then
-                THelper.changeTimeStale(0.5)
+                THelper.changeTimeScale(0.5)
             Else
                 THelper.restoreTimeScale()
             End If

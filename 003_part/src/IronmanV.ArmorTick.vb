@@ -31,21 +31,21 @@ Partial Public Class IronmanV : Inherits Script
         End If
 
         ' Aim counts when the aim input is held without LT, or when LB is held.
-        ubIsModBusy = (isButtonPressed(controls.INPUT_AIM) AndAlso Not isButtonPressed(controls.INPUT_SCRIPT_LT)) OrElse
+        bAimDown = (isButtonPressed(controls.INPUT_AIM) AndAlso Not isButtonPressed(controls.INPUT_SCRIPT_LT)) OrElse
             isButtonPressed(controls.INPUT_SCRIPT_LB)
 
-        ubIsModBusy2 = isButtonPressed(controls.INPUT_LOOK_BEHIND)
-        If ubIsModBusy2 Then
-            utimerBulletTime = Now
+        bLookBehind = isButtonPressed(controls.INPUT_LOOK_BEHIND)
+        If bLookBehind Then
+            timerLookBehind = Now
         Else
-            ' Keeps ubIsModBusy2 true for 500 ms after look-behind is released, so the aim point stays
-            ' frozen through that window as well (see the check on ubIsModBusy2 below).
-            ubIsModBusy2 = Now.Subtract(utimerBulletTime).TotalMilliseconds < 500
+            ' Keeps bLookBehind true for 500 ms after look-behind is released, so the aim point stays
+            ' frozen through that window as well (see the check on bLookBehind below).
+            bLookBehind = Now.Subtract(timerLookBehind).TotalMilliseconds < 500
         End If
 
-        ' Time runs at half speed only while key raimAttack is held.
-        If _iskeyPressed(raimAttack) Then
-            changeTimeStale(0.5)
+        ' Time runs at half speed only while key rSlowMotionKey is held.
+        If _iskeyPressed(rSlowMotionKey) Then
+            changeTimeScale(0.5)
         Else
             restoreTimeScale()
         End If
@@ -53,10 +53,10 @@ Partial Public Class IronmanV : Inherits Script
 
         reloadEntitiesAround(Game.Player.Character, 35, True, True)
 
-        If timerRepair Mod 1000 = 0 Then
+        If iTickCounter Mod 1000 = 0 Then
             For Each ent As Entity In getEntitiesAround()
                 Try
-                    ' Peds within 25 m are made untargetable. This runs only on ticks where timerRepair is
+                    ' Peds within 25 m are made untargetable. This runs only on ticks where iTickCounter is
                     ' a multiple of 1000.
                     If Exists(ent) AndAlso isPed(ent) AndAlso ent.Position.DistanceTo(Game.Player.Character.Position) < 25 Then
                         Native.Function.Call(Hash.SET_PED_CAN_BE_TARGETTED, ent, False)
@@ -68,12 +68,12 @@ Partial Public Class IronmanV : Inherits Script
 
         End If
 
-        If timerRepair Mod 100 = 0 Then
+        If iTickCounter Mod 100 = 0 Then
             For Each ent As Entity In getEntitiesAround()
                 Try
                     If Exists(ent) AndAlso Native.Function.Call(Of Boolean)(CType(&HC86D67D52A707CF8UL, Hash), Game.Player.Character, ent) Then
                         Native.Function.Call(CType(&HA72CD9CA74A5ECBAUL, Hash), Game.Player.Character)
-                        lockedTarget = ent
+                        lastAttacker = ent
                     End If
                 Catch ex As Exception
                 End Try
@@ -82,75 +82,75 @@ Partial Public Class IronmanV : Inherits Script
 
         ' While not high-speed attached, lastTargetEntity is refreshed every tick. Otherwise it is refreshed
         ' only on every 100th tick, and only when not flying.
-        If (timerRepair Mod 100 = 0 AndAlso Not armorEquipped.bFlying) OrElse Not armorEquipped.bHighSpeedAttach Then
+        If (iTickCounter Mod 100 = 0 AndAlso Not armorEquipped.bFlying) OrElse Not armorEquipped.bHighSpeedAttach Then
             lastTargetEntity = getTargetedEntity(Nothing, 2, True, True, False)
         End If
 
-        ' sScope1 is refreshed only while the punch input is up, so it ends up holding the moment the
+        ' timerMeleePress is refreshed only while the punch input is up, so it ends up holding the moment the
         ' current press began.
-        If Not ubBulletTimeBusy Then
-            sScope1 = Now
+        If Not bMeleeKeyDown Then
+            timerMeleePress = Now
         End If
 
-        ubBulletTimeBusy = _iskeyPressed(rarmor2) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
-        If ubBulletTimeBusy AndAlso Now.Subtract(sScope1).TotalMilliseconds <= 250 Then
-            ' ubbulletTimeVisionCo is still false only on the first frame of a press, so the lamp pole is
+        bMeleeKeyDown = _iskeyPressed(rMeleeHotkey) OrElse isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT)
+        If bMeleeKeyDown AndAlso Now.Subtract(timerMeleePress).TotalMilliseconds <= 250 Then
+            ' bMeleePressPending is still false only on the first frame of a press, so the lamp pole is
             ' detached once per press and not on every held frame.
-            If armorEquipped.isUsingLampPole() AndAlso Not ubbulletTimeVisionCo Then
+            If armorEquipped.isUsingLampPole() AndAlso Not bMeleePressPending Then
                 armorEquipped.detachLampPole()
             End If
-            ubbulletTimeVisionCo = True
+            bMeleePressPending = True
         End If
 
-        If (timerRepair Mod 200 = 0) OrElse ubBulletTimeBusy Then
-            ' Flying with high-speed attach leaves grabbedEntity unchanged.
+        If (iTickCounter Mod 200 = 0) OrElse bMeleeKeyDown Then
+            ' Flying with high-speed attach leaves entityInFront unchanged.
             If armorEquipped.bFlying AndAlso armorEquipped.bHighSpeedAttach Then
             ElseIf Not armorEquipped.bFlying Then
-                grabbedEntity = getEntInFrontOff(Game.Player.Character, 4)
-                If Not Exists(grabbedEntity) Then
-                    grabbedEntity = getTargetedDistEntity(GameplayCamera.Position, GameplayCamera.Position + vLastVelocity * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + (vLastVelocity * 15), 15, Game.Player.Character)
+                entityInFront = getEntInFrontOff(Game.Player.Character, 4)
+                If Not Exists(entityInFront) Then
+                    entityInFront = getTargetedDistEntity(GameplayCamera.Position, GameplayCamera.Position + vAimDirection * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + (vAimDirection * 15), 15, Game.Player.Character)
                 End If
             Else
-                grabbedEntity = getTargetedDistEntity(GameplayCamera.Position + ((GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + 0.2) * vLastVelocity), vAimPosition + (vLastVelocity * 50), 50, Game.Player.Character)
+                entityInFront = getTargetedDistEntity(GameplayCamera.Position + ((GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) + 0.2) * vAimDirection), vAimPosition + (vAimDirection * 50), 50, Game.Player.Character)
             End If
         End If
 
-        ' Melee needs either grabbedEntity, or lastTargetEntity within 15 m or touching the player.
-        bLanding = Exists(grabbedEntity) OrElse (Exists(lastTargetEntity) AndAlso (lastTargetEntity.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse lastTargetEntity.IsTouching(Game.Player.Character)))
+        ' Melee needs either entityInFront, or lastTargetEntity within 15 m or touching the player.
+        bTargetInReach = Exists(entityInFront) OrElse (Exists(lastTargetEntity) AndAlso (lastTargetEntity.Position.DistanceTo(Game.Player.Character.Position) < 15 OrElse lastTargetEntity.IsTouching(Game.Player.Character)))
 
         ' A press held longer than 250 ms picks the entity up. A release before that melee-attacks
-        ' instead. Clearing ubbulletTimeVisionCo in both branches makes each press fire only one of these
+        ' instead. Clearing bMeleePressPending in both branches makes each press fire only one of these
         ' actions.
-        If ubbulletTimeVisionCo AndAlso Now.Subtract(sScope1).TotalMilliseconds > 250 Then
-            ubbulletTimeVisionCo = False
-            If Exists(grabbedEntity) Then
-                armorEquipped.pickupEntity(grabbedEntity)
+        If bMeleePressPending AndAlso Now.Subtract(timerMeleePress).TotalMilliseconds > 250 Then
+            bMeleePressPending = False
+            If Exists(entityInFront) Then
+                armorEquipped.pickupEntity(entityInFront)
             ElseIf Exists(lastTargetEntity) Then
                 armorEquipped.pickupEntity(lastTargetEntity)
             End If
-        ElseIf Not ubBulletTimeBusy AndAlso ubbulletTimeVisionCo Then
-            ubbulletTimeVisionCo = False
-            If Exists(grabbedEntity) Then
-                armorEquipped.meleeAttack(grabbedEntity, 1, False)
-            ElseIf Exists(lastTargetEntity) AndAlso bLanding Then
+        ElseIf Not bMeleeKeyDown AndAlso bMeleePressPending Then
+            bMeleePressPending = False
+            If Exists(entityInFront) Then
+                armorEquipped.meleeAttack(entityInFront, 1, False)
+            ElseIf Exists(lastTargetEntity) AndAlso bTargetInReach Then
                 armorEquipped.meleeAttack(lastTargetEntity, 1, False)
             End If
         End If
 
 
-        ' vLastVelocity is computed after the lookups above, so those lookups use the previous tick's
+        ' vAimDirection is computed after the lookups above, so those lookups use the previous tick's
         ' direction. Adding 0.13 to Z tilts it upward, so it is no longer unit length.
-        vLastVelocity = RotationToDirection(GameplayCamera.Rotation)
-        vLastVelocity.Z += 0.13
+        vAimDirection = RotationToDirection(GameplayCamera.Rotation)
+        vAimDirection.Z += 0.13
 
-        ' bForceUnEquip is a one-shot flag that snaps vAimPosition and vCrosshairPosition to 35 m ahead instead of easing.
-        If bForceUnEquip Then
-            bForceUnEquip = False
-            vAimPosition = GameplayCamera.Position + (vLastVelocity * 35)
+        ' bSnapAimPoint is a one-shot flag that snaps vAimPosition and vCrosshairPosition to 35 m ahead instead of easing.
+        If bSnapAimPoint Then
+            bSnapAimPoint = False
+            vAimPosition = GameplayCamera.Position + (vAimDirection * 35)
             vCrosshairPosition = convert3dTo2d(vAimPosition)
         End If
 
-        Dim l As Vector3 = GameplayCamera.Position + (vLastVelocity * 35)
+        Dim l As Vector3 = GameplayCamera.Position + (vAimDirection * 35)
         Dim h As Double
         h = 1
 
@@ -164,7 +164,7 @@ Partial Public Class IronmanV : Inherits Script
             h = 0.5
         End If
 
-        If Not ubIsModBusy2 Then
+        If Not bLookBehind Then
             ' Eases vAimPosition 70% of the way toward l each tick, or 35% while getAimDownTarget exists. For a gap of
             ' 10 m that is a 7 m step, or a 3.5 m step with a target. vCrosshairPosition follows the screen
             ' projection at 50% per tick.
@@ -176,13 +176,13 @@ Partial Public Class IronmanV : Inherits Script
 
         e = isButtonPressed(controls.INPUT_JUMP)
         If Not e Then
-            uvlastHitTime = Now
+            timerJumpPress = Now
         End If
 
-        ' Jump has to be held without a break for over 150 ms, because uvlastHitTime is reset on every frame
+        ' Jump has to be held without a break for over 150 ms, because timerJumpPress is reset on every frame
         ' it is up. Flight then toggles at most once per 1000 ms.
-        If (e AndAlso Now.Subtract(uvlastHitTime).TotalMilliseconds > 150) AndAlso (Now.Subtract(sexecuteAutoRepair).TotalMilliseconds > 1000) Then
-            sexecuteAutoRepair = Now
+        If (e AndAlso Now.Subtract(timerJumpPress).TotalMilliseconds > 150) AndAlso (Now.Subtract(timerFlightToggle).TotalMilliseconds > 1000) Then
+            timerFlightToggle = Now
             armorEquipped.toggleFlight(False)
         End If
 
@@ -190,8 +190,8 @@ Partial Public Class IronmanV : Inherits Script
         If isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then armorEquipped.timerMovingBwd = Now
         If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then armorEquipped.timerMovingLeft = Now
         If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then armorEquipped.timerMovingRight = Now
-        If _iskeyPressed(rattackFull) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN) Then armorEquipped.timerMovingUp = Now
-        If _iskeyPressed(rattackHalf) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZUP) Then armorEquipped.timerMovingDown = Now
+        If _iskeyPressed(rFlyUpHotkey) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN) Then armorEquipped.timerMovingUp = Now
+        If _iskeyPressed(rFlyDownHotkey) OrElse isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZUP) Then armorEquipped.timerMovingDown = Now
 
         ' On foot, the fly-down button also fires.
         c = (_iskeyPressed(rattack) OrElse isButtonPressed(controls.INPUT_SCRIPT_RB)) OrElse (Not armorEquipped.bFlying AndAlso isButtonPressed(controls.INPUT_SCRIPTED_FLY_ZDOWN))
@@ -199,11 +199,11 @@ Partial Public Class IronmanV : Inherits Script
         ' Lock-on runs only in darts or missiles mode, with no lamp pole in hand and canLiftEnt
         ' true. Otherwise the fire input just shoots at vAimPosition.
         If Not armorEquipped.isUsingLampPole() AndAlso armorEquipped.canLiftEnt() AndAlso (armorEquipped.getGunModeID() = TGunMode.darts OrElse armorEquipped.getGunModeID() = TGunMode.missiles) AndAlso Not armorEquipped.armor.bHaveHammerDroneGun Then
-            If timerRepair Mod 250 = 0 Then
+            If iTickCounter Mod 250 = 0 Then
 
                 Dim p1, p2 As Vector3
-                p1 = GameplayCamera.Position + (vLastVelocity * 2)
-                p2 = GameplayCamera.Position + (vLastVelocity * 100)
+                p1 = GameplayCamera.Position + (vAimDirection * 2)
+                p2 = GameplayCamera.Position + (vAimDirection * 100)
 
                 Dim missileTarget As Entity = getTargetedDistEntity(p1, p2, 100, Nothing)
 
@@ -228,12 +228,12 @@ Partial Public Class IronmanV : Inherits Script
                 If Exists(missileTarget) AndAlso Not isValidTarget(missileTarget) Then
                     missileTarget = Nothing
                 End If
-                ' These fallbacks to lastTargetEntity and grabbedEntity skip the ped, vehicle and validity filters above.
+                ' These fallbacks to lastTargetEntity and entityInFront skip the ped, vehicle and validity filters above.
                 If Not Exists(missileTarget) AndAlso Exists(lastTargetEntity) Then
                     missileTarget = lastTargetEntity
                 End If
-                If Not Exists(missileTarget) AndAlso Exists(grabbedEntity) Then
-                    missileTarget = grabbedEntity
+                If Not Exists(missileTarget) AndAlso Exists(entityInFront) Then
+                    missileTarget = entityInFront
                 End If
 
                 ' Caps the list at 10 locks and rejects an entity that is already locked, compared
@@ -250,7 +250,7 @@ Partial Public Class IronmanV : Inherits Script
                     If Not i Then
                         ' Users of non-enemy suits are never locked. A failing entry is
                         ' skipped so one bad TIronMan does not stop the check.
-                        For Each ironMan As TIronMan In listOfIronmanEnemies
+                        For Each ironMan As TIronMan In listOfIronmanAIs
                             Try
                                 If Not ironMan.ai_enemy AndAlso THelper.Exists(ironMan.user) AndAlso ironMan.user.Handle = missileTarget.Handle Then
                                     i = True
@@ -283,7 +283,7 @@ Partial Public Class IronmanV : Inherits Script
 
 
                         If bUseOldHUD Then
-                            Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_lock", targetPos.X, targetPos.Y, 0.04, 0.07, 0, 255, CInt(iShotCounter), 0, CInt(iMissileCapacity))
+                            Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_lock", targetPos.X, targetPos.Y, 0.04, 0.07, 0, 255, CInt(iLockMarkerGreen), 0, CInt(iLockMarkerAlpha))
                         Else
                             Dim m As Int32, n As Double
                             m = 300
@@ -313,16 +313,16 @@ Partial Public Class IronmanV : Inherits Script
                 End Try
             Next
 
-            ' Moves iMissileCapacity back and forth between about 50 and 255, and iShotCounter between 0 and 225. These
+            ' Moves iLockMarkerAlpha back and forth between about 50 and 255, and iLockMarkerGreen between 0 and 225. These
             ' drive the pulsing colour of the lock sprite.
-            iMissileCapacity += iDartCapacity
-            If iMissileCapacity < 50 OrElse iMissileCapacity > 255 Then
-                iDartCapacity *= -1
+            iLockMarkerAlpha += iLockMarkerAlphaStep
+            If iLockMarkerAlpha < 50 OrElse iLockMarkerAlpha > 255 Then
+                iLockMarkerAlphaStep *= -1
             End If
 
-            iShotCounter += iShotDelay
-            If iShotCounter < 0 OrElse iShotCounter > 225 Then
-                iShotDelay *= -1
+            iLockMarkerGreen += iLockMarkerGreenStep
+            If iLockMarkerGreen < 0 OrElse iLockMarkerGreen > 225 Then
+                iLockMarkerGreenStep *= -1
             End If
 
             ' Invalid locks are purged right before firing, so guns are fired only with locks that
@@ -350,7 +350,7 @@ Partial Public Class IronmanV : Inherits Script
 
         e = target.Position.DistanceTo(GameplayCamera.Position)
 
-        c = GameplayCamera.Position + (vLastVelocity * e)
+        c = GameplayCamera.Position + (vAimDirection * e)
         If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > System.Math.Max(1, e * 1) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
             Return False
         End If
@@ -587,9 +587,9 @@ Partial Public Class IronmanV : Inherits Script
                 user.Detach()
 
                 ' Props of the same model within 1.5 m of the user are cleared before creation.
-                clearObjects(modelHelmetOpen.Hash, user.Position, 1.5)
+                clearObjects(modelFlightObj.Hash, user.Position, 1.5)
 
-                flightObj = World.CreateProp(modelHelmetOpen, getCreationPos(15, 15), False, False)
+                flightObj = World.CreateProp(modelFlightObj, getCreationPos(15, 15), False, False)
                 If Exists(flightObj) Then
                     flightObj.IsVisible = False
                     ' The helper objects are invisible, frozen and created without collision.
@@ -603,7 +603,7 @@ Partial Public Class IronmanV : Inherits Script
             End If
 
             If Not Exists(flightObj2) Then
-                flightObj2 = World.CreateProp(modelHelmetOpen, getCreationPos(15, 15), False, False)
+                flightObj2 = World.CreateProp(modelFlightObj, getCreationPos(15, 15), False, False)
                 If Exists(flightObj2) Then
                     flightObj2.IsVisible = False
                     setCollision(flightObj2, False, True)

@@ -11,8 +11,7 @@ Imports GTA.Native
 ''' and iDashStage, bParachuteDeploy is bFlightAnimStarted, bMoving and iSpeed are bGoForward and
 ''' iGoForward, direction is flightDirection, flightObjJet is flightObj2, tempSpeed is displaySpeed
 ''' and bSound1, bSound2 are bRightStepReady, bLeftStepReady. bFlightCrashRagdoll is the menu's
-''' bCrashCollision; animDictParachute, animDictFreefall and animDictAction are the dictionaries
-''' toggleFlight clears the same animations from.
+''' bCrashCollision.
 ''' </summary>
 Partial Public Class IronmanV
     Inherits Script
@@ -308,7 +307,7 @@ Partial Public Class IronmanV
                     (speed.Length < 30 AndAlso Now.Subtract(lastBoostTime).TotalMilliseconds > 500) Then
                     actionAnim = "idle"
                     flightAnim = "chute_idle"
-                    flightDict = animDictArmorDown
+                    flightDict = animDictParachute
                     flightAnimSpeed = 3
                     If bHighSpeedAttach Then
                         bHighSpeedAttach = False
@@ -333,7 +332,7 @@ Partial Public Class IronmanV
                         flightAnim = "free_right"
                         flightAnimSpeed = 2
                     End If
-                    flightDict = animDictHelmet
+                    flightDict = animDictFreefall
                     If bHSA_paused Then
                         ' Returning to freefall resumes a suspended high speed attach with a 5
                         ' boost to fSpeed.
@@ -353,10 +352,10 @@ Partial Public Class IronmanV
                 End If
 
                 If Not actionAnim = "" Then
-                    If Not bAttackInProgress AndAlso Not anim_isPlayingPedAnim(user, animDictArmorUp.dict, actionAnim, 1) Then
+                    If Not bAttackInProgress AndAlso Not anim_isPlayingPedAnim(user, animDictAction.dict, actionAnim, 1) Then
                         disablePedAmbAnims(user)
                         Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, True)
-                        anim_playPedAnim(user, animDictArmorUp.dict, actionAnim, flightAnimSpeed, animFlags.repeat Or animFlags.upperBody Or animFlags.enablePlayerControl, False)
+                        anim_playPedAnim(user, animDictAction.dict, actionAnim, flightAnimSpeed, animFlags.repeat Or animFlags.upperBody Or animFlags.enablePlayerControl, False)
                         bActionAnimPlayed = True
                     End If
                 Else

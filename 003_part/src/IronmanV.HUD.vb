@@ -46,8 +46,8 @@ Partial Public Class IronmanV
                 If tookDamage Then
                     Dim boneArg As OutputArgument = New OutputArgument()
                     Dim boneIndex As Integer = 31086
-                    If THelper.Exists(lockedTarget) Then
-                        Dim attackerHeading As Double = THelper.directionToHeading(Vector3.Normalize(lockedTarget.Position - user.Position))
+                    If THelper.Exists(lastAttacker) Then
+                        Dim attackerHeading As Double = THelper.directionToHeading(Vector3.Normalize(lastAttacker.Position - user.Position))
                         ' The sign of the heading difference between the attacker and the camera
                         ' chooses which damage overlay flashes: damage2Alpha for damage2.png, damageAlpha for
                         ' damage.png.
@@ -56,9 +56,9 @@ Partial Public Class IronmanV
                         Else
                             damageAlpha = 1.0
                         End If
-                        ' lockedTarget is cleared so one hit's attacker sets the direction only once; a
-                        ' later hit without a new lockedTarget shows no direction overlay.
-                        lockedTarget = Nothing
+                        ' lastAttacker is cleared so one hit's attacker sets the direction only once; a
+                        ' later hit without a new lastAttacker shows no direction overlay.
+                        lastAttacker = Nothing
                     End If
                     ' hitCount counts hits. On every sixth hit it resets to 0 and plays sparks in
                     ' place of the metal impact sounds and effect.
@@ -100,11 +100,11 @@ Partial Public Class IronmanV
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\warning.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * healthFlash), 255, 255, 255), 100S, 0S, 0S, 1.0)
                         End If
                         If Not bUseOldHUD Then
-                            If bFlightCamActive Then
+                            If bHeadCamActive Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\first_person_extra.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, -999S, 1.0)
                             End If
                             THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\background.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, -999S, 1.0)
-                            If bLanding Then
+                            If bTargetInReach Then
                                 THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\target_ind.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(150, 255, 255, 255), 100S, 0S, 0S, 1.0)
                                 Dim targetPos As Vector3 = getTarget().Position
                                 ' The target distance is rounded to whole units.
@@ -168,14 +168,14 @@ Partial Public Class IronmanV
                                 jarvisSpeech(1)
                             End If
                         End If
-                        If bDrawCrosshair AndAlso Not ubIsModBusy2 Then
+                        If bDrawCrosshair AndAlso Not bLookBehind Then
                             If bUseOldHUD Then
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"darts", "dart_reticules", vCrosshairPosition.X, vCrosshairPosition.Y, 0.02, 0.035, 0, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B), CInt(hudColor.A)})
-                                If bLanding Then
+                                If bTargetInReach Then
                                     [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "common_medal", vCrosshairPosition.X, vCrosshairPosition.Y, 0.015, 0.03, 0, 255, 0, 0, 100})
                                 End If
                             Else
-                                If bLanding Then
+                                If bTargetInReach Then
                                     ' The reticle is centred on vCrosshairPosition. It is drawn brighter with a
                                     ' second overlay when there is a target, and dim (alpha 75)
                                     ' when there is not.

@@ -94,7 +94,7 @@ Partial Public Class IronmanV
             Else
                 user.Task.ClearAllImmediately()
                 throwTargetPos = target
-                THelper.anim_playPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+                THelper.anim_playPedAnim(user, IronmanV.animDictThrow.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
                 bThrowWindUp = True
                 timerThrowStart = Now
                 ' timerThrowStart times the release at 100 ms. bThrowAnimActive later clears the throw animation.
@@ -156,13 +156,13 @@ Partial Public Class IronmanV
                                 End If
                                 user.Task.ClearAllImmediately()
                                 If (THelper.isPed(liftedEntity) OrElse THelper.isObject(liftedEntity)) Then
-                                    liftAnimDict = IronmanV.animDictLanding
+                                    liftAnimDict = IronmanV.animDictTakedown
                                     liftAnimName = "plyr_knife_rear_takedown"
                                     pickupAnimEnd = 0.15
                                     liftAnimEnd = 0.152
                                     liftAnimSpeed = 2.0
                                 Else
-                                    liftAnimDict = IronmanV.animDictFlyForward
+                                    liftAnimDict = IronmanV.animDictPickup
                                     liftAnimName = "pickup"
                                     pickupAnimEnd = 0.617
                                     liftAnimEnd = 0.94
@@ -311,7 +311,7 @@ Partial Public Class IronmanV
                                     ' The hands-up upper-body animation holds the vehicle. When it
                                     ' stops, the vehicle is dropped further down.
                                     If THelper.isVehicle(liftedEntity) Then
-                                        THelper.anim_playPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
+                                        THelper.anim_playPedAnim(user, IronmanV.animDictHandsUp.dict, "handsup_standing_base", 8, THelper.animFlags.upperBody, False)
                                     End If
                                 Else
                                     ' Between stages, the velocity is set to the full offset to a
@@ -337,7 +337,7 @@ Partial Public Class IronmanV
                             ' Release happens after at least 100 ms and once the check at 0.185
                             ' fails. bRestoreAfterThrow restores the user 1000 ms after timerThrowStart.
                             If ((elapsed > 100) AndAlso
-                                Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.185)) Then
+                                Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictThrow.dict, "throw_m_fb_left", 0.185)) Then
                                 bThrowWindUp = False
                                 bThrowPush = True
                                 timerThrowRelease = Now
@@ -351,18 +351,18 @@ Partial Public Class IronmanV
                                     THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", liftedEntity, "")
                                 End If
                             Else
-                                Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
+                                Dim animTime As Double = THelper.anim_getAnimTime(user, IronmanV.animDictThrow.dict, "throw_m_fb_left")
                                 ' Within 0.012 of animation time 0.07, the animation slows to 0.35
                                 ' and a held ped is pushed back, right and down relative to the
                                 ' user. Outside that window, speed returns to 1.
                                 If (System.Math.Abs((animTime - 0.07)) < 0.012) Then
-                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.35)
+                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictThrow.dict, "throw_m_fb_left", 0.35)
                                     If THelper.isPed(liftedEntity) Then
                                         Dim throwOffset As Vector3 = user.GetOffsetInWorldCoords((Vector3.RelativeBack * 2.0F) + (Vector3.RelativeRight * 2.0F) + (Vector3.RelativeTop * -0.5F))
                                         liftedEntity.ApplyForce((Vector3.Normalize(throwOffset - user.Position) * 10.0F))
                                     End If
                                 Else
-                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 1)
+                                    THelper.anim_setAnimSpeed(user, IronmanV.animDictThrow.dict, "throw_m_fb_left", 1)
                                 End If
                             End If
                         Else
@@ -408,10 +408,10 @@ Partial Public Class IronmanV
                                     End If
                                 End If
                                 If ((Not bPickupAnim) AndAlso (Not bLiftAnim) AndAlso THelper.isVehicle(liftedEntity) AndAlso
-                                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictHover.dict, "handsup_standing_base", 1)) Then
+                                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictHandsUp.dict, "handsup_standing_base", 1)) Then
                                     liftedEntity.Detach()
                                     liftedEntity = Nothing
-                                    user.Task.ClearAnimation(IronmanV.animDictHover.dict, "handsup_standing_base")
+                                    user.Task.ClearAnimation(IronmanV.animDictHandsUp.dict, "handsup_standing_base")
                                     Exit Sub
                                 End If
                             End If
@@ -428,9 +428,9 @@ Partial Public Class IronmanV
                 ' After the 0.45 check fails, the throw animation is cleared and 25% of the
                 ' velocity is kept.
                 If (bThrowAnimActive AndAlso (Now.Subtract(timerThrowStart).TotalMilliseconds > 100) AndAlso
-                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictFlyIdle.dict, "throw_m_fb_left", 0.45)) Then
+                    Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictThrow.dict, "throw_m_fb_left", 0.45)) Then
                     bThrowAnimActive = False
-                    user.Task.ClearAnimation(IronmanV.animDictFlyIdle.dict, "throw_m_fb_left")
+                    user.Task.ClearAnimation(IronmanV.animDictThrow.dict, "throw_m_fb_left")
                     user.Velocity = (user.Velocity * 0.25F)
                     timerNoRagdoll = Now
                 End If

@@ -22,8 +22,8 @@ Partial Public Class IronmanV
 
     'input
     Dim timerButtonCheck As DateTime = Now
-    Dim rstartUpHotkey As Keys = Keys.N
-    Dim rstartUpModHotkey As Keys = Keys.LControlKey
+    Dim rCloseMenuHotkey As Keys = Keys.N
+    Dim rCloseMenuModifier As Keys = Keys.LControlKey
     Dim Menuini As CustomIniFile
     Dim cFirstRun As Boolean = True
     Dim timerStartUp As Date
@@ -35,34 +35,34 @@ Partial Public Class IronmanV
     Shared timerSpeechJarvis As Date = Now
     Shared delaySpeechJarvis As Integer = 0
 
-    Shared jarvisLoopAudio As SoundPlayer
-    Shared jarvisRepairSucessAudio As SoundPlayer
+    Shared minigunSpinUpAudio As SoundPlayer
+    Shared minigunSpinLoopAudio As SoundPlayer
 
     Shared jarvisRepairAudio As SoundPlayer
     Shared jarvisScanAudio As SoundPlayer
 
     Shared bPlayerWasInVehicle As Boolean = False
-    Shared banisherArmor As Model
+    Shared modelAiPed As Model
     Shared iNextCollisionDamage As Integer = 100
-    Shared uselessHelmet As Integer = 0
-    Shared uselessHelmet2 As Integer = 0
+    Shared bulletWeaponHash As Integer = 0
+    Shared missileBulletWeaponHash As Integer = 0
     Shared tHidedHelmet As Integer = 1000
     Shared iHidedHelmetState As Integer
     Shared rNvHotkeySound As NIBSoundPlayer
     Shared rDisableNvHotkeySound As NIBSoundPlayer
-    Shared v_bensonModel As Model
-    Shared v_bensonModel2 As Model
-    Shared v_avengerModel As Model
-    Shared v_myModel As Model
+    Shared v_savedPlayerModel As Model
+    Shared v_playerZeroModel As Model
+    Shared v_playerOneModel As Model
+    Shared v_playerTwoModel As Model
     Dim myArmor As TArmor
 
     'armors
-    Dim rarmor1 As Keys = Keys.E
-    Dim rarmor2 As Keys = Keys.Q
+    Dim rLaserPowerHotkey As Keys = Keys.E
+    Dim rMeleeHotkey As Keys = Keys.Q
     Dim rattack As Keys = Keys.LButton
-    Dim rattackHalf As Keys = Keys.ControlKey
-    Dim rattackFull As Keys = Keys.ShiftKey
-    Dim raimAttack As Keys = Keys.RButton
+    Dim rFlyDownHotkey As Keys = Keys.ControlKey
+    Dim rFlyUpHotkey As Keys = Keys.ShiftKey
+    Dim rSlowMotionKey As Keys = Keys.RButton
     Dim rattackGunMode1 As Keys = Keys.D1
     Dim rattackGunMode2 As Keys = Keys.D2
     Dim rattackGunMode3 As Keys = Keys.D3
@@ -70,39 +70,39 @@ Partial Public Class IronmanV
     Dim rattackGunMode5 As Keys = Keys.D5
     Dim rattackGunMode6 As Keys = Keys.D6
     ''' <summary>
-    ''' ControlKey is also rattackHalf, so holding it for armour-set hotkeys presses that key as
+    ''' ControlKey is also rFlyDownHotkey, so holding it for armour-set hotkeys presses that key as
     ''' well.
     ''' </summary>
-    Dim rEditHotkey As Keys = Keys.ControlKey
+    Dim rArmorHotkeyModifier As Keys = Keys.ControlKey
     Dim rNvHotkey As Keys = Keys.I
     Dim rCreateEnemyHotkey As Keys = Keys.None
     Dim rCreateAllyHotkey As Keys = Keys.None
     Dim tArmorActualEditingPart As Integer = 0
 
     'all
-    Dim timerRepair As Short = 0
+    Dim iTickCounter As Short = 0
     Shared delayDefault As Short
-    Dim sexecuteAutoRepair As Date
-    Dim uvlastHitTime As Date
+    Dim timerFlightToggle As Date
+    Dim timerJumpPress As Date
     Shared lastTargetEntity As Entity
-    Shared ubIsModBusy As Boolean = False
-    Shared ubIsModBusy2 As Boolean = False
+    Shared bAimDown As Boolean = False
+    Shared bLookBehind As Boolean = False
 
-    Dim utimerBulletTime As Date = Now
-    Dim ubBulletTimeBusy As Boolean = False
-    Dim ubbulletTimeVisionCo As Boolean = False
-    Dim sScope1 As Date = Now
+    Dim timerLookBehind As Date = Now
+    Dim bMeleeKeyDown As Boolean = False
+    Dim bMeleePressPending As Boolean = False
+    Dim timerMeleePress As Date = Now
     Shared bDrawCrosshair As Boolean = True
     Shared bDrawHUDCustomScript As Boolean
-    Shared listOfIronmanEnemies As List(Of TIronMan)
+    Shared listOfIronmanAIs As List(Of TIronMan)
 
-    Dim timerRegen As Date
-    Dim regenAmount As Short = 2
-    Dim regenMultiplier As Object = 4
+    Dim timerHeavyDispatch As Date
+    Dim heavyDispatchMaxCars As Short = 2
+    Dim heavyDispatchWantedLevel As Object = 4
     ''' <summary>
     ''' 60000 ms is one minute.
     ''' </summary>
-    Dim regenDelay As Integer = 60000
+    Dim heavyDispatchDelay As Integer = 60000
     Shared iCameraMode As Integer
     Shared dCameraDistance As Double
     Shared dCameraHeading As Double
@@ -110,48 +110,48 @@ Partial Public Class IronmanV
     Dim vLastPosition As Vector3
     Shared vScreenCenter As Vector2
     Shared dFlightSpeed As Double
-    Shared iFlightMode As Integer
+    Shared iLastWantedLevel As Integer
     Shared flightCam As Camera
-    Shared bFlightCamActive As Boolean
+    Shared bHeadCamActive As Boolean
     Dim vFlightVelocity As Vector3
-    Dim dFlightAltitude As Double = 0
-    Shared iLandingStage As Integer
+    Dim dCamSideOffset As Double = 0
+    Shared iLastCamViewMode As Integer
 
     Dim bDrawWaypoint As Boolean = True
     Shared bHovering As Boolean
     Shared vHoverPosition As Vector3
-    Dim vLastVelocity As Vector3
-    Dim bForceUnEquip As Boolean = True
+    Dim vAimDirection As Vector3
+    Dim bSnapAimPoint As Boolean = True
     Shared dBoostPower As Double
     Shared bBoosting As Boolean
-    Shared bLanding As Boolean
-    Shared grabbedEntity As Entity
+    Shared bTargetInReach As Boolean
+    Shared entityInFront As Entity
     Shared listIgnoredHandles As List(Of Integer)
-    Shared lockedTarget As Entity
-    Dim iMissileCapacity As Short = 50
-    Dim iDartCapacity As Short = 10
-    Dim iShotCounter As Short = 0
-    Dim iShotDelay As Short = 10
+    Shared lastAttacker As Entity
+    Dim iLockMarkerAlpha As Short = 50
+    Dim iLockMarkerAlphaStep As Short = 10
+    Dim iLockMarkerGreen As Short = 0
+    Dim iLockMarkerGreenStep As Short = 10
     Shared playerAttackingTargets As List(Of TMissileTarget)
     Dim vAimPosition As Vector3
     Shared vCrosshairPosition As Vector2
     Dim armorEquipped As TIronMan
 
-    Shared animDictArmorUp As TAnimDict
-    Shared animDictArmorDown As TAnimDict
-    Shared animDictHelmet As TAnimDict
-    Shared animDictFlyIdle As TAnimDict
-    Shared animDictFlyForward As TAnimDict
-    Shared animDictHover As TAnimDict
-    Shared animDictLanding As TAnimDict
+    Shared animDictAction As TAnimDict
+    Shared animDictParachute As TAnimDict
+    Shared animDictFreefall As TAnimDict
+    Shared animDictThrow As TAnimDict
+    Shared animDictPickup As TAnimDict
+    Shared animDictHandsUp As TAnimDict
+    Shared animDictTakedown As TAnimDict
     Shared animDictTakeOff As TAnimDict
-    Shared animDictAttackHand As TAnimDict
+    Shared animDictDashSlam As TAnimDict
     Shared animDictAttackChest As TAnimDict
     Shared animDictAttackBoth As TAnimDict
     Shared animDictMissiles As TAnimDict
-    Shared animDictRepair As TAnimDict
-    Shared modelHelmet As Model
-    Shared modelHelmetOpen As Model
+    Shared animDictHandPose As TAnimDict
+    Shared modelMissile As Model
+    Shared modelFlightObj As Model
     Dim vStoredArmorSets As New List(Of TArmor)
 
     Private Sub checkMenuDisplay()
@@ -204,7 +204,7 @@ Partial Public Class IronmanV
     ''' Every gun-mode switch resets missiles and clears attack targets, so locks do not carry over
     ''' from the previous mode.
     ''' </summary>
-    Private Sub laserEnableVision()
+    Private Sub onGunModeChanged()
         playSoundFromEntity(-1, "FRANKLINS_HOUSE_SECURITY_LIGHT_ON", GTA.Game.Player.Character, "")
         armorEquipped.laserBeamType = 0
         armorEquipped.resetMissiles()
@@ -215,10 +215,10 @@ Partial Public Class IronmanV
 
     Public Sub keyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
         runStartUp()
-        ' The key acts alone when rstartUpModHotkey is Keys.None; otherwise the modifier must be
+        ' The key acts alone when rCloseMenuModifier is Keys.None; otherwise the modifier must be
         ' held.
-        If e.KeyCode = rstartUpHotkey Then
-            If rstartUpModHotkey = Keys.None OrElse _iskeyPressed(rstartUpModHotkey) Then
+        If e.KeyCode = rCloseMenuHotkey Then
+            If rCloseMenuModifier = Keys.None OrElse _iskeyPressed(rCloseMenuModifier) Then
                 mArmorEdit.closeMenu()
                 mMenu.closeMenu()
             End If
@@ -235,26 +235,26 @@ Partial Public Class IronmanV
                 armorEquipped.toggleNightVision()
             ElseIf e.KeyCode = rattackGunMode1 Then
                 armorEquipped.setGunModeID(TGunMode.machineGun)
-                laserEnableVision()
+                onGunModeChanged()
             ElseIf e.KeyCode = rattackGunMode2 Then
                 armorEquipped.setGunModeID(TGunMode.darts)
-                laserEnableVision()
+                onGunModeChanged()
             ElseIf e.KeyCode = rattackGunMode3 Then
                 armorEquipped.setGunModeID(TGunMode.missiles)
-                laserEnableVision()
+                onGunModeChanged()
             ElseIf e.KeyCode = rattackGunMode4 Then
                 armorEquipped.setGunModeID(TGunMode.handRep)
-                laserEnableVision()
+                onGunModeChanged()
             ElseIf e.KeyCode = rattackGunMode5 Then
                 armorEquipped.setGunModeID(TGunMode.chestRep)
-                laserEnableVision()
+                onGunModeChanged()
             ElseIf e.KeyCode = rattackGunMode6 Then
                 armorEquipped.setGunModeID(TGunMode.handRep2x)
-                laserEnableVision()
+                onGunModeChanged()
             End If
 
-            If e.KeyCode = rarmor1 Then
-                toggleArmor1()
+            If e.KeyCode = rLaserPowerHotkey Then
+                stepLaserPower()
             End If
         End If
 
@@ -265,10 +265,10 @@ Partial Public Class IronmanV
             Exit Sub
         End If
 
-        ' Armour-set hotkeys need the rEditHotkey modifier held, unless it is Keys.None. The loop
+        ' Armour-set hotkeys need the rArmorHotkeyModifier modifier held, unless it is Keys.None. The loop
         ' does not stop at a match, so if two stored sets share a hotkey, each is equipped in turn
         ' and the last one wins.
-        If vStoredArmorSets.Count > 0 AndAlso (rEditHotkey = Keys.None OrElse _iskeyPressed(rEditHotkey)) Then
+        If vStoredArmorSets.Count > 0 AndAlso (rArmorHotkeyModifier = Keys.None OrElse _iskeyPressed(rArmorHotkeyModifier)) Then
             For Each a In vStoredArmorSets
                 If Not a.hotkey = Keys.None AndAlso a.hotkey = e.KeyCode Then
                     Dim lastWasCloaked As Boolean = False
@@ -278,7 +278,7 @@ Partial Public Class IronmanV
                         armorEquipped.toggleArmor(False, True, False)
                         lastWasCloaked = True
                     End If
-                    bForceUnEquip = True
+                    bSnapAimPoint = True
                     armorEquipped.armor = a
                     armorEquipped.toggleArmor(lastWasCloaked, False, False)
                     cd.message(scriptname)
@@ -290,7 +290,7 @@ Partial Public Class IronmanV
         If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
             If mMenu.selectedItem.name = "unequip" Then
                 If armorEquipped.bArmorEquipped Then
-                    bForceUnEquip = True
+                    bSnapAimPoint = True
                     armorEquipped.toggleArmor(False, False, False)
                     cd.message(scriptname)
                 Else
@@ -304,20 +304,20 @@ Partial Public Class IronmanV
                 ' Walking from the end keeps the remaining indices valid if an entry leaves the
                 ' list during the loop. The empty Catch lets one failing entry not stop the rest.
                 ' Enemies and allies share this list and are told apart by ai_enemy.
-                For i = listOfIronmanEnemies.Count - 1 To 0 Step -1
+                For i = listOfIronmanAIs.Count - 1 To 0 Step -1
                     Try
-                        If listOfIronmanEnemies(i).ai_enemy Then
-                            listOfIronmanEnemies(i).scheduleDestruction()
+                        If listOfIronmanAIs(i).ai_enemy Then
+                            listOfIronmanAIs(i).scheduleDestruction()
                         End If
                     Catch
                     End Try
                 Next
             ElseIf mMenu.selectedItem.name = "clearAlly" Then
                 ' Same walk as above, but it removes only entries whose ai_enemy is False.
-                For i = listOfIronmanEnemies.Count - 1 To 0 Step -1
+                For i = listOfIronmanAIs.Count - 1 To 0 Step -1
                     Try
-                        If Not listOfIronmanEnemies(i).ai_enemy Then
-                            listOfIronmanEnemies(i).scheduleDestruction()
+                        If Not listOfIronmanAIs(i).ai_enemy Then
+                            listOfIronmanAIs(i).scheduleDestruction()
                         End If
                     Catch
                     End Try

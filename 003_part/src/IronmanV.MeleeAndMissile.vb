@@ -203,7 +203,7 @@ Partial Public Class IronmanV
 
                             Dim s As Vector3 = user.Position + Vector3.WorldUp
                             Dim e As Vector3 = user.Position + Vector3.WorldUp * 2
-                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, s.X, s.Y, s.Z, e.X, e.Y, e.Z, 1, 1, IronmanV.uselessHelmet, user, 1, 1, 100.0)
+                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, s.X, s.Y, s.Z, e.X, e.Y, e.Z, 1, 1, IronmanV.bulletWeaponHash, user, 1, 1, 100.0)
 
                             If THelper.Exists(target) Then
 
@@ -558,7 +558,7 @@ Partial Public Class IronmanV
                 missileType = pType
                 user = pUser
 
-                missile = World.CreateProp(IronmanV.modelHelmet, THelper.getCreationPos(15, 15), False, False)
+                missile = World.CreateProp(IronmanV.modelMissile, THelper.getCreationPos(15, 15), False, False)
 
                 ' The missile is registered and attached only if the prop was created.
                 If THelper.Exists(missile) Then

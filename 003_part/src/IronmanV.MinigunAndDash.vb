@@ -9,7 +9,7 @@ Partial Public Class IronmanV
     Partial Public Class TIronMan
 
         ''' <summary>
-        ''' Spins and aims the arm minigun each tick while bUserAlive is set and the gun is firing or ubIsModBusy
+        ''' Spins and aims the arm minigun each tick while bUserAlive is set and the gun is firing or bAimDown
         ''' holds, and fires it at most once per 50 ms. Otherwise it winds the gun sound down and
         ''' eases the gun back to rest.
         ''' </summary>
@@ -18,7 +18,7 @@ Partial Public Class IronmanV
                 ' Counts as firing only while timerMinigunTrigger was set in the last 200 ms, so the trigger
                 ' must keep refreshing it.
                 Dim firing = Now.Subtract(timerMinigunTrigger).TotalMilliseconds < 200
-                If bUserAlive AndAlso (firing OrElse ubIsModBusy) Then
+                If bUserAlive AndAlso (firing OrElse bAimDown) Then
                     minigunSpinAngle += 35
                     ' While idle, the player's gun tracks a point 25 units ahead of the camera, so
                     ' it already points there when firing starts.
@@ -66,7 +66,7 @@ Partial Public Class IronmanV
                                     ' the distance to minigunTargetPos.
                                     Dim targetPos = muzzlePos + Vector3.Normalize(minigunTargetPos - muzzlePos) * 100
                                     THelper.ptfx_triggerOnEntity(tArmorPart.objPart, "muz_assault_rifle", "scr_fbi5a", tArmorPart.mgFXOffset, tArmorPart.mgFXRotOffset, 1.0)
-                                    Native.Function.Call(CType(&H867654CBC7606F2CUL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, targetPos.X, targetPos.Y, targetPos.Z, 25, True, uselessHelmet, user, 1, 1, 100 + speed.Length())
+                                    Native.Function.Call(CType(&H867654CBC7606F2CUL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, targetPos.X, targetPos.Y, targetPos.Z, 25, True, bulletWeaponHash, user, 1, 1, 100 + speed.Length())
                                     Native.Function.Call(CType(&HF2A1B2771A01DBD4UL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, 255, 225, 150, 0.75, 5.0)
                                     Native.Function.Call(CType(&HF2A1B2771A01DBD4UL, Hash), muzzlePos.X, muzzlePos.Y, muzzlePos.Z, 255, 225, 150, 1.0, 0.5)
                                     If Not bMinigunLoopSounds Then THelper.playSoundFromEntity(-1, "Pimp_Gunshot_Mic", user, "CAR_STEAL_2_SOUNDSET")
@@ -82,20 +82,20 @@ Partial Public Class IronmanV
                         If Not bMinigunFireLoopOff Then
                             bMinigunFireLoopOff = True
                             minigunFireLoopAudio.Stop()
-                            If ubIsModBusy Then
+                            If bAimDown Then
                                 bMinigunSpinLoopOff = False
-                                jarvisRepairSucessAudio.PlayLooping()
+                                minigunSpinLoopAudio.PlayLooping()
                             End If
                         End If
                     End If
                     If bMinigunLoopSounds Then
-                        ' bMinigunSpinUpArmed is set again only by resetMinigunSound, so jarvisLoopAudio plays once per wind-up. After 300 ms
-                        ' the jarvisRepairSucessAudio loop takes over.
-                        If bMinigunSpinUpArmed Then bMinigunSpinUpArmed = False : timerMinigunSpinUp = Now : bMinigunSpinLoopOff = True : jarvisLoopAudio.Play()
+                        ' bMinigunSpinUpArmed is set again only by resetMinigunSound, so minigunSpinUpAudio plays once per wind-up. After 300 ms
+                        ' the minigunSpinLoopAudio loop takes over.
+                        If bMinigunSpinUpArmed Then bMinigunSpinUpArmed = False : timerMinigunSpinUp = Now : bMinigunSpinLoopOff = True : minigunSpinUpAudio.Play()
                         If bMinigunSpinLoopOff AndAlso Now.Subtract(timerMinigunSpinUp).TotalMilliseconds > 300 Then
                             bMinigunSpinLoopOff = False
                             bMinigunFireLoopOff = True
-                            jarvisRepairSucessAudio.PlayLooping()
+                            minigunSpinLoopAudio.PlayLooping()
                         End If
                         ' Switches to the minigunFireLoopAudio loop on the first shot only, because bMinigunFireLoopOff is cleared
                         ' here.
@@ -131,7 +131,7 @@ Partial Public Class IronmanV
 
         ''' <summary>
         ''' With bMinigunLoopSounds, stops both loops unless bMinigunSpinLoopOff is already set. force stops them anyway. bMinigunSpinUpArmed is
-        ''' always armed so the next firing replays jarvisLoopAudio.
+        ''' always armed so the next firing replays minigunSpinUpAudio.
         ''' </summary>
         Private Sub resetMinigunSound(Optional force As Boolean = False)
             If bMinigunLoopSounds Then
@@ -139,7 +139,7 @@ Partial Public Class IronmanV
                 bMinigunFireLoopOff = False
                 If Not bMinigunSpinLoopOff OrElse force Then
                     bMinigunSpinLoopOff = True
-                    jarvisRepairSucessAudio.Stop()
+                    minigunSpinLoopAudio.Stop()
                     minigunFireLoopAudio.Stop()
                     bMinigunFireLoopOff = True
                 End If
@@ -168,13 +168,13 @@ Partial Public Class IronmanV
                     flightEntity.ApplyForce(dashDirection * -0.5 * THelper.getFPSCoef())
                     flightEntity.Heading = dashHeading
                     lastFlightRotation.Z = THelper.directionToRotation(dashDirection, 0).Z
-                    Dim animTime = THelper.anim_getAnimTime(user, animDictFlyIdle.dict, "throw_m_fb_left")
-                    If animTime < 0.08 Then THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.5) Else THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.1)
+                    Dim animTime = THelper.anim_getAnimTime(user, animDictThrow.dict, "throw_m_fb_left")
+                    If animTime < 0.08 Then THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.5) Else THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.1)
                     timerNoRagdoll = Now
                     ' Melee skips the wait. Otherwise the dash starts 200 ms in, once the helper
                     ' stops reporting the throw anim at 0.091.
-                    If bDashMelee OrElse (Now.Subtract(timerDashStage).TotalMilliseconds > 200 AndAlso Not THelper.anim_isPlayingPedAnim(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.091)) Then
-                        THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 1)
+                    If bDashMelee OrElse (Now.Subtract(timerDashStage).TotalMilliseconds > 200 AndAlso Not THelper.anim_isPlayingPedAnim(user, animDictThrow.dict, "throw_m_fb_left", 0.091)) Then
+                        THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 1)
                         iDashStage = 1
                         If bPlayer Then
                             GameplayCamera.Shake(CameraShake.SkyDiving, 1.5)
@@ -198,10 +198,10 @@ Partial Public Class IronmanV
                     End If
                     flightEntity.Heading = dashHeading
                     lastFlightRotation.Z = THelper.directionToRotation(dashDirection, 0).Z
-                    Dim animTime = THelper.anim_getAnimTime(user, animDictFlyIdle.dict, "throw_m_fb_left")
+                    Dim animTime = THelper.anim_getAnimTime(user, animDictThrow.dict, "throw_m_fb_left")
                     ' AndAlso binds tighter than OrElse, so the 0.1 threshold applies only to
                     ' melee.
-                    If animTime > 0.209 OrElse bDashMelee AndAlso animTime > 0.1 Then THelper.anim_setAnimSpeed(user, animDictFlyIdle.dict, "throw_m_fb_left", 0.01)
+                    If animTime > 0.209 OrElse bDashMelee AndAlso animTime > 0.1 Then THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.01)
                     dist = user.Position.DistanceTo(dashAimPos)
                     ' The user is nearer the point one unit past the aim point than the aim point
                     ' itself once past it, which ends the dash on overshoot.
@@ -224,7 +224,7 @@ Partial Public Class IronmanV
                             ' Melee ends the attack here and hands over to meleeAttack, skipping
                             ' the blast and states 2 and 3.
                             If Not bDashMelee Then
-                                THelper.anim_playPedAnim(user, animDictAttackHand.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
+                                THelper.anim_playPedAnim(user, animDictDashSlam.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
                                 THelper.playSoundFromEntity(-1, "FAMILY3_REAR_END_MASTER", user, "")
                             Else
                                 iDashStage = 0
@@ -321,22 +321,22 @@ Partial Public Class IronmanV
                     If user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then user.Velocity += Vector3.WorldDown * 0.2
                     user.Heading = dashHeading
                     ' Holds the landing pose at 0.749 for 500 ms, scaled by the time coefficient.
-                    THelper.anim_setAnimSpeed(user, animDictAttackHand.dict, "crash_exit_roof", 0.01)
-                    THelper.anim_setAnimTime(user, animDictAttackHand.dict, "crash_exit_roof", 0.749)
+                    THelper.anim_setAnimSpeed(user, animDictDashSlam.dict, "crash_exit_roof", 0.01)
+                    THelper.anim_setAnimTime(user, animDictDashSlam.dict, "crash_exit_roof", 0.749)
                     flightEntity.Heading = dashHeading
                     If Now.Subtract(timerDashStage).TotalMilliseconds > 500 * THelper.getTimeCoef() Then
-                        THelper.anim_setAnimSpeed(user, animDictAttackHand.dict, "crash_exit_roof", 1.5)
+                        THelper.anim_setAnimSpeed(user, animDictDashSlam.dict, "crash_exit_roof", 1.5)
                         iDashStage = 3
                     End If
                 ElseIf iDashStage = 3 Then
                     If user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then user.Velocity += Vector3.WorldDown * 0.3
                     ' Ends once the anim is no longer reported past 0.85, and resumes flight if
                     ' still more than 3 units up.
-                    If Not THelper.anim_isPlayingPedAnim(user, animDictAttackHand.dict, "crash_exit_roof", 0.85) Then
+                    If Not THelper.anim_isPlayingPedAnim(user, animDictDashSlam.dict, "crash_exit_roof", 0.85) Then
                         bDashAttack = False
                         Native.Function.Call(CType(&H68E835A1D0DC0E3UL, Hash), "RaceTurbo")
                         iDashStage = 0
-                        user.Task.ClearAnimation(animDictAttackHand.dict, "crash_exit_roof")
+                        user.Task.ClearAnimation(animDictDashSlam.dict, "crash_exit_roof")
                         user.IsInvincible = False
                         If user.Position.Z - THelper.getGroundPos(user.Position).Z > 3 Then
                             If Not bFlying Then
@@ -362,7 +362,7 @@ Partial Public Class IronmanV
             dashTargetSize = Vector3.Zero
             If Not bFlying Then toggleFlight(True)
             user.Task.ClearAllImmediately()
-            THelper.anim_playPedAnim(user, animDictFlyIdle.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+            THelper.anim_playPedAnim(user, animDictThrow.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
             timerDashStage = Now
             ' Sets the direction now, so the wind-up has one even if the target is gone on its
             ' first tick.

@@ -26,16 +26,16 @@ Partial Public Class IronmanV
         bCrashCollision = Menuini.settingsGetString("bCrashCollision", "general", "1") = "1"
         delayDefault = Menuini.settingsGetInt32("tickInterval", "general", 10)
         Interval = delayDefault
-        rstartUpHotkey = Menuini.settingsGetKey("closeMenuKey", "hotkeys", rstartUpHotkey)
-        rstartUpModHotkey = Menuini.settingsGetKey("closeMenuModifier", "hotkeys", rstartUpModHotkey)
-        rEditHotkey = Menuini.settingsGetKey("armorHotkeyModifier", "hotkeys", rEditHotkey)
+        rCloseMenuHotkey = Menuini.settingsGetKey("closeMenuKey", "hotkeys", rCloseMenuHotkey)
+        rCloseMenuModifier = Menuini.settingsGetKey("closeMenuModifier", "hotkeys", rCloseMenuModifier)
+        rArmorHotkeyModifier = Menuini.settingsGetKey("armorHotkeyModifier", "hotkeys", rArmorHotkeyModifier)
         rNvHotkey = Menuini.settingsGetKey("nightVision", "hotkeys", rNvHotkey)
-        rarmor1 = Menuini.settingsGetKey("laserPower", "hotkeys", rarmor1)
+        rLaserPowerHotkey = Menuini.settingsGetKey("laserPower", "hotkeys", rLaserPowerHotkey)
         rCreateEnemyHotkey = Menuini.settingsGetKey("createEnemy", "hotkeys", rCreateEnemyHotkey)
         rCreateAllyHotkey = Menuini.settingsGetKey("createAlly", "hotkeys", rCreateAllyHotkey)
-        regenMultiplier = Menuini.settingsGetInt32("heavyWantedLevel", "wanted", 4)
-        regenDelay = Menuini.settingsGetInt32("heavyDelay", "wanted", regenDelay)
-        regenAmount = Menuini.settingsGetInt32("heavyCount", "wanted", regenAmount)
+        heavyDispatchWantedLevel = Menuini.settingsGetInt32("heavyWantedLevel", "wanted", 4)
+        heavyDispatchDelay = Menuini.settingsGetInt32("heavyDelay", "wanted", heavyDispatchDelay)
+        heavyDispatchMaxCars = Menuini.settingsGetInt32("heavyCount", "wanted", heavyDispatchMaxCars)
 
         cd = New moddingMethods(scrFilesFolder)
 
@@ -45,29 +45,29 @@ Partial Public Class IronmanV
         listjarvisDeathSpeeches = New List(Of NIBSoundPlayer) From {New NIBSoundPlayer(dirPath & "jarvis_2.wav")}
         rNvHotkeySound = New NIBSoundPlayer(dirPath & "nightvision.wav")
         rDisableNvHotkeySound = rNvHotkeySound
-        listOfIronmanEnemies = New List(Of TIronMan)
+        listOfIronmanAIs = New List(Of TIronMan)
         playerAttackingTargets = New List(Of TMissileTarget)
         listIgnoredHandles = New List(Of Integer)
-        banisherArmor = New Model("s_m_y_blackops_01")
-        v_bensonModel2 = New Model("player_zero")
-        v_avengerModel = New Model("player_one")
-        v_myModel = New Model("player_two")
-        modelHelmet = New Model("w_lr_rpg_rocket")
-        modelHelmetOpen = New Model("prop_ld_test_01")
-        animDictArmorUp = New TAnimDict("move_m@generic")
-        animDictArmorDown = New TAnimDict("skydive@parachute@")
-        animDictHelmet = New TAnimDict("skydive@base")
-        animDictFlyIdle = New TAnimDict("melee@unarmed@streamed_variations")
-        animDictFlyForward = New TAnimDict("skydive@base")
-        animDictHover = New TAnimDict("mp_am_hold_up")
-        animDictLanding = New TAnimDict("skydive@parachute@")
+        modelAiPed = New Model("s_m_y_blackops_01")
+        v_playerZeroModel = New Model("player_zero")
+        v_playerOneModel = New Model("player_one")
+        v_playerTwoModel = New Model("player_two")
+        modelMissile = New Model("w_lr_rpg_rocket")
+        modelFlightObj = New Model("prop_ld_test_01")
+        animDictAction = New TAnimDict("move_m@generic")
+        animDictParachute = New TAnimDict("skydive@parachute@")
+        animDictFreefall = New TAnimDict("skydive@base")
+        animDictThrow = New TAnimDict("melee@unarmed@streamed_variations")
+        animDictPickup = New TAnimDict("skydive@base")
+        animDictHandsUp = New TAnimDict("mp_am_hold_up")
+        animDictTakedown = New TAnimDict("skydive@parachute@")
         animDictTakeOff = New TAnimDict("move_m@generic")
-        animDictAttackHand = New TAnimDict("veh@std@ds@base")
+        animDictDashSlam = New TAnimDict("veh@std@ds@base")
         animDictAttackChest = New TAnimDict("mini@strip_club@lap_dance@ld_girl_a_approach")
         animDictAttackBoth = New TAnimDict("melee@unarmed@streamed_core")
         animDictMissiles = New TAnimDict("anim@heists@humane_labs@finale@keycards")
-        animDictRepair = New TAnimDict("mp_player_int_upperrock")
-        iLandingStage = -1
+        animDictHandPose = New TAnimDict("mp_player_int_upperrock")
+        iLastCamViewMode = -1
 
         mMenu = New TMenu(scriptname)
         mMenu.addItem("unequip", "Unequip armor")
@@ -175,7 +175,7 @@ Partial Public Class IronmanV
         Next
     End Sub
 
-    Private Sub toggleArmor1()
+    Private Sub stepLaserPower()
         armorEquipped.stepBeamPower()
     End Sub
 

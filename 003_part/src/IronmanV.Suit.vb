@@ -40,7 +40,7 @@ Partial Public Class IronmanV
                     If Me.laserBeamType = 0 Then
 
                         If Me.bFlying OrElse Me.gunMode = TGunMode.handRep Then
-                            Me.poseAnimDict = animDictRepair
+                            Me.poseAnimDict = animDictHandPose
                             Me.poseAnimName = "stop"
                             Me.poseHeadingOffset = -20
                         Else
@@ -53,7 +53,7 @@ Partial Public Class IronmanV
 
                     Else
                         If Me.bFlying Then
-                            Me.poseAnimDict = animDictArmorUp
+                            Me.poseAnimDict = animDictAction
                             Me.poseAnimName = "idle"
                         Else
                             Me.poseAnimDict = animDictAttackChest
@@ -73,7 +73,7 @@ Partial Public Class IronmanV
                         Me.poseAnimName = "idle"
                         Me.poseHeadingOffset = 0
                     Else
-                        Me.poseAnimDict = animDictRepair
+                        Me.poseAnimDict = animDictHandPose
                         Me.poseAnimName = "stop"
                         Me.poseHeadingOffset = -20
                     End If
@@ -200,7 +200,7 @@ Partial Public Class IronmanV
                     Dim shotEnd As Vector3 = handPos + Vector3.Normalize(targetPos - handPos) * 100.0F
                     THelper.ptfx_triggerOnPedBone(user, 57005, "scr_carsteal5_car_muzzle_flash", "scr_carsteal4", New Vector3(0.15F, 0F, 0F) + armor.hand_R_Offset, New Vector3(0F, 55.0F, 0F), 1.0)
                     ' The suit's current speed is added to the base bullet speed of 100.
-                    [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, handPos.X, handPos.Y, handPos.Z, shotEnd.X, shotEnd.Y, shotEnd.Z, 25, 1, IronmanV.uselessHelmet, user, 1, 1, 100.0 + speed.Length())
+                    [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, handPos.X, handPos.Y, handPos.Z, shotEnd.X, shotEnd.Y, shotEnd.Z, 25, 1, IronmanV.bulletWeaponHash, user, 1, 1, 100.0 + speed.Length())
                     THelper.playSoundFromEntity(-1, "Pimp_Gunshot_Mic", user, "CAR_STEAL_2_SOUNDSET")
                 End If
             End If
@@ -395,7 +395,7 @@ Partial Public Class IronmanV
             Dim v3Dst As Vector3 = v3Start + flightDir * 50.0
             ' Every 50th frame a real bullet owned by the user is fired from 1 to 50 units along
             ' the beam.
-            If tickCounter Mod 50 = 0 Then Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v3Src.X, v3Src.Y, v3Src.Z, v3Dst.X, v3Dst.Y, v3Dst.Z, 1, 1, uselessHelmet, user, 1, 1, 100.0)
+            If tickCounter Mod 50 = 0 Then Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v3Src.X, v3Src.Y, v3Src.Z, v3Dst.X, v3Dst.Y, v3Dst.Z, 1, 1, bulletWeaponHash, user, 1, 1, 100.0)
 
             If Exists(eVictim) Then
                 v3VictimPos = eVictim.Position
@@ -492,7 +492,7 @@ Partial Public Class IronmanV
             End If
             ' In first person the segments are smaller. The chest beam also starts closer: with a
             ' speed of 3 the offset is +1.0 - 0.9 = 0.1.
-            Dim bVisibleToPlayer As Boolean = bPlayer AndAlso bFlightCamActive
+            Dim bVisibleToPlayer As Boolean = bPlayer AndAlso bHeadCamActive
             If bVisibleToPlayer Then
                 initSize = 0.0035
                 initSizeIncr = 0.0035
@@ -670,7 +670,7 @@ Partial Public Class IronmanV
                         ' so the length of pDir sets the segment.
                         Dim fromPos As Vector3 = hitPos - pDir
                         Dim toPos As Vector3 = hitPos + pDir
-                        [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, fromPos.X, fromPos.Y, fromPos.Z, toPos.X, toPos.Y, toPos.Z, 150, 1, IronmanV.uselessHelmet, user, 1, 1, 100.0)
+                        [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, fromPos.X, fromPos.Y, fromPos.Z, toPos.X, toPos.Y, toPos.Z, 150, 1, IronmanV.bulletWeaponHash, user, 1, 1, 100.0)
                         If Exists(target) Then
                             playSoundFromEntity(-1, "Architect_Fall", target, "FBI_HEIST_SOUNDSET")
                             damagePed(DirectCast(target, Ped), 100, 1)

@@ -287,10 +287,10 @@ Partial Public Class IronmanV
                             ' degrees, and other peds aim along their own rotation.
                             source = user.GetBoneCoord(Bone.SKEL_R_Hand) + direction
                             dest = source + direction * 50.0F
-                            [Function].Call(Hash.REQUEST_WEAPON_ASSET, IronmanV.uselessHelmet2)
+                            [Function].Call(Hash.REQUEST_WEAPON_ASSET, IronmanV.missileBulletWeaponHash)
                             ' Shot speed is 1500 plus the user's speed, so for example 1530 when
                             ' moving at 30.
-                            [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, dest.X, dest.Y, dest.Z, 1, 1, IronmanV.uselessHelmet2, user, 1, 1, 1500.0 + speed.Length())
+                            [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, source.X, source.Y, source.Z, dest.X, dest.Y, dest.Z, 1, 1, IronmanV.missileBulletWeaponHash, user, 1, 1, 1500.0 + speed.Length())
                         End If
                     End If
                 End If
@@ -320,8 +320,8 @@ Partial Public Class IronmanV
             iDashStage = 0
             bLaserBeamInProgress = False
             If bPlayer Then
-                IronmanV.iLandingStage = [Function].Call(Of Integer)(CType(&H8D4D46230B2C353AUL, Hash))
-                IronmanV.iFlightMode = Game.Player.WantedLevel
+                IronmanV.iLastCamViewMode = [Function].Call(Of Integer)(CType(&H8D4D46230B2C353AUL, Hash))
+                IronmanV.iLastWantedLevel = Game.Player.WantedLevel
             End If
 
             ' isUserValid() runs again here, and the switch only goes ahead when it returns true and either
@@ -356,10 +356,10 @@ Partial Public Class IronmanV
                         savedMaxHealth = user.MaxHealth
                         If savedModel <> user.Model Then savedModel = user.Model
                         If bPlayer Then
-                            IronmanV.v_bensonModel = Game.Player.Character.Model
+                            IronmanV.v_savedPlayerModel = Game.Player.Character.Model
                             ' Only three models are accepted as the model to restore. Any other
-                            ' model falls back to IronmanV.v_avengerModel.
-                            If Not (IronmanV.v_bensonModel.Hash = IronmanV.v_bensonModel2.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_avengerModel.Hash OrElse IronmanV.v_bensonModel.Hash = IronmanV.v_myModel.Hash) Then IronmanV.v_bensonModel = IronmanV.v_avengerModel
+                            ' model falls back to IronmanV.v_playerOneModel.
+                            If Not (IronmanV.v_savedPlayerModel.Hash = IronmanV.v_playerZeroModel.Hash OrElse IronmanV.v_savedPlayerModel.Hash = IronmanV.v_playerOneModel.Hash OrElse IronmanV.v_savedPlayerModel.Hash = IronmanV.v_playerTwoModel.Hash) Then IronmanV.v_savedPlayerModel = IronmanV.v_playerOneModel
                             If armor.MustChangeModel() Then
                                 ' Clothes and weapons are stored under the current model hash
                                 ' before the swap, and restored under the same hash at unequip.
@@ -408,9 +408,9 @@ Partial Public Class IronmanV
                             ' dropped. It is never lowered here.
                             wantedLevel = Game.Player.WantedLevel
                             If armor.MustChangeModel() Then
-                                ' IronmanV.v_bensonModel is the model checked at equip time, so the player returns to
+                                ' IronmanV.v_savedPlayerModel is the model checked at equip time, so the player returns to
                                 ' one of the three accepted models.
-                                [Function].Call(Hash.SET_PLAYER_MODEL, Game.Player, IronmanV.v_bensonModel.Hash)
+                                [Function].Call(Hash.SET_PLAYER_MODEL, Game.Player, IronmanV.v_savedPlayerModel.Hash)
                                 Script.Wait(500)
                                 THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                                 THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
@@ -471,13 +471,13 @@ Partial Public Class IronmanV
                 ' Flight animations are cleared and ragdoll turned back on only if bFlightAnimStarted was set.
                 If bFlightAnimStarted Then
                     bFlightAnimStarted = False
-                    user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle_alt")
-                    user.Task.ClearAnimation(IronmanV.animDictArmorDown.dict, "chute_idle")
-                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_right")
-                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_left")
-                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_back")
-                    user.Task.ClearAnimation(IronmanV.animDictHelmet.dict, "free_forward")
-                    user.Task.ClearAnimation(IronmanV.animDictArmorUp.dict, "idle")
+                    user.Task.ClearAnimation(IronmanV.animDictParachute.dict, "chute_idle_alt")
+                    user.Task.ClearAnimation(IronmanV.animDictParachute.dict, "chute_idle")
+                    user.Task.ClearAnimation(IronmanV.animDictFreefall.dict, "free_right")
+                    user.Task.ClearAnimation(IronmanV.animDictFreefall.dict, "free_left")
+                    user.Task.ClearAnimation(IronmanV.animDictFreefall.dict, "free_back")
+                    user.Task.ClearAnimation(IronmanV.animDictFreefall.dict, "free_forward")
+                    user.Task.ClearAnimation(IronmanV.animDictAction.dict, "idle")
                     THelper.enablePedAmbAnims(user)
                     [Function].Call(CType(&H73518ECE2485412BUL, Hash), user, True)
                     user.CanRagdoll = True

@@ -202,7 +202,7 @@ Partial Public Class IronmanV
                         If Not bHighSpeedAttach Then fwdSpeed.Z = 0.0F
                         Dim vector As Vector3 = flightEntity.Rotation
                         If bPlayer Then vector = GameplayCamera.Rotation
-                        If Not ubIsModBusy2 Then flightDirection = THelper.RotationToDirection(vector)
+                        If Not bLookBehind Then flightDirection = THelper.RotationToDirection(vector)
                     Else
                         speed = user.Velocity
                     End If
@@ -246,7 +246,7 @@ Partial Public Class IronmanV
                     Dim vector2 As Vector3 = GameplayCamera.Rotation
                     ' When the camera must not drive the suit, the last cached rotation lastFlightRotation is
                     ' reused. Otherwise the cache is refreshed from the camera.
-                    If ubIsModBusy2 OrElse Not bPlayer OrElse bDashAttack OrElse bPickupAnim Then
+                    If bLookBehind OrElse Not bPlayer OrElse bDashAttack OrElse bPickupAnim Then
                         vector2 = lastFlightRotation
                     Else
                         lastFlightRotation = vector2

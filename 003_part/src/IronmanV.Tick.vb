@@ -51,7 +51,7 @@ Partial Public Class IronmanV
                 armorEquipped.toggleArmor(False, True, False)
                 wasEquipped = True
             End If
-            bForceUnEquip = True
+            bSnapAimPoint = True
             armorEquipped.armor = myArmor
             armorEquipped.toggleArmor(wasEquipped, False, False)
             cd.message(scriptname)
@@ -88,30 +88,30 @@ Partial Public Class IronmanV
             armorEquipped.setGunModeID(TGunMode.machineGun)
         End If
 
-        laserEnableVision()
+        onGunModeChanged()
     End Sub
 
     ''' <summary>
     ''' Aim-down and look-behind apply only to the player instance. AI instances always get False.
     ''' </summary>
     Public Shared Function getAimDown(caller As TIronMan) As Boolean
-        Return caller.bPlayer AndAlso ubIsModBusy
+        Return caller.bPlayer AndAlso bAimDown
     End Function
 
     Public Shared Function getbLookingBehind(caller As TIronMan) As Boolean
-        Return caller.bPlayer AndAlso ubIsModBusy2
+        Return caller.bPlayer AndAlso bLookBehind
     End Function
 
     Private Function getAimDownTarget() As Entity
-        If ubIsModBusy Then Return lastTargetEntity
+        If bAimDown Then Return lastTargetEntity
         Return Nothing
     End Function
 
     ''' <summary>
-    ''' grabbedEntity takes priority while it exists. Otherwise lastTargetEntity is returned, which may itself be Nothing.
+    ''' entityInFront takes priority while it exists. Otherwise lastTargetEntity is returned, which may itself be Nothing.
     ''' </summary>
     Public Shared Function getTarget() As Entity
-        If THelper.Exists(grabbedEntity) Then Return grabbedEntity
+        If THelper.Exists(entityInFront) Then Return entityInFront
         Return lastTargetEntity
     End Function
 
@@ -142,17 +142,17 @@ Partial Public Class IronmanV
         ' Walks backwards so RemoveAt does not shift entries that are still to be visited. Any
         ' exception from an AI's tick deletes that AI and drops it from the list, so one failing
         ' AI cannot stop the others.
-        For i As Integer = listOfIronmanEnemies.Count - 1 To 0 Step -1
+        For i As Integer = listOfIronmanAIs.Count - 1 To 0 Step -1
             Try
-                If listOfIronmanEnemies.Item(i).bDestructionScheduled Then
-                    listOfIronmanEnemies.Item(i).delete()
-                    listOfIronmanEnemies.RemoveAt(i)
+                If listOfIronmanAIs.Item(i).bDestructionScheduled Then
+                    listOfIronmanAIs.Item(i).delete()
+                    listOfIronmanAIs.RemoveAt(i)
                     Continue For
                 End If
-                listOfIronmanEnemies.Item(i).tick()
+                listOfIronmanAIs.Item(i).tick()
             Catch exc As Exception
-                listOfIronmanEnemies.Item(i).delete()
-                listOfIronmanEnemies.RemoveAt(i)
+                listOfIronmanAIs.Item(i).delete()
+                listOfIronmanAIs.RemoveAt(i)
             End Try
         Next
     End Sub
@@ -167,7 +167,7 @@ Partial Public Class IronmanV
             Dim lookopos As Vector3 = World.GetNextPositionOnStreet(Game.Player.Character.Position)
             spawnPos = lookopos.Around(200.0F) + Vector3.WorldUp * 200.0F
         End If
-        Dim ped_enemy As Ped = World.CreatePed(banisherArmor, spawnPos)
+        Dim ped_enemy As Ped = World.CreatePed(modelAiPed, spawnPos)
         If THelper.Exists(ped_enemy) Then
             If ai_armor Is Nothing Then
                 For Each av As TArmor In vStoredArmorSets
@@ -191,7 +191,7 @@ Partial Public Class IronmanV
                 piv2.aiBlip.Color = BlipColor.Red
                 piv2.aiBlip.Scale = 0.8F
             End If
-            listOfIronmanEnemies.Add(piv2)
+            listOfIronmanAIs.Add(piv2)
             ' These calls match the ally setup in makeAllyAI. Keep the two lists in step.
             [Function].Call(Hash.SET_PED_SUFFERS_CRITICAL_HITS, ped_enemy, False)
             [Function].Call(Hash.SET_PED_CAN_EVASIVE_DIVE, ped_enemy, False)
@@ -221,7 +221,7 @@ Partial Public Class IronmanV
             Dim lookopos As Vector3 = World.GetNextPositionOnStreet(Game.Player.Character.Position)
             spawnPos = lookopos.Around(200.0F) + Vector3.WorldUp * 200.0F
         End If
-        Dim ped_ally As Ped = World.CreatePed(banisherArmor, spawnPos)
+        Dim ped_ally As Ped = World.CreatePed(modelAiPed, spawnPos)
         If THelper.Exists(ped_ally) Then
             If ai_armor Is Nothing Then
                 For Each av As TArmor In vStoredArmorSets
@@ -245,7 +245,7 @@ Partial Public Class IronmanV
             Dim piv2 As TIronMan = New TIronMan(ped_ally, ai_armor)
             piv2.ai_enemy = False
             piv2.toggleArmor(True, False, False)
-            listOfIronmanEnemies.Add(piv2)
+            listOfIronmanAIs.Add(piv2)
             piv2.aiBlip = ped_ally.AddBlip()
             If THelper.blipExists(piv2.aiBlip) Then
                 piv2.aiBlip.Color = BlipColor.Green
@@ -268,30 +268,30 @@ Partial Public Class IronmanV
     End Sub
 
     Public Shared Sub deactivateCam()
-        ' bFlightCamActive is cleared even when no active camera exists.
+        ' bHeadCamActive is cleared even when no active camera exists.
         If Not flightCam Is Nothing AndAlso flightCam.IsActive Then
             World.RenderingCamera = Nothing
             flightCam.Destroy()
             flightCam = Nothing
         End If
-        bFlightCamActive = False
+        bHeadCamActive = False
     End Sub
 
     Private Function getCamOffset() As Vector3
-        ' Shifts the gameplay camera position sideways along the flight entity's right axis by dFlightAltitude
+        ' Shifts the gameplay camera position sideways along the flight entity's right axis by dCamSideOffset
         ' units. The result is then turned into an offset local to that entity.
-        Dim offset As Vector3 = armorEquipped.flightEntity.GetOffsetFromWorldCoords(GameplayCamera.Position + Vector3.Normalize(armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.RelativeRight) - armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.Zero)) * CSng(dFlightAltitude))
-        ' dFlightAltitude eases toward 1 when not attached at high speed, and toward 0 when attached. At 0.02
+        Dim offset As Vector3 = armorEquipped.flightEntity.GetOffsetFromWorldCoords(GameplayCamera.Position + Vector3.Normalize(armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.RelativeRight) - armorEquipped.flightEntity.GetOffsetInWorldCoords(Vector3.Zero)) * CSng(dCamSideOffset))
+        ' dCamSideOffset eases toward 1 when not attached at high speed, and toward 0 when attached. At 0.02
         ' per call, a full change takes 50 calls.
         If Not armorEquipped.bHighSpeedAttach Then
-            If dFlightAltitude < 1 Then
-                dFlightAltitude += 0.02
-                If dFlightAltitude > 1 Then dFlightAltitude = 1
+            If dCamSideOffset < 1 Then
+                dCamSideOffset += 0.02
+                If dCamSideOffset > 1 Then dCamSideOffset = 1
             End If
         Else
-            If dFlightAltitude > 0 Then
-                dFlightAltitude -= 0.02
-                If dFlightAltitude < 0 Then dFlightAltitude = 0
+            If dCamSideOffset > 0 Then
+                dCamSideOffset -= 0.02
+                If dCamSideOffset < 0 Then dCamSideOffset = 0
             End If
         End If
         ' Moves the stored offset a quarter of the remaining distance on each call, which smooths
@@ -303,15 +303,15 @@ Partial Public Class IronmanV
     Private Sub camTick()
         ' The scripted camera is kept only while head cam or look-behind is on, the armor is
         ' equipped and the player is alive. In every other case it is destroyed.
-        If (bFlightCamActive OrElse ubIsModBusy2) AndAlso armorEquipped.bArmorEquipped AndAlso Game.Player.Character.IsAlive Then
+        If (bHeadCamActive OrElse bLookBehind) AndAlso armorEquipped.bArmorEquipped AndAlso Game.Player.Character.IsAlive Then
             Dim objRotPos As Vector3
             If flightCam Is Nothing Then
                 flightCam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, armorEquipped.armor.camFOV)
                 If Not flightCam Is Nothing Then
                     [Function].Call(CType(17526522486315440094UL, Hash), flightCam.Handle)
-                    If bFlightCamActive Then
+                    If bHeadCamActive Then
                         flightCam.AttachTo(Game.Player.Character, 31086, armorEquipped.armor.camAttachOffset)
-                    ElseIf ubIsModBusy2 Then
+                    ElseIf bLookBehind Then
                         flightCam.AttachTo(Game.Player.Character, 0, armorEquipped.armor.camAttachOffset)
                     Else
                         flightCam.AttachTo(Game.Player.Character, 0, getCamOffset())
@@ -323,9 +323,9 @@ Partial Public Class IronmanV
                 ' Unit vector from the player toward the gameplay camera, in the player's own frame.
                 ' The look-behind branch below places the camera 3 units on the opposite side.
                 objRotPos = Vector3.Normalize(Game.Player.Character.GetOffsetFromWorldCoords(GameplayCamera.Position))
-                If bFlightCamActive Then
+                If bHeadCamActive Then
                     flightCam.Rotation = GameplayCamera.Rotation
-                ElseIf ubIsModBusy2 Then
+                ElseIf bLookBehind Then
                     flightCam.PointAt(Game.Player.Character)
                 Else
                     flightCam.Rotation = GameplayCamera.Rotation
@@ -333,13 +333,13 @@ Partial Public Class IronmanV
 
                 ' In head cam on foot, the player's heading follows the camera yaw. This is
                 ' skipped while getting up or ragdolling, so those animations are not overridden.
-                If Not armorEquipped.bFlying AndAlso bFlightCamActive AndAlso Not ubIsModBusy2 AndAlso Not Game.Player.Character.IsGettingUp AndAlso Not Game.Player.Character.IsRagdoll Then
+                If Not armorEquipped.bFlying AndAlso bHeadCamActive AndAlso Not bLookBehind AndAlso Not Game.Player.Character.IsGettingUp AndAlso Not Game.Player.Character.IsRagdoll Then
                     Game.Player.Character.Heading = GameplayCamera.Rotation.Z
                 End If
 
-                If ubIsModBusy2 AndAlso Not bFlightCamActive Then
+                If bLookBehind AndAlso Not bHeadCamActive Then
                     flightCam.AttachTo(Game.Player.Character, 0, (objRotPos * -3.0F))
-                ElseIf Not (bFlightCamActive OrElse ubIsModBusy2) Then
+                ElseIf Not (bHeadCamActive OrElse bLookBehind) Then
                     Dim vec As Vector3 = getCamOffset()
                     [Function].Call(Hash.ATTACH_CAM_TO_ENTITY, flightCam, Game.Player.Character, vec.X, vec.Y, vec.Z, True)
                 Else
@@ -352,7 +352,7 @@ Partial Public Class IronmanV
     End Sub
 
     Private Sub enableHeadCam()
-        bFlightCamActive = True
+        bHeadCamActive = True
     End Sub
 
     Private Function getArmorEntity() As Entity
@@ -381,11 +381,11 @@ Partial Public Class IronmanV
             drawSelectedPartIndicator()
         End If
 
-        ' timerRepair builds up delayDefault each tick and resets after passing 1000. delayDefault must stay well below the
+        ' iTickCounter builds up delayDefault each tick and resets after passing 1000. delayDefault must stay well below the
         ' Short limit of 32767.
-        timerRepair += delayDefault
-        Dim isevery_sec As Boolean = timerRepair > 1000
-        If isevery_sec Then timerRepair = 0
+        iTickCounter += delayDefault
+        Dim isevery_sec As Boolean = iTickCounter > 1000
+        If isevery_sec Then iTickCounter = 0
 
         THelper.avoidRagdollTick()
 
@@ -394,12 +394,12 @@ Partial Public Class IronmanV
             Dim camViewMode As Integer = [Function].Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
             ' Acts only when the view mode changes from the last recorded one. -1 means nothing
             ' has been recorded yet.
-            If Not (iLandingStage = -1 OrElse camViewMode = iLandingStage) Then
+            If Not (iLastCamViewMode = -1 OrElse camViewMode = iLastCamViewMode) Then
                 ' Switching to view mode 0 turns head cam off if it is on. Otherwise it turns head
                 ' cam on and forces mode 2. Mode 2 is then recorded, so the forced change is not
                 ' read as a new switch next tick.
                 If camViewMode = 0 Then
-                    If bFlightCamActive Then
+                    If bHeadCamActive Then
                         deactivateCam()
                     ElseIf camViewMode = 0 Then
                         enableHeadCam()
@@ -408,20 +408,20 @@ Partial Public Class IronmanV
                     End If
                 End If
             End If
-            iLandingStage = camViewMode
+            iLastCamViewMode = camViewMode
 
             Dim nwl_current As Integer = Game.Player.WantedLevel
             ' Reacts only to the edges of the wanted level. Losing it plays speech 0 and clears
             ' heavy enemies. Gaining it plays speech 2.
-            If nwl_current = 0 AndAlso iFlightMode > 0 Then
+            If nwl_current = 0 AndAlso iLastWantedLevel > 0 Then
                 jarvisSpeech(0)
                 THelper.clearHeavyEnemy(Game.Player.Character)
-            ElseIf nwl_current > 0 AndAlso iFlightMode = 0 Then
+            ElseIf nwl_current > 0 AndAlso iLastWantedLevel = 0 Then
                 jarvisSpeech(2)
             End If
-            iFlightMode = nwl_current
+            iLastWantedLevel = nwl_current
 
-            THelper.copsWithRPGTick(timerRepair, 4, 5)
+            THelper.copsWithRPGTick(iTickCounter, 4, 5)
 
             'handle attack button
             If Not armorEquipped.canLiftEnt() Then
@@ -440,19 +440,19 @@ Partial Public Class IronmanV
                 End If
             End If
 
-            ' Heavy dispatch starts at regenMultiplier stars. It runs at most once per max(1000, regenDelay) ms, and
-            ' only while fewer than regenAmount heavy cars exist.
-            If Game.Player.WantedLevel >= regenMultiplier Then
-                If Now.Subtract(timerRegen).TotalMilliseconds > System.Math.Max(1000, regenDelay) Then
-                    timerRegen = Now
-                    If THelper.getHeavyCarsList(Nothing).Count < regenAmount Then
-                        ' One roll picks the extra vehicle. Above regenMultiplier stars: under 0.3 tank, under
-                        ' 0.63 valkyrie, otherwise savage. At exactly regenMultiplier stars: insurgent,
+            ' Heavy dispatch starts at heavyDispatchWantedLevel stars. It runs at most once per max(1000, heavyDispatchDelay) ms, and
+            ' only while fewer than heavyDispatchMaxCars heavy cars exist.
+            If Game.Player.WantedLevel >= heavyDispatchWantedLevel Then
+                If Now.Subtract(timerHeavyDispatch).TotalMilliseconds > System.Math.Max(1000, heavyDispatchDelay) Then
+                    timerHeavyDispatch = Now
+                    If THelper.getHeavyCarsList(Nothing).Count < heavyDispatchMaxCars Then
+                        ' One roll picks the extra vehicle. Above heavyDispatchWantedLevel stars: under 0.3 tank, under
+                        ' 0.63 valkyrie, otherwise savage. At exactly heavyDispatchWantedLevel stars: insurgent,
                         ' valkyrie or buzzard on the same bands. An insurgent is always sent as
                         ' well.
                         Dim tmp As Double = rand.NextDouble()
                         THelper.dispatchHeavyCar(Game.Player.Character, getArmorEntity(), THelper.HeavyCarType.insurgent, 100, 3000, 3000)
-                        If Game.Player.WantedLevel > regenMultiplier Then
+                        If Game.Player.WantedLevel > heavyDispatchWantedLevel Then
                             If tmp < 0.3 Then
                                 THelper.dispatchHeavyCar(Game.Player.Character, getArmorEntity(), THelper.HeavyCarType.tank, 100, -1, 5000)
                             ElseIf tmp < 0.63 Then

@@ -151,13 +151,13 @@ Public Module THelper
         Return 1
     End Function
 
-    Public Sub changeTimeStale(scale As Double)
+    Public Sub changeTimeScale(scale As Double)
         If scale <> timeScale Then Native.Function.Call(Hash.SET_TIME_SCALE, scale)
         timeScale = scale
     End Sub
 
     Public Sub restoreTimeScale()
-        changeTimeStale(1.0)
+        changeTimeScale(1.0)
     End Sub
 
     Public Sub changeTimeCycle(name As String, strength As Double)

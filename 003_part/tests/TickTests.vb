@@ -28,7 +28,7 @@ Public Class TickTests
         Run("tick 2")
         Assert.Contains("[camera] #1 destroyed", Output.ToString())
         Run("player 0 0 0 90")
-        Dim lookBehind As FieldInfo = GetType(IronmanV).GetField("ubIsModBusy2", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim lookBehind As FieldInfo = GetType(IronmanV).GetField("bLookBehind", BindingFlags.Static Or BindingFlags.NonPublic)
         lookBehind.SetValue(Nothing, True)
         Run("tick 2")
         lookBehind.SetValue(Nothing, False)
@@ -160,13 +160,13 @@ Public Class TickTests
         Assert.NotEqual("", ally)
         Assert.Contains("[subtitle] Enemy created!", text)
         Assert.Contains("[subtitle] Ally created!", text)
-        Assert.Equal(2, CType(GetType(IronmanV).GetField("listOfIronmanEnemies", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
+        Assert.Equal(2, CType(GetType(IronmanV).GetField("listOfIronmanAIs", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
         Run("key Down", "key Return", "tick")
         Assert.Contains("[blip] on " & enemy & " (s_m_y_blackops_01) removed", Output.ToString())
         Assert.DoesNotContain("[blip] on " & ally & " (s_m_y_blackops_01) removed", Output.ToString())
         Run("key Down", "key Return", "tick")
         Assert.Contains("[blip] on " & ally & " (s_m_y_blackops_01) removed", Output.ToString())
-        Assert.Equal(0, CType(GetType(IronmanV).GetField("listOfIronmanEnemies", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
+        Assert.Equal(0, CType(GetType(IronmanV).GetField("listOfIronmanAIs", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IList).Count)
     End Sub
 
     <Fact>
