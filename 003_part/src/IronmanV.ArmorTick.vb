@@ -351,7 +351,7 @@ Partial Public Class IronmanV : Inherits Script
         e = target.Position.DistanceTo(GameplayCamera.Position)
 
         c = GameplayCamera.Position + (vAimDirection * e)
-        If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > System.Math.Max(1, e * 1) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
+        If Not target.IsOnScreen OrElse (isPed(target) AndAlso target.Health < 0) OrElse c.DistanceTo(target.Position) > System.Math.Max(1, e) OrElse target.Position.DistanceTo(Game.Player.Character.Position) > 105 OrElse target.Position.DistanceTo(Game.Player.Character.Position) < 2 Then
             Return False
         End If
 

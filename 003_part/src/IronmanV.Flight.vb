@@ -250,7 +250,6 @@ Partial Public Class IronmanV
         Private Sub checkCrash()
             Dim bCollided As Boolean
             Dim speedLoss As Double
-            Dim emptyPos As Vector3
 
             If Not bCrashCollision Then
                 ' With crash ragdoll disabled, the crashed state is cleared on every call.
@@ -284,7 +283,7 @@ Partial Public Class IronmanV
                         If armor.metalFX Then
                             playSoundFromEntity(-1, "CAR_DROP_WRAP", user, "")
                             playSoundFromEntity(-1, "CRASH", user, "PAPARAZZO_03A")
-                            ptfx_startOnPedBone(user, 39317, "bul_carmetal", "scr_fbi5a", emptyPos, emptyPos, 1)
+                            ptfx_startOnPedBone(user, 39317, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 1)
                         End If
                     End If
                 End If
@@ -418,7 +417,7 @@ Partial Public Class IronmanV
                         ' at speed 40.
                         soundPos = user.GetOffsetInWorldCoords(Vector3.RelativeRight * 1.3) + Vector3.WorldDown * soundOffset + Vector3.WorldUp * soundOffset * speedCoef
                         playSoundFromCoord(-1, "Release_Crate", soundPos, "FBI_05_SOUNDS")
-                        ptfx_triggerOnPedBone(user, 52301, "scr_carsteal4_tyre_spiked", "scr_carsteal3", New Vector3(0, 0, 0), New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
+                        ptfx_triggerOnPedBone(user, 52301, "scr_carsteal4_tyre_spiked", "scr_carsteal3", Vector3.Zero, New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
                     End If
                 Else
                     bRightStepReady = True
@@ -428,7 +427,7 @@ Partial Public Class IronmanV
                     If bLeftStepReady Then
                         bLeftStepReady = False
                         playSoundFromCoord(-1, "Release_Crate", user.GetOffsetInWorldCoords(Vector3.RelativeLeft * 1.3) + Vector3.WorldDown * soundOffset + Vector3.WorldUp * soundOffset * speedCoef, "FBI_05_SOUNDS")
-                        ptfx_triggerOnPedBone(user, 14201, "scr_carsteal4_tyre_spiked", "scr_carsteal3", New Vector3(0, 0, 0), New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
+                        ptfx_triggerOnPedBone(user, 14201, "scr_carsteal4_tyre_spiked", "scr_carsteal3", Vector3.Zero, New Vector3(90, 0, 0), 0.25 + 0.5 * speedCoef)
                     End If
                 Else
                     bLeftStepReady = True

@@ -73,7 +73,7 @@ Partial Public Class IronmanV
                         hitCount = 0
                         If armor.metalFX Then
                             ' The spark scale is 0.5 plus half of rand.NextDouble.
-                            THelper.ptfx_triggerOnPedBone(user, boneIndex, "scr_fbi3_elec_sparks", "scr_fbi3", New Vector3(0F, 0F, 0F), New Vector3(0F, 0F, 0F), 0.5 + rand.NextDouble * 0.5)
+                            THelper.ptfx_triggerOnPedBone(user, boneIndex, "scr_fbi3_elec_sparks", "scr_fbi3", Vector3.Zero, Vector3.Zero, 0.5 + rand.NextDouble * 0.5)
                         End If
                     Else
                         If armor.metalFX Then
@@ -132,7 +132,7 @@ Partial Public Class IronmanV
                             End If
                             ' diag.png is tinted with the health flash colour, so it also reddens
                             ' on hits.
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\diag.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * diagAlpha), CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B)), 100S, 0S, 0S, 1.0)
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\diag.png", New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(CInt(200.0 * diagAlpha), hudColor.R, hudColor.G, hudColor.B), 100S, 0S, 0S, 1.0)
                             ' diagAlpha loses 0.1 per call and is clamped at 0.25, so the diag overlay
                             ' never drops below alpha 50 (200 x 0.25).
                             If diagAlpha > 0.25 Then
@@ -231,8 +231,8 @@ Partial Public Class IronmanV
                                     TMenu.drawText("_______", 0.0058 * scaleX, 0.29 - offsetY, hudColor, False, True, 0.35, 4)
                                     TMenu.drawText(CStr(System.Math.Round(displayHeight, 0)), 0.034 * scaleX, 0.3 - offsetY, hudColor, False, True, 0.35, 4)
                                 End If
-                                Dim currentSpeed As Double = CDbl(speed.Length())
-                                Dim speedFrac As Double = currentSpeed / CDbl(armor.maxSpeed)
+                                Dim currentSpeed As Double = speed.Length()
+                                Dim speedFrac As Double = currentSpeed / armor.maxSpeed
                                 ' The hud_dest sprite turns by 45 degrees times the speed fraction
                                 ' on each call. At max speed it turns 45 degrees per call, and
                                 ' when stopped it holds still.
@@ -251,7 +251,7 @@ Partial Public Class IronmanV
                                 ' 0.005 apart.
                                 While tick <= 100S
                                     TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.553, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)
-                                    tick = CShort(tick + 10S)
+                                    tick = tick + 10S
                                 End While
                                 ' A mark each 20 of height, at 0.0005 per percent of 400 as on the other bars.
                                 For mark As Integer = 0 To CInt(System.Math.Min(400.0, displayHeight)) Step 20
@@ -313,7 +313,7 @@ Partial Public Class IronmanV
                             Dim barColor As Color = Color.FromArgb(255, 255, CInt(255.0 * armorFlash), CInt(255.0 * armorFlash))
                             TMenu.drawText("Armor", 0.175 * scaleX, 0.883 * scaleY, barColor, False, True, 0.295, 4)
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "shop_armour_icon_a", 0.16 * scaleX, 0.9125 * scaleY, 0.04, 0.07, 0, CInt(barColor.R), CInt(barColor.G), CInt(barColor.B), CInt(barColor.A)})
-                            Dim maxArmor As Short = CShort(armor.maxArmor)
+                            Dim maxArmor As Short = armor.maxArmor
                             ' The percentage uses the armour read at the start of this call.
                             ' CShort rounds it, so 75% gives marks at 1, 11, ..., 71 (8 marks) and
                             ' anything under 0.5% gives none.
@@ -327,12 +327,12 @@ Partial Public Class IronmanV
                             Next
                         Else
                             TMenu.drawText("armor", 0.9469, 0.32, Color.White, True, True, 0.409, 2)
-                            Dim maxArmor As Short = CShort(armor.maxArmor)
+                            Dim maxArmor As Short = armor.maxArmor
                             Dim armorPercent As Double = CDbl(currentArmor) / CDbl(maxArmor) * 100.0
                             Dim tick As Short = 1S
                             While tick <= 100S
                                 TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.347, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)
-                                tick = CShort(tick + 10S)
+                                tick = tick + 10S
                             End While
                             For bar As Short = 1S To CShort(armorPercent) Step 10S
                                 TMenu.drawText("|", 0.9349 + CDbl(bar - 1S) * 0.0005, 0.347, Color.White, False, True, 0.55, 0)
@@ -343,12 +343,12 @@ Partial Public Class IronmanV
                             If bLowHealth Then
                                 ' When bLowHealth is set, the health label, icon and bars turn red,
                                 ' keeping the HUD's alpha, and the targetlost icon is shown.
-                                barColor = Color.FromArgb(CInt(hudColor.A), 255, 0, 0)
+                                barColor = Color.FromArgb(hudColor.A, 255, 0, 0)
                                 [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"helicopterhud", "targetlost", 0.235 * scaleX, 0.975 * scaleY, 0.017, 0.029, 0, 255, 0, 0, 255})
                             End If
                             TMenu.drawText("Health", 0.175 * scaleX, 0.943 * scaleY, barColor, False, True, 0.295, 4)
                             [Function].Call(Hash.DRAW_SPRITE, New InputArgument() {"commonmenu", "shop_health_icon_a", 0.16 * scaleX, 0.9725 * scaleY, 0.04, 0.07, 0, CInt(barColor.R), CInt(barColor.G), CInt(barColor.B), CInt(barColor.A)})
-                            Dim maxHealth As Short = CShort(armor.maxHealth)
+                            Dim maxHealth As Short = armor.maxHealth
                             ' Health uses currentHealth from the start of the call, so a hit taken
                             ' this call already shows in the bar.
                             Dim healthPercent As Double = CDbl(currentHealth) / CDbl(maxHealth) * 100.0
@@ -358,12 +358,12 @@ Partial Public Class IronmanV
                             Next
                         Else
                             TMenu.drawText("health", 0.9469, 0.393, Color.White, True, True, 0.409, 2)
-                            Dim maxHealth As Short = CShort(armor.maxHealth)
+                            Dim maxHealth As Short = armor.maxHealth
                             Dim healthPercent As Double = CDbl(currentHealth) / CDbl(maxHealth) * 100.0
                             Dim tick As Short = 1S
                             While tick <= 100S
                                 TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.416, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)
-                                tick = CShort(tick + 10S)
+                                tick = tick + 10S
                             End While
                             For bar As Short = 1S To CShort(healthPercent) Step 10S
                                 TMenu.drawText("|", 0.9349 + CDbl(bar - 1S) * 0.0005, 0.416, Color.White, False, True, 0.55, 0)
@@ -371,14 +371,14 @@ Partial Public Class IronmanV
                         End If
                         If Not bUseOldHUD Then
                             TMenu.drawText("speed " & CStr(System.Math.Round(displaySpeed, 0)), 0.9349, 0.4639, Color.White, False, True, 0.409, 2)
-                            Dim maxSpeed As Short = CShort(armor.maxSpeed)
+                            Dim maxSpeed As Short = armor.maxSpeed
                             ' The image layout shows displaySpeed here, while the sprite layout shows the
                             ' length of speed.
                             Dim speedPercent As Double = displaySpeed / CDbl(maxSpeed) * 100.0
                             Dim tick As Short = 1S
                             While tick <= 100S
                                 TMenu.drawText("|", 0.9349 + CDbl(tick - 1S) * 0.0005, 0.486, Color.FromArgb(100, 255, 255, 255), False, True, 0.55, 0)
-                                tick = CShort(tick + 10S)
+                                tick = tick + 10S
                             End While
                             For bar As Short = 1S To CShort(speedPercent) Step 10S
                                 TMenu.drawText("|", 0.9349 + CDbl(bar - 1S) * 0.0005, 0.486, Color.White, False, True, 0.55, 0)
@@ -387,7 +387,7 @@ Partial Public Class IronmanV
                         ' The armour's own icon is drawn last, tinted with the flash colour. It is
                         ' skipped when sHUDIcon is empty.
                         If armor.sHUDIcon <> "" Then
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\armors\" & armor.sHUDIcon, New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(200, CInt(hudColor.R), CInt(hudColor.G), CInt(hudColor.B)), 100S, 0S, -999S, 1.0)
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\armors\" & armor.sHUDIcon, New Vector2(0F, 0F), New Vector2(1F, 1F), 0.0, Color.FromArgb(200, hudColor.R, hudColor.G, hudColor.B), 100S, 0S, -999S, 1.0)
                         End If
                     End If
                 End If

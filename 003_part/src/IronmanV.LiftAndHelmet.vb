@@ -20,8 +20,7 @@ Partial Public Class IronmanV
             End If
             heldLampPole.Detach()
             If (heldLampPole.Model.Hash <> -1063472968) Then
-                Dim poleModel As Model = New Model(-1063472968)
-                Dim newPole As Prop = GTA.World.CreateProp(poleModel, THelper.getCreationPos(15, 15), False, False)
+                Dim newPole As Prop = GTA.World.CreateProp(New Model(-1063472968), THelper.getCreationPos(15, 15), False, False)
                 If THelper.Exists(newPole) Then
                     ' The pose is read before AttachTo because attaching moves the pole to the
                     ' carrier, which still sits at its spawn point.
@@ -130,9 +129,7 @@ Partial Public Class IronmanV
                         ' 5 gives 1.5 m.
                         Dim reachDistance As Double = 1.0
                         If THelper.isVehicle(liftedEntity) Then
-                            Dim entModel As Model = liftedEntity.Model
-                            Dim dimensions As Vector3 = entModel.GetDimensions()
-                            reachDistance = dimensions.Length * 0.3
+                            reachDistance = liftedEntity.Model.GetDimensions().Length * 0.3
                         End If
                         Dim toEntity As Vector3 = liftedEntity.Position - user.Position
                         Dim distance As Double = liftedEntity.Position.DistanceTo(user.Position)
@@ -210,8 +207,7 @@ Partial Public Class IronmanV
                         If bPickupAnim Then
                             If Not THelper.anim_isPlayingPedAnim(user, liftAnimDict.dict, liftAnimName, pickupAnimEnd) Then
                                 bPickupAnim = False
-                                Dim entModel As Model = liftedEntity.Model
-                                If ((liftedEntity.Position.DistanceTo(user.Position) > (entModel.GetDimensions.LengthSquared * 0.5))) Then
+                                If ((liftedEntity.Position.DistanceTo(user.Position) > (liftedEntity.Model.GetDimensions.LengthSquared * 0.5))) Then
                                     liftedEntity = Nothing
                                     Exit Sub
                                 End If
@@ -242,8 +238,7 @@ Partial Public Class IronmanV
                                     ' If GetDimensions throws, Z stays 0 and the offset is 0.
                                     Dim dims As New Vector3(0.5, 0, 0)
                                     Try
-                                        Dim entModel As Model = liftedEntity.Model
-                                        dims = entModel.GetDimensions()
+                                        dims = liftedEntity.Model.GetDimensions()
                                     Catch dimsError As Exception
                                     End Try
                                     If THelper.isVehicle(liftedEntity) Then
@@ -263,7 +258,7 @@ Partial Public Class IronmanV
                                         CType(liftedEntity, Ped).Task.ClearAllImmediately()
                                         liftedEntity.Detach()
                                         If THelper.Exists(armor.handObject) Then
-                                            THelper.setPedToRagdoll(CType(liftedEntity, Ped), -1, -1, 0, False, False, False)
+                                            THelper.setPedToRagdoll(liftedEntity, -1, -1, 0, False, False, False)
                                             Script.Wait(10)
                                             THelper.attachEntToEntPhysically(liftedEntity, armor.handObject, THelper.getPedBoneIndex(CType(liftedEntity, Ped), 39317),
                                                                              0, Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0, False, False, False, 0)
@@ -297,7 +292,7 @@ Partial Public Class IronmanV
                                             End If
                                             If THelper.Exists(liftedEntity) Then
                                                 THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, &H6E5C),
-                                                                       New Vector3(0, 0, -1.0), New Vector3(0, 0, 0),
+                                                                       New Vector3(0, 0, -1.0), Vector3.Zero,
                                                                        False, False, False, False, True)
                                                 THelper.setCollision(liftedEntity, True, True)
                                                 heldLampPole = CType(liftedEntity, Prop)
@@ -402,7 +397,7 @@ Partial Public Class IronmanV
                                 ' tick.
                                 If ((Not bPickupAnim) AndAlso (Now.Subtract(timerThrowRelease).TotalMilliseconds > 1000)) Then
                                     If THelper.isPed(liftedEntity) Then
-                                        THelper.setPedToRagdoll(CType(liftedEntity, Ped), -1, -1, 0, False, False, False)
+                                        THelper.setPedToRagdoll(liftedEntity, -1, -1, 0, False, False, False)
                                     ElseIf THelper.isVehicle(liftedEntity) Then
                                         liftedEntity.Rotation = user.Rotation
                                     End If

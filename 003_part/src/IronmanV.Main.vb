@@ -170,7 +170,7 @@ Partial Public Class IronmanV
     Public Sub New()
         ' Interval is copied once at construction. Later changes to delayDefault do not affect it
         ' unless Interval is set again.
-        Interval = CInt(delayDefault)
+        Interval = delayDefault
         cFirstRun = True
         timerStartUp = Now
     End Sub

@@ -159,8 +159,7 @@ Partial Public Class IronmanV
 
                                     user.ApplyForce((v3TargetPos - user.Position) * THelper.getFPSCoef)
                                     If THelper.isPed(target) Then
-                                        Dim targetPed As Ped = target
-                                        targetPed.Velocity *= 0.5
+                                        target.Velocity *= 0.5
                                     End If
 
                                 End If
@@ -244,14 +243,12 @@ Partial Public Class IronmanV
 
                             ' Any ped within 2 m of the user is hit if it stands within 1 m of the
                             ' point 1 m in front of the user.
-                            Dim closePeds As Ped() = World.GetNearbyPeds(user, 2)
-                            For Each p In closePeds
+                            For Each p In World.GetNearbyPeds(user, 2)
                                 Try
                                     If THelper.Exists(p) Then
                                         If hitHandles.Contains(p.Handle) = False Then
 
-                                            Dim pVel As Vector3 = p.Position
-                                            If pVel.DistanceTo(vWep) < 1 Then
+                                            If p.Position.DistanceTo(vWep) < 1 Then
 
                                                 hitHandles.Add(p.Handle)
 
@@ -359,7 +356,7 @@ Partial Public Class IronmanV
                 Dim nDmg As Int32 = damage + IronmanV.rand.Next(-10, 11)
 
                 THelper.damagePed(p, nDmg, 1)
-                THelper.setPedToRagdoll(p, CShort(stunTime), CShort(stunTime), 0, False, False, False)
+                THelper.setPedToRagdoll(p, stunTime, stunTime, 0, False, False, False)
 
                 Dim hp As Vector3
 
@@ -369,9 +366,8 @@ Partial Public Class IronmanV
                 ' position and normalising turns it into a world direction. Example: (0,1,0) gives
                 ' the user's forward unit vector.
                 hp = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
-                Dim targetPos As Vector3 = hp
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
-                hp = Vector3.Normalize(targetPos - tmp)
+                hp = Vector3.Normalize(hp - tmp)
 
                 victimFlightDir += hp
 
@@ -386,8 +382,7 @@ Partial Public Class IronmanV
                 Dim veh As Vehicle = p.CurrentVehicle
                 If THelper.Exists(veh) Then
 
-                    Dim apeds As Ped() = World.GetNearbyPeds(p, 15)
-                    For Each p2 In apeds
+                    For Each p2 In World.GetNearbyPeds(p, 15)
 
                         Try
 
@@ -412,9 +407,8 @@ Partial Public Class IronmanV
             Private Sub victimProcessMeleeHitHandler(v As Vehicle)
 
                 Dim hp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
-                Dim targetPos As Vector3 = hp
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
-                hp = Vector3.Normalize(targetPos - tmp)
+                hp = Vector3.Normalize(hp - tmp)
 
                 victimFlightDir += hp
 
@@ -440,8 +434,7 @@ Partial Public Class IronmanV
 
                 ' The search is centred on the user, not the vehicle, so occupants of a vehicle
                 ' more than 15 m away are not pulled out.
-                Dim apeds As Ped() = World.GetNearbyPeds(user, 15)
-                For Each p In apeds
+                For Each p In World.GetNearbyPeds(user, 15)
 
                     Try
 
@@ -477,9 +470,8 @@ Partial Public Class IronmanV
                 TIronMan.timerNoRagdoll = Now
 
                 Dim hp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
-                Dim targetPos2 As Vector3 = hp
                 Dim tmp As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0)
-                hp = Vector3.Normalize(targetPos2 - tmp)
+                hp = Vector3.Normalize(hp - tmp)
 
                 victimFlightDir += hp
 
@@ -637,7 +629,7 @@ Partial Public Class IronmanV
 
                     ' Attached to the bone with zero offset and rotation, and kept invisible until
                     ' launch.
-                    missile.AttachTo(user, THelper.getPedBoneIndex(user, 57005), New Vector3(0, 0, 0), New Vector3(0, 0, 0))
+                    missile.AttachTo(user, THelper.getPedBoneIndex(user, 57005), Vector3.Zero, Vector3.Zero)
                     missile.IsVisible = False
 
                 End If

@@ -26,8 +26,7 @@ Partial Public Class IronmanV
                     ' Keeps the spin angle small, e.g. 350 + 35 = 385 becomes 25.
                     If minigunSpinAngle > 360 Then minigunSpinAngle = minigunSpinAngle Mod 360
 
-                    Dim pitch = 0.0
-                    pitch = THelper.directionToRotation(Vector3.Normalize(minigunTargetPos - user.Position), 0).X * -1
+                    Dim pitch As Double = THelper.directionToRotation(Vector3.Normalize(minigunTargetPos - user.Position), 0).X * -1
                     If bFlying Then pitch += flightEntity.Rotation.X
                     ' Moves 20% of the gap each tick, e.g. from 0 toward 10 gives 2, then 3.6, so
                     ' the gun swings instead of snapping.

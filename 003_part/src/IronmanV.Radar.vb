@@ -36,11 +36,10 @@ Partial Public Class IronmanV
                 ' The height search starts 500 units above the blip, and the marker sits one unit
                 ' above the ground found.
                 waypoint_coord = THelper.getGroundPos(waypoint_coord + Vector3.WorldUp * 500) + Vector3.WorldUp
-                Dim final_waypoint_coord = waypoint_coord
                 Dim final_waypoint_coord_dir = Vector3.Normalize(waypoint_coord - GameplayCamera.Position)
                 ' The marker point is placed a fixed 100 units from the camera along the direction
                 ' to the target, so near and far targets are projected from the same range.
-                final_waypoint_coord = GameplayCamera.Position + final_waypoint_coord_dir * 100
+                Dim final_waypoint_coord = GameplayCamera.Position + final_waypoint_coord_dir * 100
                 Dim final_waypoint_coord_2d = THelper.Convert3dTo2d(final_waypoint_coord)
                 ' Distance is measured from the player character, not the camera, and rounded to
                 ' whole units.
@@ -61,9 +60,8 @@ Partial Public Class IronmanV
                 While blip_handle <> 0
                     Dim blip_coord As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_BLIP_INFO_ID_COORD, blip_handle)
                     blip_coord = THelper.getGroundPos(blip_coord + Vector3.WorldUp * 500) + Vector3.WorldUp
-                    Dim final_blip_coord = blip_coord
                     Dim final_blip_coord_dir = Vector3.Normalize(blip_coord - GameplayCamera.Position)
-                    final_blip_coord = GameplayCamera.Position + final_blip_coord_dir * 100
+                    Dim final_blip_coord = GameplayCamera.Position + final_blip_coord_dir * 100
                     Dim final_blip_coord_2d = THelper.Convert3dTo2d(final_blip_coord)
                     Dim blip_distance As Double = System.Math.Round(blip_coord.DistanceTo(Game.Player.Character.Position), 0)
 
@@ -95,11 +93,11 @@ Partial Public Class IronmanV
                         ' The sprite sits further left than for allies because "Enemy" is longer
                         ' than "Ally".
                         Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_dest", pos_2d.X - 0.026, pos_2d.Y + 0.01, 0.012, 0.021, 0, 255, 255, 255, 255)
-                        TMenu.drawText("Enemy" & " (" & distance & ")", pos_2d.X, pos_2d.Y, Color.FromArgb(200, 200, 25, 0), True, True, 0.3, 4)
+                        TMenu.drawText("Enemy (" & distance & ")", pos_2d.X, pos_2d.Y, Color.FromArgb(200, 200, 25, 0), True, True, 0.3, 4)
                     Else
                         TMenu.drawRect(pos_2d.X - 0.005, pos_2d.Y + 0.0105, 0.055, 0.018, Color.FromArgb(200, 0, 0, 0))
                         Native.Function.Call(Hash.DRAW_SPRITE, "helicopterhud", "hud_dest", pos_2d.X - 0.023, pos_2d.Y + 0.01, 0.012, 0.021, 0, 255, 255, 255, 255)
-                        TMenu.drawText("Ally" & " (" & distance & ")", pos_2d.X, pos_2d.Y, Color.FromArgb(200, 0, 200, 25), True, True, 0.3, 0)
+                        TMenu.drawText("Ally (" & distance & ")", pos_2d.X, pos_2d.Y, Color.FromArgb(200, 0, 200, 25), True, True, 0.3, 0)
                     End If
                 Else
                     Dim pos_2d = THelper.Convert3dTo2d(iron.user.GetBoneCoord(Bone.SKEL_Head) + Vector3.WorldUp * 0.7F)

@@ -274,10 +274,10 @@ Partial Public Class IronmanV
                     Catch ex As Exception
                     End Try
                 End If
-                Dim dart As New TMissile(0, user)
+                Dim dart As New TMissile(TMissile.TMissileType.dart, user)
                 dart.target = pTarget
             ElseIf gunMode = IronmanV.TGunMode.missiles Then
-                Dim missile As New TMissile(1, user)
+                Dim missile As New TMissile(TMissile.TMissileType.missile, user)
                 missile.target = pTarget
             End If
         End Sub

@@ -289,7 +289,6 @@ Partial Public Class IronmanV
         ''' method reads but never advances.
         ''' </summary>
         Public Sub laserBeam(targetPos As Vector3)
-            Dim v3Null As Vector3
             Dim v3Start As Vector3
             If laserBeamType = 0 Then
                 If Exists(armor.repulsorObject) Then
@@ -423,10 +422,10 @@ Partial Public Class IronmanV
                     End Try
                 End If
                 If laserBeamType = 1 Then
-                    ptfx_triggerOnCoord(v3VictimPos, "scr_agency3b_linger_smoke", "scr_agencyheistb", v3Null, v3Null, 1.0)
+                    ptfx_triggerOnCoord(v3VictimPos, "scr_agency3b_linger_smoke", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.0)
                     If Not Native.Function.Call(Of Boolean)(CType(&H28D3FED7190D3A0BUL, Hash), eVictim) Then Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), eVictim)
                 End If
-                ptfx_triggerOnCoord(v3VictimPos, "scr_fam1_blood_headshot", "scr_family1", v3Null, v3Null, 1.0)
+                ptfx_triggerOnCoord(v3VictimPos, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1.0)
             Else
                 v3VictimPos = getTargetedCoord(v3Start + flightDir, v3End, 200.0)
             End If
@@ -640,7 +639,7 @@ Partial Public Class IronmanV
                         End Try
                         ' Only the last lock entry for this target is removed. A target locked
                         ' twice keeps one entry.
-                        For i As Short = CShort(IronmanV.playerAttackingTargets.Count - 1) To 0 Step -1
+                        For i As Short = IronmanV.playerAttackingTargets.Count - 1 To 0 Step -1
                             If IronmanV.playerAttackingTargets(i).target = target Then
                                 IronmanV.playerAttackingTargets.RemoveAt(i)
                                 Exit For

@@ -110,7 +110,7 @@ Partial Public Class IronmanV
                 ' because Contains rejects a second reference to the same one.
                 If meleeAttacksRandomList.Count = 0 Then
                     Do While meleeAttacksRandomList.Count < meleeAttacks.Count
-                        index = CShort(IronmanV.rand.Next(0, meleeAttacks.Count))
+                        index = IronmanV.rand.Next(0, meleeAttacks.Count)
                         If Not meleeAttacksRandomList.Contains(meleeAttacks(index)) Then meleeAttacksRandomList.Add(meleeAttacks(index))
                     Loop
                 End If
@@ -515,7 +515,7 @@ Partial Public Class IronmanV
                     flightObj.Detach()
                     ' Sets the flight object's mass to 500.
                     [Function].Call(Hash.SET_OBJECT_PHYSICS_PARAMS, flightObj, 500.0, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F, -1.0F)
-                    user.AttachTo(flightObj, 0, New Vector3(0.0F, -0.15F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F))
+                    user.AttachTo(flightObj, 0, New Vector3(0.0F, -0.15F, 0.0F), Vector3.Zero)
                     If THelper.Exists(flightObj2) Then flightObj2.FreezePosition = False
                     THelper.setCollision(user, False, True)
                     bHSA_paused = True

@@ -21,7 +21,7 @@ Partial Public Class IronmanV
                 handleMinigun()
                 If tickCounter Mod 500 = 0 Then
                     If THelper.Exists(armor.handObject) Then
-                        CType(armor.handObject, Entity).IsVisible = False
+                        armor.handObject.IsVisible = False
                         If THelper.Exists(liftedEntity) Then liftedEntity.IsVisible = True
                     End If
                 End If
@@ -84,7 +84,7 @@ Partial Public Class IronmanV
                 If bAttackInProgress AndAlso bLaserBeamInProgress AndAlso Not bFlying Then
                     ' On the ground the user is turned to face the beam target. In flight the
                     ' rotation code below sets the heading.
-                    Dim heading As Double = THelper.directionToHeading(Vector3.Normalize(laserBeamTarget - CType(user, Entity).Position))
+                    Dim heading As Double = THelper.directionToHeading(Vector3.Normalize(laserBeamTarget - user.Position))
                     setUserHeading(heading)
                 End If
                 launchPreparedMissiles()
@@ -100,7 +100,7 @@ Partial Public Class IronmanV
                     pushTouchingVehicles()
                     ' Low health means below 30% of maxHealth, for example below 300 when
                     ' maxHealth is 1000.
-                    bLowHealth = CType(user, Entity).Health < armor.maxHealth * 0.3R
+                    bLowHealth = user.Health < armor.maxHealth * 0.3R
                     If bLowHealth Then
                         If Not bLowHealthSound Then
                             ' lowHealthSoundID = -1 means no sound ID yet. bLowHealthSound is set only when an ID above 0 was
@@ -145,8 +145,7 @@ Partial Public Class IronmanV
                             ' Armor and any fraction is dropped.
                             armorRegenAccum += System.Math.Max(0.1R, CDbl(user.Armor) / 100) * armorRegenCoef
                             If armorRegenAccum >= 1.0R Then
-                                Dim obj As Ped = user
-                                obj.Armor = CInt(obj.Armor + armorRegenAccum)
+                                user.Armor = CInt(user.Armor + armorRegenAccum)
                                 armorRegenAccum = 0.0R
                             End If
                         End If
@@ -226,10 +225,10 @@ Partial Public Class IronmanV
                         Native.Function.Call(CType(&H4A4722448F18EEF5UL, Hash), flightEntity, False)
                         Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), flightEntity, armor.maxSpeed)
                         If THelper.Exists(flightObj) Then
-                            CType(flightObj, Entity).IsVisible = False
-                            CType(user, Entity).IsVisible = True
+                            flightObj.IsVisible = False
+                            user.IsVisible = True
                             If armor.bHidePlayerChar Then
-                                CType(user, Entity).IsVisible = False
+                                user.IsVisible = False
                                 Native.Function.Call(CType(&H44A0870B7E92D7C0UL, Hash), user, 0, 0)
                                 armor.keepPartsVisisble()
                             End If
@@ -238,7 +237,7 @@ Partial Public Class IronmanV
                             If THelper.Exists(helmetProp) Then helmetProp.IsVisible = (Not bCamInsideHead)
                             If THelper.Exists(flightObj2) Then flightObj2.IsVisible = False
                             If THelper.Exists(armor.handObject) Then
-                                CType(armor.handObject, Entity).IsVisible = False
+                                armor.handObject.IsVisible = False
                                 If THelper.Exists(liftedEntity) Then liftedEntity.IsVisible = True
                             End If
                         End If
@@ -259,7 +258,7 @@ Partial Public Class IronmanV
                         lastLevelTime = Now
                     Else
                         ' Roll moves 90% of the way toward smoothedTurnRate each tick.
-                        vector2.Y = CSng(vector2.Y + (smoothedTurnRate - CDbl(vector2.Y)) * 0.9R)
+                        vector2.Y = CSng(vector2.Y + (smoothedTurnRate - vector2.Y) * 0.9R)
                         ' lastLeftTime or lastRightTime is stamped only after the bank has exceeded 10 degrees for over
                         ' 100 ms, because lastLevelTime is reset whenever the roll is near level.
                         If vector2.Y < -10.0F AndAlso System.Math.Abs(smoothedTurnRate) > 10.0R Then
@@ -280,7 +279,7 @@ Partial Public Class IronmanV
                     ElseIf attackYawOffset > -15.0R Then
                         attackYawOffset -= 0.5R
                     End If
-                    vector2.Z = CSng(CDbl(vector2.Z) + attackYawOffset)
+                    vector2.Z = CSng(vector2.Z + attackYawOffset)
                     Native.Function.Call(CType(&H8524A8B0171D5E07UL, Hash), flightEntity, vector2.X, vector2.Y, vector2.Z, 0, 1)
                     updateSpeed()
                     updateFlightAnim()
@@ -338,8 +337,7 @@ Partial Public Class IronmanV
                 ' The push applies only between speeds 3 and 15. It is scaled by sprintMultiplier / 1.4 and
                 ' fades as |smoothedTurnRate| grows, reaching zero at 20. Example: smoothedTurnRate 10 halves it.
                 If length > 3.0R AndAlso length < 15.0R Then
-                    Dim obj As Ped = user
-                    obj.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(sprintMultiplier / 1.4R) * 0.5F * CSng(System.Math.Max(0.0R, (20.0R - System.Math.Abs(smoothedTurnRate)) / 20.0R))
+                    user.Velocity += (THelper.RotationToDirection(user.Rotation) + THelper.RotationToDirection(GameplayCamera.Rotation)) * CSng(sprintMultiplier / 1.4R) * 0.5F * CSng(System.Math.Max(0.0R, (20.0R - System.Math.Abs(smoothedTurnRate)) / 20.0R))
                 End If
                 bSprintBoostSet = True
             End If

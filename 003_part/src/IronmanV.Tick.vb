@@ -24,7 +24,7 @@ Partial Public Class IronmanV
     Private Sub drawSelectedPartIndicator()
         For Each part As TArmor.TArmorPart In armorEquipped.armor.armorParts
             If armorEquipped.armor.armorParts.IndexOf(part) = tArmorActualEditingPart Then
-                THelper.drawTargetIndicator(part.objPart, False, Color.Red, New Vector3(), 0.3)
+                THelper.drawTargetIndicator(part.objPart, False, Color.Red, Vector3.Zero, 0.3)
             End If
         Next
     End Sub
