@@ -224,7 +224,7 @@ Public Class TMenu
                 Dim vHeight As Double = 0.028
                 Dim vRectHeight As Double
 
-                Dim boneHeight = 0.025
+                Dim rowY = 0.025
 
                 vWidth = width
                 vRectHeight = 0.027
@@ -235,10 +235,10 @@ Public Class TMenu
 
                 Dim midLine = (vRectHeight * 0.5) - 0.002
 
-                Dim oldY = boneHeight, titleY = boneHeight, oldX = vX
+                Dim selectedRowY = rowY, titleY = rowY, titleX = vX
 
                 ' A title takes 1.5 rows: the first entry starts at 0.025 + 0.042 = 0.067.
-                If title <> "" Then boneHeight = boneHeight + (vHeight * 1.5)
+                If title <> "" Then rowY = rowY + (vHeight * 1.5)
 
                 Dim oSelectedItem As TMenuItem = Nothing
 
@@ -249,51 +249,51 @@ Public Class TMenu
                     Dim oItem As TMenuItem = oListToShow(ind)
 
                     If (index - firstIndexToShow) <> ind Then
-                        drawRect(vX + midPoint, boneHeight + midLine, vWidth, vRectHeight, Color.FromArgb(150, 0, 0, 0))
-                        drawText(oItem.getCaption(), vX, boneHeight, Nothing, False, True, 0.3)
+                        drawRect(vX + midPoint, rowY + midLine, vWidth, vRectHeight, Color.FromArgb(150, 0, 0, 0))
+                        drawText(oItem.getCaption(), vX, rowY, Nothing, False, True, 0.3)
                     Else
                         ' The selected row is skipped here and drawn after the descriptions, so
                         ' its larger border rectangles end up on top of its neighbours.
                         oSelectedItem = oListToShow(ind)
-                        oldY = boneHeight
+                        selectedRowY = rowY
                     End If
 
                     'add caption
-                    boneHeight = boneHeight + vHeight
+                    rowY = rowY + vHeight
                 Next
 
                 'draw description:
                 If oSelectedItem IsNot Nothing AndAlso oSelectedItem.description.Count > 0 Then
                     For Each sDesc In oSelectedItem.description
-                        drawRect(vX + midPoint, boneHeight + midLine, vWidth, vRectHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
-                        drawText(sDesc, vX, boneHeight, Color.White, False, True, 0.21)
-                        boneHeight = boneHeight + vHeight
+                        drawRect(vX + midPoint, rowY + midLine, vWidth, vRectHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        drawText(sDesc, vX, rowY, Color.White, False, True, 0.21)
+                        rowY = rowY + vHeight
                     Next
                 End If
 
                 If menuDescription.Count > 0 Then
                     For Each sDesc In menuDescription
-                        drawRect(vX + midPoint, boneHeight + midLine, vWidth, vRectHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
-                        drawText(sDesc, vX, boneHeight, Color.White, False, True, 0.21)
-                        boneHeight = boneHeight + vHeight
+                        drawRect(vX + midPoint, rowY + midLine, vWidth, vRectHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        drawText(sDesc, vX, rowY, Color.White, False, True, 0.21)
+                        rowY = rowY + vHeight
                     Next
                 End If
 
                 'draw selected:
                 If oSelectedItem IsNot Nothing Then
-                    boneHeight = oldY
-                    drawRect(vX + midPoint, boneHeight + midLine, vWidth + (0.017 * 0.5), vRectHeight + 0.017, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(vX + midPoint, boneHeight + midLine, vWidth + (0.01 * 0.5), vRectHeight + 0.01, Color.FromArgb(200, 25, 200, 255))
-                    drawRect(vX + midPoint, boneHeight + midLine, vWidth + (0.005 * 0.5), vRectHeight + 0.005, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(vX + midPoint, boneHeight + midLine, vWidth, vRectHeight, Color.FromArgb(200, 255, 255, 255))
-                    drawText(selectedItem().getCaption(), vX, boneHeight, Color.Black, False, True, 0.3)
+                    rowY = selectedRowY
+                    drawRect(vX + midPoint, rowY + midLine, vWidth + (0.017 * 0.5), vRectHeight + 0.017, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(vX + midPoint, rowY + midLine, vWidth + (0.01 * 0.5), vRectHeight + 0.01, Color.FromArgb(200, 25, 200, 255))
+                    drawRect(vX + midPoint, rowY + midLine, vWidth + (0.005 * 0.5), vRectHeight + 0.005, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(vX + midPoint, rowY + midLine, vWidth, vRectHeight, Color.FromArgb(200, 255, 255, 255))
+                    drawText(selectedItem().getCaption(), vX, rowY, Color.Black, False, True, 0.3)
                 End If
 
                 'Draw TITLE
                 If title <> "" Then
                     drawRect(vX + midPoint, titleY + midLine, vWidth * 1.045, vRectHeight * 1.55, Color.FromArgb(200, 0, 0, 0))
                     drawRect(vX + midPoint, titleY + midLine, vWidth * 1.015, vRectHeight * 1.15, Color.FromArgb(200, 255, 255, 255))
-                    drawText(title, oldX - midPoint * 0.02, titleY - midLine * 0.3, Color.Black, False, True, 0.4)
+                    drawText(title, titleX - midPoint * 0.02, titleY - midLine * 0.3, Color.Black, False, True, 0.4)
                 End If
 
             Else
