@@ -519,7 +519,7 @@ Partial Public Class IronmanV : Inherits Script
         Private bLaserLoopPending As Boolean
 
         Private poseAnimDict As TAnimDict
-        Private poseAnimName As String 'anim dict name
+        Private poseAnimName As String 'anim name
         Private bLaserStartFx As Boolean 'prepare mode on
         Private poseAnimTime, poseHeadingOffset, beamPower As Double 'anim precision factor vars
         Private bBothHandsPose As Boolean
