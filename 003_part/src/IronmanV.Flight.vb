@@ -3,7 +3,7 @@ Imports GTA.Math
 Imports GTA.Native
 
 ''' <summary>
-''' The suit's tick steps, joined from TFlyer (IronmanV.6.vb) under its readable names, which tick
+''' The suit's tick steps, joined from TFlyer (IronmanV.TFlyer.vb) under its readable names, which tick
 ''' (IronmanV.SuitTick.vb) and toggleFlight (IronmanV.SuitActions.vb) call: updateStepSounds, pushTouchingVehicles, toggleFx,
 ''' checkCrash, updateSpeed (with updateFlightPos), updateFlightAnim and updateFall; increaseSpeed
 ''' is the built incrementVal. TFlyer's fields keep its names where the suit uses them the same

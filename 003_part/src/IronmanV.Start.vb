@@ -285,7 +285,7 @@ Partial Public Class IronmanV
         Partial Public Class TMeleeAttack
             Public Sub New(pUser As Ped)
                 user = pUser
-                ' The starting values IronmanV.10.vb's declarations give the same fields.
+                ' The starting values IronmanV.TSuitUser.vb's declarations give the same fields.
                 chargeTime = 0.15 : hitTime = 0.25 : holdTime = 0.255 : endTime = 0.6 : playSpeed = 1.1
                 playSpeedCoef = 1.0 : timerAttackStart = Now : hitHandles = New List(Of Int32) : stunTime = 3000 : damage = 150
                 fxBone = Bone.SKEL_R_Hand : speedCoef = 1.0 : victimForceCoef = 1.0

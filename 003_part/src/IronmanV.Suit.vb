@@ -6,10 +6,10 @@ Imports GTA.Native
 
 ''' <summary>
 ''' Suit routines whose bodies stand in files left out of the build, joined here under the names
-''' the built files call: playAttackAnim, holdAttackAnim, releaseAttackAnim from IronmanV.11.2.vb (nh, ni, nj); machineGunAttack, setTarget,
-''' laserBeamAttack, refreshNearbyEntities and updateLaserBeam from IronmanV.9.vb, updateLaserBeam with
-''' the player check of its twin nl (IronmanV.11.2.vb); laserBeam from IronmanV.10.vb;
-''' TMissile.tick, explode and launch from IronmanV.12.vb. The field names are those
+''' the built files call: playAttackAnim, holdAttackAnim, releaseAttackAnim from TIronMan.Targets.vb (nh, ni, nj); machineGunAttack, setTarget,
+''' laserBeamAttack, refreshNearbyEntities and updateLaserBeam from IronmanV.TArmorUser.vb, updateLaserBeam with
+''' the player check of its twin nl (TIronMan.Targets.vb); laserBeam from IronmanV.TSuitUser.vb;
+''' TMissile.tick, explode and launch from IronmanV.TWeapons.vb. The field names are those
 ''' IronmanV.ArmorTick.vb declares.
 ''' </summary>
 Partial Public Class IronmanV
@@ -19,7 +19,7 @@ Partial Public Class IronmanV
     Shared sndLaserStart, sndLaserLoop As NIBSoundPlayer
 
     Partial Public Class TIronMan
-        ' IronmanV.10.vb:19; no version sets it, and IronmanV.ArmorTick.vb's list shows no name for it.
+        ' IronmanV.TSuitUser.vb:19; no version sets it, and IronmanV.ArmorTick.vb's list shows no name for it.
         Private bAltMode As Boolean
 
         Private Sub playAttackAnim(ByVal pForce As Boolean)
