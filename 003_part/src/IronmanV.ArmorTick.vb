@@ -503,7 +503,7 @@ Partial Public Class IronmanV : Inherits Script
         Private speedDialAngle, damage2Alpha, damageAlpha, diagAlpha, attackYawOffset As Double
 
         Private nearbyEntities As List(Of Entity)
-        Private kv As DateTime
+        Private timerNearbyRefresh As DateTime
         Private timerLastShot As DateTime
         Private timerGunPoseStart As DateTime
         Public timeBetweenMGShots As Int32

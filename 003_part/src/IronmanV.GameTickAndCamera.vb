@@ -68,7 +68,7 @@ Partial Public Class IronmanV
 
     Public Shared Function getEntInFrontOff(ByVal ent As Entity, Optional ByVal maxDistCheck As Double = 2) As Entity
         Dim entPos As Vector3 = ent.Position + Vector3.WorldUp
-        Dim dr As Vector3 = THelper.RotationToDirection(ent.Rotation)
+        Dim dirFromRot As Vector3 = THelper.RotationToDirection(ent.Rotation)
         Dim boxEnt As Entity = Nothing
         Const cSideWidth = 0.5
         Const distEnlarge = 0.5
@@ -76,7 +76,7 @@ Partial Public Class IronmanV
         ' is 0.75 and probes run at 0.5, 1.25 and 2.0 ahead.
         Dim maxIteratSide As Double = (maxDistCheck - cSideWidth) * distEnlarge
         For lost = cSideWidth To maxDistCheck Step maxIteratSide
-            Dim tmpPos As Vector3 = entPos + dr * lost
+            Dim tmpPos As Vector3 = entPos + dirFromRot * lost
             ' Heights tried are -1.5, -0.8 and about -0.1 around a point one unit above the
             ' entity; 0 itself is never reached.
             For n = -1.5 To 0 Step 0.7
@@ -96,11 +96,11 @@ Partial Public Class IronmanV
     Private Sub eachArmorTick()
         ' Walking backwards lets RemoveAt drop a unit without skipping the next one. A unit whose
         ' tick throws is removed for good.
-        For nn = eArmor.Count - 1 To 0 Step -1
+        For i = eArmor.Count - 1 To 0 Step -1
             Try
-                eArmor(nn).tick()
+                eArmor(i).tick()
             Catch ex As Exception
-                eArmor.RemoveAt(nn)
+                eArmor.RemoveAt(i)
             End Try
         Next
     End Sub

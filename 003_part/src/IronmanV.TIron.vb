@@ -140,9 +140,9 @@ Partial Public Class IronmanV
                                     ' spread over different victims.
                                     If ai_enemy Then
                                         Dim taken As Boolean = False
-                                        For Each ai In ibs
+                                        For Each ironMan In ibs
                                             Try
-                                                If Exists(ai.user) AndAlso Exists(ai.ai_target) AndAlso ai.user.Handle <> user.Handle AndAlso ai.ai_target.Handle = ped.Handle Then
+                                                If Exists(ironMan.user) AndAlso Exists(ironMan.ai_target) AndAlso ironMan.user.Handle <> user.Handle AndAlso ironMan.ai_target.Handle = ped.Handle Then
                                                     taken = True
                                                     Exit For
                                                 End If
@@ -209,9 +209,9 @@ Partial Public Class IronmanV
         End Sub
 
         Private Function isEnemyPed(ByVal handle As Integer, ByVal b As Boolean) As Boolean
-            For Each ai In ibs
+            For Each ironMan In ibs
                 Try
-                    If Exists(ai.user) AndAlso ((ai.ai_enemy AndAlso b = True) OrElse (ai.ai_enemy = False AndAlso b = False)) AndAlso ai.user.Handle = handle Then Return True
+                    If Exists(ironMan.user) AndAlso ((ironMan.ai_enemy AndAlso b = True) OrElse (ironMan.ai_enemy = False AndAlso b = False)) AndAlso ironMan.user.Handle = handle Then Return True
                 Catch
                 End Try
             Next

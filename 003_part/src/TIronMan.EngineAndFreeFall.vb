@@ -7,7 +7,7 @@ Partial Public Class IronmanV
 
     Partial Public Class TIronMan
 
-        Private jj As String
+        Private flightAnim As String
 
         Private Sub manageBackEngine()
 
@@ -18,30 +18,30 @@ Partial Public Class IronmanV
             If bEngineNeeded Then
 
                 'Flags
-                If Not kf Then
-                    ' kf is set first so that the sounds and heat haze start only once per flight.
-                    ' The else branch only stops them when kf is set.
-                    kf = True
+                If Not bFxPlayed Then
+                    ' bFxPlayed is set first so that the sounds and heat haze start only once per flight.
+                    ' The else branch only stops them when bFxPlayed is set.
+                    bFxPlayed = True
 
-                    If THelper.Exists(kg) Then
+                    If THelper.Exists(flightObj2) Then
 
                         'Start SFX
-                        If CFAA0 = -1 Then
+                        If tempSoundID1 = -1 Then
                             ' A value of -1 means no sound ID has been taken yet. IDs are kept
                             ' after stopping and reused on the next flight.
-                            CFAA0 = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
+                            tempSoundID1 = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
                         End If
 
-                        If jz = -1 Then
-                            jz = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
+                        If tempSoundID2 = -1 Then
+                            tempSoundID2 = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
                         End If
 
-                        If CFAA0 > -1 Then
-                            THelper.playSoundFromEntity(CFAA0, "Woosh_01", kg, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                        If tempSoundID1 > -1 Then
+                            THelper.playSoundFromEntity(tempSoundID1, "Woosh_01", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                         End If
 
-                        If jz > -1 Then
-                            THelper.playSoundFromEntity(jz, "Woosh_02", kg, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                        If tempSoundID2 > -1 Then
+                            THelper.playSoundFromEntity(tempSoundID2, "Woosh_02", flightObj2, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                         End If
 
                     End If
@@ -49,49 +49,49 @@ Partial Public Class IronmanV
                     Dim vP = New GTA.Math.Vector3(-0.8F, 0.0F, 0.0F)
                     Dim vA = New GTA.Math.Vector3(0.0F, 0.0F, 90.0F)
 
-                    ke = THelper.ptfx_startOnPedBone(user, 57597, "scr_trev4_747_engine_heathaze", "scr_solomon3", vP, vA, 0.25)
+                    ptfxID1 = THelper.ptfx_startOnPedBone(user, 57597, "scr_trev4_747_engine_heathaze", "scr_solomon3", vP, vA, 0.25)
 
                 End If
 
                 'HIGH SPEED ATTACH for Chute
                 If bHighSpeedAttach Then
 
-                    ' ki is true while the arm trails are off, so they start once when
+                    ' bHSA_deploy is true while the arm trails are off, so they start once when
                     ' bHighSpeedAttach turns on and stop once when it turns off.
-                    If ki Then
+                    If bHSA_deploy Then
 
-                        ki = False
+                        bHSA_deploy = False
 
-                        kb = THelper.ptfx_startOnPedBone(user, 24806,
+                        ptfxID3 = THelper.ptfx_startOnPedBone(user, 24806,
                                                          "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
 
-                        ka = THelper.ptfx_startOnPedBone(user, 57717,
+                        ptfxID2 = THelper.ptfx_startOnPedBone(user, 57717,
                                                          "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.15)
 
-                        kd = THelper.ptfx_startOnPedBone(user, 57005,
+                        ptfxID5 = THelper.ptfx_startOnPedBone(user, 57005,
                                                          "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
 
-                        kc = THelper.ptfx_startOnPedBone(user, 18905,
+                        ptfxID4 = THelper.ptfx_startOnPedBone(user, 18905,
                                                          "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 0.1)
 
                     End If
 
                 Else
 
-                    If Not ki Then
-                        ki = True
+                    If Not bHSA_deploy Then
+                        bHSA_deploy = True
 
-                        If ka > 0 Then
-                            THelper.ptfx_stop(ka)
+                        If ptfxID2 > 0 Then
+                            THelper.ptfx_stop(ptfxID2)
                         End If
-                        If kb > 0 Then
-                            THelper.ptfx_stop(kb)
+                        If ptfxID3 > 0 Then
+                            THelper.ptfx_stop(ptfxID3)
                         End If
-                        If kd > 0 Then
-                            THelper.ptfx_stop(kd)
+                        If ptfxID5 > 0 Then
+                            THelper.ptfx_stop(ptfxID5)
                         End If
-                        If kc > 0 Then
-                            THelper.ptfx_stop(kc)
+                        If ptfxID4 > 0 Then
+                            THelper.ptfx_stop(ptfxID4)
                         End If
 
                     End If
@@ -101,11 +101,11 @@ Partial Public Class IronmanV
                 ' Scales the engine effects with forward speed, clamped to the range 0.8 to 1.5.
                 ' At a speed of 5 it gives 0.8, at 12 it gives 1.2, and at 20 or more it gives
                 ' 1.5.
-                kh = System.Math.Min(1.5, System.Math.Max(0.8, fwdSpeed.Length() * 0.1))
+                fEngineFxSize = System.Math.Min(1.5, System.Math.Max(0.8, fwdSpeed.Length() * 0.1))
 
-                If ip AndAlso iu = 1 Then
+                If bDashAttack AndAlso iDashStage = 1 Then
                     ' Combined with the clamp above, the scale can reach 2.25.
-                    kh *= 1.5
+                    fEngineFxSize *= 1.5
                 End If
 
                 'Manage engine ptfx
@@ -114,59 +114,59 @@ Partial Public Class IronmanV
                     ' user is assigned on every tick, before tick runs.
                     engineFX.user = user
 
-                    engineFX.tick(Not CHAA0, ip OrElse bAttackInProgress, bLaserBeamInProgress, kh)
+                    engineFX.tick(Not bHSA_paused, bDashAttack OrElse bAttackInProgress, bLaserBeamInProgress, fEngineFxSize)
 
                 Next
 
                 'Update FX Position
-                If THelper.Exists(kg) Then
+                If THelper.Exists(flightObj2) Then
                     If bPlayer Then
                         ' The sound prop trails behind the player by 25 minus the forward speed,
                         ' but never less than 1. At a speed of 10 it sits 15 units back, and at 30
                         ' it sits 1 unit back.
-                        kg.AttachTo(user, 0, New GTA.Math.Vector3(System.Math.Max(1.0F, 25.0F - fwdSpeed.Length()) * -1.0F, 0.0F, 0.0F), Vector3.Zero)
+                        flightObj2.AttachTo(user, 0, New GTA.Math.Vector3(System.Math.Max(1.0F, 25.0F - fwdSpeed.Length()) * -1.0F, 0.0F, 0.0F), Vector3.Zero)
                     Else
-                        kg.AttachTo(user, 0, Vector3.Zero, Vector3.Zero)
+                        flightObj2.AttachTo(user, 0, Vector3.Zero, Vector3.Zero)
                     End If
                     ' Hidden again after every reattach.
-                    kg.IsVisible = False
+                    flightObj2.IsVisible = False
                 End If
 
             Else
 
-                If kf Then
-                    kf = False
+                If bFxPlayed Then
+                    bFxPlayed = False
 
                     'Stop SFX
-                    If CFAA0 > -1 Then
-                        Native.Function.Call(Hash.STOP_SOUND, CFAA0)
+                    If tempSoundID1 > -1 Then
+                        Native.Function.Call(Hash.STOP_SOUND, tempSoundID1)
                     End If
 
-                    If jz > -1 Then
-                        Native.Function.Call(Hash.STOP_SOUND, jz)
+                    If tempSoundID2 > -1 Then
+                        Native.Function.Call(Hash.STOP_SOUND, tempSoundID2)
                     End If
 
-                    If ke > 0 Then
-                        THelper.ptfx_stop(ke)
+                    If ptfxID1 > 0 Then
+                        THelper.ptfx_stop(ptfxID1)
                     End If
-                    If ka > 0 Then
-                        THelper.ptfx_stop(ka)
+                    If ptfxID2 > 0 Then
+                        THelper.ptfx_stop(ptfxID2)
                     End If
-                    If kb > 0 Then
-                        THelper.ptfx_stop(kb)
+                    If ptfxID3 > 0 Then
+                        THelper.ptfx_stop(ptfxID3)
                     End If
-                    If kc > 0 Then
-                        THelper.ptfx_stop(kc)
+                    If ptfxID4 > 0 Then
+                        THelper.ptfx_stop(ptfxID4)
                     End If
-                    If kd > 0 Then
-                        THelper.ptfx_stop(kd)
+                    If ptfxID5 > 0 Then
+                        THelper.ptfx_stop(ptfxID5)
                     End If
 
-                    If THelper.Exists(kg) Then
-                        kg.Detach()
-                        kg.IsVisible = False
-                        THelper.setCollision(kg, False, True)
-                        kg.FreezePosition = True
+                    If THelper.Exists(flightObj2) Then
+                        flightObj2.Detach()
+                        flightObj2.IsVisible = False
+                        THelper.setCollision(flightObj2, False, True)
+                        flightObj2.FreezePosition = True
                     End If
 
                 End If
@@ -186,15 +186,15 @@ Partial Public Class IronmanV
         Private Sub manageFreeFall()
 
             'Free fall Texture speed coef
-            If Not IronmanV.ec Then
-                ' Clearing kk here means a landing still in progress does not carry over when the
+            If Not IronmanV.bCrashCollision Then
+                ' Clearing bCrashed here means a landing still in progress does not carry over when the
                 ' feature is turned back on.
-                kk = False
+                bCrashed = False
                 Return
             End If
 
-            If Not kk AndAlso bFlying AndAlso Not ip Then
-                Dim dif As Double = CGAA0 - fwdSpeed.Length()
+            If Not bCrashed AndAlso bFlying AndAlso Not bDashAttack Then
+                Dim dif As Double = lastSpeed - fwdSpeed.Length()
                 Dim vel_test As Boolean = Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING, flightObj)
                 If vel_test Then
                     ' Turning collision recording off and back on clears the stored hit, so each
@@ -203,21 +203,21 @@ Partial Public Class IronmanV
                     Native.Function.Call(Hash.SET_ENTITY_RECORDS_COLLISIONS, flightObj, True)
                 End If
 
-                ' dif is how far fwdSpeed has dropped below CGAA0. With CGAA0 at 40 and a speed of
+                ' dif is how far fwdSpeed has dropped below lastSpeed. With lastSpeed at 40 and a speed of
                 ' 15, dif is 25, which gives 375 ms of ragdoll and 125 damage.
                 If dif > 20 AndAlso vel_test Then
                     toggleFlight(True)
-                    kk = True
-                    kl = Now
-                    km = dif * 15
-                    THelper.setPedToRagdoll(user, CShort(km), CShort(km), 3, True, True, False)
+                    bCrashed = True
+                    crashTime = Now
+                    crashRagdollTime = dif * 15
+                    THelper.setPedToRagdoll(user, CShort(crashRagdollTime), CShort(crashRagdollTime), 3, True, True, False)
                     Native.Function.Call(Hash.PLAY_PAIN, user, 13, 0, 0)
 
-                    user.ApplyForce(jq * CSng(CGAA0) * 0.5F * CSng(THelper.getFPSCoef()))
+                    user.ApplyForce(flightDirection * CSng(lastSpeed) * 0.5F * CSng(THelper.getFPSCoef()))
                     THelper.damagePed(user, CInt(dif * 5), 1)
                     ' Zeroing these stops the same speed drop from triggering a second landing.
-                    CGAA0 = 0
-                    kj = 0
+                    lastSpeed = 0
+                    displaySpeed = 0
 
                     If armor.metalFX Then
                         THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", user, "")
@@ -228,65 +228,65 @@ Partial Public Class IronmanV
                 End If
             End If
 
-            If kk Then
-                ' kk blocks new landings until the ragdoll time, scaled by the time coefficient,
+            If bCrashed Then
+                ' bCrashed blocks new landings until the ragdoll time, scaled by the time coefficient,
                 ' has passed.
-                kk = (Now.Subtract(kl).TotalMilliseconds < km * THelper.getTimeCoef())
+                bCrashed = (Now.Subtract(crashTime).TotalMilliseconds < crashRagdollTime * THelper.getTimeCoef())
             End If
 
         End Sub
 
         Private Sub manageCHUTEANIMATIONS()
 
-            If ip AndAlso iu < 2 Then
+            If bDashAttack AndAlso iDashStage < 2 Then
                 Return
             End If
 
-            jh = True
+            bFlightAnimStarted = True
 
-            ' The idle chute pose is used while attacking, when CGAA0 is below 35, or when speed
-            ' has stayed under 30 for more than 500 ms since kr.
+            ' The idle chute pose is used while attacking, when lastSpeed is below 35, or when speed
+            ' has stayed under 30 for more than 500 ms since lastBoostTime.
             If bAttackInProgress _
-                    OrElse CGAA0 < 35 _
-                    OrElse (speed.Length() < 30 AndAlso Now.Subtract(kr).TotalMilliseconds > 500) Then
+                    OrElse lastSpeed < 35 _
+                    OrElse (speed.Length() < 30 AndAlso Now.Subtract(lastBoostTime).TotalMilliseconds > 500) Then
 
-                ji = "idle"
-                jj = "chute_idle"
-                jk = IronmanV.fn
-                kn = 3
+                actionAnim = "idle"
+                flightAnim = "chute_idle"
+                flightDict = IronmanV.animDictParachute
+                flightAnimSpeed = 3
 
-                ' The high speed attach is parked in CHAA0 while idle and restored when free fall
+                ' The high speed attach is parked in bHSA_paused while idle and restored when free fall
                 ' resumes.
                 If bHighSpeedAttach Then
                     bHighSpeedAttach = False
-                    CHAA0 = True
+                    bHSA_paused = True
                 End If
 
             Else
 
-                ji = ""
-                ' kn is read from the previous jj before jj is overwritten. Leaving a turn blends
+                actionAnim = ""
+                ' flightAnimSpeed is read from the previous flightAnim before flightAnim is overwritten. Leaving a turn blends
                 ' in 2, otherwise 3.
-                kn = If((jj = "free_left" OrElse jj = "free_right"), 2, 3)
+                flightAnimSpeed = If((flightAnim = "free_left" OrElse flightAnim = "free_right"), 2, 3)
 
-                jj = "free_forward"
+                flightAnim = "free_forward"
 
-                If Now.Subtract(ko).TotalMilliseconds < 50 Then
-                    jj = "free_left"
-                    kn = 2
+                If Now.Subtract(lastLeftTime).TotalMilliseconds < 50 Then
+                    flightAnim = "free_left"
+                    flightAnimSpeed = 2
                 End If
 
                 ' If both turns are recent, the right turn wins because it is checked last.
-                If Now.Subtract(kp).TotalMilliseconds < 50 Then
-                    jj = "free_right"
-                    kn = 2
+                If Now.Subtract(lastRightTime).TotalMilliseconds < 50 Then
+                    flightAnim = "free_right"
+                    flightAnimSpeed = 2
                 End If
 
-                jk = IronmanV.BC0AA
+                flightDict = IronmanV.animDictFreefall
 
-                If CHAA0 Then
-                    jx += 5
-                    CHAA0 = False
+                If bHSA_paused Then
+                    fSpeed += 5
+                    bHSA_paused = False
                     bHighSpeedAttach = True
                 End If
 
@@ -294,7 +294,7 @@ Partial Public Class IronmanV
 
 
             'Play anim
-            If Not THelper.anim_isPlayingPedAnim(user, jk.dict, jj, 1) Then
+            If Not THelper.anim_isPlayingPedAnim(user, flightDict.dict, flightAnim, 1) Then
 
                 ' New animation plays are held back until 100 ms have passed since the last play.
                 If THelper.timeSinceLastAnimPlay() > 100 Then
@@ -303,7 +303,7 @@ Partial Public Class IronmanV
 
                     Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, True)
 
-                    THelper.anim_playPedAnim(user, jk.dict, jj, kn, THelper.animFlags.repeat, False)
+                    THelper.anim_playPedAnim(user, flightDict.dict, flightAnim, flightAnimSpeed, THelper.animFlags.repeat, False)
 
                 End If
 
@@ -312,14 +312,14 @@ Partial Public Class IronmanV
                 If bHighSpeedAttach Then
                     ' Animation speed is the forward speed times 0.0035, clamped to 0.1 to 0.65. A
                     ' speed of 100 gives 0.35.
-                    THelper.anim_setAnimSpeed(user, jk.dict, jj, System.Math.Max(0.1, System.Math.Min(0.65, fwdSpeed.Length() * 0.0035)))
+                    THelper.anim_setAnimSpeed(user, flightDict.dict, flightAnim, System.Math.Max(0.1, System.Math.Min(0.65, fwdSpeed.Length() * 0.0035)))
                 End If
 
             End If
 
-            If ji <> "" Then
+            If actionAnim <> "" Then
 
-                If Not bAttackInProgress AndAlso Not THelper.anim_isPlayingPedAnim(user, IronmanV.fm.dict, ji, 1) Then
+                If Not bAttackInProgress AndAlso Not THelper.anim_isPlayingPedAnim(user, IronmanV.animDictAction.dict, actionAnim, 1) Then
 
                     If THelper.timeSinceLastAnimPlay() > 100 Then
 
@@ -327,18 +327,18 @@ Partial Public Class IronmanV
 
                         Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, True)
 
-                        THelper.anim_playPedAnim(user, IronmanV.fm.dict, ji, kn, THelper.animFlags.onlyAnimateUpperBody_enablePlayerControl, False)
-                        BGAAA = True
+                        THelper.anim_playPedAnim(user, IronmanV.animDictAction.dict, actionAnim, flightAnimSpeed, THelper.animFlags.onlyAnimateUpperBody_enablePlayerControl, False)
+                        bActionAnimPlayed = True
 
                     End If
 
                 End If
 
             Else
-                ' BGAAA marks that the upper-body animation was started, so the tasks are cleared
-                ' only once after ji becomes empty.
-                If BGAAA Then
-                    BGAAA = False
+                ' bActionAnimPlayed marks that the upper-body animation was started, so the tasks are cleared
+                ' only once after actionAnim becomes empty.
+                If bActionAnimPlayed Then
+                    bActionAnimPlayed = False
                     user.Task.ClearAllImmediately()
                 End If
             End If

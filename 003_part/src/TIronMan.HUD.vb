@@ -20,7 +20,7 @@ Partial Public Class IronmanV
         ''' Draws the HUD for one call and, before drawing, detects hits by comparing health and
         ''' armour with the previous call. It does nothing unless bPlayer is set.
         ''' </summary>
-        Private Sub nf()
+        Private Sub drawHUD()
             If bPlayer = False Then Exit Sub
 
             Dim noCenter As Vector2
@@ -200,14 +200,14 @@ Partial Public Class IronmanV
 
                     If bFirstPerson Then
                         'crosshairs
-                        Native.Function.Call(Hash.DRAW_SPRITE, "darts", "dart_reticules", vp.X, vp.Y, 0.02, 0.035, 0, saFull.R, saFull.G, saFull.B, saFull.A)
-                        If bAim Then Native.Function.Call(Hash.DRAW_SPRITE, "commonmenu", "common_medal", vp.X, vp.Y, 0.015, 0.03, 0, 255, 0, 0, 100)
+                        Native.Function.Call(Hash.DRAW_SPRITE, "darts", "dart_reticules", vCrosshairPosition.X, vCrosshairPosition.Y, 0.02, 0.035, 0, saFull.R, saFull.G, saFull.B, saFull.A)
+                        If bAim Then Native.Function.Call(Hash.DRAW_SPRITE, "commonmenu", "common_medal", vCrosshairPosition.X, vCrosshairPosition.Y, 0.015, 0.03, 0, 255, 0, 0, 100)
                     Else
                         If bAim Then
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vp.X, vp.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(150, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair_ts.png", New Vector2(vp.X, vp.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(150, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair_ts.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
                         Else
-                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vp.X, vp.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
+                            THelper.drawTextureAux(".\scripts\IronmanV Files\HUD\crosshair.png", New Vector2(vCrosshairPosition.X, vCrosshairPosition.Y), New Vector2(0.5, 0.5), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, New Vector2(0.5, 0.5))
                         End If
                     End If
                 End If

@@ -7,7 +7,7 @@ Partial Public Class IronmanV
     Inherits Script
 
     Partial Public Class TIronMan
-        Dim lw As Date
+        Dim timerLastBeamExplosion As Date
 
         Public Sub laserBeam(targetPos As Vector3)
             Dim posFire As Vector3
@@ -15,13 +15,13 @@ Partial Public Class IronmanV
             If laserBeamType = 0 Then
                 If Exists(armor.repulsorObject) Then
                     posFire = armor.repulsorObject.Position
-                ElseIf mc Then
+                ElseIf bBothHandsPose Then
                     posFire = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, 57005, 0.1 + armor.hand_R_Offset.X, 0.1 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
                 Else
                     posFire = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, 57005, 0.1 + armor.hand_R_Offset.X, 0.02 + armor.hand_R_Offset.Y, -0.1 + armor.hand_R_Offset.Z)
                 End If
             Else
-                If ie AndAlso bFlying Then
+                If bAltMode AndAlso bFlying Then
                     posFire = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, 24817, -0.15, 0, 0)
                 Else
                     posFire = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, user, 24817, 0.05, 0, 0)
@@ -45,10 +45,10 @@ Partial Public Class IronmanV
                 sWidth = 0.1
                 density = 0.0001
             End If
-            If ly Then
-                ' ly is cleared before the effect fires, so the muzzle burst plays once until ly
+            If bLaserStartFx Then
+                ' bLaserStartFx is cleared before the effect fires, so the muzzle burst plays once until bLaserStartFx
                 ' is set again.
-                ly = False
+                bLaserStartFx = False
                 If laserBeamType = 1 Then
                     ptfx_triggerOnPedBone(user, 24818, "scr_trev1_trailer_boosh", "scr_trevor1", New Vector3(0.25, 0.3, 0), New Vector3(190, 0, 0), 0.55)
 
@@ -58,10 +58,10 @@ Partial Public Class IronmanV
             End If
 
             Dim hitEnt As Entity = Nothing
-            ' Hit detection, victim creation and the raycast run only when kt is a multiple of
+            ' Hit detection, victim creation and the raycast run only when tickCounter is a multiple of
             ' 100, including 0.
-            If kt Mod 100 = 0 Then
-                For Each vEnt As Entity In lp
+            If tickCounter Mod 100 = 0 Then
+                For Each vEnt As Entity In nearbyEntities
                     ' A failure on one entity is ignored, so the remaining entities are still
                     ' checked.
                     Try
@@ -77,11 +77,11 @@ Partial Public Class IronmanV
                                         Dim oVic As New TVictim(vEnt)
                                         If isPed(vEnt) Then
                                             setPedToRagdoll(vEnt, 2000, 2000, 0, True, True, False)
-                                            damagePed(vEnt, 25 * mb, 1)
+                                            damagePed(vEnt, 25 * beamPower, 1)
                                         End If
                                         oVic.flightDir = lDir
                                         oVic.bPlayVehCrashSound = False
-                                        oVic.desiredSpeed = mb * 4
+                                        oVic.desiredSpeed = beamPower * 4
                                         victims.Add(oVic)
                                     End If
                                     ' The loop stops at the first visible entity damaged by the
@@ -107,26 +107,26 @@ Partial Public Class IronmanV
 
 
                 ' victimExists keeps an entity from being added twice. Each new victim flies along
-                ' the beam at 4 * mb.
+                ' the beam at 4 * beamPower.
                 If Exists(hitEnt) AndAlso Not victimExists(victims, hitEnt) Then
                     Dim oVic As New TVictim(hitEnt)
                     If isPed(hitEnt) Then
                         setPedToRagdoll(hitEnt, 2000, 2000, 0, True, True, False)
-                        damagePed(hitEnt, 25 * mb, 1)
+                        damagePed(hitEnt, 25 * beamPower, 1)
                     End If
                     oVic.flightDir = lDir
                     oVic.bPlayVehCrashSound = False
-                    oVic.desiredSpeed = mb * 4
+                    oVic.desiredSpeed = beamPower * 4
                     victims.Add(oVic)
                 End If
             End If
             Dim ins1 As Vector3 = posFire + lDir
             Dim ins2 As Vector3 = posFire + lDir * 50
 
-            ' The bullet spans from 1 to 50 units along the beam and fires only when kt is a
+            ' The bullet spans from 1 to 50 units along the beam and fires only when tickCounter is a
             ' multiple of 50.
-            If kt Mod 50 = 0 Then
-                Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, ins1.X, ins1.Y, ins1.Z, ins2.X, ins2.Y, ins2.Z, 1, 1, ct, user, 1, 1, 100.0)
+            If tickCounter Mod 50 = 0 Then
+                Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, ins1.X, ins1.Y, ins1.Z, ins2.X, ins2.Y, ins2.Z, 1, 1, bulletWeaponHash, user, 1, 1, 100.0)
             End If
 
             Dim hitPos As Vector3
@@ -174,20 +174,20 @@ Partial Public Class IronmanV
                 lMultiplier = 1.5
                 scaleCoef = 1.3
             End If
-            scaleCoef *= mb
+            scaleCoef *= beamPower
             ' Alpha is 10..15. Type 0 is red with a little green and blue, and type 1 is
             ' blue-white.
-            Dim fxCol As Color = Color.FromArgb(10 + 5 * C20A0.NextDouble(), 255, 25 + 50 * C20A0.NextDouble(), 25 + 25 * C20A0.NextDouble())
+            Dim fxCol As Color = Color.FromArgb(10 + 5 * rand.NextDouble(), 255, 25 + 50 * rand.NextDouble(), 25 + 25 * rand.NextDouble())
             If laserBeamType = 1 Then
-                fxCol = Color.FromArgb(10 + 5 * C20A0.NextDouble(), 125 + 25 * C20A0.NextDouble(), 200 + 25 * C20A0.NextDouble(), 255)
+                fxCol = Color.FromArgb(10 + 5 * rand.NextDouble(), 125 + 25 * rand.NextDouble(), 200 + 25 * rand.NextDouble(), 255)
             End If
             ' A zero hitPos counts as no hit, and it skips explosions, decals and lights.
             If hitPos <> Vector3.Zero Then
-                If (laserBeamType = 1 OrElse mb > 1.5) OrElse (Exists(hitEnt) AndAlso isObject(hitEnt)) Then
+                If (laserBeamType = 1 OrElse beamPower > 1.5) OrElse (Exists(hitEnt) AndAlso isObject(hitEnt)) Then
                     ' At most one explosion is made per 100 ms times getTimeCoef, and
                     ' timerIgnoreExplosions records when it was made.
-                    If Now.Subtract(lw).TotalMilliseconds > 100 * getTimeCoef() Then
-                        lw = Now
+                    If Now.Subtract(timerLastBeamExplosion).TotalMilliseconds > 100 * getTimeCoef() Then
+                        timerLastBeamExplosion = Now
                         If Exists(hitEnt) Then
                             Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, hitPos.X, hitPos.Y, hitPos.Z + 0.1, 10, 0.1 * lMultiplier, 0, 1, 0)
                         Else
@@ -203,9 +203,9 @@ Partial Public Class IronmanV
                     bscale += 0.2
                     msscale += 0.2
                 End If
-                If kt Mod 50 = 0 Then
-                    addDecal(hitPos, TDecalTypes.burn2, bscale + 0.2 * C20A0.NextDouble, bscale + 0.2 * C20A0.NextDouble, 20, 0.5, 0.1, 0.1, 0.1)
-                    addDecal(hitPos, TDecalTypes.bang_concrete_bang, msscale + 0.2 * C20A0.NextDouble, msscale + 0.2 * C20A0.NextDouble, 20, 0.5, 0, 0, 0)
+                If tickCounter Mod 50 = 0 Then
+                    addDecal(hitPos, TDecalTypes.burn2, bscale + 0.2 * rand.NextDouble, bscale + 0.2 * rand.NextDouble, 20, 0.5, 0.1, 0.1, 0.1)
+                    addDecal(hitPos, TDecalTypes.bang_concrete_bang, msscale + 0.2 * rand.NextDouble, msscale + 0.2 * rand.NextDouble, 20, 0.5, 0, 0, 0)
                 End If
                 ' The light sits 0.25 back along the beam so it stays in front of the hit surface.
                 Dim repPos As Vector3 = hitPos - lDir * 0.25
@@ -225,8 +225,8 @@ Partial Public Class IronmanV
             stepSize = 0.01
             stepIncreaseFactor = 0.5
             zdiff = 0.01
-            ' Finer steps are used when ie is set. Looking behind overrides both with 0.0035.
-            If ie Then
+            ' Finer steps are used when bAltMode is set. Looking behind overrides both with 0.0035.
+            If bAltMode Then
                 stepSize = 0.005
                 zdiff = 0.005
             End If
@@ -243,20 +243,20 @@ Partial Public Class IronmanV
                 End If
             End If
             Dim i As Integer = 0
-            Dim ci As Integer
+            Dim alpha As Integer
             Dim alpha2 As Integer
             Dim ssWidth, sw2 As Double
             ' The loop runs 101 times, with i going from 0 to 100.
             Do Until i > 100
-                ssWidth = (sWidth + 0.03 * C20A0.NextDouble()) * mb
-                sw2 = (sWidth * 0.5 + 0.03 * C20A0.NextDouble()) * mb
+                ssWidth = (sWidth + 0.03 * rand.NextDouble()) * beamPower
+                sw2 = (sWidth * 0.5 + 0.03 * rand.NextDouble()) * beamPower
                 ' Alpha 10..15 plus 50 is 60..65, and times 0.5 this gives about 30 at the start.
-                ci = Math.Min(255, fxCol.A + 50) * stepIncreaseFactor
+                alpha = Math.Min(255, fxCol.A + 50) * stepIncreaseFactor
                 alpha2 = 200 * stepIncreaseFactor
                 ' The coloured outer marker is drawn only on every third step, or on every step
                 ' when looking behind. The white core is drawn on every step.
                 If bLookingBehind OrElse i Mod 3 = 0 Then
-                    Native.Function.Call(Hash.DRAW_MARKER, 28, curPos.X, curPos.Y, curPos.Z, 0, 0, 0, 0, 0, 0, ssWidth, ssWidth, ssWidth, fxCol.R, fxCol.G, fxCol.B, ci, 0, 0, 2, 0, 0, 0, 0)
+                    Native.Function.Call(Hash.DRAW_MARKER, 28, curPos.X, curPos.Y, curPos.Z, 0, 0, 0, 0, 0, 0, ssWidth, ssWidth, ssWidth, fxCol.R, fxCol.G, fxCol.B, alpha, 0, 0, 2, 0, 0, 0, 0)
                 End If
                 Native.Function.Call(Hash.DRAW_MARKER, 28, curPos.X, curPos.Y, curPos.Z, 0, 0, 0, 0, 0, 0, sw2, sw2, sw2, 255, 255, 255, alpha2, 0, 0, 2, 0, 0, 0, 0)
                 If i > 1 AndAlso i Mod 5 = 0 Then
@@ -272,7 +272,7 @@ Partial Public Class IronmanV
                 curPos += lDir * stepSize
 
                 ' stepSize and zdiff are passed on every step.
-                mt(stepSize, zdiff, 0.3)
+                incrementVal(stepSize, zdiff, 0.3)
 
                 i += 1
             Loop

@@ -81,13 +81,13 @@ Partial Public Class IronmanV
 
                 targetRotation.Z = THelper.directionToRotation(targetDirection, 0).Z
 
-                Dim animTime As Double = THelper.anim_getAnimTime(user, fr.dict, "throw_m_fb_left")
+                Dim animTime As Double = THelper.anim_getAnimTime(user, animDictThrow.dict, "throw_m_fb_left")
                 ' The throw animation runs at half speed for the first 0.08 of its length, then
                 ' nearly freezes, which holds the wind-up pose.
                 If animTime < 0.08 Then
-                    THelper.anim_setAnimSpeed(user, fr.dict, "throw_m_fb_left", 0.5)
+                    THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.5)
                 Else
-                    THelper.anim_setAnimSpeed(user, fr.dict, "throw_m_fb_left", 0.1)
+                    THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.1)
                 End If
 
                 ' This is refreshed on every frame of the lift so the explosion window keeps
@@ -96,9 +96,9 @@ Partial Public Class IronmanV
                 ' A high-speed attack leaves the wind-up at once. Otherwise the wind-up lasts at
                 ' least 200 ms and ends only when anim_isPlayingPedAnim with 0.091 returns false.
                 If bLiftStabilizerHighSpeedAttack OrElse (Now.Subtract(timerLiftStabilizerAnim).TotalMilliseconds > 200 AndAlso
-                   Not THelper.anim_isPlayingPedAnim(user, fr.dict, "throw_m_fb_left", 0.091)) Then
+                   Not THelper.anim_isPlayingPedAnim(user, animDictThrow.dict, "throw_m_fb_left", 0.091)) Then
 
-                    THelper.anim_setAnimSpeed(user, fr.dict, "throw_m_fb_left", 1)
+                    THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 1)
                     liftStabilizerState = 1
 
                     If Me.bPlayer Then
@@ -135,11 +135,11 @@ Partial Public Class IronmanV
 
                 targetRotation.Z = THelper.directionToRotation(targetDirection, 0).Z
 
-                Dim animTime As Double = THelper.anim_getAnimTime(user, fr.dict, "throw_m_fb_left")
+                Dim animTime As Double = THelper.anim_getAnimTime(user, animDictThrow.dict, "throw_m_fb_left")
                 ' Freezing near 0.209, or 0.1 in a high-speed attack, keeps the punch pose held
                 ' until impact.
                 If animTime > 0.209 OrElse (bLiftStabilizerHighSpeedAttack AndAlso animTime > 0.1) Then _
-                THelper.anim_setAnimSpeed(user, fr.dict, "throw_m_fb_left", 0.01)
+                THelper.anim_setAnimSpeed(user, animDictThrow.dict, "throw_m_fb_left", 0.01)
 
 
                 velocity = user.Position.DistanceTo(liftStabilizerPosTmp)
@@ -188,7 +188,7 @@ Partial Public Class IronmanV
                         If Me.bPlayer Then IronmanV.screenFX(0.8)
 
                         If Not bLiftStabilizerHighSpeedAttack Then
-                            THelper.anim_playPedAnim(user, fq.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
+                            THelper.anim_playPedAnim(user, animDictDashSlam.dict, "crash_exit_roof", 10, THelper.animFlags.normal, False)
                             THelper.playSoundFromEntity(-1, "FAMILY3_REAR_END_MASTER", user, "")
                         Else
                             ' The lift state is cleared before meleeAttack is called. If that call
@@ -318,14 +318,14 @@ Partial Public Class IronmanV
                 If user.Position.Z - THelper.getGroundPos(user.Position).Z < 3 Then user.Velocity += Vector3.WorldDown * 0.2F
 
                 user.Heading = liftStabilizerRotationTmp
-                THelper.anim_setAnimSpeed(user, fq.dict, "crash_exit_roof", 0.01)
-                THelper.anim_setAnimTime(user, fq.dict, "crash_exit_roof", 0.749)
+                THelper.anim_setAnimSpeed(user, animDictDashSlam.dict, "crash_exit_roof", 0.01)
+                THelper.anim_setAnimTime(user, animDictDashSlam.dict, "crash_exit_roof", 0.749)
                 flightEntity.Heading = liftStabilizerRotationTmp
 
                 ' The pose is held for 500 ms scaled by the time coefficient, then the rest of the
                 ' animation plays at 1.5 speed.
                 If Now.Subtract(timerLiftStabilizerAnim).TotalMilliseconds > 500 * THelper.getTimeCoef Then
-                    THelper.anim_setAnimSpeed(user, fq.dict, "crash_exit_roof", 1.5F)
+                    THelper.anim_setAnimSpeed(user, animDictDashSlam.dict, "crash_exit_roof", 1.5F)
                     liftStabilizerState = 3
                 End If
 
@@ -336,11 +336,11 @@ Partial Public Class IronmanV
 
                 ' Cleanup runs once the animation is past 0.85. If the user is still more than 3
                 ' units up, flight resumes.
-                If Not THelper.anim_isPlayingPedAnim(user, fq.dict, "crash_exit_roof", 0.85) Then
+                If Not THelper.anim_isPlayingPedAnim(user, animDictDashSlam.dict, "crash_exit_roof", 0.85) Then
                     liftStabilizerEnabled = False
                     Native.Function.Call(Hash.STOP_SCREEN_EFFECT, "RaceTurbo")
                     liftStabilizerState = 0
-                    user.Task.ClearAnimation(fq.dict, "crash_exit_roof")
+                    user.Task.ClearAnimation(animDictDashSlam.dict, "crash_exit_roof")
                     user.IsInvincible = False
 
                     If user.Position.Z - THelper.getGroundPos(user.Position).Z > 3 Then
@@ -374,7 +374,7 @@ Partial Public Class IronmanV
 
             user.Task.ClearAllImmediately()
 
-            THelper.anim_playPedAnim(user, fr.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
+            THelper.anim_playPedAnim(user, animDictThrow.dict, "throw_m_fb_left", 8, THelper.animFlags.normal, False)
             timerLiftStabilizerAnim = Now
 
             ' The direction is set here because state 0 keeps the stored value whenever the target

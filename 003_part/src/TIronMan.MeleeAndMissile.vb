@@ -14,12 +14,12 @@ Partial Public Class IronmanV
 
             Dim nm As THelper.TAnimDict
             Public target As Entity
-            Dim nn As Vector3
-            Dim no As Boolean
-            Dim np As Double
-            Dim nq As Date
+            Dim v3TargetPos As Vector3
+            Dim bStopped As Boolean
+            Dim playSpeedCoef As Double
+            Dim timerAttackStart As Date
             Public hitDir As Vector3
-            Dim nr As List(Of Integer)
+            Dim hitHandles As List(Of Integer)
             Public flightDir As Vector3
 
             Public Sub tick() ' main loop
@@ -31,24 +31,24 @@ Partial Public Class IronmanV
                     ' strike. The flag "no" makes the cleanup run only once per attack.
                     If user.IsRagdoll OrElse user.IsGettingUp OrElse user.IsGettingIntoAVehicle OrElse user.IsDead OrElse user.IsInVehicle() Then
                         THelper.allowRagdoll(user)
-                        If Not no Then
-                            no = True
+                        If Not bStopped Then
+                            bStopped = True
                             bPerformingMeleeAttack = False
-                            nr.Clear()
+                            hitHandles.Clear()
                             user.Task.ClearAnimation(nm.dict, anim)
                             THelper.enablePedAmbAnims(user)
                         End If
                         Return
                     End If
                     Dim bPlayingAnim As Boolean = THelper.anim_isPlayingPedAnim(user, nm.dict, anim, 1)
-                    Dim timeSinceMelee As Double = Now.Subtract(nq).TotalMilliseconds
+                    Dim timeSinceMelee As Double = Now.Subtract(timerAttackStart).TotalMilliseconds
                     ' The attack ends after 10 s scaled by the time coefficient. It also ends
                     ' after 1 s if the animation still isn't playing, which gives it a one-second
                     ' grace period to start.
                     If timeSinceMelee > 10000 * THelper.getTimeCoef() OrElse ((timeSinceMelee > 1000 AndAlso Not bPlayingAnim)) Then
                         bPerformingMeleeAttack = False
-                        no = True
-                        nr.Clear()
+                        bStopped = True
+                        hitHandles.Clear()
                         user.Task.ClearAnimation(nm.dict, anim)
                         THelper.enablePedAmbAnims(user)
                         Return
@@ -63,39 +63,39 @@ Partial Public Class IronmanV
                     If THelper.anim_isPlayingPedAnim(user, nm.dict, anim, endTime) Then
                         THelper.avoidRagdoll(user, 5000, False)
                         If THelper.Exists(target) Then
-                            nn = target.Position
+                            v3TargetPos = target.Position
                         End If
                         getIM.timerIgnoreExplosions = Now.Subtract(New TimeSpan(0, 0, 1))
-                        ' The effective speed is playSpeed * np * speedCoef. np eases by 0.1 per
+                        ' The effective speed is playSpeed * playSpeedCoef * speedCoef. playSpeedCoef eases by 0.1 per
                         ' tick, so going from 1 down to the 0.05 floor takes about ten ticks,
                         ' which gives the slow charge-up pose.
-                        THelper.anim_setAnimSpeed(user, nm.dict, anim, playSpeed * np * speedCoef)
+                        THelper.anim_setAnimSpeed(user, nm.dict, anim, playSpeed * playSpeedCoef * speedCoef)
                         Dim animTime As Double
                         animTime = THelper.anim_getAnimTime(user, nm.dict, anim)
                         If chargeTime > -1 Then ' rampup fist attack
                             ' The window of 0.017 around chargeTime counts as "at the charge
-                            ' pose". Outside it and the hold window, np climbs back toward 1 at 0.1 per tick.
+                            ' pose". Outside it and the hold window, playSpeedCoef climbs back toward 1 at 0.1 per tick.
                             If Math.Abs(animTime - chargeTime) < 0.017 Then
-                                If np > 0.05 Then
-                                    np -= 0.1
+                                If playSpeedCoef > 0.05 Then
+                                    playSpeedCoef -= 0.1
                                 Else
-                                    np = 0.05
+                                    playSpeedCoef = 0.05
                                 End If
                             Else
-                                ' Near holdTime the hold check below lowers np, so it is not raised here.
+                                ' Near holdTime the hold check below lowers playSpeedCoef, so it is not raised here.
                                 If holdTime <= -1 OrElse Math.Abs(animTime - holdTime) >= 0.017 Then
-                                    If np < 1 Then
-                                        np += 0.1
+                                    If playSpeedCoef < 1 Then
+                                        playSpeedCoef += 0.1
                                     Else
-                                        np = 1
+                                        playSpeedCoef = 1
                                     End If
                                 End If
                                 ' Before the hit, the user is pulled toward the target's position,
                                 ' scaled by the FPS coefficient, until within 0.5. A targeted
                                 ' ped's velocity is halved every tick so it can't run out of
                                 ' reach.
-                                If animTime < hitTime AndAlso THelper.Exists(target) AndAlso nn.DistanceTo(user.Position) > 0.5 Then
-                                    user.ApplyForce((nn - user.Position) * CSng(THelper.getFPSCoef()))
+                                If animTime < hitTime AndAlso THelper.Exists(target) AndAlso v3TargetPos.DistanceTo(user.Position) > 0.5 Then
+                                    user.ApplyForce((v3TargetPos - user.Position) * CSng(THelper.getFPSCoef()))
                                     If THelper.isPed(target) Then
                                         With target
                                             .Velocity *= 0.5F
@@ -107,7 +107,7 @@ Partial Public Class IronmanV
                         ' Each tick turns the heading 25% of the way toward the target, so the
                         ' turn eases in over several ticks instead of snapping.
                         If animTime < hitTime AndAlso THelper.Exists(target) Then
-                            Dim dirToGo As Vector3 = Vector3.Normalize(nn - user.Position)
+                            Dim dirToGo As Vector3 = Vector3.Normalize(v3TargetPos - user.Position)
                             Dim dir As Vector3 = THelper.RotationToDirection(user.Rotation)
                             dir += (dirToGo - dir) * 0.25F
                             user.Heading = CSng(THelper.directionToHeading(dir))
@@ -116,21 +116,21 @@ Partial Public Class IronmanV
                         ' pose nearly freezes the animation.
                         If holdTime > -1 Then
                             If Math.Abs(animTime - holdTime) < 0.017 Then
-                                If np > 0.01 Then
-                                    np -= 0.1
+                                If playSpeedCoef > 0.01 Then
+                                    playSpeedCoef -= 0.1
                                 Else
-                                    np = 0.01
+                                    playSpeedCoef = 0.01
                                 End If
                             ElseIf chargeTime <= -1 Then
-                                ' With a charge point, the charge check above raises np instead.
-                                If np < 1 Then
-                                    np += 0.1
+                                ' With a charge point, the charge check above raises playSpeedCoef instead.
+                                If playSpeedCoef < 1 Then
+                                    playSpeedCoef += 0.1
                                 Else
-                                    np = 1
+                                    playSpeedCoef = 1
                                 End If
                             End If
                         End If
-                        ' A window of ±0.05 around hitTime spans several ticks. nr keeps the
+                        ' A window of ±0.05 around hitTime spans several ticks. hitHandles keeps the
                         ' handles already struck, so each entity is hit at most once per attack.
                         If Math.Abs(animTime - hitTime) < 0.05 Then
                             Dim v1 As Vector3 = user.Position + Vector3.WorldUp
@@ -138,11 +138,11 @@ Partial Public Class IronmanV
 
                             ' The bullet travels straight up, from 1 m to 2 m above the user. It
                             ' does not travel toward the target.
-                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v1.X, v1.Y, v1.Z, v2.X, v2.Y, v2.Z, 1, 1, ct, user, 1, 1, 100.0)
+                            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, v1.X, v1.Y, v1.Z, v2.X, v2.Y, v2.Z, 1, 1, bulletWeaponHash, user, 1, 1, 100.0)
 
                             If THelper.Exists(target) Then
-                                If Not nr.Contains(target.Handle) Then
-                                    nr.Add(target.Handle)
+                                If Not hitHandles.Contains(target.Handle) Then
+                                    hitHandles.Add(target.Handle)
                                     If THelper.isVehicle(target) Then
                                         vehicleSide(DirectCast(target, Vehicle))
                                         If user.Handle = Game.Player.Character.Handle Then
@@ -167,7 +167,7 @@ Partial Public Class IronmanV
                                 If user.Handle = Game.Player.Character.Handle Then
                                     GameplayCamera.Shake(CameraShake.LargeExplosion, 0.02F)
                                 End If
-                                Dim dodirToGo As Vector3 = Vector3.Normalize(nn - user.Position)
+                                Dim dodirToGo As Vector3 = Vector3.Normalize(v3TargetPos - user.Position)
                                 Dim dodir As Vector3 = THelper.RotationToDirection(user.Rotation)
                                 dodir += (dodirToGo - dodir) * 0.25F
                                 user.Heading = CSng(THelper.directionToHeading(dodir))
@@ -177,8 +177,8 @@ Partial Public Class IronmanV
                             Dim frontPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 1, 0)
                             For Each entity As Ped In World.GetNearbyPeds(user, 2.0F)
                                 Try
-                                    If THelper.Exists(entity) AndAlso Not nr.Contains(entity.Handle) AndAlso entity.Position.DistanceTo(frontPos) < 1.0F Then
-                                        nr.Add(entity.Handle)
+                                    If THelper.Exists(entity) AndAlso Not hitHandles.Contains(entity.Handle) AndAlso entity.Position.DistanceTo(frontPos) < 1.0F Then
+                                        hitHandles.Add(entity.Handle)
                                         hitPed(entity)
                                         If user.Handle = Game.Player.Character.Handle Then
                                             IronmanV.screenFX(0.4)
@@ -201,8 +201,8 @@ Partial Public Class IronmanV
                                 If THelper.Exists(ent) Then
                                     If THelper.isVehicle(ent) Then
                                         Dim veh As Vehicle = DirectCast(ent, Vehicle)
-                                        If THelper.Exists(veh) AndAlso Not nr.Contains(veh.Handle) Then
-                                            nr.Add(veh.Handle)
+                                        If THelper.Exists(veh) AndAlso Not hitHandles.Contains(veh.Handle) Then
+                                            hitHandles.Add(veh.Handle)
                                             vehicleSide(veh)
                                             If user.Handle = Game.Player.Character.Handle Then
                                                 IronmanV.screenFX(0.8)
@@ -225,10 +225,10 @@ Partial Public Class IronmanV
                         ' Past endTime, the attack is finished with the same one-time cleanup as
                         ' an interruption.
                         THelper.allowRagdoll(user)
-                        If Not no Then
-                            no = True
+                        If Not bStopped Then
+                            bStopped = True
                             bPerformingMeleeAttack = False
-                            nr.Clear()
+                            hitHandles.Clear()
                             user.Task.ClearAnimation(nm.dict, anim)
                             THelper.enablePedAmbAnims(user)
                         End If
@@ -237,10 +237,10 @@ Partial Public Class IronmanV
                     ' Any exception ends the attack and restores ragdoll and ambient animations,
                     ' so the ped is never left locked.
                     THelper.allowRagdoll(user)
-                    If Not no Then
-                        no = True
+                    If Not bStopped Then
+                        bStopped = True
                         bPerformingMeleeAttack = False
-                        nr.Clear()
+                        hitHandles.Clear()
                         user.Task.ClearAnimation(nm.dict, anim)
                         THelper.enablePedAmbAnims(user)
                     End If
@@ -253,7 +253,7 @@ Partial Public Class IronmanV
             Private Sub hitPed(ByVal ped As Ped)
                 THelper.applyPedBloogDamage(ped, "BigRunOverByVehicle")
                 ' Next(-10, 11) gives -10 to 10 inclusive, so a damage of 50 deals 40 to 60.
-                Dim force As Integer = damage + C20A0.Next(-10, 11)
+                Dim force As Integer = damage + rand.Next(-10, 11)
                 THelper.damagePed(ped, force, 1)
                 THelper.setPedToRagdoll(ped, CShort(stunTime), CShort(stunTime), 0, True, True, False)
 
@@ -300,7 +300,7 @@ Partial Public Class IronmanV
                 flightDir += dirToGo
                 ' Each of door indices 0–7 breaks with a 50% chance.
                 For i As Short = 0 To 7
-                    If C20A0.NextDouble() < 0.5 Then ' selected to get a destroyed door
+                    If rand.NextDouble() < 0.5 Then ' selected to get a destroyed door
                         veh.BreakDoor(CType(i, VehicleDoor))
                     End If
                 Next
@@ -357,10 +357,10 @@ Partial Public Class IronmanV
             ''' </summary>
             Public Sub attack(ByVal eTarget As Entity, ByVal additionalDir As Vector3)
                 target = eTarget
-                no = False
+                bStopped = False
                 bPerformingMeleeAttack = True
-                nq = Now
-                nr.Clear()
+                timerAttackStart = Now
+                hitHandles.Clear()
 
                 THelper.avoidRagdoll(user, 5000, False)
                 user.Task.ClearAllImmediately()
@@ -369,7 +369,7 @@ Partial Public Class IronmanV
 
                 THelper.anim_playPedAnim(user, nm.dict, anim, 8, CType(flags, THelper.animFlags), False)
                 If THelper.Exists(target) Then
-                    nn = target.Position
+                    v3TargetPos = target.Position
                 End If
                 If THelper.Exists(target) Then
                     ' The velocity equals the offset to the target, so a target 6 m away gives 6
@@ -384,7 +384,7 @@ Partial Public Class IronmanV
             End Sub
         End Class
         ''' <summary>
-        ''' This tracks an entity in ld for a limited lifetime, 1000 ms by default.
+        ''' This tracks an entity in decPartList for a limited lifetime, 1000 ms by default.
         ''' </summary>
         Private Class decPart
             Public ent As Entity = Nothing
@@ -393,9 +393,9 @@ Partial Public Class IronmanV
             Dim lifeTime As Integer
 
             Public Sub New(ByVal pEnt As Entity, Optional ByVal pTimeOfLife As Integer = 1000)
-                ' An entity already in ld is not added again. The early exit leaves this instance
+                ' An entity already in decPartList is not added again. The early exit leaves this instance
                 ' unregistered, with ent set to Nothing.
-                For Each part As decPart In ld
+                For Each part As decPart In decPartList
                     If part.ent Is pEnt Then
                         Exit Sub
                     End If
@@ -403,12 +403,12 @@ Partial Public Class IronmanV
                 ent = pEnt
                 timer = Now
                 lifeTime = pTimeOfLife
-                ld.Add(Me)
+                decPartList.Add(Me)
             End Sub
             Public Sub tick()
-                ' The instance removes itself from ld once its lifetime has passed.
+                ' The instance removes itself from decPartList once its lifetime has passed.
                 If Now.Subtract(timer).TotalMilliseconds > lifeTime Then
-                    ld.Remove(Me)
+                    decPartList.Remove(Me)
                 End If
             End Sub
         End Class
@@ -435,7 +435,7 @@ Partial Public Class IronmanV
                 missileType = CType(pType, TMissileType)
                 user = CType(pUser, Ped)
                 IM = pIM
-                missile = World.CreateProp(fw, THelper.getCreationPos(15, 15), False, False)
+                missile = World.CreateProp(modelMissile, THelper.getCreationPos(15, 15), False, False)
                 If THelper.Exists(missile) Then
                     attachMissile()
                     IM.missilesList.Add(Me)
@@ -457,15 +457,15 @@ Partial Public Class IronmanV
                 End If
                 If Not bDelete Then ' 'reactivated
                     Dim indx As Integer = -1
-                    ' Only the first entry in fg whose target matches is removed.
-                    For Each dec In fg
+                    ' Only the first entry in playerAttackingTargets whose target matches is removed.
+                    For Each dec In playerAttackingTargets
                         If dec.target = target Then
-                            indx = fg.IndexOf(dec)
+                            indx = playerAttackingTargets.IndexOf(dec)
                             Exit For
                         End If
                     Next
                     If indx > -1 Then
-                        fg.RemoveAt(indx)
+                        playerAttackingTargets.RemoveAt(indx)
                     End If
                 End If
                 target = Nothing

@@ -33,11 +33,11 @@ Partial Public Class IronmanV
             ''' <summary>
             ''' The thrown exceptions ("dart_ahead", "timeout", "done") and any unexpected error all
             ''' end up in the Catch. It removes the missile from missilesList, releases its sound,
-            ''' stops the trail, parks the prop and drops the first fg entry with the same target
+            ''' stops the trail, parks the prop and drops the first playerAttackingTargets entry with the same target
             ''' handle.
             ''' </summary>
             Public Sub tick()
-                tickTimer = tickTimer + dr
+                tickTimer = tickTimer + delayDefault
                 If tickTimer > 1000 Then tickTimer = 0
                 If bLaunched Then
                     Try
@@ -52,12 +52,12 @@ Partial Public Class IronmanV
                                 targetVec = target.Position
                             End If
                         Else
-                            Dim at = missile.Rotation
+                            Dim missileRot = missile.Rotation
                             ' The prop's rotation carries a +90 yaw offset (see rotation set
                             ' below), so subtract it to get the real heading. The aim becomes 1
                             ' unit straight ahead.
-                            at.Z = at.Z - 90.0F
-                            targetVec = missile.Position + RotationToDirection(at)
+                            missileRot.Z = missileRot.Z - 90.0F
+                            targetVec = missile.Position + RotationToDirection(missileRot)
                         End If
 
                         Dim dStart = missile.Position.DistanceTo(targetVec - baseDirectionToTarget * 0.25F)
@@ -66,7 +66,7 @@ Partial Public Class IronmanV
                         ' With a target, a hit counts when the missile is closer to the point 0.25 past the aim
                         ' than to the point 0.25 before it, meaning it has crossed the target
                         ' plane, or when it is within 1.5 units. Without bAnimLoaded nothing
-                        ' explodes here: the target and its fg entry are dropped and the missile flies straight on
+                        ' explodes here: the target and its playerAttackingTargets entry are dropped and the missile flies straight on
                         ' until timeout or collision.
                         If Exists(target) AndAlso (dStart > dEnd OrElse (mtype = TMissileType.dart AndAlso dStart < 0.5) OrElse dStart < 1.5) Then
                             '-------oooooo----------------
@@ -77,7 +77,7 @@ Partial Public Class IronmanV
                                 Throw New Exception("dart_ahead")
                             End If
                             '--------------------------------
-                            fg.Remove(fg.Find(Function(t) t.target.Handle = target.Handle))
+                            playerAttackingTargets.Remove(playerAttackingTargets.Find(Function(t) t.target.Handle = target.Handle))
                             target = Nothing
                         End If
 
@@ -113,15 +113,15 @@ Partial Public Class IronmanV
                             missile.Velocity = baseDirectionToTarget * currentSpeed * 0.85
                         End If
 
-                        Dim ms = DateAndTime.Now.Subtract(launchTimer).TotalMilliseconds
+                        Dim elapsed = DateAndTime.Now.Subtract(launchTimer).TotalMilliseconds
                         Dim intervalMs = 200
                         If Not bAnimLoaded Then intervalMs = 50
                         ' Hit checks wait 200 ms (50 ms for the unloaded case) after launch so the
                         ' missile does not register the launcher's own geometry.
-                        If ms > intervalMs Then
+                        If elapsed > intervalMs Then
                             ' Timeout of 2000 ms scaled by getTimeCoef(). It is an instant hit, so
                             ' a dart deals no damage, while a missile still explodes.
-                            If ms > 2000.0R * getTimeCoef() Then
+                            If elapsed > 2000.0R * getTimeCoef() Then
                                 doHit(missile.Position, baseDirectionToTarget, True)
                                 Throw New Exception("timeout")
                             End If
@@ -161,9 +161,9 @@ Partial Public Class IronmanV
 
                         End Try
                         If target IsNot Nothing Then
-                            For i As Int16 = fg.Count - 1 To 0 Step -1
-                                If fg(i).target.Handle = target.Handle Then
-                                    fg.RemoveAt(i)
+                            For i As Int16 = playerAttackingTargets.Count - 1 To 0 Step -1
+                                If playerAttackingTargets(i).target.Handle = target.Handle Then
+                                    playerAttackingTargets.RemoveAt(i)
                                     Exit For
                                 End If
                             Next
@@ -182,8 +182,8 @@ Partial Public Class IronmanV
             ''' Darts damage only when not instant, tracing from one direction-length before the
             ''' bone to one after. Missiles always explode at the given point, owned by the user.
             ''' </summary>
-            Private Sub doHit(at As Vector3, direction As Vector3, Optional instant As Boolean = False)
-                Dim loc = at
+            Private Sub doHit(pPos As Vector3, direction As Vector3, Optional instant As Boolean = False)
+                Dim loc = pPos
 
                 If mtype = TMissileType.dart Then
                     If Not instant Then
@@ -193,9 +193,9 @@ Partial Public Class IronmanV
                             End If
                         Catch
                         End Try
-                        Dim st = loc - direction
-                        Dim en = loc + direction
-                        Native.Function.Call(&H867654CBC7606F2CL, st.X, st.Y, st.Z, en.X, en.Y, en.Z, 150, 1, ct, user, 1, 1, 100.0R)
+                        Dim fromPos = loc - direction
+                        Dim toPos = loc + direction
+                        Native.Function.Call(&H867654CBC7606F2CL, fromPos.X, fromPos.Y, fromPos.Z, toPos.X, toPos.Y, toPos.Z, 150, 1, bulletWeaponHash, user, 1, 1, 100.0R)
                         If Exists(target) Then
                             playSoundFromEntity(-1, "Architect_Fall", target, "FBI_HEIST_SOUNDSET")
                             damagePed(target, 100, 1)

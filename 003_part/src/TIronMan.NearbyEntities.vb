@@ -223,8 +223,8 @@ Partial Public Class IronmanV
 
                     ' Any armour part that has come loose is reattached on every tick while the
                     ' suit is worn.
-                    For Each ap In armor.armorParts
-                        If Not ap.objPart.IsAttached() Then ap.attach(user)
+                    For Each armorPart In armor.armorParts
+                        If Not armorPart.objPart.IsAttached() Then armorPart.attach(user)
                     Next
                 End If
 

@@ -101,10 +101,10 @@ Partial Public Class IronmanV
             ' A zero-length capsule of radius 1, half a unit above the feet, works as an overlap
             ' test that ignores the user.
             Dim from_ As Vector3 = user.Position + Vector3.WorldUp * 0.5F
-            Dim rc As RaycastResult = World.RaycastCapsule(from_, from_, 1.0F, IntersectOptions.Everything, user)
+            Dim ray As RaycastResult = World.RaycastCapsule(from_, from_, 1.0F, IntersectOptions.Everything, user)
 
-            If rc.DitHitEntity Then
-                processFrictionOnEntity(rc.HitEntity)
+            If ray.DitHitEntity Then
+                processFrictionOnEntity(ray.HitEntity)
             End If
 
             For Each veh As Vehicle In World.GetNearbyVehicles(user, 10.0F)

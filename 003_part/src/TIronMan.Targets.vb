@@ -6,82 +6,82 @@ Partial Public Class IronmanV
 
     Partial Public Class TIronMan
 
-        Dim lp As System.Collections.Generic.List(Of GTA.Entity)
-        Dim lq As Date
-        Dim lt As Date
-        Dim lu As Integer
-        Dim lv As Date
-        Dim B10AA As Boolean
-        Dim C10A0 As THelper.TAnimDict
-        Dim lx As String
-        Dim ly As Boolean
-        Dim lz, ma, mb As Double
-        Dim mc As Boolean
+        Dim nearbyEntities As System.Collections.Generic.List(Of GTA.Entity)
+        Dim timerNearbyRefresh As Date
+        Dim timerLaserBeamStart As Date
+        Dim laserBeamDuration As Integer
+        Dim timerLaserPoseStart As Date
+        Dim bLaserLoopPending As Boolean
+        Dim poseAnimDict As THelper.TAnimDict
+        Dim poseAnimName As String
+        Dim bLaserStartFx As Boolean
+        Dim poseAnimTime, poseHeadingOffset, beamPower As Double
+        Dim bBothHandsPose As Boolean
 
-        Private Sub ng()
-            THelper.anim_stopPedAnim(Me.user, fn.dict, "chute_idle_alt", 2.0)
-            THelper.anim_stopPedAnim(Me.user, BC0AA.dict, "free_right", 2.0)
-            THelper.anim_stopPedAnim(Me.user, BC0AA.dict, "free_left", 2.0)
-            THelper.anim_stopPedAnim(Me.user, BC0AA.dict, "free_back", 2.0)
-            THelper.anim_stopPedAnim(Me.user, BC0AA.dict, "free_forward", 2.0)
-            THelper.anim_stopPedAnim(Me.user, fm.dict, "idle", 2.0)
-            THelper.anim_stopPedAnim(Me.user, fn.dict, "chute_idle", 2.0)
+        Private Sub stopFlightAnims()
+            THelper.anim_stopPedAnim(Me.user, animDictParachute.dict, "chute_idle_alt", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictFreefall.dict, "free_right", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictFreefall.dict, "free_left", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictFreefall.dict, "free_back", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictFreefall.dict, "free_forward", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictAction.dict, "idle", 2.0)
+            THelper.anim_stopPedAnim(Me.user, animDictParachute.dict, "chute_idle", 2.0)
         End Sub
 
-        Private Sub nh(ByVal pForce As Boolean)
+        Private Sub playAttackAnim(ByVal pForce As Boolean)
 
             ' When not forced and the chosen pose is already playing, nothing is changed, so
             ' repeated calls don't restart the animation.
-            If Not pForce AndAlso Me.C10A0 IsNot Nothing AndAlso Me.lx <> "" AndAlso THelper.anim_isPlayingPedAnim(Me.user, Me.C10A0.dict, Me.lx, 1.0) Then
+            If Not pForce AndAlso Me.poseAnimDict IsNot Nothing AndAlso Me.poseAnimName <> "" AndAlso THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0) Then
             Else
-                ' lz is the frame time the pose is frozen at by ni. The branches below choose the
+                ' poseAnimTime is the frame time the pose is frozen at by holdAttackAnim. The branches below choose the
                 ' pose and override these defaults.
-                Me.lz = 0.34
-                Me.ma = 0
-                Me.mb = 1
-                Me.mc = False
+                Me.poseAnimTime = 0.34
+                Me.poseHeadingOffset = 0
+                Me.beamPower = 1
+                Me.bBothHandsPose = False
 
                 If Me.bLaserBeamInProgress Then
 
                     If Me.laserBeamType = 0 Then
 
-                        If Me.bFlying OrElse Me.C6AA0 = TGunMode.handRep Then
-                            Me.C10A0 = CC0A0
-                            Me.lx = "stop"
-                            Me.ma = -20
+                        If Me.bFlying OrElse Me.gunMode = TGunMode.handRep Then
+                            Me.poseAnimDict = animDictHandPose
+                            Me.poseAnimName = "stop"
+                            Me.poseHeadingOffset = -20
                         Else
-                            Me.C10A0 = fo
-                            Me.lx = "shove"
-                            Me.lz = 0.18
-                            Me.mb = 1.75
-                            Me.mc = True
+                            Me.poseAnimDict = animDictAttackBoth
+                            Me.poseAnimName = "shove"
+                            Me.poseAnimTime = 0.18
+                            Me.beamPower = 1.75
+                            Me.bBothHandsPose = True
                         End If
 
                     Else
                         If Me.bFlying Then
-                            Me.C10A0 = fm
-                            Me.lx = "idle"
+                            Me.poseAnimDict = animDictAction
+                            Me.poseAnimName = "idle"
                         Else
-                            Me.C10A0 = fp
-                            Me.lx = "gang_taunt_exit_lamar"
-                            Me.lz = 0.369
-                            Me.ma = 5
+                            Me.poseAnimDict = animDictAttackChest
+                            Me.poseAnimName = "gang_taunt_exit_lamar"
+                            Me.poseAnimTime = 0.369
+                            Me.poseHeadingOffset = 5
                         End If
 
-                        Me.mb = 1.2
+                        Me.beamPower = 1.2
                     End If
 
                 Else
 
-                    If Me.armor.bHaveMinigunGun AndAlso Me.C6AA0 = TGunMode.machineGun OrElse Me.armor.bHaveHammerDroneGun AndAlso Me.C6AA0 = TGunMode.missiles Then
+                    If Me.armor.bHaveMinigunGun AndAlso Me.gunMode = TGunMode.machineGun OrElse Me.armor.bHaveHammerDroneGun AndAlso Me.gunMode = TGunMode.missiles Then
 
-                        Me.C10A0 = fk
-                        Me.lx = "idle"
-                        Me.ma = 0
+                        Me.poseAnimDict = animDictMissiles
+                        Me.poseAnimName = "idle"
+                        Me.poseHeadingOffset = 0
                     Else
-                        Me.C10A0 = CC0A0
-                        Me.lx = "stop"
-                        Me.ma = -20
+                        Me.poseAnimDict = animDictHandPose
+                        Me.poseAnimName = "stop"
+                        Me.poseHeadingOffset = -20
                     End If
 
                 End If
@@ -91,18 +91,18 @@ Partial Public Class IronmanV
 
 
                 If Me.bFlying Then
-                    THelper.anim_playPedAnim(Me.user, Me.C10A0.dict, Me.lx, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
+                    THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
                 Else
-                    ' On the ground, the type 0 beam also plays a full-body idle from fl before
+                    ' On the ground, the type 0 beam also plays a full-body idle from animDictTakeOff before
                     ' the beam pose.
                     If Me.bLaserBeamInProgress AndAlso Me.laserBeamType = 0 Then
-                        THelper.anim_playPedAnim(Me.user, fl.dict, "idle_a", 8.0, THelper.animFlags.normal, False)
+                        THelper.anim_playPedAnim(Me.user, animDictTakeOff.dict, "idle_a", 8.0, THelper.animFlags.normal, False)
                     End If
 
                     If Me.bLaserBeamInProgress Then
-                        THelper.anim_playPedAnim(Me.user, Me.C10A0.dict, Me.lx, 5.0, THelper.animFlags.normal, False)
+                        THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.normal, False)
                     Else
-                        THelper.anim_playPedAnim(Me.user, Me.C10A0.dict, Me.lx, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
+                        THelper.anim_playPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 5.0, THelper.animFlags.upper_body Or THelper.animFlags.secondary, False)
                     End If
                 End If
 
@@ -110,18 +110,18 @@ Partial Public Class IronmanV
 
         End Sub
 
-        Private Function ni() As Boolean
+        Private Function holdAttackAnim() As Boolean
 
             ' Returns False when no pose animation has been chosen yet.
-            If Me.C10A0 Is Nothing OrElse Me.lx = "" Then
+            If Me.poseAnimDict Is Nothing OrElse Me.poseAnimName = "" Then
                 Return False
 
             Else
-                Dim isPlaying As Boolean = THelper.anim_isPlayingPedAnim(Me.user, Me.C10A0.dict, Me.lx, 1.0)
-                ' The pose animation is frozen at speed 0.01 and pinned to time lz, so the arm
+                Dim isPlaying As Boolean = THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0)
+                ' The pose animation is frozen at speed 0.01 and pinned to time poseAnimTime, so the arm
                 ' holds one frame instead of playing through.
-                THelper.anim_setAnimSpeed(Me.user, Me.C10A0.dict, Me.lx, 0.01)
-                THelper.anim_setAnimTime(Me.user, Me.C10A0.dict, Me.lx, Me.lz)
+                THelper.anim_setAnimSpeed(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 0.01)
+                THelper.anim_setAnimTime(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, Me.poseAnimTime)
                 If isPlaying Then
                     Return True
                 Else
@@ -131,25 +131,25 @@ Partial Public Class IronmanV
 
         End Function
 
-        Private Sub nj()
-            If THelper.anim_isPlayingPedAnim(Me.user, Me.C10A0.dict, Me.lx, 1.0) Then
-                ' Speed is reset to 1.0 before clearing, undoing the freeze applied in ni.
-                THelper.anim_setAnimSpeed(Me.user, Me.C10A0.dict, Me.lx, 1.0)
-                Me.user.Task.ClearAnimation(Me.C10A0.dict, Me.lx)
+        Private Sub releaseAttackAnim()
+            If THelper.anim_isPlayingPedAnim(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0) Then
+                ' Speed is reset to 1.0 before clearing, undoing the freeze applied in holdAttackAnim.
+                THelper.anim_setAnimSpeed(Me.user, Me.poseAnimDict.dict, Me.poseAnimName, 1.0)
+                Me.user.Task.ClearAnimation(Me.poseAnimDict.dict, Me.poseAnimName)
             End If
 
         End Sub
 
-        Private Sub B2AAA()
+        Private Sub updateNearbyEntities()
             ' The nearby-entity list is rebuilt at most once per second.
-            If Date.Now.Subtract(Me.lq).TotalMilliseconds > 1000 Then
-                Me.C2AA0()
-                Me.lq = Date.Now
+            If Date.Now.Subtract(Me.timerNearbyRefresh).TotalMilliseconds > 1000 Then
+                Me.refreshNearbyEntities()
+                Me.timerNearbyRefresh = Date.Now
             End If
         End Sub
 
-        Private Sub C2AA0()
-            Me.lp.Clear()
+        Private Sub refreshNearbyEntities()
+            Me.nearbyEntities.Clear()
 
             ' The list stays empty while flying with bHighSpeedAttach set.
             If Not (Me.bFlying AndAlso Me.bHighSpeedAttach) Then
@@ -158,7 +158,7 @@ Partial Public Class IronmanV
                 For Each nearbyPed As GTA.Ped In GTA.World.GetNearbyPeds(Me.user, 100.0F)
                     Try
                         If THelper.Exists(nearbyPed) AndAlso nearbyPed <> Me.user AndAlso Not nearbyPed.IsDead Then
-                            Me.lp.Add(nearbyPed)
+                            Me.nearbyEntities.Add(nearbyPed)
                         End If
                     Catch
                     End Try
@@ -167,7 +167,7 @@ Partial Public Class IronmanV
                 For Each nearbyVehicle As GTA.Vehicle In GTA.World.GetNearbyVehicles(Me.user, 100.0F)
                     Try
                         If THelper.Exists(nearbyVehicle) AndAlso nearbyVehicle <> Me.user.CurrentVehicle Then
-                            Me.lp.Add(nearbyVehicle)
+                            Me.nearbyEntities.Add(nearbyVehicle)
                         End If
                     Catch
                     End Try
@@ -209,11 +209,11 @@ Partial Public Class IronmanV
 
                     Try
                         If Me.missilesList(index1).target.Handle = pTarget.Handle Then
-                            Me.missilesList(index1).reset(Me.C6AA0, True)
+                            Me.missilesList(index1).reset(Me.gunMode, True)
                             Me.missilesList.RemoveAt(index1)
                         End If
                     Catch ex As Exception
-                        Me.missilesList(index1).reset(Me.C6AA0, True)
+                        Me.missilesList(index1).reset(Me.gunMode, True)
                         Me.missilesList.RemoveAt(index1)
                     End Try
 
@@ -244,7 +244,7 @@ Partial Public Class IronmanV
                 Next
 
 
-                If Me.C6AA0 = TGunMode.darts Then
+                If Me.gunMode = TGunMode.darts Then
 
                     ' Darts aim at the driver of a vehicle when there is one. Otherwise they aim
                     ' at the vehicle.
@@ -262,7 +262,7 @@ Partial Public Class IronmanV
                     Dim tmp As TMissile = New TMissile(0, Me.user, Me)
                     tmp.target = pTarget
 
-                ElseIf Me.C6AA0 = TGunMode.missiles Then
+                ElseIf Me.gunMode = TGunMode.missiles Then
                     Dim tmp As TMissile = New TMissile(1, Me.user, Me)
                     tmp.target = pTarget
 
@@ -272,27 +272,27 @@ Partial Public Class IronmanV
 
         End Sub
 
-        Private Sub nk(ByVal pTarget As GTA.Math.Vector3)
+        Private Sub machineGunAttack(ByVal pTarget As GTA.Math.Vector3)
 
             Dim tempCoef, tAux As Integer
 
             If Me.armor.bHaveMinigunGun Then
-                Me.lz = 0.035
+                Me.poseAnimTime = 0.035
             End If
 
-            ' The first shot of a burst forces the pose and starts the warm-up timer in ls.
+            ' The first shot of a burst forces the pose and starts the warm-up timer in timerGunPoseStart.
             If Not Me.bClearAttackAnims Then
-                Me.nh(True)
-                Me.ls = Date.Now
+                Me.playAttackAnim(True)
+                Me.timerGunPoseStart = Date.Now
                 Me.bClearAttackAnims = True
             End If
 
-            If Me.ni Then
+            If Me.holdAttackAnim Then
                 ' With the minigun, no bullet is fired here. Only the time and target are
                 ' recorded.
                 If Me.armor.bHaveMinigunGun Then
-                    Me.ih = Date.Now
-                    Me.BBAAA = pTarget
+                    Me.timerMinigunTrigger = Date.Now
+                    Me.minigunTargetPos = pTarget
                 Else
                     tempCoef = Me.timeBetweenMGShots
                     If Me.armor.bHaveHammerDroneGun Then
@@ -301,13 +301,13 @@ Partial Public Class IronmanV
                     ' A shot needs 300 ms × getTimeCoef() since the pose began and the gun's shot
                     ' interval since the last shot. With an interval of 100 and a coefficient of
                     ' 1, that allows at most 10 shots a second.
-                    If Date.Now.Subtract(Me.ls).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
-                        If Date.Now.Subtract(Me.lr).TotalMilliseconds > tempCoef * THelper.getTimeCoef() Then
+                    If Date.Now.Subtract(Me.timerGunPoseStart).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
+                        If Date.Now.Subtract(Me.timerLastShot).TotalMilliseconds > tempCoef * THelper.getTimeCoef() Then
                             tAux = 1
                         End If
                     End If
                     If tAux = 1 Then
-                        Me.lr = Date.Now
+                        Me.timerLastShot = Date.Now
                         Dim handPos = GTA.Native.Function.Call(Of GTA.Math.Vector3)(GTA.Native.Hash.GET_PED_BONE_COORDS, New GTA.Native.InputArgument() {Me.user, 57005, 0.1 + Me.armor.hand_R_Offset.X, 0.02 + Me.armor.hand_R_Offset.Y, -0.1 + Me.armor.hand_R_Offset.Z})
                         ' The end point lies 100 units beyond the hand in the target's direction,
                         ' so the bullet does not stop at the target point.
@@ -318,7 +318,7 @@ Partial Public Class IronmanV
 
                             ' Bullet speed adds the suit's own speed, so shots stay ahead of the
                             ' moving user.
-                            GTA.Native.Function.Call(GTA.Native.Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New GTA.Native.InputArgument() {handPos.X, handPos.Y, handPos.Z, pos2.X, pos2.Y, pos2.Z, 25, 1, ct, Me.user, 1, 1, 100.0 + Me.speed.Length()})
+                            GTA.Native.Function.Call(GTA.Native.Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New GTA.Native.InputArgument() {handPos.X, handPos.Y, handPos.Z, pos2.X, pos2.Y, pos2.Z, 25, 1, bulletWeaponHash, Me.user, 1, 1, 100.0 + Me.speed.Length()})
 
                             THelper.playSoundFromEntity(-1, "Pimp_Gunshot_Mic", Me.user, "CAR_STEAL_2_SOUNDSET")
 
@@ -328,7 +328,7 @@ Partial Public Class IronmanV
                             ' The hammer drone shot starts one unit further along the user's
                             ' facing direction.
                             handPos += THelper.RotationToDirection(Me.user.Rotation)
-                            GTA.Native.Function.Call(GTA.Native.Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New GTA.Native.InputArgument() {handPos.X, handPos.Y, handPos.Z, pos2.X, pos2.Y, pos2.Z, 100, 1, cu, Me.user, 1, 1, 100.0 + Me.speed.Length()})
+                            GTA.Native.Function.Call(GTA.Native.Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New GTA.Native.InputArgument() {handPos.X, handPos.Y, handPos.Z, pos2.X, pos2.Y, pos2.Z, 100, 1, hammerDroneWeaponHash, Me.user, 1, 1, 100.0 + Me.speed.Length()})
                             THelper.addExplosion(Me.user.Position + Vector3.WorldDown * 10, THelper.TExplosionType.Bullet, 0.01, 0.0, False, True, Nothing)
                         End If
 
@@ -338,22 +338,22 @@ Partial Public Class IronmanV
         End Sub
 
         Public Sub laserBeamAttack()
-            ' The beam cannot restart while running or within 1.2 × lu × getTimeCoef() ms of its
-            ' last start. With lu = 1000 and a coefficient of 1, a beam lasts 1000 ms and the next
+            ' The beam cannot restart while running or within 1.2 × laserBeamDuration × getTimeCoef() ms of its
+            ' last start. With laserBeamDuration = 1000 and a coefficient of 1, a beam lasts 1000 ms and the next
             ' may start 1200 ms after the previous one began.
-            If Not (Me.bLaserBeamInProgress OrElse Date.Now.Subtract(Me.lt).TotalMilliseconds < Me.lu * 1.2 * THelper.getTimeCoef()) Then
+            If Not (Me.bLaserBeamInProgress OrElse Date.Now.Subtract(Me.timerLaserBeamStart).TotalMilliseconds < Me.laserBeamDuration * 1.2 * THelper.getTimeCoef()) Then
                 If Me.bArmorEquipped Then
-                    If Date.Now.Subtract(Me.lt).TotalMilliseconds < Me.lu * THelper.getTimeCoef() Then
+                    If Date.Now.Subtract(Me.timerLaserBeamStart).TotalMilliseconds < Me.laserBeamDuration * THelper.getTimeCoef() Then
                         If Not Me.bFlying Then
                             Me.user.Task.ClearAllImmediately()
                         End If
 
                     Else
 
-                        Me.C2AA0()
+                        Me.refreshNearbyEntities()
                         ' Make nearby entities damageable and clear any earlier damage from the
                         ' user, so HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY starts fresh for this beam.
-                        For Each nearbyEntity As GTA.Entity In Me.lp
+                        For Each nearbyEntity As GTA.Entity In Me.nearbyEntities
                             Try
                                 If THelper.Exists(nearbyEntity) Then
                                     GTA.Native.Function.Call(GTA.Native.Hash.SET_ENTITY_CAN_BE_DAMAGED, New GTA.Native.InputArgument() {nearbyEntity, True})
@@ -367,17 +367,17 @@ Partial Public Class IronmanV
                         Next
 
                         Me.bLaserBeamInProgress = True
-                        Me.lt = Date.Now
-                        Me.lu = 1000
-                        Me.nh(True)
-                        Me.lv = Date.Now
-                        GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_MOVEMENT_CLIPSET, New GTA.Native.InputArgument() {Me.user, fl.dict, 1.0})
+                        Me.timerLaserBeamStart = Date.Now
+                        Me.laserBeamDuration = 1000
+                        Me.playAttackAnim(True)
+                        Me.timerLaserPoseStart = Date.Now
+                        GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_MOVEMENT_CLIPSET, New GTA.Native.InputArgument() {Me.user, animDictTakeOff.dict, 1.0})
 
-                        If ci Then
-                            cv.play(True)
+                        If bSoundEnabled Then
+                            sndLaserStart.play(True)
 
                         End If
-                        Me.B10AA = True
+                        Me.bLaserLoopPending = True
 
                     End If
                 End If
@@ -385,39 +385,39 @@ Partial Public Class IronmanV
             End If
         End Sub
 
-        Private Sub nl()
+        Private Sub updateLaserBeam()
             If Me.bLaserBeamInProgress Then
-                ' The beam ends on the first tick after lu × getTimeCoef() ms have passed since it
+                ' The beam ends on the first tick after laserBeamDuration × getTimeCoef() ms have passed since it
                 ' started.
-                Me.bLaserBeamInProgress = Date.Now.Subtract(Me.lt).TotalMilliseconds < Me.lu * THelper.getTimeCoef()
+                Me.bLaserBeamInProgress = Date.Now.Subtract(Me.timerLaserBeamStart).TotalMilliseconds < Me.laserBeamDuration * THelper.getTimeCoef()
                 If Me.bLaserBeamInProgress Then
-                    ' The movement clipset is re-applied every 500th value of kt so that it stays
+                    ' The movement clipset is re-applied every 500th value of tickCounter so that it stays
                     ' in force during the beam.
-                    If Me.kt Mod 500 = 0 Then
-                        GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_MOVEMENT_CLIPSET, New GTA.Native.InputArgument() {Me.user, fl.dict, 1.0})
+                    If Me.tickCounter Mod 500 = 0 Then
+                        GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_MOVEMENT_CLIPSET, New GTA.Native.InputArgument() {Me.user, animDictTakeOff.dict, 1.0})
                     End If
 
-                    If Me.ni Then
+                    If Me.holdAttackAnim Then
                         ' The beam fires only while the pose animation plays and at least 300 ms ×
                         ' getTimeCoef() after the pose began.
-                        If Date.Now.Subtract(Me.lv).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
+                        If Date.Now.Subtract(Me.timerLaserPoseStart).TotalMilliseconds > 300 * THelper.getTimeCoef() Then
                             If Me.bPlayer Then
                                 ' Only the player's camera shakes.
-                                If Me.kt Mod 200 = 0 Then
+                                If Me.tickCounter Mod 200 = 0 Then
                                     GTA.GameplayCamera.Shake(GTA.CameraShake.SmallExplosion, 0.015)
                                 End If
                             End If
 
                             laserBeam(Me.laserBeamTarget)
-                            ' B10AA is set when the beam starts and cleared here, so cw plays and
-                            ' ly is set only on the first firing tick of each beam.
-                            If Me.B10AA Then
-                                Me.B10AA = False
-                                If ci Then
-                                    cw.play(True)
+                            ' bLaserLoopPending is set when the beam starts and cleared here, so sndLaserLoop plays and
+                            ' bLaserStartFx is set only on the first firing tick of each beam.
+                            If Me.bLaserLoopPending Then
+                                Me.bLaserLoopPending = False
+                                If bSoundEnabled Then
+                                    sndLaserLoop.play(True)
                                 End If
 
-                                Me.ly = True
+                                Me.bLaserStartFx = True
 
                             End If
 
@@ -432,7 +432,7 @@ Partial Public Class IronmanV
                     End If
 
                     If Not Me.bFlying Then
-                        Me.nj()
+                        Me.releaseAttackAnim()
                     End If
                     ' laserBeam still runs on the tick the beam ends, with bLaserBeamInProgress
                     ' already False.
